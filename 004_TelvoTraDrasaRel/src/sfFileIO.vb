@@ -1,0 +1,15 @@
+Imports System.IO.File
+Imports log4net
+Imports log4net.Config
+Imports System.Security
+
+''' <summary>
+''' Check takes a path string and returns a Boolean result.
+''' </summary>
+Public Interface IFileChecker
+    Function Check(ByVal sPath As String) As Boolean
+End Interface
+
+Public Interface ITextNormalizer
+    Function Normalize(ByVal sPath As String) As String
+End Interface

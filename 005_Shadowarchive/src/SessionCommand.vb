@@ -1,0 +1,12 @@
+''' <summary>
+''' Values are implicit from zero; append new commands to keep existing numbers.
+''' </summary>
+Public Enum SessionCommand
+    RemoveLock01
+    RemoveLock02
+    AddLock01
+    AddLock02
+    SetSessionDetails01
+    UpdateUserEmail01
+    UpdateWidthHeight
+End Enum
