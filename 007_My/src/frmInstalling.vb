@@ -81,12 +81,13 @@ Public Class frmInstalling
             sConfigFileName = sSetupFileName.Substring(0, sSetupFileName.LastIndexOf(".")) & ".cfg"
 
             ' Build config..
-            sBuilder.AppendFormat("SILENT=1")
-            sBuilder.AppendFormat("MAXWAIT={0}", nMaxWait)
-            sBuilder.AppendFormat("INSTALLTYPE={0}", sSetupType)
+            sBuilder.AppendLine("SILENT=1")
+            sBuilder.AppendFormat("MAXWAIT={0}", nMaxWait).AppendLine()
+            sBuilder.AppendFormat("INSTALLTYPE={0}", sSetupType).AppendLine()
             If Not String.IsNullOrEmpty(g_log.LogFile) Then
-                sBuilder.AppendFormat("LOGFILE={0}", g_log.LogFile)
+                sBuilder.AppendFormat("LOGFILE={0}", g_log.LogFile).AppendLine()
             End If
+            File.WriteAllText(sConfigFileName, sBuilder.ToString)
             Return sConfigFileName
         Catch ex As Exception
             LogMessage(1, "Error while creating config file. {0}", ex.ToString)
@@ -145,22 +146,22 @@ Public Class frmInstalling
                 Case SETUP_SUCCESS
                     LogMessage(1, "Installation has finished successfully...")
                 Case SETUP_ERR_FILE_INUSE
-                    LogMessage(0, "Installation ended with an error. File was in use!")
+                    LogMessage(1, "Installation ended with an error. File was in use!")
                 Case SETUP_ERR_FILE_NOT_FOUND
-                    LogMessage(0, "Installation ended with an error. File was not found!")
+                    LogMessage(1, "Installation ended with an error. File was not found!")
                 Case SETUP_ERR_INVALID_VERSION
-                    LogMessage(0, "Installation ended with an error. Incorrect file version!")
+                    LogMessage(1, "Installation ended with an error. Incorrect file version!")
                 Case SETUP_ERR_UNREGISTERED
-                    LogMessage(0, "Installation could not continue. Unregistered version!")
+                    LogMessage(1, "Installation could not continue. Unregistered version!")
                 Case SETUP_ERR_COULD_NOT_EXECUTE
-                    LogMessage(0, "Installation ended with an error. Could not execute file!")
+                    LogMessage(1, "Installation ended with an error. Could not execute file!")
             End Select
             LogMessage(1, "Cleaning up...")
             Pub.TryDelete(sConfigFileName)
             Pub.TryDelete(sSetupFileName)
         Else
             nRetValue = SETUP_ERR_NOT_FOUND
-            LogMessage(0, "Setup file '{0}' was not found!", sSetupFileName)
+            LogMessage(1, "Setup file '{0}' was not found!", sSetupFileName)
         End If
         ' Relaunch application.
         SetupFinished(nRetValue)
@@ -220,6 +221,8 @@ Public Class frmInstalling
         ' Logging
         sLogFile = m_cmdLine.GetParameter("logfile")
         nLogLevel = EInt(m_cmdLine.GetParameter("loglevel"))
+        g_log.LogFile = sLogFile
+        g_log.LogLevel = nLogLevel
 
         bStartAfter = m_cmdLine.HasArgument("st")
 
@@ -229,7 +232,7 @@ Public Class frmInstalling
         End If
 
         Text = LookupStr(101, "TelvoTra Archief - Bezig met installeren update...")
-        lblProgress.Text = LookupStr(2271, "Bezig met installeren update. Een ogenblik geduld a.u.b.")
+        lblProgress.Text = LookupStr(102, "Bezig met installeren update. Een ogenblik geduld a.u.b.")
         If m_bDebug Then
             txtDebug.Visible = True
             Height = 192
