@@ -282,3 +282,12 @@ Public NotInheritable Class Logger
 #End Region
 
 End Class
+
+'WriteLog under the name that the word stores of 004_TelvoTraDrasaRel call it by.
+Partial Public NotInheritable Class Logger
+
+  Public Sub cmj(ByVal level As Integer, ByVal Message As String, ByVal ParamArray args() As Object)
+    WriteLog(level, Message, args)
+  End Sub
+
+End Class

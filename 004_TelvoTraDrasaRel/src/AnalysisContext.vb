@@ -4,7 +4,7 @@ Partial Friend NotInheritable Class AnalysisContext
     ''' <summary>
     ''' Shared, so one logger is built at type initialization and serves every instance.
     ''' </summary>
-    Private Shared m_objLogger As Logger2 = New Logger2(AppPaths.GetPath(StringResources.GetString(264851198)), AppEnvironment.GetEnvironment(), StringResources.GetString(264850961))
+    Private Shared m_objLogger As Logger2 = New Logger2(Logger.GetDefaultLogPath(StringResources.GetString(264851198)), AppEnvironment.GetEnvironment(), StringResources.GetString(264850961))
 
     Public Sub New()
         Initialize(False)

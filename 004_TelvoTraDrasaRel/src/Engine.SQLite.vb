@@ -59,10 +59,10 @@ Public NotInheritable Class WordStore
     Public Sub Close2() Implements IDocumentSession.Close2
     End Sub
 
-    Public Sub Flush() Implements IDocumentSession.__nff8d2a4c4db2eb472cadbc44
+    Public Sub Flush() Implements IDocumentSession.RollbackTransaction
     End Sub
 
-    Public Sub CloseConnection() Implements IDocumentSession.__nadeb2503eeb1933bca84920f
+    Public Sub CloseConnection() Implements IDocumentSession.CloseConnection
         Host.GetConnection().Close()
     End Sub
 
@@ -233,7 +233,7 @@ Public NotInheritable Class WordStore
         Save(Categories.cmm, word, True)
     End Sub
 
-    Public Sub AddNonSpam(ByVal cat As String, ByVal word As String) Implements IDocumentTransfer.__n5ba7ec54eeac46abeea85be4
+    Public Sub AddNonSpam(ByVal cat As String, ByVal word As String) Implements IDocumentTransfer.AddNonMatch
         If cat Is Nothing Then
             Throw New ArgumentNullException(StringResources.crv(264871719))
         End If

@@ -22,10 +22,10 @@ Public NotInheritable Class InMemoryWordStore
     Public Sub Close2() Implements IDocumentSession.Close2
     End Sub
 
-    Public Sub Flush() Implements IDocumentSession.__nff8d2a4c4db2eb472cadbc44
+    Public Sub Flush() Implements IDocumentSession.RollbackTransaction
     End Sub
 
-    Public Sub CloseConnection() Implements IDocumentSession.__nadeb2503eeb1933bca84920f
+    Public Sub CloseConnection() Implements IDocumentSession.CloseConnection
     End Sub
 
     Public Sub Put(ByVal prob As WordProbability)

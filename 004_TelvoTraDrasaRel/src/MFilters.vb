@@ -128,7 +128,7 @@ Public NotInheritable Class SqliteWordStore
         _transaction = Nothing
     End Sub
 
-    Public Sub RollbackTransaction() Implements IDocumentSession.__nff8d2a4c4db2eb472cadbc44
+    Public Sub RollbackTransaction() Implements IDocumentSession.RollbackTransaction
         _log.cmj(3, StringResources.crv(264868580), New Object() {})
         If _transaction IsNot Nothing AndAlso _transaction.Connection IsNot Nothing Then
             Try
@@ -319,7 +319,7 @@ Public NotInheritable Class SqliteWordStore
         Return _connectionProvider.cpl()
     End Function
 
-    Public Sub Flush() Implements IDocumentSession.__nadeb2503eeb1933bca84920f
+    Public Sub Flush() Implements IDocumentSession.CloseConnection
     End Sub
 
 #Region "WordProbability Operations"
@@ -412,7 +412,7 @@ Public NotInheritable Class SqliteWordStore
         IncrementBad(0, token)
     End Sub
 
-    Public Sub IncrementBad(ByVal category As String, ByVal token As String) Implements IDocumentTransfer.__n5ba7ec54eeac46abeea85be4
+    Public Sub IncrementBad(ByVal category As String, ByVal token As String) Implements IDocumentTransfer.AddNonMatch
         IncrementBad(Integer.Parse(category), token)
     End Sub
 
@@ -772,7 +772,7 @@ Public NotInheritable Class WordList
     ''' Returns true if the token is in the list
     ''' </summary>
     ''' <param name="token">Token to test</param>
-    Public Function IsStopWord(ByVal token As String) As Boolean Implements IFileChecker.__ne186afef48a396d17efb852b
+    Public Function IsStopWord(ByVal token As String) As Boolean Implements IFileChecker.IsStopWord
         ' An exact match under the default string comparison, which is case-sensitive.
         Return Array.BinarySearch(Me._words, token) >= 0
     End Function

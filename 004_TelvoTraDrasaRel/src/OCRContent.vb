@@ -274,7 +274,7 @@ Friend NotInheritable Class OCRContent
         m_words = New List(Of WordInfo)
         Dim arrWords = ocrText.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
         For Each line In arrWords
-            line = AnalysisContext.cud(line)
+            line = TextHelper.TrimQuotes(line)
             Dim arrFields = line.Split(New String() {ControlChars.Tab}, 12, StringSplitOptions.None)
             Dim word As New WordInfo
             ' Offsets here are 0-based positions in m_sText, and each word is followed by an
@@ -282,7 +282,7 @@ Friend NotInheritable Class OCRContent
             word.SetOffset(m_sText.Length)
             word.SetText(arrFields(4))
             m_sText &= word.GetText() & ControlChars.Lf
-            word.SetBounds(New Rectangle(Convert.ToInt32(AnalysisContext.cue(arrFields(0))), Convert.ToInt32(AnalysisContext.cue(arrFields(1))), Convert.ToInt32(AnalysisContext.cue(arrFields(2))), Convert.ToInt32(AnalysisContext.cue(arrFields(3)))))
+            word.SetBounds(New Rectangle(Convert.ToInt32(TextHelper.ParseDecimal(arrFields(0))), Convert.ToInt32(TextHelper.ParseDecimal(arrFields(1))), Convert.ToInt32(TextHelper.ParseDecimal(arrFields(2))), Convert.ToInt32(TextHelper.ParseDecimal(arrFields(3)))))
             m_words.Add(word)
         Next
     End Sub

@@ -23,7 +23,7 @@ Public NotInheritable Class PipeClient
     Public Event NotifyCode As CodeHandler
 
     Private parentProcess As System.Diagnostics.Process
-    Private appLogger As New Logger2(AppPaths.GetPath(StringResources.GetString(264851198)), AppEnvironment.GetUserDataPath(), StringResources.GetString(264843359))
+    Private appLogger As New Logger2(Logger.GetDefaultLogPath(StringResources.GetString(264851198)), AppEnvironment.GetUserDataPath(), StringResources.GetString(264843359))
     Private panelServer As ClassifierClient
     Private isInprocessMode As Boolean = False
     Private nodeID As String = StringResources.GetString(264843361)
@@ -35,7 +35,7 @@ Public NotInheritable Class PipeClient
         Dim strValue As String
 
         Try
-            appLogger.WriteLog(2, StringResources.GetString(264843381), appLogger.LogLevel, AppInfo.GetVersion())
+            appLogger.LogMessage(2, StringResources.GetString(264843381), appLogger.LogLevel, AssemblyInfo.GetVersionString())
             ' check if this is a service mode invoked by other application.
             isInprocessMode = False
             ' In service mode the settings come from the profile folder through a
@@ -64,18 +64,18 @@ Public NotInheritable Class PipeClient
                 m_namedPipeServer.SaveByPipe("CallerProcessId")
                 m_namedPipeServer.startNamedPipeServer()
             Else
-                appLogger.WriteLog(1, "More than 2 instance running")
+                appLogger.LogMessage(1, "More than 2 instance running")
             End If
         Catch lException As System.Exception
-            appLogger.WriteLog(1, "Error while ""New Parameters"" {0}", lException)
+            appLogger.LogMessage(1, "Error while ""New Parameters"" {0}", lException)
         End Try
 
     End Sub
 
     Function mantainHtokenAlive() As Boolean
-        appLogger.WriteLog(2, "Run MantainHpriToken.")
+        appLogger.LogMessage(2, "Run MantainHpriToken.")
         Dim result As String = PipeServer.ReadMessage(StringResources.GetString(264843559), "AccessToken")
-        appLogger.WriteLog(2, "Reading AccessToken is {0}.", result)
+        appLogger.LogMessage(2, "Reading AccessToken is {0}.", result)
 
         ' Exact, case-sensitive match. Any other reply, including an empty one, gives False.
         Return result.Equals("CallerSubmited")
@@ -83,7 +83,7 @@ Public NotInheritable Class PipeClient
     End Function
 
     Sub CleanHighPriToken()
-        appLogger.WriteLog(2, "Run CleanHighPriToken.")
+        appLogger.LogMessage(2, "Run CleanHighPriToken.")
         ' Does nothing when this instance never started a pipe server, because another instance
         ' was already answering.
         If Not (m_namedPipeServer Is Nothing) Then
@@ -93,36 +93,36 @@ Public NotInheritable Class PipeClient
     End Sub
 
     Sub CleanUp()
-        appLogger.WriteLog(2, StringResources.GetString(264843633))
+        appLogger.LogMessage(2, StringResources.GetString(264843633))
         ' panelServer exists only when the constructor found service mode. Setting IsServer to
         ' True by hand leaves it Nothing.
         If isInprocessMode Then
             panelServer.cleanup()
         End If
         Dim tResult As String = PipeServer.ReadMessage(StringResources.GetString(264843559), StringResources.GetString(264843913))
-        appLogger.WriteLog(2, StringResources.GetString(264843930), tResult)
+        appLogger.LogMessage(2, StringResources.GetString(264843930), tResult)
 
     End Sub
 
     Public Function SendCommand(ByVal command As String, ByVal value As String) As Boolean
-        appLogger.WriteLog(2, StringResources.GetString(264843966), command, value)
+        appLogger.LogMessage(2, StringResources.GetString(264843966), command, value)
         Dim result As String = PipeServer.ReadMessage(StringResources.GetString(264843559), StringResources.GetString(264844005) & command & StringResources.GetString(264848054) & value)
-        appLogger.WriteLog(2, StringResources.GetString(264844021), result)
+        appLogger.LogMessage(2, StringResources.GetString(264844021), result)
         Return result.Equals("CallerSubmited")
     End Function
 
     Public Property Disconnect() As String
         Get
-            Return appLogger.LogPath
+            Return appLogger.LogFile
         End Get
         Set(ByVal value As String)
-            appLogger.LogPath = value
+            appLogger.LogFile = value
         End Set
     End Property
 
     Public Property Locale() As String
         Get
-            Return appLogger.LogPath
+            Return appLogger.LogFile
         End Get
         Set(ByVal value As String)
             ' The first four characters are read as a hexadecimal LCID, for example "0409" gives
@@ -155,18 +155,18 @@ Public NotInheritable Class PipeClient
     Public Sub LaunchProcess(ByVal sch_event As Boolean, ByVal sch_event_detail As Integer)
 
         Try
-            appLogger.WriteLog(2, StringResources.GetString(264843785))
+            appLogger.LogMessage(2, StringResources.GetString(264843785))
             If Not parentProcess Is Nothing Then
                 'previous process still alive
                 If System.Diagnostics.Process.GetProcessesByName(StringResources.GetString(264843823)).Length > 1 Then
-                    appLogger.WriteLog(2, "URTsScheduler is still working(more than 1)")
+                    appLogger.LogMessage(2, "URTsScheduler is still working(more than 1)")
                 Else
-                    appLogger.WriteLog(2, "URTsScheduler is still alive but work completely")
+                    appLogger.LogMessage(2, "URTsScheduler is still alive but work completely")
                     Try
                         ' Dispose only releases the handle. It does not end the process.
                         parentProcess.Dispose()
                     Catch exc As Exception
-                        appLogger.WriteLog(1, StringResources.GetString(264844266), exc.ToString)
+                        appLogger.LogMessage(1, StringResources.GetString(264844266), exc.ToString)
                     Finally
                         parentProcess = Nothing
                     End Try
@@ -175,7 +175,7 @@ Public NotInheritable Class PipeClient
             End If
 
             If parentProcess Is Nothing Then
-                appLogger.WriteLog(2, "Setting Current variables : sch_event -{0} sch_event_detail - {1}", sch_event, sch_event_detail)
+                appLogger.LogMessage(2, "Setting Current variables : sch_event -{0} sch_event_detail - {1}", sch_event, sch_event_detail)
 
                 Dim tFile As String
                 Dim tPath As String
@@ -184,17 +184,17 @@ Public NotInheritable Class PipeClient
 
                 If System.IO.File.Exists(tFile) Then
                     Dim tParam As String = sch_event.ToString & StringResources.GetString(264851297) & sch_event_detail.ToString
-                    appLogger.WriteLog(2, "File {0} exists", tFile)
+                    appLogger.LogMessage(2, "File {0} exists", tFile)
                     parentProcess = System.Diagnostics.Process.Start(tFile, tParam)
                 Else
-                    appLogger.WriteLog(1, "File {0} not exist", tFile)
+                    appLogger.LogMessage(1, "File {0} not exist", tFile)
                     ' Caught below and only logged, so the caller gets no error when the
                     ' executable is missing.
                     Throw New Exception("Error in exe file does not exist" & tFile)
                 End If
             End If
         Catch exec As Exception
-            appLogger.WriteLog(1, "Error in start RSScheduler process{0}", exec.ToString)
+            appLogger.LogMessage(1, "Error in start RSScheduler process{0}", exec.ToString)
         End Try
 
     End Sub
@@ -207,9 +207,9 @@ Public NotInheritable Class PipeClient
             If System.Diagnostics.Process.GetProcessesByName(StringResources.GetString(264843823)).Length > 1 Then
                 result = True
             End If
-            appLogger.WriteLog(2, "SchedulerStatus {0}", result)
+            appLogger.LogMessage(2, "SchedulerStatus {0}", result)
         Catch exec As Exception
-            appLogger.WriteLog(1, "Error in start RSScheduler process{0}", exec.ToString)
+            appLogger.LogMessage(1, "Error in start RSScheduler process{0}", exec.ToString)
         End Try
         Return result
 
@@ -218,7 +218,7 @@ Public NotInheritable Class PipeClient
     Public Sub CleanNewSchJob()
         Dim tResult As String = String.Empty
         Try
-            appLogger.WriteLog(2, "Clean jobs - ThreadID {0}", Thread.CurrentThread.ManagedThreadId)
+            appLogger.LogMessage(2, "Clean jobs - ThreadID {0}", Thread.CurrentThread.ManagedThreadId)
 
             If isInprocessMode Then
                 panelServer.CompleteSchJob()
@@ -233,39 +233,39 @@ Public NotInheritable Class PipeClient
                 ' string.
                 bProgramExitedNormaly = True
                 tResult = PipeServer.ReadMessage(StringResources.GetString(264843559), "EndWorking")
-                appLogger.WriteLog(2, "Clean jobs - JobErrorStripMRec {0}", tResult)
+                appLogger.LogMessage(2, "Clean jobs - JobErrorStripMRec {0}", tResult)
             End If
         Catch ex As System.Exception
-            appLogger.WriteLog(1, "Error while ReadMessage EndWorking {0}", ex.ToString)
+            appLogger.LogMessage(1, "Error while ReadMessage EndWorking {0}", ex.ToString)
         End Try
 
     End Sub
 
     Public Sub StopProcess()
         Try
-            appLogger.WriteLog(2, StringResources.GetString(264844407))
+            appLogger.LogMessage(2, StringResources.GetString(264844407))
             ' The stop request below is sent over the pipe whether or not a process handle is
             ' held.
             If parentProcess Is Nothing Then
-                appLogger.WriteLog(1, StringResources.GetString(264844682))
+                appLogger.LogMessage(1, StringResources.GetString(264844682))
             Else
                 parentProcess.Dispose()
                 parentProcess = Nothing
             End If
             PipeServer.ReadMessage(StringResources.GetString(264843559), StringResources.GetString(264844758))
         Catch ex As System.Exception
-            appLogger.WriteLog(1, StringResources.GetString(264844763), ex.ToString)
+            appLogger.LogMessage(1, StringResources.GetString(264844763), ex.ToString)
         End Try
 
     End Sub
 
     Public Sub LogMessage(ByVal sch_event As Integer, ByVal sch_event_detail As String)
         Try
-            appLogger.WriteLog(2, StringResources.GetString(264844564), sch_event, sch_event_detail, Thread.CurrentThread.ManagedThreadId)
+            appLogger.LogMessage(2, StringResources.GetString(264844564), sch_event, sch_event_detail, Thread.CurrentThread.ManagedThreadId)
             Dim tResult As String = PipeServer.ReadMessage(StringResources.GetString(264843559), StringResources.GetString(264844584) & sch_event.ToString & StringResources.GetString(264848054) & sch_event_detail)
-            appLogger.WriteLog(2, StringResources.GetString(264844603), tResult)
+            appLogger.LogMessage(2, StringResources.GetString(264844603), tResult)
         Catch ex As System.Exception
-            appLogger.WriteLog(1, StringResources.GetString(264844638), ex.ToString)
+            appLogger.LogMessage(1, StringResources.GetString(264844638), ex.ToString)
         End Try
 
     End Sub
@@ -277,7 +277,7 @@ Public NotInheritable Class PipeClient
             ' The lock is held for the whole request. Monitor.Wait releases it while waiting,
             ' which lets the message handler take it to Pulse.
             SyncLock gMonitorLock
-                appLogger.WriteLog(2, StringResources.GetString(264844670), sch_event, sch_event_detail, Thread.CurrentThread.ManagedThreadId)
+                appLogger.LogMessage(2, StringResources.GetString(264844670), sch_event, sch_event_detail, Thread.CurrentThread.ManagedThreadId)
                 System.Threading.Monitor.Pulse(gMonitorLock)
                 ' Both completion signals are cleared before the request, so a reply left from an
                 ' earlier request cannot end this wait.
@@ -287,7 +287,7 @@ Public NotInheritable Class PipeClient
                 If Not isInprocessMode Then
                     Dim tMessage As String = StringResources.GetString(264844967) & sch_event.ToString & StringResources.GetString(264848054) & sch_event_detail
                     wait_result = PipeServer.ReadMessage(StringResources.GetString(264843559), tMessage)
-                    appLogger.WriteLog(3, StringResources.GetString(264844983), wait_result)
+                    appLogger.LogMessage(3, StringResources.GetString(264844983), wait_result)
                 Else
                     wait_result = panelServer.RequestScheduleNewEvent(sch_event, sch_event_detail)
                 End If
@@ -307,15 +307,15 @@ Public NotInheritable Class PipeClient
                 ' Normal exit takes priority over any reply text and returns empty.
                 If bProgramExitedNormaly Then
                     wait_result = String.Empty
-                    appLogger.WriteLog(3, StringResources.GetString(264845044))
+                    appLogger.LogMessage(3, StringResources.GetString(264845044))
                 Else
                     wait_result = sDebug.Trim()
                 End If
 
-                appLogger.WriteLog(2, "Result of request scheduling {0}", wait_result)
+                appLogger.LogMessage(2, "Result of request scheduling {0}", wait_result)
             End SyncLock
         Catch ex As System.Exception
-            appLogger.WriteLog(1, "Error while ReadMessage EndWorking {0}", ex.ToString)
+            appLogger.LogMessage(1, "Error while ReadMessage EndWorking {0}", ex.ToString)
         End Try
 
         Return wait_result
@@ -325,22 +325,22 @@ Public NotInheritable Class PipeClient
     Public Sub Reset()
         Dim tResult As String
         Try
-            appLogger.WriteLog(2, StringResources.GetString(264844862))
+            appLogger.LogMessage(2, StringResources.GetString(264844862))
             tResult = PipeServer.ReadMessage(StringResources.GetString(264843559), StringResources.GetString(264844874))
-            appLogger.WriteLog(2, StringResources.GetString(264844902), tResult)
+            appLogger.LogMessage(2, StringResources.GetString(264844902), tResult)
         Catch ex As System.Exception
-            appLogger.WriteLog(1, StringResources.GetString(264845191), ex.ToString)
+            appLogger.LogMessage(1, StringResources.GetString(264845191), ex.ToString)
         End Try
 
     End Sub
 
     Public Sub Report(ByVal report_no As Integer)
         Try
-            appLogger.WriteLog(2, StringResources.GetString(264845219), report_no)
+            appLogger.LogMessage(2, StringResources.GetString(264845219), report_no)
             Dim tResult As String = PipeServer.ReadMessage(StringResources.GetString(264843559), StringResources.GetString(264845256) & report_no.ToString)
-            appLogger.WriteLog(2, StringResources.GetString(264845280), tResult)
+            appLogger.LogMessage(2, StringResources.GetString(264845280), tResult)
         Catch ex As System.Exception
-            appLogger.WriteLog(1, StringResources.GetString(264845078), ex.ToString)
+            appLogger.LogMessage(1, StringResources.GetString(264845078), ex.ToString)
         End Try
 
     End Sub
@@ -350,14 +350,14 @@ Public NotInheritable Class PipeClient
             Dim result As Integer = 0
             Dim tValue As String
             Try
-                appLogger.WriteLog(2, StringResources.GetString(264845123))
+                appLogger.LogMessage(2, StringResources.GetString(264845123))
                 tValue = PipeServer.ReadMessage(StringResources.GetString(264843559), StringResources.GetString(264845146))
                 ' TryParse sets result to 0 when the reply is not a number, so 0 means both "no
                 ' number" and a real 0.
                 Integer.TryParse(tValue, result)
-                appLogger.WriteLog(2, StringResources.GetString(264845169), result)
+                appLogger.LogMessage(2, StringResources.GetString(264845169), result)
             Catch exec As Exception
-                appLogger.WriteLog(1, StringResources.GetString(264845458), exec.ToString)
+                appLogger.LogMessage(1, StringResources.GetString(264845458), exec.ToString)
             End Try
 
             Return result
@@ -370,7 +370,7 @@ Public NotInheritable Class PipeClient
             ' number gives 0 from TryParse.
             Dim result As Integer = -1
             Try
-                appLogger.WriteLog(2, "Run getSchJobAction - ThreadID - {0}", Thread.CurrentThread.ManagedThreadId.ToString)
+                appLogger.LogMessage(2, "Run getSchJobAction - ThreadID - {0}", Thread.CurrentThread.ManagedThreadId.ToString)
                 Dim sValue As String = PipeServer.ReadMessage(StringResources.GetString(264843559), StringResources.GetString(264845529))
 
                 If sValue.Length > 0 Then
@@ -379,9 +379,9 @@ Public NotInheritable Class PipeClient
                     result = -2
                 End If
 
-                appLogger.WriteLog(2, "Result is {0} - ThreadID {1}", sValue, result)
+                appLogger.LogMessage(2, "Result is {0} - ThreadID {1}", sValue, result)
             Catch exec As Exception
-                appLogger.WriteLog(1, "Error in readMessage {0}", exec)
+                appLogger.LogMessage(1, "Error in readMessage {0}", exec)
             End Try
 
             Return result
@@ -393,7 +393,7 @@ Public NotInheritable Class PipeClient
         ' a number gives 0, because TryParse overwrites the default.
         Dim result As Integer = 2
         Try
-            appLogger.WriteLog(2, StringResources.GetString(264845370), setting_no)
+            appLogger.LogMessage(2, StringResources.GetString(264845370), setting_no)
             Dim tKey As String = StringResources.GetString(264845415) & setting_no.ToString
             Dim tValue As String = PipeServer.ReadMessage(StringResources.GetString(264843559), tKey)
 
@@ -401,17 +401,17 @@ Public NotInheritable Class PipeClient
                 Integer.TryParse(tValue, result)
             End If
         Catch exec As Exception
-            appLogger.WriteLog(1, "Error in readMessage {0}", exec)
+            appLogger.LogMessage(1, "Error in readMessage {0}", exec)
         End Try
 
-        appLogger.WriteLog(2, StringResources.GetString(264845437), result)
+        appLogger.LogMessage(2, StringResources.GetString(264845437), result)
         Return result
     End Function
 
     Public Function CheckFlag(ByVal flag_no As Integer, ByVal flag_value As Boolean) As Boolean
         Dim result As Boolean = False
         Try
-            appLogger.WriteLog(2, StringResources.GetString(264845724), flag_no, flag_value)
+            appLogger.LogMessage(2, StringResources.GetString(264845724), flag_no, flag_value)
             Dim tMessage As String = StringResources.GetString(264845746) & flag_no.ToString & StringResources.GetString(264848054) & flag_value.ToString
             Dim tValue As String = PipeServer.ReadMessage(StringResources.GetString(264843559), tMessage)
 
@@ -420,15 +420,15 @@ Public NotInheritable Class PipeClient
                 Boolean.TryParse(tValue, result)
             End If
         Catch exec As Exception
-            appLogger.WriteLog(1, StringResources.GetString(264839261), exec)
+            appLogger.LogMessage(1, StringResources.GetString(264839261), exec)
         End Try
 
-        appLogger.WriteLog(2, StringResources.GetString(264845771), result)
+        appLogger.LogMessage(2, StringResources.GetString(264845771), result)
         Return result
     End Function
 
     Private Sub m_namedPipeServer_MessageReceived(ByVal message As String, ByRef response As String) Handles m_namedPipeServer.MessageReceived
-        appLogger.WriteLog(3, StringResources.GetString(264845819), message)
+        appLogger.LogMessage(3, StringResources.GetString(264845819), message)
         ' Matching uses the trimmed, lower-cased text, so the prefixes must be lower case and the
         ' payload passed on is lower case too.
         message = message.Trim().ToLower()
@@ -441,18 +441,18 @@ Public NotInheritable Class PipeClient
                 ' any further semicolons.
                 Dim parts As String() = message.Split(New Char() {";"c}, 2)
                 If parts.Length <> 2 Then
-                    appLogger.WriteLog(3, StringResources.GetString(264845624), message)
+                    appLogger.LogMessage(3, StringResources.GetString(264845624), message)
                     response = StringResources.GetString(264845685)
                     sDebug = StringResources.GetString(264851297)
                 Else
                     Dim text As String = parts(1)
-                    appLogger.WriteLog(3, StringResources.GetString(264845689), text)
+                    appLogger.LogMessage(3, StringResources.GetString(264845689), text)
                     ' The separator is appended so that sDebug is never empty, even when the text
                     ' is empty, and the waiting request sees a reply.
                     sDebug = text & StringResources.GetString(264851297)
                 End If
             Catch ex As Exception
-                appLogger.WriteLog(1, StringResources.GetString(264845984), ex)
+                appLogger.LogMessage(1, StringResources.GetString(264845984), ex)
                 response = StringResources.GetString(264845685)
                 sDebug = StringResources.GetString(264851297)
             Finally
@@ -468,32 +468,32 @@ Public NotInheritable Class PipeClient
                 ' malformed.
                 Dim parts As String() = message.Split(";"c)
                 If parts.Length <> 2 Then
-                    appLogger.WriteLog(3, StringResources.GetString(264846050), message)
+                    appLogger.LogMessage(3, StringResources.GetString(264846050), message)
                     response = StringResources.GetString(264845685)
                 Else
                     ' Throws on non-numeric or out-of-range text, and the Catch turns that into
                     ' the error response.
                     Dim code As Integer = Convert.ToInt32(parts(1))
-                    appLogger.WriteLog(3, StringResources.GetString(264845854))
+                    appLogger.LogMessage(3, StringResources.GetString(264845854))
                     ' Handlers run on the pipe server's calling thread, before the response is
                     ' returned.
                     RaiseEvent NotifyCode(code)
-                    appLogger.WriteLog(3, StringResources.GetString(264845876))
+                    appLogger.LogMessage(3, StringResources.GetString(264845876))
                 End If
             Catch ex As Exception
-                appLogger.WriteLog(1, StringResources.GetString(264845888), ex)
+                appLogger.LogMessage(1, StringResources.GetString(264845888), ex)
                 response = StringResources.GetString(264845685)
             End Try
         ElseIf message.Equals(StringResources.GetString(264843710)) Then
             response = StringResources.GetString(264845930)
         Else
-            appLogger.WriteLog(1, StringResources.GetString(264845951), message)
+            appLogger.LogMessage(1, StringResources.GetString(264845951), message)
             isValid = False
             ' After 11 unrecognised messages in a row (more than 10), the pipe server is shut down
             ' and no more messages are handled by this instance.
             gTimeoutCount += 1
             If gTimeoutCount > 10 Then
-                appLogger.WriteLog(1, StringResources.GetString(264846227), gTimeoutCount)
+                appLogger.LogMessage(1, StringResources.GetString(264846227), gTimeoutCount)
                 If m_namedPipeServer IsNot Nothing Then
                     m_namedPipeServer.Dispose()
                     m_namedPipeServer = Nothing

@@ -55,14 +55,14 @@ Partial Friend NotInheritable Class PdfOcrWorker
             ' Any result other than 1 logs the licence string and returns early; the object still
             ' exists, and the success entry below is written only on a result of 1.
             If m_objLicenseVerifier.CheckLicense(StringResources.GetString(264847365)) <> 1 Then
-                m_objRsLogger.WriteLog(1, StringResources.GetString(264847397) & strLicense, New Object() {})
+                m_objRsLogger.LogMessage(1, StringResources.GetString(264847397) & strLicense, New Object() {})
                 Return
             End If
-            m_objRsLogger.WriteLog(1, StringResources.GetString(264847427), New Object() {})
+            m_objRsLogger.LogMessage(1, StringResources.GetString(264847427), New Object() {})
         Catch ex As Exception
             ' Setup exceptions are logged here instead of being rethrown.
             Dim strMessage As String = String.Format(StringResources.GetString(264847461), ex)
-            m_objRsLogger.WriteLog(1, strMessage, New Object() {})
+            m_objRsLogger.LogMessage(1, strMessage, New Object() {})
         End Try
     End Sub
 

@@ -4,10 +4,10 @@ Imports log4net.Config
 Imports System.Security
 
 ''' <summary>
-''' Check takes a path string and returns a Boolean result.
+''' IsStopWord takes a word and returns a Boolean result.
 ''' </summary>
 Public Interface IFileChecker
-    Function Check(ByVal sPath As String) As Boolean
+    Function IsStopWord(ByVal word As String) As Boolean
 End Interface
 
 Public Interface ITextNormalizer

@@ -1,0 +1,42 @@
+Namespace Global.NClassifier.Bayesian
+
+    ''' <summary>
+    ''' A word with the number of times it was counted as a match and as a non-match, as the word
+    ''' stores keep it. csz() is the word; dhy() and csz(Long) read and set the match count, dib()
+    ''' and cta(Long) the non-match count.
+    ''' </summary>
+    Public NotInheritable Class WordProbability
+
+        Private _word As String
+        Private _matchCount As Long
+        Private _nonMatchCount As Long
+
+        Public Sub New(ByVal word As String, ByVal matchCount As Long, ByVal nonMatchCount As Long)
+            _word = word
+            _matchCount = matchCount
+            _nonMatchCount = nonMatchCount
+        End Sub
+
+        Public Function csz() As String
+            Return _word
+        End Function
+
+        Public Function dhy() As Long
+            Return _matchCount
+        End Function
+
+        Public Sub csz(ByVal matchCount As Long)
+            _matchCount = matchCount
+        End Sub
+
+        Public Function dib() As Long
+            Return _nonMatchCount
+        End Function
+
+        Public Sub cta(ByVal nonMatchCount As Long)
+            _nonMatchCount = nonMatchCount
+        End Sub
+
+    End Class
+
+End Namespace
