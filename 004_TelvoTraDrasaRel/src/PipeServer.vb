@@ -40,7 +40,7 @@ Friend NotInheritable Class PipeServer
 
     ''' <summary>
     ''' Serves one client at a time: connect, read one message, reply, wait until the client has
-    ''' closed its end, disconnect. A client that breaks off costs only its own exchange.
+    ''' closed its end, disconnect.
     ''' </summary>
     Private Sub ListenLoop()
         Try
@@ -59,6 +59,7 @@ Friend NotInheritable Class PipeServer
                     ' Disconnecting before the client has read the reply would discard it.
                     _pipe.ReadByte()
                 Catch ex As Exception
+                    ' A client that broke off, or a handler that threw: this exchange ends unanswered.
                 Finally
                     _pipe.Disconnect()
                 End Try
