@@ -271,7 +271,7 @@ Friend NotInheritable Class AccessDataSource
         If res = ConnectResultEnum.Connected Then
             Dim un As String = String.Empty
             Dim ch As Boolean = False
-            UserSecurity.GetUserInfo(Database.UserName, un, ch)
+            Scope.LoadItem(Database.UserName, un, ch)
             IsLoggedIn = True
         End If
         Return res

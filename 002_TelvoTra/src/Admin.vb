@@ -146,10 +146,10 @@ Public Class Admin
                     If String.IsNullOrEmpty(sUserName) Then
                         m_dataReader = mArchive.CurrentDataConnection.Database.RunQuery(GlobalQueryEnum.UsersQuery02)
                     Else
-                        m_dataReader = mArchive.CurrentDataConnection.Database.RunQuery(GlobalQueryEnum.GetSingleUserIDFromCient, sUserName)
+                        m_dataReader = mArchive.CurrentDataConnection.Database.RunQuery(GlobalQueryEnum.UsersQuery01, sUserName)
                     End If
                 ElseIf sUserName.Equals(mArchive.CurrentDataConnection.Database.UserName) Then
-                    m_dataReader = mArchive.CurrentDataConnection.Database.RunQuery(GlobalQueryEnum.GetSingleUserIDFromCient, sUserName)
+                    m_dataReader = mArchive.CurrentDataConnection.Database.RunQuery(GlobalQueryEnum.UsersQuery01, sUserName)
                 Else
                     AppLogger.Logger.LogMessage(1, StringResources.DecodeString(1342546871))
                 End If
@@ -177,7 +177,7 @@ Public Class Admin
                         LicenseChecker.DecodeKeyPayload(sUserName, DataReaderHelper.GetString(8, m_dataReader), bUseSid, sError)
                         ' Every user built here is writable (IsReadOnly False). Users read in
                         ' the same call share the same UserGroup instances from mUserGroups.
-                        mDetails = New UserDetails(mArchive, nUserId, sUserName, UserDescription, bUsedByAnAppLicense, bUsedByAWebLicense, UserEmailAddress, UserLicensingReportName, AppLicenseInUseByIpAddress, AppLicenseInUseByHostname, bUseSid, userGroups, bAdministrator, False)
+                        mDetails = New UserDetails(mArchive, nUserId, sUserName, UserEmailAddress, bUsedByAnAppLicense, bUsedByAWebLicense, UserDescription, AppLicenseInUseByIpAddress, UserLicensingReportName, AppLicenseInUseByHostname, bUseSid, userGroups, bAdministrator, False)
                         ' add to list
                         mUsers.Add(mDetails)
                     Loop
@@ -275,7 +275,7 @@ Public Class Admin
                 End If
                 ' The cached address changes only when exactly one row was updated. Zero or
                 ' several rows are logged and the old value is kept, without an exception.
-                If mArchive.CurrentDataConnection.Database.ExecuteNonQuery(GlobalNonQueryEnum.UpdateEmailAddress, mUsername, value) = 1 Then
+                If mArchive.CurrentDataConnection.Database.ExecuteNonQuery(GlobalNonQueryEnum.UpdateUserEmail01, mUsername, value) = 1 Then
                     mUserEmailAddress = value
                 Else
                     AppLogger.Logger.LogMessage(1, StringResources.DecodeString(1342546739), mUsername)

@@ -80,8 +80,12 @@ Friend Class ArchiveRepository
 
     End Sub
 
-    Friend Overridable Function GetDatabase() As IDatabase
+    Friend Overridable Function GetDatabase() As IDatabase Implements IArchiveService.GetDatabase
         Return Database
+    End Function
+
+    Friend Overridable Function GetConnectionInfo() As ConnectionInfo Implements IArchiveService.GetConnectionInfo
+        Return New ConnectionInfo(Database)
     End Function
 
     Friend Overridable Function GetScope() As ItemAccessInfo
@@ -111,7 +115,7 @@ Friend Class ArchiveRepository
         folderCount = 0
         revisionCount = 0
 
-        Using reader As IDataReader = Database.RunQuery(GlobalQueryEnum.GetDocumentCount, New Object(0) {0})
+        Using reader As IDataReader = Database.RunQuery(GlobalQueryEnum.GetInfoDocumentCount, New Object(0) {0})
             If reader.Read Then
                 documentCount = DataReaderHelper.AnyInt32(0, reader)
             End If
@@ -123,7 +127,7 @@ Friend Class ArchiveRepository
             End If
         End Using
 
-        Using reader As IDataReader = Database.RunQuery(GlobalQueryEnum.GetRevisionCount, New Object(0) {0})
+        Using reader As IDataReader = Database.RunQuery(GlobalQueryEnum.GetInfoPageCount, New Object(0) {0})
             If reader.Read Then
                 revisionCount = DataReaderHelper.AnyInt32(0, reader)
             End If
@@ -186,7 +190,7 @@ Friend Class ArchiveRepository
     ''' </summary>
     Public Overridable Function GetMetaData(ByVal iId As Integer) As TelvoTra.MetaData Implements IArchiveService.GetMetaData
         Dim meta As TelvoTra.MetaData = Nothing
-        Using reader As IDataReader = Database.RunQuery(GlobalQueryEnum.GetDocument, iId.ToString)
+        Using reader As IDataReader = Database.RunQuery(GlobalQueryEnum.DocumentQuery01, iId.ToString)
             If reader.Read Then
                 meta = New TelvoTra.MetaData(DataReaderHelper.AnyInt32(0, reader), DataReaderHelper.AnyString(1, reader), DataReaderHelper.AnyString(2, reader), DataReaderHelper.AnyString(3, reader),
                                     DataReaderHelper.AnyString(7, reader), DataReaderHelper.AnyString(8, reader), DataReaderHelper.AnyString(9, reader), DataReaderHelper.AnyString(10, reader),
@@ -205,7 +209,7 @@ Friend Class ArchiveRepository
         Dim img As TelvoTra.ImageHandling.ImageInformation = Nothing
 
         Try
-            Using reader As IDataReader = Database.RunQuery(GlobalQueryEnum.GetImageInfo, iId.ToString)
+            Using reader As IDataReader = Database.RunQuery(GlobalQueryEnum.GetImageInfoQuery, iId.ToString)
 
                 If Not reader Is Nothing AndAlso reader.Read Then
                     ' The third argument is always 0, and the columns are not taken in order. Keep
@@ -224,7 +228,7 @@ Friend Class ArchiveRepository
                                 ' The in-memory size changes only when the update reports at least
                                 ' one row, so the returned object never shows a size that was not
                                 ' stored.
-                                If Database.ExecuteNonQuery(GlobalNonQueryEnum.UpdateImageWidthHeight, bm.Size.Width, bm.Size.Height, iId) > 0 Then
+                                If Database.ExecuteNonQuery(GlobalNonQueryEnum.UpdateWidthHeight, bm.Size.Width, bm.Size.Height, iId) > 0 Then
                                     img.Width = bm.Size.Width
                                     img.Height = bm.Size.Height
                                     AppLogger.Logger.LogMessage(2, StringResources.DecodeString(1342561175), img.Width, img.Height)
@@ -245,7 +249,7 @@ Friend Class ArchiveRepository
     Public Overridable Function GetFileType(ByVal iId As Integer) As String Implements IArchiveService.GetFileType
         Dim sReturn As String = String.Empty
 
-        Using reader As IDataReader = Database.RunQuery(GlobalQueryEnum.GetImageType, iId.ToString)
+        Using reader As IDataReader = Database.RunQuery(GlobalQueryEnum.ItemTypeQuery, iId.ToString)
             If reader.Read Then
                 sReturn = DataReaderHelper.AnyString(1, reader)
             End If
@@ -545,10 +549,10 @@ Friend Class ArchiveRepository
         ' query runs, and the method logs and returns Nothing.
         If (Scope.IsRestricted()) Then
             'just repository
-            reader = Database.RunQuery(GlobalQueryEnum.GetDocumentData, iId.ToString)
+            reader = Database.RunQuery(GlobalQueryEnum.GetDocumentQuery01, iId.ToString)
         ElseIf ((Scope.GetFlagIds().Count > 0)) Then
 
-            reader = Database.RunQuery(GlobalQueryEnum.GetDocumentDataSecurity,
+            reader = Database.RunQuery(GlobalQueryEnum.GetDocumentQuery02,
                                     iId.ToString, _
                                     Scope.GetPassword(), _
                                     Scope.GetItemId().ToString)
@@ -601,9 +605,9 @@ Friend Class ArchiveRepository
         End If
 
         If (Scope.IsRestricted()) Then
-            reader = Database.RunQuery(GlobalQueryEnum.GetDocumentDataEnum, sDocGroup, sDescription, sType)
+            reader = Database.RunQuery(GlobalQueryEnum.GetDocumentsQuery01, sDocGroup, sDescription, sType)
         ElseIf ((Scope.GetFlagIds().Count > 0)) Then
-            reader = Database.RunQuery(GlobalQueryEnum.GetDocumentDataSecurityEnum, sDocGroup, sDescription, sType, _
+            reader = Database.RunQuery(GlobalQueryEnum.GetDocumentsQuery02, sDocGroup, sDescription, sType, _
                                    Scope.GetPassword(), _
                                    Scope.GetItemId().ToString)
         End If
@@ -640,10 +644,10 @@ Friend Class ArchiveRepository
 
         If (Scope.IsRestricted()) Then
             'just repository
-            reader = Database.RunQuery(GlobalQueryEnum.GetInfoFolderData, iId.ToString)
+            reader = Database.RunQuery(GlobalQueryEnum.GetFolderQuery01, iId.ToString)
         ElseIf (Scope.GetFlagIds().Count > 0) Then
 
-            reader = Database.RunQuery(GlobalQueryEnum.GetInfoFolderSecurity, iId.ToString, _
+            reader = Database.RunQuery(GlobalQueryEnum.GetFolderQuery02, iId.ToString, _
                                     Scope.GetPassword(), _
                                     Scope.GetItemId().ToString)
 
@@ -686,10 +690,10 @@ Friend Class ArchiveRepository
         End If
 
         If (Scope.IsRestricted()) Then
-            reader = Database.RunQuery(GlobalQueryEnum.GetInfoFolderDataEnum, sFolderGroup, sDescription)
+            reader = Database.RunQuery(GlobalQueryEnum.GetFoldersQuery01, sFolderGroup, sDescription)
 
         ElseIf (Scope.GetFlagIds().Count > 0) Then
-            reader = Database.RunQuery(GlobalQueryEnum.GetInfoFolderDataSecurityEnum, sFolderGroup, sDescription, _
+            reader = Database.RunQuery(GlobalQueryEnum.GetFoldersQuery02, sFolderGroup, sDescription, _
                                        Scope.GetPassword(), _
                                        Scope.GetItemId().ToString)
 
@@ -715,7 +719,7 @@ Friend Class ArchiveRepository
     ''' length including those prior entries. aiChildren must be an allocated array, possibly empty.
     ''' bDocuments takes precedence over bFolders; with both false all children are queried.
     ''' </summary>
-    Friend Overridable Function LoadChildIds(ByVal iFolder As Integer, ByRef aiChildren() As Integer, ByVal bDocuments As Boolean, ByVal bFolders As Boolean) As Integer
+    Friend Overridable Function LoadChildIds(ByVal iFolder As Integer, ByRef aiChildren() As Integer, ByVal bDocuments As Boolean, ByVal bFolders As Boolean) As Integer Implements IArchiveService.GetChildrenItems
         Dim iParents As Integer = 0
         Dim aiParents(-1) As Integer
         Dim reader As IDataReader = Nothing
@@ -734,7 +738,7 @@ Friend Class ArchiveRepository
             ElseIf (bFolders) Then
                 reader = Database.RunQuery(GlobalQueryEnum.GetInfoFolderGroups, sDocGroup)
             Else
-                reader = Database.RunQuery(GlobalQueryEnum.GetInfoFolderChildren, sDocGroup)
+                reader = Database.RunQuery(GlobalQueryEnum.GetChildIdsQuery01, sDocGroup)
             End If
 
             Dim iCurrent As Integer

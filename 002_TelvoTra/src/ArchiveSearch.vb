@@ -30,66 +30,81 @@ Friend NotInheritable Class ArchiveSearch
 #Region "class methods and events"
     Public Sub New(archive As TelvoTra.Archive)
         owner = archive
-        service = owner.ekp()
+        service = owner.InternalAccess
         rawItemList = New List(Of String)
         ' Defaults: content search is on, and each search reads at most 200 rows before stopping.
         useContent = True
         maxRows = 200
     End Sub
 
-    <MethodImpl(MethodImplOptions.Synchronized)>
-    Public Sub AddProgressHandler(handler As ISearchPanel.SearchResultHandler) Implements ISearchPanel.__nabf824043f6ec214d6fdf76c
-        ' Synchronized locks on this instance for both add and remove. Combine and Remove return
-        ' new delegates, and removing the last handler leaves progressHandler Nothing.
-        progressHandler = DirectCast([Delegate].Combine(progressHandler, handler), ISearchPanel.SearchResultHandler)
-    End Sub
+    Public Custom Event SearchResult As ISearchPanel.SearchResultHandler Implements ISearchPanel.SearchResult
+        <MethodImpl(MethodImplOptions.Synchronized)>
+        AddHandler(handler As ISearchPanel.SearchResultHandler)
+            ' Synchronized locks on this instance for both add and remove. Combine and Remove return
+            ' new delegates, and removing the last handler leaves progressHandler Nothing.
+            progressHandler = DirectCast([Delegate].Combine(progressHandler, handler), ISearchPanel.SearchResultHandler)
+        End AddHandler
 
-    <MethodImpl(MethodImplOptions.Synchronized)>
-    Public Sub RemoveProgressHandler(handler As ISearchPanel.SearchResultHandler) Implements ISearchPanel.__n215aa81387cdc80bacf3faf3
-        progressHandler = DirectCast([Delegate].Remove(progressHandler, handler), ISearchPanel.SearchResultHandler)
-    End Sub
+        <MethodImpl(MethodImplOptions.Synchronized)>
+        RemoveHandler(handler As ISearchPanel.SearchResultHandler)
+            progressHandler = DirectCast([Delegate].Remove(progressHandler, handler), ISearchPanel.SearchResultHandler)
+        End RemoveHandler
+
+        RaiseEvent(result As TelvoTra.Archive.SearchResult)
+            If progressHandler IsNot Nothing Then progressHandler(result)
+        End RaiseEvent
+    End Event
 #End Region
 
 #Region "class properties"
 #Region "properties for search queries"
-    Public Function GetMaxRows() As Integer Implements ISearchPanel.__nabf824043f6ec214d6fdf76c
-        Return maxRows
-    End Function
+    Public Property MaxItemCount() As Integer Implements ISearchPanel.MaxItemCount
+        Get
+            Return maxRows
+        End Get
+        Set(value As Integer)
+            maxRows = value
+        End Set
+    End Property
 
-    Public Sub SetMaxRows(value As Integer) Implements ISearchPanel.__nabf824043f6ec214d6fdf76c
-        maxRows = value
-    End Sub
+    Public ReadOnly Property GetRecentSearches() As List(Of String) Implements ISearchPanel.GetRecentSearches
+        Get
+            ' Returns the field itself, not a copy, and the next RunSearch clears and refills that
+            ' same list.
+            Return rawItemList
+        End Get
+    End Property
 
-    Public Function GetRecentSearches() As List(Of String) Implements ISearchPanel.GetRecentSearches
-        ' Returns the field itself, not a copy, and the next RunSearch clears and refills that
-        ' same list.
-        Return rawItemList
-    End Function
+    Public Property GetShowHidden() As Boolean Implements ISearchPanel.GetShowHidden
+        Get
+            Return useContent
+        End Get
+        Set(value As Boolean)
+            useContent = value
+        End Set
+    End Property
 
-    Public Function GetShowHidden() As Boolean Implements ISearchPanel.GetShowHidden
-        Return useContent
-    End Function
+    Public Property IncludeWildcards() As Boolean Implements ISearchPanel.IncludeWildcards
+        Get
+            Return False
+        End Get
+        Set(value As Boolean)
 
-    Public Sub SetShowHidden(value As Boolean) Implements ISearchPanel.__n215aa81387cdc80bacf3faf3
-        useContent = value
-    End Sub
-
-    Public Function GetSimpleSearch() As Boolean Implements ISearchPanel.__n215aa81387cdc80bacf3faf3
-        Return False
-    End Function
-
-    Public Sub SetSimpleSearch(value As Boolean) Implements ISearchPanel.__nabf824043f6ec214d6fdf76c
-
-    End Sub
+        End Set
+    End Property
 #End Region
 #Region "outcome properties "
-    Public Function GetSearchCanceled() As Boolean Implements ISearchPanel.__nf3ceed82bc2b32578ef9bd18
-        Return searchCanceled
-    End Function
+    Public ReadOnly Property GetSearchCanceled() As Boolean Implements ISearchPanel.StopSearch
+        Get
+            Return searchCanceled
+        End Get
+    End Property
 
-    Public Function GetSearchError() As Boolean Implements ISearchPanel.__n235c1a1bebb900da95ce20e5
-        Return searchError
-    End Function
+    Public ReadOnly Property GetSearchError() As Boolean Implements ISearchPanel.SearchError
+        Get
+            Return searchError
+        End Get
+    End Property
 
 #End Region
 #End Region
@@ -98,7 +113,7 @@ Friend NotInheritable Class ArchiveSearch
     ''' <summary>
     ''' Free-text search. totalSearch and maxAge add filters only when positive.
     ''' </summary>
-    Public Function RunSearch(searchCriteria As String, totalSearch As Integer, maxAge As Integer) As List(Of TelvoTra.Archive.SearchResult) Implements ISearchPanel.__nabf824043f6ec214d6fdf76c
+    Public Function RunSearch(searchCriteria As String, totalSearch As Integer, maxAge As Integer) As List(Of TelvoTra.Archive.SearchResult) Implements ISearchPanel.SearchArchive
         Dim sParts(-1) As String
         Dim ePars(-1) As String
         Dim typeIDs(-1) As Integer
@@ -144,7 +159,7 @@ Friend NotInheritable Class ArchiveSearch
 
             If totalSearch > 0 Then
                 qString = totalSearch.ToString
-                service.__nc854fc395acd43adbb5cfc05(totalSearch, typeIDs, True, False)
+                service.GetChildrenItems(totalSearch, typeIDs, True, False)
                 If typeIDs.Length > 0 Then
                     ' Any ids in typeIDs follow totalSearch, all joined by the same resource
                     ' separator. For example, 7 with ids 3 and 9 gives 7, 3, 9 in that order.
@@ -210,19 +225,19 @@ Friend NotInheritable Class ArchiveSearch
             End If
             ' The template chosen when bls() is true takes only the limit and the filter. The
             ' other one also receives blt() and blv() as items {2} and {3}.
-            If service.__n416efe24c3ee8b66b1283764().bls() Then
+            If service.GetConnectionInfo().IsEmbedded() Then
                 qCmd = StringResources.DecodeString(1342569083)
                 qCmd = String.Format(qCmd, qString, qWary)
             Else
                 qCmd = StringResources.DecodeString(1342569105)
-                qCmd = String.Format(qCmd, qString, qWary, service.__n416efe24c3ee8b66b1283764().blt(), service.__n416efe24c3ee8b66b1283764().blv())
+                qCmd = String.Format(qCmd, qString, qWary, service.GetConnectionInfo().GetDatabaseName(), service.GetConnectionInfo().GetServerPort())
             End If
         End If
 
         Dim breakq As Boolean = False
         Dim tStr As String = String.Empty
         Try
-            Using rdr As IDataReader = service.__nc854fc395acd43adbb5cfc05().RunQuery(qCmd)
+            Using rdr As IDataReader = service.GetDatabase().RunQuery(qCmd)
                 ' load connection
 
                 AppLogger.Logger.LogMessage(2, "Connection loaded in {0} ms", connTimer.ElapsedMilliseconds.ToString)
@@ -231,21 +246,21 @@ Friend NotInheritable Class ArchiveSearch
                 ' advances one row, and that row is dropped. The row that sets breakq has already
                 ' been added, so with maxRows = 200 the loop stops after the 201st result.
                 Do While (rdr.Read AndAlso Not breakq) And Not searchCanceled
-                    Dim stateText As String = DataReaderHelper.eaz(4, rdr)
-                    Dim itemId As Integer = DataReaderHelper.eba(0, rdr)
+                    Dim stateText As String = DataReaderHelper.RdrGetString(4, rdr)
+                    Dim itemId As Integer = DataReaderHelper.RdrGetInteger(0, rdr)
                     Dim parentId As Integer = itemId
                     Dim evStateT As ContentKind
 
                     service.TryGetFile(stateText, evStateT, tStr)
-                    If evStateT = ContentKind.Instance And stateText.StartsWith(StringResources.DecodeString(1342562005)) Then
+                    If evStateT = ContentKind.CoverPage And stateText.StartsWith(StringResources.DecodeString(1342562005)) Then
                         ' Integer.TryParse writes 0 into parentId when the text after the first
                         ' two characters is not a number, so a failed parse gives parent 0 rather
                         ' than the item's own id.
                         Integer.TryParse(stateText.Substring(2), parentId)
                     End If
                     ' Any nonzero value in column 5 counts as flagged.
-                    Dim isFlagged As Boolean = CBool(DataReaderHelper.eba(5, rdr))
-                    res.Add(New TelvoTra.Archive.SearchResult(owner, itemId, DataReaderHelper.eba(3, rdr), parentId, isFlagged, DataReaderHelper.eaz(1, rdr), DataReaderHelper.eaz(2, rdr), DataReaderHelper.eba(6, rdr), tStr))
+                    Dim isFlagged As Boolean = CBool(DataReaderHelper.RdrGetInteger(5, rdr))
+                    res.Add(New TelvoTra.Archive.SearchResult(owner, itemId, DataReaderHelper.RdrGetInteger(3, rdr), parentId, isFlagged, DataReaderHelper.RdrGetString(1, rdr), DataReaderHelper.RdrGetString(2, rdr), DataReaderHelper.RdrGetInteger(6, rdr), tStr))
                     If isFlagged Then
                         flaggedCount += 1
                     Else
@@ -275,7 +290,7 @@ Friend NotInheritable Class ArchiveSearch
         Return res
     End Function
 
-    Public Function RunSearch(searchString As String, expression As String, expression1 As String, expression2 As String, expression3 As String, expression4 As String, object1 As String, stringSearchCriteria As String, object2 As String, rawItems As String, simpleSearch As Boolean, searchAll As Boolean, dateStart As String, dateEnd As String, expTimeType As TelvoTra.Data.ExpirationTagsEnum, expirationDate As String, totalSearch As Integer) As List(Of TelvoTra.Archive.SearchResult) Implements ISearchPanel.__nabf824043f6ec214d6fdf76c
+    Public Function RunSearch(searchString As String, expression As String, expression1 As String, expression2 As String, expression3 As String, expression4 As String, object1 As String, stringSearchCriteria As String, object2 As String, rawItems As String, simpleSearch As Boolean, searchAll As Boolean, dateStart As String, dateEnd As String, expTimeType As TelvoTra.Data.ExpirationTagsEnum, expirationDate As String, totalSearch As Integer) As List(Of TelvoTra.Archive.SearchResult) Implements ISearchPanel.AdvancedSearch
         ' Init variables
         Dim sParts(-1) As String
         Dim ePars(-1) As String
@@ -331,7 +346,7 @@ Friend NotInheritable Class ArchiveSearch
 
             If totalSearch > 0 Then
                 qString = totalSearch.ToString
-                service.__nc854fc395acd43adbb5cfc05(totalSearch, typeIDs, True, False)
+                service.GetChildrenItems(totalSearch, typeIDs, True, False)
                 If typeIDs.Length > 0 Then
                     qString = qString & StringResources.DecodeString(1342564168) & String.Join(StringResources.DecodeString(1342564168), Array.ConvertAll(Of Integer, String)(typeIDs, AddressOf Convert.ToString))
                 End If
@@ -353,11 +368,11 @@ Friend NotInheritable Class ArchiveSearch
                 qWary = qWary & StringResources.DecodeString(1342570146)
             Else
                 ' If date range to be used
-                If ValueChecker.bmn(dateStart) AndAlso ValueChecker.bmn(dateEnd) Then
+                If ValueChecker.HasValue(dateStart) AndAlso ValueChecker.HasValue(dateEnd) Then
                     qWary = qWary & String.Format(StringResources.DecodeString(1342570140), dateStart.Replace("'", "''"), dateEnd.Replace("'", "''"))
                 End If
 
-                If ValueChecker.bmn(expirationDate) Then
+                If ValueChecker.HasValue(expirationDate) Then
                     ' Expiration types other than these three add no filter.
                     Select Case expTimeType
                         Case TelvoTra.Data.ExpirationTagsEnum.ExpiredAfter
@@ -449,33 +464,33 @@ Friend NotInheritable Class ArchiveSearch
                 qString = String.Empty
             End If
 
-            If service.__n416efe24c3ee8b66b1283764().bls() Then
+            If service.GetConnectionInfo().IsEmbedded() Then
                 qCmd = StringResources.DecodeString(1342569083)
                 qCmd = String.Format(qCmd, qString, qWary)
             Else
                 qCmd = StringResources.DecodeString(1342567146)
-                qCmd = String.Format(qCmd, qString, qWary, service.__n416efe24c3ee8b66b1283764().blt(), service.__n416efe24c3ee8b66b1283764().blv())
+                qCmd = String.Format(qCmd, qString, qWary, service.GetConnectionInfo().GetDatabaseName(), service.GetConnectionInfo().GetServerPort())
             End If
         End If
         AppLogger.Logger.LogMessage(3, "Search query:{0}", qCmd)
         Dim breakq As Boolean = False
         Dim tStr As String = String.Empty
         Try
-            Using rdr As IDataReader = service.__nc854fc395acd43adbb5cfc05().RunQuery(qCmd)
+            Using rdr As IDataReader = service.GetDatabase().RunQuery(qCmd)
                 AppLogger.Logger.LogMessage(2, "Connection loaded in {0} ms", conTimer.ElapsedMilliseconds.ToString)
                 queryTimer = Stopwatch.StartNew
                 Do While (rdr.Read AndAlso Not breakq) And Not searchCanceled
-                    Dim stateText As String = DataReaderHelper.eaz(4, rdr)
-                    Dim itemId As Integer = DataReaderHelper.eba(0, rdr)
+                    Dim stateText As String = DataReaderHelper.RdrGetString(4, rdr)
+                    Dim itemId As Integer = DataReaderHelper.RdrGetInteger(0, rdr)
                     Dim parentId As Integer = itemId
                     Dim evStateT As ContentKind
 
                     service.TryGetFile(stateText, evStateT, tStr)
-                    If evStateT = ContentKind.Instance And stateText.StartsWith(StringResources.DecodeString(1342562005)) Then
+                    If evStateT = ContentKind.CoverPage And stateText.StartsWith(StringResources.DecodeString(1342562005)) Then
                         Integer.TryParse(stateText.Substring(2), parentId)
                     End If
-                    Dim isFlagged As Boolean = CBool(DataReaderHelper.eba(5, rdr))
-                    res.Add(New TelvoTra.Archive.SearchResult(owner, itemId, DataReaderHelper.eba(3, rdr), parentId, isFlagged, DataReaderHelper.eaz(1, rdr), DataReaderHelper.eaz(2, rdr), DataReaderHelper.eba(6, rdr), tStr))
+                    Dim isFlagged As Boolean = CBool(DataReaderHelper.RdrGetInteger(5, rdr))
+                    res.Add(New TelvoTra.Archive.SearchResult(owner, itemId, DataReaderHelper.RdrGetInteger(3, rdr), parentId, isFlagged, DataReaderHelper.RdrGetString(1, rdr), DataReaderHelper.RdrGetString(2, rdr), DataReaderHelper.RdrGetInteger(6, rdr), tStr))
                     If isFlagged Then
                         flaggedCount += 1
                     Else
@@ -513,9 +528,9 @@ Friend NotInheritable Class ArchiveSearch
             ' grows with the number of such rows.
             If res1.PageNr > 1 And res1.ItemId > 0 Then
                 ' Need to update search result path
-                Using rdr As IDataReader = service.__nc854fc395acd43adbb5cfc05().RunQuery(String.Format(StringResources.DecodeString(1342567699), res1.ItemId))
+                Using rdr As IDataReader = service.GetDatabase().RunQuery(String.Format(StringResources.DecodeString(1342567699), res1.ItemId))
                     If rdr.Read Then
-                        res1.elm(DataReaderHelper.eaz(0, rdr))
+                        res1.FromRelationString(DataReaderHelper.RdrGetString(0, rdr))
                     End If
                 End Using
             End If
@@ -650,7 +665,7 @@ Friend NotInheritable Class ArchiveSearch
                     Dim isSeparator As Boolean = False
                     ' '-' and '+' act as signs only outside quotes and before the first character
                     ' of a token; elsewhere they are text. Example: a-b -"c d" +e puts a-b and e
-                    ' into objectNames, and the phrase c d, passed through TextHelper.ebl, into
+                    ' into objectNames, and the phrase c d, passed through TextHelper.FromFts3Syntax, into
                     ' ExpressionList.
                     If ch = "-"c And Not flagisQuotIn And act.Length = 0 Then
                         ' set expression type negative
@@ -673,7 +688,7 @@ Friend NotInheritable Class ArchiveSearch
                             ' we found separator, we have to dump accumulated string
                             ' Let's get otr from quots string
                             If flagisQuotIn AndAlso act.Length > 0 Then
-                                act = TextHelper.ebl(act)
+                                act = TextHelper.FromFts3Syntax(act)
                             End If
                             ' lets store it in proper array
                             If negative Then

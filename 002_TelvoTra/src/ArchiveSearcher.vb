@@ -282,7 +282,7 @@ Friend NotInheritable Class ArchiveSearcher
                     Dim O As ContentKind
 
                     m_db.TryGetFile(Word2, O, SubPath)
-                    If O = ContentKind.PageLink And Word2.StartsWith(StringResources.DecodeString(1342562005)) Then
+                    If O = ContentKind.CoverPage And Word2.StartsWith(StringResources.DecodeString(1342562005)) Then
                         Integer.TryParse(Word2.Substring(2), Page)
                     End If
 
@@ -553,7 +553,7 @@ Friend NotInheritable Class ArchiveSearcher
                     Dim O As ContentKind
 
                     m_db.TryGetFile(Word2, O, SubPath)
-                    If O = ContentKind.PageLink And Word2.StartsWith(StringResources.DecodeString(1342562005)) Then
+                    If O = ContentKind.CoverPage And Word2.StartsWith(StringResources.DecodeString(1342562005)) Then
                         Integer.TryParse(Word2.Substring(2), Page)
                     End If
 

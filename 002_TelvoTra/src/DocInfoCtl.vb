@@ -59,7 +59,7 @@ Partial Public Class DocInfoCtl
     <EditorBrowsable(EditorBrowsableState.Never)> _
     Private Shared Sub RegisterFunction(ByVal t As Type)
         ' This call registers the control itself.
-        InitModule.Register(t)
+        ComRegistrar.RegisterType(t)
         ' Register other controls used by your control here.
     End Sub
 
@@ -84,7 +84,7 @@ Partial Public Class DocInfoCtl
     <EditorBrowsable(EditorBrowsableState.Never)> _
     Private Shared Sub UnregisterFunction(ByVal t As Type)
         ' This call unregisters the control itself.
-        InitModule.Unregister(t)
+        ComRegistrar.UnregisterType(t)
         ' Unregister other controls used by your control here.
     End Sub
 

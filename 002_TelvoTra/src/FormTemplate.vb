@@ -311,7 +311,7 @@ Friend NotInheritable Class FormTemplate
         AppLogger.Logger.LogMessage(2, StringResources.DecodeString(1342510377))
         Dim retVal As Boolean = False
         Dim xml As New XmlDocument
-        Dim sb As New Text.StringBuilder(StringResources.DecodeString(1342510367))
+        Dim sb As New System.Text.StringBuilder(StringResources.DecodeString(1342510367))
         sb.AppendFormat(StringResources.DecodeString(1342510572), templateName, StringResources.DecodeString(1342509510))
         sb.AppendFormat(StringResources.DecodeString(1342510518), GetPageCount(), GetRevision())
         For imgIndex As Integer = 1 To pages.Count

@@ -1,4 +1,3 @@
-Imports System.Data.IDbConnection
 Imports TelvoTra.Data
 Imports System.Runtime.InteropServices
 Imports System.Data.Odbc

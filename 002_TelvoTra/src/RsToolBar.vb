@@ -81,23 +81,23 @@ Public Class RsToolBar
 
     ''' <summary>
     ''' Colours cross the COM boundary as Integer and are converted both ways by
-    ''' ColorConversion.
+    ''' KeyStateAxHost.
     ''' </summary>
     Public Overloads Property ForegroundColor() As Integer
         Get
-            ForegroundColor = ColorConversion.ConvertColorToLong(MyBase.ForeColor)
+            ForegroundColor = KeyStateAxHost.ColorToOLE(MyBase.ForeColor)
         End Get
         Set(ByVal Value As Integer)
-            MyBase.ForeColor = ColorConversion.ConvertLongToColor(Value)
+            MyBase.ForeColor = KeyStateAxHost.OleToColor(Value)
         End Set
     End Property
 
     Public Overloads Property BackgroundColor() As Integer
         Get
-            BackgroundColor = ColorConversion.ConvertColorToLong(MyBase.BackColor)
+            BackgroundColor = KeyStateAxHost.ColorToOLE(MyBase.BackColor)
         End Get
         Set(ByVal Value As Integer)
-            MyBase.BackColor = ColorConversion.ConvertLongToColor(Value)
+            MyBase.BackColor = KeyStateAxHost.OleToColor(Value)
         End Set
     End Property
 
@@ -125,7 +125,7 @@ Public Class RsToolBar
 #Region "Event Handling"
     Private Sub RsToolBar_LostFocus(ByVal sender As Object, _
         ByVal e As System.EventArgs) Handles Me.LostFocus
-        ColorConversion.SetAllChildControlsEnter(Me)
+        KeyStateAxHost.HandleLostFocus(Me)
     End Sub
 
     ''' <summary>
@@ -165,7 +165,7 @@ Public Class RsToolBar
         Handles Me.ControlAdded
         ' Hooks every added child so that leaving the whole toolbar raises Leave and
         ' validation on the toolbar itself.
-        ColorConversion.SignChildControlsWithEvent(e.Control, AddressOf Me.HandleFocusLeave)
+        KeyStateAxHost.ForAllControls(e.Control, AddressOf Me.HandleFocusLeave)
     End Sub
 
     ''' <summary>

@@ -29,14 +29,14 @@ Public Class TabCtl
     Private Shared Sub RegisterClass(ByVal key As Type)
 
         ' This call is required by the ComRegisterFunctionAttribute.
-        InitModule.RegisterControl(key)
+        ComRegistrar.RegisterType(key)
     End Sub
 
     <EditorBrowsable(EditorBrowsableState.Never), _
      ComUnregisterFunction()> _
     Private Shared Sub UnregisterClass(ByVal key As Type)
         ' This call is required by the ComRegisterFunctionAttribute.
-        InitModule.UnregisterControl(key)
+        ComRegistrar.UnregisterType(key)
     End Sub
 
     Public Event Click()
@@ -75,19 +75,19 @@ Public Class TabCtl
     Public Property ForegroundColor As Integer
         Get
             ' The host passes colours as Integer, converted both ways by KeyStateAxHost.
-            Return KeyStateAxHost.GetRSColor(MyBase.ForeColor)
+            Return KeyStateAxHost.ColorToOLE(MyBase.ForeColor)
         End Get
         Set(value As Integer)
-            MyBase.ForeColor = KeyStateAxHost.GetNETColor(value)
+            MyBase.ForeColor = KeyStateAxHost.OleToColor(value)
         End Set
     End Property
 
     Public Property BackgroundColor As Integer
         Get
-            Return KeyStateAxHost.GetRSColor(MyBase.BackColor)
+            Return KeyStateAxHost.ColorToOLE(MyBase.BackColor)
         End Get
         Set(value As Integer)
-            MyBase.BackColor = KeyStateAxHost.GetNETColor(value)
+            MyBase.BackColor = KeyStateAxHost.OleToColor(value)
         End Set
     End Property
 
@@ -107,7 +107,7 @@ Public Class TabCtl
     End Sub
 
     Private Sub PropagateLostFocus(sender As Object, e As EventArgs) Handles Me.LostFocus
-        KeyStateAxHost.HandleFocus(Me)
+        KeyStateAxHost.HandleLostFocus(Me)
     End Sub
 
 #Region " Wyłapywanie TAb na zewnątrz "
@@ -142,7 +142,7 @@ Public Class TabCtl
     Private Sub MyInit(sender As Object, e As ControlEventArgs) Handles Me.ControlAdded
         ' Every child added gets HandleLeave, because Leave and validation are raised by hand once
         ' focus leaves all children.
-        KeyStateAxHost.AddHandlerToAllControls(e.Control, New EventHandler(AddressOf HandleLeave))
+        KeyStateAxHost.ForAllControls(e.Control, New EventHandler(AddressOf HandleLeave))
     End Sub
 
     Friend Sub HandleLeave(sender As Object, e As EventArgs)

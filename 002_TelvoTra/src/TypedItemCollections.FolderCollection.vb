@@ -124,7 +124,7 @@ Partial Public Class FolderCollection
             End If
 
             If Not sortBy = SortByEnum.SortByNothing Then
-                sorter.SetSortOrder(1, sortOrder)
+                sorter.SetSortOrder(0, sortOrder)
             End If
 
             AppLogger.Logger.LogMessage(2, StringResources.DecodeString(1342512864), nCount.ToString)

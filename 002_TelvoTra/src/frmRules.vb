@@ -328,7 +328,7 @@ Public Class frmRules
                     lvItem.Selected = True
                     lvItem.EnsureVisible()
                 Catch exc As Exception
-                    LogModule.Log.LogMessage(1, "Exception in OnSaveCurrentRule {0}", exc.ToString())
+                    LogModule.g_oLog.LogMessage(1, "Exception in OnSaveCurrentRule {0}", exc.ToString())
                 Finally
                     m_bIsSwappingElements = False
                 End Try
@@ -545,7 +545,7 @@ Public Class frmRules
                 item2.SubItems(1).Text = item
             End If
         Catch ex As Exception
-            LogModule.Log.LogMessage(1, "Error SwapItemElements: {0}", ex.ToString())
+            LogModule.g_oLog.LogMessage(1, "Error SwapItemElements: {0}", ex.ToString())
         Finally
             m_bIsSwappingElements = False
         End Try

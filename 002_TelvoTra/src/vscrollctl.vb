@@ -19,12 +19,12 @@ Public Class VScrollCtl
 
     <ComRegisterFunction(), EditorBrowsable(EditorBrowsableState.Never)> _
     Private Shared Sub RegisterFunction(ByVal t As Type)
-        InitModule.RegisterControl(t)
+        ComRegistrar.RegisterType(t)
     End Sub
 
     <EditorBrowsable(EditorBrowsableState.Never), ComUnregisterFunction()> _
     Private Shared Sub UnregisterFunction(ByVal t As Type)
-        InitModule.UnregisterControl(t)
+        ComRegistrar.UnregisterType(t)
     End Sub
 
     Public Event Click()
@@ -59,19 +59,19 @@ Public Class VScrollCtl
 
     Public Property ForegroundColor() As Integer
         Get
-            Return KeyStateAxHost.TranslateColor(MyBase.ForeColor)
+            Return KeyStateAxHost.ColorToOLE(MyBase.ForeColor)
         End Get
         Set(ByVal Value As Integer)
-            MyBase.ForeColor = KeyStateAxHost.TranslateColor(Value)
+            MyBase.ForeColor = KeyStateAxHost.OleToColor(Value)
         End Set
     End Property
 
     Public Property BackgroundColor() As Integer
         Get
-            Return KeyStateAxHost.TranslateColor(MyBase.BackColor)
+            Return KeyStateAxHost.ColorToOLE(MyBase.BackColor)
         End Get
         Set(ByVal Value As Integer)
-            MyBase.BackColor = KeyStateAxHost.TranslateColor(Value)
+            MyBase.BackColor = KeyStateAxHost.OleToColor(Value)
         End Set
     End Property
 
@@ -93,7 +93,7 @@ Public Class VScrollCtl
     End Sub
 
     Private Sub UserControl_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.LostFocus
-        KeyStateAxHost.ReflectLostFocus(Me)
+        KeyStateAxHost.HandleLostFocus(Me)
     End Sub
 
     <SecurityPermission(SecurityAction.LinkDemand, Flags:=SecurityPermissionFlag.UnmanagedCode)> _
@@ -116,7 +116,7 @@ Public Class VScrollCtl
 
     Private Sub UserControl_ControlAdded(ByVal sender As Object, ByVal e As System.Windows.Forms.ControlEventArgs) Handles Me.ControlAdded
         ' Each added child reports losing focus through HandleLeave.
-        KeyStateAxHost.ReflectLostFocus(e.Control, AddressOf HandleLeave)
+        KeyStateAxHost.ForAllControls(e.Control, AddressOf HandleLeave)
     End Sub
 
     Friend Sub HandleLeave(ByVal sender As Object, ByVal e As System.EventArgs)

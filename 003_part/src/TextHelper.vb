@@ -203,4 +203,39 @@ Friend NotInheritable Class TextHelper
         Return False
     End Function
 
+    ''' <summary>
+    ''' The number in text, read as ParseDecimal reads it.
+    ''' </summary>
+    Public Shared Function ParseDouble(ByVal text As String) As Double
+        Return ParseDecimal(text)
+    End Function
+
+    Private Shared ReadOnly processSessionId As String = Guid.NewGuid().ToString("N")
+
+    ''' <summary>
+    ''' One id for the whole process, the same for every task that asks for it.
+    ''' </summary>
+    Public Shared Function ParseDouble() As String
+        Return processSessionId
+    End Function
+
+    Public Shared Function ContainsText(ByVal text As String, ByVal value As String) As Boolean
+        Return ContainsIgnoreCase(text, value)
+    End Function
+
+    Public Shared Function HasValue(ByVal text As String) As Boolean
+        Return Not String.IsNullOrEmpty(text)
+    End Function
+
+    Public Shared Function GetMachineId() As String
+        Return GetMachineName()
+    End Function
+
+    ''' <summary>
+    ''' A phrase as the full-text (FTS3) syntax writes it: in double quotes.
+    ''' </summary>
+    Public Shared Function FromFts3Syntax(ByVal phrase As String) As String
+        Return ControlChars.Quote & phrase & ControlChars.Quote
+    End Function
+
 End Class

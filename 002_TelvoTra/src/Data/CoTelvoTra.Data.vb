@@ -173,6 +173,24 @@ Namespace Data
         GetInfoPageCount
         GetInfoDocumentCount
         GetInfoFolderCount
+        GetDocGroup
+        GetInfoFolderGroup
+        GetAnnotationGroup
+        GetInfoFolder
+        GetKeywords
+        GetImageSize
+        GetImageData
+        GetInfoFolderDocs
+        GetInfoFolderGroups
+        GetImageAnnotationInfo
+        GetInfoFolderParent
+        GetInfoFolderByName
+        GetAGroup
+        SelectFileDataByDocId
+        SelectFeltetelFromLice
+        SelectFromLice
+        SelectRunningExamByPublicKey
+        ModuleInformationQuery
     End Enum
 
     ' This enumeration holds all non-search queries for e.g. insert, update, delete
@@ -188,6 +206,9 @@ Namespace Data
         SetSessionDetails01
         UpdateUserEmail01
         UpdateWidthHeight
+        AddUGGKey02
+        AddUGGKey03
+        UpdateLocalKey
     End Enum
 #End Region
 

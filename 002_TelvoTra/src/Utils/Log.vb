@@ -9,6 +9,15 @@ Namespace Utils
     ''' <remarks>log4net library - The Apache Software Foundation - http://logging.apache.org/log4net/ </remarks> 
     Public Class Log
 
+        ''' <summary>
+        ''' The message levels: 1 error, 2 info, 3 debug.
+        ''' </summary>
+        Public Enum LogLevels
+            llError = 1
+            llInfo = 2
+            llDebug = 3
+        End Enum
+
         Protected m_nLogLevel As Int32
         Protected m_sLogFile As String
         Protected m_sPrefix As String
@@ -40,6 +49,8 @@ Namespace Utils
         End Sub
 
         Private Sub RegisterAppenders()
+            ' The appender is registered once; later loggers share it.
+            If log4net.LogManager.GetRepository().GetAppenders().Length > 0 Then Exit Sub
             ' Create rolling file appender, 20Mb file limit, immediate flush, threshold level warn and higher
             Dim roller As New log4net.Appender.RollingFileAppender
             roller.Name = "RSlog"
