@@ -89,7 +89,7 @@ Namespace Utils
         Public Shared Function ByteH(ByVal btA() As Byte) As String
             Dim s As String = String.Empty
             For ix = 0 To btA.Length - 1
-                s &= String.Format("{0}", btA(ix)).PadLeft(2, "0"c)
+                s &= String.Format("{0:X}", btA(ix)).PadLeft(2, "0"c)
             Next ix
             Return s
         End Function
