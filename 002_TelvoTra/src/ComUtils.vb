@@ -23,3 +23,14 @@ End Class
 ''' </summary>
 Public Class PreparedSelection
 End Class
+
+''' <summary>
+''' A note put on a PDF page: where it stands, its size and its text.
+''' </summary>
+Public Class Memo
+    Public X As Double
+    Public Y As Double
+    Public Width As Double
+    Public Height As Double
+    Public Memotext As String = String.Empty
+End Class
