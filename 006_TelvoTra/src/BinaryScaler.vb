@@ -8,7 +8,7 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 <ComVisible(False)> _
 Public Class BinaryScaler
-    Implements TelvoTra.IImageScaler
+    Implements TelvoTra.DrasaRel.IImageScaler
 
     <DllImport("RsImgLib.dll", CharSet:=CharSet.Auto)> _
     Private Shared Function SetImageSource(ByVal p_phImage As IntPtr, ByVal p_pbits As IntPtr) As Integer
@@ -210,14 +210,14 @@ Public Class BinaryScaler
         m_nWidth = 0
     End Sub
 
-    Public Sub ScaleImage(ByVal nWidth As Integer, ByVal nHeight As Integer) Implements TelvoTra.IImageScaler.ScaleImage
+    Public Sub ScaleImage(ByVal nWidth As Integer, ByVal nHeight As Integer) Implements TelvoTra.DrasaRel.IImageScaler.ScaleImage
         If m_nWidth <> nWidth Or m_nHeight <> nHeight Then
             Dim ptr As IntPtr
             ptr = ScaleImage(m_phImage, nWidth, nHeight)
         End If
     End Sub
 
-    Public Sub DrawScaledImage(ByVal g As System.Drawing.Graphics) Implements TelvoTra.IImageScaler.DrawScaledImage
+    Public Sub DrawScaledImage(ByVal g As System.Drawing.Graphics) Implements TelvoTra.DrasaRel.IImageScaler.DrawScaledImage
         Dim hDC As IntPtr
         ' The Graphics is locked while it hands out an HDC, so ReleaseHdc must run before g is
         ' used again.
@@ -231,7 +231,7 @@ Public Class BinaryScaler
     ''' Returns Nothing when no instance exists, the library has no destination buffer, or
     ''' conversion throws.
     ''' </summary>
-    Public Function GetScaledImage() As System.Drawing.Image Implements TelvoTra.IImageScaler.GetScaledImage
+    Public Function GetScaledImage() As System.Drawing.Image Implements TelvoTra.DrasaRel.IImageScaler.GetScaledImage
         Dim bmp As System.Drawing.Image = Nothing
         If m_phImage <> IntPtr.Zero Then
             Dim hBuffer As IntPtr = IntPtr.Zero
@@ -256,14 +256,14 @@ Public Class BinaryScaler
         Return bmp
     End Function
 
-    Public Sub SetSourceImage(ByVal sFileName As String) Implements TelvoTra.IImageScaler.SetSourceImage
+    Public Sub SetSourceImage(ByVal sFileName As String) Implements TelvoTra.DrasaRel.IImageScaler.SetSourceImage
 
     End Sub
 
     ''' <summary>
     ''' Works on a clone so locking and disposing never touch the caller's bitmap.
     ''' </summary>
-    Public Sub SetSourceImage(ByVal bitmap As System.Drawing.Bitmap) Implements TelvoTra.IImageScaler.SetSourceImage
+    Public Sub SetSourceImage(ByVal bitmap As System.Drawing.Bitmap) Implements TelvoTra.DrasaRel.IImageScaler.SetSourceImage
 
 
         Dim bih As InfoHeader

@@ -6,7 +6,7 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 <ComVisible(False)> _
 Public Class GenericScaler
-    Implements IImageScaler
+    Implements TelvoTra.DrasaRel.IImageScaler
 
     Private m_Image As System.Drawing.Image = Nothing
     Private m_Scaled As System.Drawing.Image = Nothing
@@ -14,15 +14,15 @@ Public Class GenericScaler
     ''' <summary>
     ''' ScaleImage must have run first, or m_Scaled is Nothing.
     ''' </summary>
-    Public Sub DrawScaledImage(ByVal g As System.Drawing.Graphics) Implements TelvoTra.IImageScaler.DrawScaledImage
+    Public Sub DrawScaledImage(ByVal g As System.Drawing.Graphics) Implements TelvoTra.DrasaRel.IImageScaler.DrawScaledImage
         g.DrawImage(m_Scaled, 0, 0)
     End Sub
 
-    Public Function GetScaledImage() As System.Drawing.Image Implements TelvoTra.IImageScaler.GetScaledImage
+    Public Function GetScaledImage() As System.Drawing.Image Implements TelvoTra.DrasaRel.IImageScaler.GetScaledImage
         Return m_Scaled
     End Function
 
-    Public Sub ScaleImage(ByVal nWidth As Integer, ByVal nHeight As Integer) Implements TelvoTra.IImageScaler.ScaleImage
+    Public Sub ScaleImage(ByVal nWidth As Integer, ByVal nHeight As Integer) Implements TelvoTra.DrasaRel.IImageScaler.ScaleImage
         ' The larger source-to-target factor decides which side fits exactly, e.g. 800x600 into
         ' 200x200 gives 4 vs 3, so 200x150.
         Dim scaleWidth As Single = CSng(m_Image.Width / nWidth)
@@ -49,11 +49,11 @@ Public Class GenericScaler
 
     End Sub
 
-    Public Sub SetSourceImage(ByVal sFileName As String) Implements TelvoTra.IImageScaler.SetSourceImage
+    Public Sub SetSourceImage(ByVal sFileName As String) Implements TelvoTra.DrasaRel.IImageScaler.SetSourceImage
         Me.m_Image = New Bitmap(sFileName)
     End Sub
 
-    Public Sub SetSourceImage(ByVal bitmap As System.Drawing.Bitmap) Implements TelvoTra.IImageScaler.SetSourceImage
+    Public Sub SetSourceImage(ByVal bitmap As System.Drawing.Bitmap) Implements TelvoTra.DrasaRel.IImageScaler.SetSourceImage
         ' Palette images are redrawn as non-indexed bitmaps so ScaleImage can draw onto a target
         ' of the same format.
         If (Not (bitmap.Palette) Is Nothing AndAlso bitmap.Palette.Entries.Length > 0) Then

@@ -314,8 +314,8 @@ Public Class ThumbLoader
   End Function
 
   ''' <summary>
-  ''' Reads GOB2jpg1 (column 0) of nId. For MSAccess it comes from the module .mdb; for other
-  ''' servers it comes from m_connection through ODBC.
+  ''' Reads GOB2jpg1 (column 0) of nId. For MSAccess it comes from the module .mdb, for SQLite from
+  ''' its database; for other servers it comes from m_connection through ODBC.
   ''' </summary>
   Private Function GetBestThumbnailSizeFromServer(ByVal nId As Integer, ByRef btData As Byte(), ByVal bReadBlob As Boolean) As Integer
     Globals.AppLog.Write(2, "Get best thumb from server for {0}", nId)
@@ -325,6 +325,8 @@ Public Class ThumbLoader
       ' tblModuleSetup.
       Me.SelectOleDbExternalConnection(nId)
       Return GetFileBuffer(Me.m_oleConnection, strSelect, btData, bReadBlob, 0)
+    ElseIf Me.m_typeServer = ServerTypeEnum.SQLite Then
+      Return GetFileBuffer(Me.m_sqlConnection, strSelect, btData, bReadBlob, 0)
     End If
     Return GetFileBuffer(CType(Me.m_connection, OdbcConnection), strSelect, btData, bReadBlob, 0)
   End Function
@@ -334,7 +336,7 @@ Public Class ThumbLoader
   End Function
 
   ''' <summary>
-  ''' Inserts or updates the GOB2jpg, width and height columns of set nIndex for LINK = nId. A new
+  ''' Inserts or updates the GOB2_n_jpg_img, width and height columns of set nIndex for LINK = nId. A new
   ''' row is added when none exists; otherwise the first row found is changed.
   ''' </summary>
   Private Function WriteThumbBlob(ByVal nId As Integer, ByVal nIndex As Integer, ByVal btData As Byte(), ByVal nWidth As Integer, ByVal nHeight As Integer) As Boolean
@@ -346,7 +348,7 @@ Public Class ThumbLoader
     If Me.m_connection IsNot Nothing AndAlso btData IsNot Nothing AndAlso btData.GetLength(0) > 1 Then
       Try
         Dim strSelect As String = "Item_B2"
-        Dim adap As New OdbcDataAdapter(String.Format("SELECT LINK,GOB2jpg{1},GOB2width{1},GOB2height{1} FROM Item_B2 WHERE LINK={0}", nId, nIndex), CType(Me.m_connection, OdbcConnection))
+        Dim adap As New OdbcDataAdapter(String.Format("SELECT LINK,GOB2_{1}_jpg_img,GOB2_{1}_jpg_width,GOB2_{1}_jpg_height FROM Item_B2 WHERE LINK={0}", nId, nIndex), CType(Me.m_connection, OdbcConnection))
         strSelect = "Item_B2"
         Dim cmb As New OdbcCommandBuilder(adap)
         Dim dts As New DataSet()
@@ -360,9 +362,9 @@ Public Class ThumbLoader
           dtt.Rows.Add(nId, btData.Clone(), nWidth, nHeight)
         Else
           ' Clone keeps the row from sharing the caller's array.
-          dtt.Rows(0)("GOB2jpg" & nIndex) = btData.Clone()
-          dtt.Rows(0)("GOB2width" & nIndex) = nWidth
-          dtt.Rows(0)("GOB2height" & nIndex) = nHeight
+          dtt.Rows(0)("GOB2_" & nIndex & "_jpg_img") = btData.Clone()
+          dtt.Rows(0)("GOB2_" & nIndex & "_jpg_width") = nWidth
+          dtt.Rows(0)("GOB2_" & nIndex & "_jpg_height") = nHeight
         End If
         dtt = Nothing
         adap.Update(dts, strSelect)
@@ -387,7 +389,7 @@ Public Class ThumbLoader
     If Me.m_sqlConnection IsNot Nothing AndAlso btData IsNot Nothing AndAlso btData.GetLength(0) > 1 Then
       Try
         Dim strSelect As String = "Item_B2"
-        Dim oleDa As New OleDbDataAdapter(String.Format("SELECT LINK,GOB2jpg{1},GOB2width{1},GOB2height{1} FROM Item_B2 WHERE LINK={0}", nId, nIndex), CType(Me.m_connection, OleDbConnection))
+        Dim oleDa As New OleDbDataAdapter(String.Format("SELECT LINK,GOB2_{1}_jpg_img,GOB2_{1}_jpg_width,GOB2_{1}_jpg_height FROM Item_B2 WHERE LINK={0}", nId, nIndex), CType(Me.m_connection, OleDbConnection))
         strSelect = "Item_B2"
         Dim oleCb As New OleDbCommandBuilder(oleDa)
         Dim dtsRecord As New DataSet()
@@ -397,9 +399,9 @@ Public Class ThumbLoader
         If dttRecord.Rows.Count = 0 Then
           dttRecord.Rows.Add(nId, btData.Clone(), nWidth, nHeight)
         Else
-          dttRecord.Rows(0)("GOB2jpg" & nIndex) = btData.Clone()
-          dttRecord.Rows(0)("GOB2width" & nIndex) = nWidth
-          dttRecord.Rows(0)("GOB2height" & nIndex) = nHeight
+          dttRecord.Rows(0)("GOB2_" & nIndex & "_jpg_img") = btData.Clone()
+          dttRecord.Rows(0)("GOB2_" & nIndex & "_jpg_width") = nWidth
+          dttRecord.Rows(0)("GOB2_" & nIndex & "_jpg_height") = nHeight
         End If
         dttRecord = Nothing
         oleDa.Update(dtsRecord, strSelect)
@@ -424,7 +426,7 @@ Public Class ThumbLoader
       Globals.AppLog.Write(2, "Saving {0} thumb blob", nId)
 
       Dim strSelect As String = "Item_B2"
-      Dim sqlDa As New SQLite.SQLiteDataAdapter(String.Format("SELECT LINK,GOB2jpg{1},GOB2width{1},GOB2height{1} FROM Item_B2 WHERE LINK={0}", nId, nIndex), Me.m_sqlConnection)
+      Dim sqlDa As New SQLite.SQLiteDataAdapter(String.Format("SELECT LINK,GOB2_{1}_jpg_img,GOB2_{1}_jpg_width,GOB2_{1}_jpg_height FROM Item_B2 WHERE LINK={0}", nId, nIndex), Me.m_sqlConnection)
       Dim sqlCmb As New SQLite.SQLiteCommandBuilder(sqlDa)
       Dim dtsRecord As New DataSet()
       sqlDa.MissingSchemaAction = MissingSchemaAction.AddWithKey
@@ -433,9 +435,9 @@ Public Class ThumbLoader
       If dttRecord.Rows.Count = 0 Then
         dttRecord.Rows.Add(nId, btData.Clone(), nWidth, nHeight)
       Else
-        dttRecord.Rows(0)("GOB2jpg" & nIndex) = btData.Clone()
-        dttRecord.Rows(0)("GOB2width" & nIndex) = nWidth
-        dttRecord.Rows(0)("GOB2height" & nIndex) = nHeight
+        dttRecord.Rows(0)("GOB2_" & nIndex & "_jpg_img") = btData.Clone()
+        dttRecord.Rows(0)("GOB2_" & nIndex & "_jpg_width") = nWidth
+        dttRecord.Rows(0)("GOB2_" & nIndex & "_jpg_height") = nHeight
       End If
       dttRecord = Nothing
       sqlDa.Update(dtsRecord, strSelect)
@@ -448,14 +450,14 @@ Public Class ThumbLoader
   End Function
 
   ''' <summary>
-  ''' Stores one thumb set. MSAccess goes through the SQLite side file, every other server through
-  ''' ODBC. Data of one byte or less returns False without touching the database.
+  ''' Stores one thumb set. MSAccess goes through the SQLite side file, SQLite through its own
+  ''' connection, every other server through ODBC. Data of one byte or less returns False without touching the database.
   ''' </summary>
   Public Function WriteThumb(ByVal nId As Integer, ByVal nIndex As Integer, ByVal btData As Byte(), ByVal nWidth As Integer, ByVal nHeight As Integer) As Boolean
     Dim bResult As Boolean = False
 
     If btData IsNot Nothing AndAlso btData.GetLength(0) > 1 Then
-      If Me.m_typeServer = ServerTypeEnum.MSAccess Then
+      If Me.m_typeServer = ServerTypeEnum.MSAccess OrElse Me.m_typeServer = ServerTypeEnum.SQLite Then
         bResult = WriteThumbBlob3(nId, nIndex, btData, nWidth, nHeight)
       ElseIf WriteThumbBlob(nId, nIndex, btData, nWidth, nHeight) Then
         Dim cmd As OdbcCommand = Nothing
@@ -508,7 +510,7 @@ Public Class ThumbLoader
 
   ''' <summary>
   ''' Reads and decodes GOB2_{nIndex}_jpg_img of nId, returning Nothing when the column is empty or
-  ''' does not decode. For MSAccess the read goes to the SQLite side file.
+  ''' does not decode. For MSAccess the read goes to the SQLite side file, for SQLite to its database.
   ''' </summary>
   Public Function ReadThumb(ByVal nId As Integer, ByVal nIndex As Integer) As Image
 
@@ -518,7 +520,7 @@ Public Class ThumbLoader
 
     Dim nResult As Integer = 0
 
-    If Me.m_typeServer = ServerTypeEnum.MSAccess Then
+    If Me.m_typeServer = ServerTypeEnum.MSAccess OrElse Me.m_typeServer = ServerTypeEnum.SQLite Then
       nResult = GetFileBuffer(Me.m_sqlConnection, strSelect, btData, True, 0)
     Else
       nResult = GetFileBuffer(CType(Me.m_connection, OdbcConnection), strSelect, btData, True, 0)
@@ -561,12 +563,12 @@ Public Class ThumbLoader
 
     Try
       Dim rs As IDataReader
-      If Me.m_typeServer = ServerTypeEnum.MSAccess Then
-        strSelect = String.Format("SELECT GOB2jpg1,GOB2jpg2,GOB2jpg3 FROM Item_B2 WHERE Item_B2.LINK={0}", nId)
+      If Me.m_typeServer = ServerTypeEnum.MSAccess OrElse Me.m_typeServer = ServerTypeEnum.SQLite Then
+        strSelect = String.Format("SELECT GOB2_1_jpg_img,GOB2_2_jpg_img,GOB2_3_jpg_img FROM Item_B2 WHERE Item_B2.LINK={0}", nId)
         Dim sqliteCmd As New SQLite.SQLiteCommand(strSelect, Me.m_sqlConnection)
         rs = sqliteCmd.ExecuteReader(System.Data.CommandBehavior.SequentialAccess)
       Else
-        strSelect = String.Format("SELECT GOB2jpg1,GOB2jpg2,GOB2jpg3 FROM Item_B2 WHERE Item_B2.LINK={0}", nId)
+        strSelect = String.Format("SELECT GOB2_1_jpg_img,GOB2_2_jpg_img,GOB2_3_jpg_img FROM Item_B2 WHERE Item_B2.LINK={0}", nId)
         Dim sqlCmd As New OdbcCommand(strSelect, CType(Me.m_connection, OdbcConnection))
         rs = sqlCmd.ExecuteReader(CommandBehavior.SequentialAccess)
       End If
@@ -1291,12 +1293,14 @@ Public Class ThumbLoader
   End Function
 
   ''' <summary>
-  ''' MSAccess reads through m_connection as OleDb, every other server as ODBC; the SQLite overload
-  ''' is not reached from here.
+  ''' MSAccess reads through m_connection as OleDb, SQLite through m_sqlConnection, every other
+  ''' server as ODBC.
   ''' </summary>
   Private Function CreateGOB2InfoReader(ByVal strGOB2Select As String) As IDataReader
     If Me.m_typeServer = ServerTypeEnum.MSAccess Then
       Return CreateGOB2InfoReader(CType(Me.m_connection, OleDbConnection), strGOB2Select)
+    ElseIf Me.m_typeServer = ServerTypeEnum.SQLite Then
+      Return CreateGOB2InfoReader(Me.m_sqlConnection, strGOB2Select)
     End If
     Return CreateGOB2InfoReader(CType(Me.m_connection, OdbcConnection), strGOB2Select)
   End Function
@@ -1395,9 +1399,9 @@ Public Class ThumbLoader
   End Sub
 
   ''' <summary>
-  ''' Builds an ODBC string and sets m_typeServer for MySQL and MS SQL only. An empty host or
-  ''' database name, or an unlisted DBMS, returns an empty string. SQLite returns a data source
-  ''' string and leaves m_typeServer unchanged. A port of 0 is replaced by the standard port, 1433
+  ''' Builds an ODBC string for MySQL and MS SQL, a data source string for SQLite, and sets
+  ''' m_typeServer for these three. An empty host or database name, or an unlisted DBMS, returns an
+  ''' empty string. A port of 0 is replaced by the standard port, 1433
   ''' for SQL Server or 3306 for MySQL, and written back through the ByRef nPort.
   ''' </summary>
   Private Function GetConnectionString(ByVal eDBMS As DBMSEnum, ByVal sHostname As String, ByVal sDBName As String, ByRef nPort As Integer) As String
@@ -1408,6 +1412,7 @@ Public Class ThumbLoader
 
         Case DBMSEnum.SQLite
           strConnect = "data source=" & sDBName & ";"
+          Me.m_typeServer = ServerTypeEnum.SQLite
 
         Case DBMSEnum.MSAccess
 
@@ -1544,7 +1549,8 @@ Public Class ThumbLoader
 
 
   ''' <summary>
-  ''' Closes any open connection, then opens m_connection as OleDb for MSAccess or ODBC otherwise.
+  ''' Closes any open connection, then opens m_connection as OleDb for MSAccess, as SQLite (also
+  ''' m_sqlConnection) for SQLite, or ODBC otherwise.
   ''' On success it keeps server, database and password for SelectOleDbExternalConnection and sets
   ''' the pattern escapes for the server type. Returns False when the open fails.
   ''' </summary>
@@ -1580,6 +1586,9 @@ Public Class ThumbLoader
     Try
       If DBMS = DBMSEnum.MSAccess Then
         Me.m_connection = New OleDbConnection(strConnect)
+      ElseIf DBMS = DBMSEnum.SQLite Then
+        Me.m_sqlConnection = New SQLite.SQLiteConnection(strConnect)
+        Me.m_connection = Me.m_sqlConnection
       Else
         Me.m_connection = New OdbcConnection(strConnect)
       End If

@@ -50,11 +50,11 @@ Public Class ThumbViewerCtl
     Private mbAllowCOMThumbExtraction As Boolean
 
 #Region "OCX Inteface"
-    Private Sub thumbControl_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub thumbControl_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles thumbControl.Click
         RaiseEvent Click()
     End Sub
 
-    Private Sub thumbControl_DblClick(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub thumbControl_DblClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles thumbControl.DoubleClick
         RaiseEvent DblClick()
     End Sub
 
@@ -239,7 +239,7 @@ Public Class ThumbViewerCtl
         MyBase.Refresh()
     End Sub
 
-    Private Sub ThumbViewerCtl_GotFocus(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ThumbViewerCtl_GotFocus(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.GotFocus
         Utility.ActivateWindow(Me)
     End Sub
 
@@ -275,7 +275,7 @@ Public Class ThumbViewerCtl
         MyBase.WndProc(m)
     End Sub
 
-    Private Sub ThumbViewerCtl_ControlAdded(ByVal sender As Object, ByVal e As System.Windows.Forms.ControlEventArgs)
+    Private Sub ThumbViewerCtl_ControlAdded(ByVal sender As Object, ByVal e As System.Windows.Forms.ControlEventArgs) Handles Me.ControlAdded
         ' Each added child gets the leave handler, so focus leaving any child can raise Leave
         ' and Validating for the whole control.
         Utility.[AddHandler](e.Control, AddressOf HandleControlLeave)
@@ -492,7 +492,7 @@ Public Class ThumbViewerCtl
 
 #End Region
 
-    Private Sub ThumbViewerCtl_Layout(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ThumbViewerCtl_Layout(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Layout
         Try
             thumbControl.Size = MyBase.Size
         Catch
@@ -507,7 +507,7 @@ Public Class ThumbViewerCtl
         e.Cancel = bCancel
     End Sub
 
-    Private Sub ThumbViewerCtl_Resize(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ThumbViewerCtl_Resize(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Resize
         Try
             ' The designer places the inner control at (3, 3). Moving it back to the origin
             ' and matching the size makes it fill the whole control.
