@@ -627,7 +627,7 @@ Namespace ThumbViewer
 
         Protected Overrides Sub OnMouseWheel(ByVal e As MouseEventArgs)
             MyBase.OnMouseWheel(e)
-            m_Layout.ScrollBy(-e.Delta \ 120 * m_Layout.ItemSize.Height)
+            m_Layout.ScrollBy((-e.Delta \ 120) * m_Layout.ItemSize.Height)
         End Sub
 
         Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)

@@ -576,11 +576,13 @@ Public Class ThumbLoader
       ' nCount is both the thumbs slot and the column ordinal, so the three blob columns are read
       ' in ascending order, as SequentialAccess requires.
       Dim nCount As Integer = 0
+      ' The one row of nId holds all three columns.
+      Dim bRow As Boolean = rs.Read()
       Do
 
         Dim img As Image = Nothing
 
-        If rs.Read() Then
+        If bRow Then
           Dim nResult As Integer = GetFileBufferFromReader(rs, btData, True, nCount)
 
           If nResult > 0 Then
