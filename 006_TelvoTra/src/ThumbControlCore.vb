@@ -27,11 +27,10 @@ Namespace ThumbViewer
     Public Class ThumbItem
         Friend m_Index As Integer = -1
         Friend m_Selected As Boolean
-        Private ReadOnly m_Key As String
         Friend m_Text As String
 
         Friend Sub New(ByVal sKey As String, ByVal sText As String)
-            m_Key = sKey
+            VirtualItemKey = sKey
             m_Text = sText
         End Sub
 
@@ -45,26 +44,16 @@ Namespace ThumbViewer
         End Property
 
         Public ReadOnly Property VirtualItemKey() As Object
-            Get
-                Return m_Key
-            End Get
-        End Property
     End Class
 
     Public Class ItemClickEventArgs
         Inherits EventArgs
 
-        Private ReadOnly m_Item As ThumbItem
-
         Public Sub New(ByVal item As ThumbItem)
-            m_Item = item
+            Me.Item = item
         End Sub
 
         Public ReadOnly Property Item() As ThumbItem
-            Get
-                Return m_Item
-            End Get
-        End Property
     End Class
 
     ''' <summary>
@@ -74,17 +63,11 @@ Namespace ThumbViewer
     Public Class SelfDropEventArgs
         Inherits CancelEventArgs
 
-        Private ReadOnly m_Index As Integer
-
         Public Sub New(ByVal nIndex As Integer)
-            m_Index = nIndex
+            Index = nIndex
         End Sub
 
         Public ReadOnly Property Index() As Integer
-            Get
-                Return m_Index
-            End Get
-        End Property
     End Class
 
     ''' <summary>
@@ -117,8 +100,6 @@ Namespace ThumbViewer
 
         Private m_ThumbnailSize As New Size(96, 96)
         Private m_BorderStyle As BorderStyle = BorderStyle.Fixed3D
-        Private m_AllowDrag As Boolean
-        Private m_DocumentInfoMode As Boolean
         Private m_LoadSuspended As Boolean
         Private m_FocusItem As ThumbItem
         Private m_LeadItem As ThumbItem
@@ -156,22 +137,8 @@ Namespace ThumbViewer
         ''' Lets the selection be dragged with the left button.
         ''' </summary>
         Public Property AllowDrag() As Boolean
-            Get
-                Return m_AllowDrag
-            End Get
-            Set(ByVal value As Boolean)
-                m_AllowDrag = value
-            End Set
-        End Property
 
         Public Property DocumentInfoMode() As Boolean
-            Get
-                Return m_DocumentInfoMode
-            End Get
-            Set(ByVal value As Boolean)
-                m_DocumentInfoMode = value
-            End Set
-        End Property
 
         Public Property BorderStyle() As BorderStyle
             Get
@@ -589,7 +556,7 @@ Namespace ThumbViewer
 
         Protected Overrides Sub OnMouseMove(ByVal e As MouseEventArgs)
             MyBase.OnMouseMove(e)
-            If m_AllowDrag AndAlso e.Button = MouseButtons.Left AndAlso m_MouseDownItem IsNot Nothing AndAlso m_MouseDownItem.m_Selected Then
+            If AllowDrag AndAlso e.Button = MouseButtons.Left AndAlso m_MouseDownItem IsNot Nothing AndAlso m_MouseDownItem.m_Selected Then
                 Dim dragBox As New Rectangle(m_MouseDownPoint.X, m_MouseDownPoint.Y, 0, 0)
                 dragBox.Inflate(SystemInformation.DragSize)
                 If Not dragBox.Contains(e.Location) Then
@@ -768,17 +735,14 @@ Namespace ThumbViewer
         ''' no pane, so those parts never hit.
         ''' </summary>
         Public NotInheritable Class HitInfo
-            Private ReadOnly m_ItemIndex As Integer
-            Private ReadOnly m_InItemArea As Boolean
-
             Friend Sub New(ByVal nItemIndex As Integer, ByVal bInItemArea As Boolean)
-                m_ItemIndex = nItemIndex
-                m_InItemArea = bInItemArea
+                ItemIndex = nItemIndex
+                InItemArea = bInItemArea
             End Sub
 
             Public ReadOnly Property ItemHit() As Boolean
                 Get
-                    Return m_ItemIndex >= 0
+                    Return ItemIndex >= 0
                 End Get
             End Property
 
@@ -786,16 +750,8 @@ Namespace ThumbViewer
             ''' -1 when no item is hit.
             ''' </summary>
             Public ReadOnly Property ItemIndex() As Integer
-                Get
-                    Return m_ItemIndex
-                End Get
-            End Property
 
             Public ReadOnly Property InItemArea() As Boolean
-                Get
-                    Return m_InItemArea
-                End Get
-            End Property
 
             Public ReadOnly Property InHeaderArea() As Boolean
                 Get
@@ -830,37 +786,23 @@ Namespace ThumbViewer
         End Class
 
         Public NotInheritable Class ImageListViewColumnHeader
-            Private ReadOnly m_Type As ColumnType
-            Private m_Text As String
-
             Friend Sub New(ByVal type As ColumnType, ByVal nIndex As Integer)
-                m_Type = type
-                m_Text = DefaultText
+                Me.Type = type
+                Text = DefaultText
                 Width = 100
                 DisplayIndex = nIndex
                 Visible = nIndex < 4
             End Sub
 
             Public ReadOnly Property Type() As ColumnType
-                Get
-                    Return m_Type
-                End Get
-            End Property
 
             Public ReadOnly Property DefaultText() As String
                 Get
-                    Return m_Type.ToString()
+                    Return Type.ToString()
                 End Get
             End Property
 
             Public Property Text() As String
-                Get
-                    Return m_Text
-                End Get
-                Set(ByVal value As String)
-                    m_Text = value
-                End Set
-            End Property
 
             Public Property Width() As Integer
 
