@@ -336,8 +336,8 @@ Public Class ThumbLoader
   End Function
 
   ''' <summary>
-  ''' Inserts or updates the GOB2_n_jpg_img, width and height columns of set nIndex for LINK = nId. A new
-  ''' row is added when none exists; otherwise the first row found is changed.
+  ''' Inserts or updates the GOB2_n_jpg_img, width and height columns of set nIndex for LINK = nId.
+  ''' A new row is added when none exists; otherwise the first row found is changed.
   ''' </summary>
   Private Function WriteThumbBlob(ByVal nId As Integer, ByVal nIndex As Integer, ByVal btData As Byte(), ByVal nWidth As Integer, ByVal nHeight As Integer) As Boolean
     Dim bResult As Boolean = False
@@ -451,7 +451,8 @@ Public Class ThumbLoader
 
   ''' <summary>
   ''' Stores one thumb set. MSAccess goes through the SQLite side file, SQLite through its own
-  ''' connection, every other server through ODBC. Data of one byte or less returns False without touching the database.
+  ''' connection, every other server through ODBC. Data of one byte or less returns False without
+  ''' touching the database.
   ''' </summary>
   Public Function WriteThumb(ByVal nId As Integer, ByVal nIndex As Integer, ByVal btData As Byte(), ByVal nWidth As Integer, ByVal nHeight As Integer) As Boolean
     Dim bResult As Boolean = False
