@@ -1,4 +1,3 @@
-Imports System.Drawing.Drawing2D
 Imports System.Drawing.Imaging
 
 ''' <summary>
@@ -23,22 +22,6 @@ Friend NotInheritable Class BitmapHelper
         result.SetResolution(bm.HorizontalResolution, bm.VerticalResolution)
         Using g As Graphics = Graphics.FromImage(result)
             g.DrawImage(bm, 0, 0, bm.Width, bm.Height)
-        End Using
-        Return result
-    End Function
-End Class
-
-''' <summary>
-''' Scales an image to fit a box, its ratio kept (006's scaler does the same for its thumbnails).
-''' </summary>
-Friend NotInheritable Class GenericScaler
-
-    Friend Shared Function ScaleImage(ByVal source As Image, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal mode As InterpolationMode) As Image
-        Dim scale As Double = Math.Min(nWidth / source.Width, nHeight / source.Height)
-        Dim result As New Bitmap(Math.Max(1, CInt(source.Width * scale)), Math.Max(1, CInt(source.Height * scale)))
-        Using g As Graphics = Graphics.FromImage(result)
-            g.InterpolationMode = mode
-            g.DrawImage(source, 0, 0, result.Width, result.Height)
         End Using
         Return result
     End Function
