@@ -10,6 +10,8 @@ Public NotInheritable Class DebugForm
 
         ' Add any initialization after the InitializeComponent() call.
         Me.Name = "debugForm"
+        ' The title by which other instances find this window (FileCopier.IsWindowOpen, Startup).
+        Me.Text = StringResources.GetString(221365414)
     End Sub
 
     Private main As FileCopier
@@ -35,7 +37,7 @@ Public NotInheritable Class DebugForm
                     myThread.Start(Value)
                 ElseIf CType(mystr.dwData, IntPtr).ToInt32 = 32770 Then
                     Dim Value = Marshal.PtrToStringAuto(mystr.lpData).Substring(0, mystr.cbData \ Marshal.SystemDefaultCharSize)
-                    Dim myThread As New Threading.Thread(AddressOf main.DoProcessFromLinkMFC)
+                    Dim myThread As New Threading.Thread(AddressOf main.ReportProgress)
                     myThread.SetApartmentState(Threading.ApartmentState.STA)
                     myThread.Start(Value)
                 End If

@@ -234,7 +234,7 @@ Public NotInheritable Class Logger
   'Writes a formatted message to the log file if the log level allows it.
   Public Sub WriteLog(ByVal level As Integer, _
                       ByVal Message As String, _
-                      ByVal args() As Object)
+                      ByVal ParamArray args() As Object)
 
     'Create input string to store results of formatted log messages.
     Dim LogData As String = String.Empty

@@ -99,4 +99,23 @@ Module Startup
         Return result
     End Function
 
+    ''' <summary>
+    ''' Hands the command line to the open window of the running instance (WM_COPYDATA, code 32769),
+    ''' whose FileCopier takes it as a request to cancel the send of the file it names.
+    ''' </summary>
+    Private Sub ProcessCommandLineURL(ByVal appArg As String)
+        Dim data As New NativeMethods.COPYDATASTRUCT
+        data.dwData = New IntPtr(32769)
+        data.cbData = appArg.Length * Runtime.InteropServices.Marshal.SystemDefaultCharSize
+        data.lpData = Runtime.InteropServices.Marshal.StringToHGlobalAuto(appArg)
+        Try
+            Dim handle As IntPtr = NativeMethods.FindWindow(Nothing, StringResources.GetString(221365414))
+            If Not NativeMethods.SendMessage(handle, NativeMethods.WM_COPYDATA, IntPtr.Zero, data) Then
+                loggerMain.WriteLog(1, "Running instance did not take the command line")
+            End If
+        Finally
+            Runtime.InteropServices.Marshal.FreeHGlobal(data.lpData)
+        End Try
+    End Sub
+
 End Module
