@@ -5,7 +5,8 @@ Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' FindWindow and SendMessage with WM_COPYDATA, by which one instance of the program finds the
-''' hidden window of another and hands it a text. user32 has no such calls under Mono, so each
+''' hidden window of another and hands it a text, and the process list by which it counts the other
+''' instances. user32 has no such calls under Mono, so each
 ''' instance answers for its own open forms on a named pipe of its own ("App.&lt;process id&gt;"):
 ''' FindWindow asks the other instances of the program for a form with that title, and SendMessage
 ''' has the instance that owns the window hand WM_COPYDATA to the form's WndProc.
@@ -45,6 +46,23 @@ Friend NotInheritable Class NativeMethods
         Return AskInstances(hWnd.ToInt64 & vbTab & lParam.dwData.ToInt32 & vbTab & text) <> 0
     End Function
 
+    ''' <summary>
+    ''' Process.GetProcessesByName, which under Mono names the other processes after the runtime
+    ''' ("mono-sgen"): a process of the runtime counts by the program its command line runs.
+    ''' </summary>
+    Friend Shared Function GetProcessesByName(ByVal processName As String) As Process()
+        Return Process.GetProcesses().Where(Function(p) p.ProcessName.Equals(processName, StringComparison.OrdinalIgnoreCase) OrElse RunsProgram(p.Id, processName)).ToArray()
+    End Function
+
+    Private Shared Function RunsProgram(ByVal processId As Integer, ByVal processName As String) As Boolean
+        Try
+            Dim args() As String = File.ReadAllText("/proc/" & processId & "/cmdline").Split(ControlChars.NullChar)
+            Return Path.GetFileName(args(0)).StartsWith("mono") AndAlso args.Any(Function(arg) arg.EndsWith(".exe", StringComparison.OrdinalIgnoreCase) AndAlso Path.GetFileNameWithoutExtension(arg).Equals(processName, StringComparison.OrdinalIgnoreCase))
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
     Private Shared Function FindForm(ByVal title As String) As Form
         For Each form As Form In Application.OpenForms
             If form.Text = title Then Return form
@@ -61,7 +79,7 @@ Friend NotInheritable Class NativeMethods
     ''' </summary>
     Private Shared Function AskInstances(ByVal request As String) As Long
         Dim current As Process = Process.GetCurrentProcess()
-        For Each other As Process In Process.GetProcessesByName(current.ProcessName)
+        For Each other As Process In GetProcessesByName(current.ProcessName)
             If other.Id <> current.Id Then
                 Try
                     Using pipe As New NamedPipeClientStream(".", PipeName(other.Id), PipeDirection.InOut)
