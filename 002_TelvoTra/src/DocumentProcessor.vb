@@ -526,7 +526,7 @@ Friend NotInheritable Class DocumentProcessor
             fileExt = ".jpg"
         ElseIf imageFormat.Equals(Drawing.Imaging.ImageFormat.Tiff) And bm.PixelFormat = Drawing.Imaging.PixelFormat.Format1bppIndexed Then
             fileExt = ".tif"
-            fit = BitmapHelper.ebk("image/tiff")
+            fit = BitmapHelper.FindCodecByMime("image/tiff")
             bmiparam.Param(0) = New System.Drawing.Imaging.EncoderParameter(System.Drawing.Imaging.Encoder.Compression, Convert.ToInt64(4))
         Else
             fileExt = ".png"
@@ -693,7 +693,7 @@ Friend NotInheritable Class DocumentProcessor
             End If
         End If
 
-        bm = BitmapHelper.ebk(bm)
+        bm = BitmapHelper.ToTrueColor(bm)
         Dim offset As Integer = m_PDFClass.dvc(pdfhandle, page)
 
         ' RotateFlip turns clockwise. Only 90, 180 and 270 are applied, and any other nonzero code

@@ -60,7 +60,7 @@ Namespace Part004
             WritePdf(pdf, "first page words", "second page")
 
             ' The worker's licence check refuses (its stand-in holds no licence); the import runs behind it.
-            Dim worker As New PdfOcrWorker(New TelvoTra.DrasaRel.Utils.Log())
+            Dim worker As New PdfOcrWorker(New TelvoTra.Utils.Log())
             worker.Import(pdf)
 
             Dim pages As List(Of OCRContent) = PDFContent.LoadFromFile(Path.Combine(folder, "doc.ftr"), True).GetPageContent()
