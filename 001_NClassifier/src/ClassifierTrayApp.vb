@@ -91,7 +91,7 @@ Friend NotInheritable Class ClassifierTrayApp
 
 	Private mobjLog As Log
 
-	Private Shared mobjFileImporter As FileImporter
+	Private Shared mobjFileImporter As PdfOcrWorker
 
 	Private mobjHeartbeatStopwatch As New Stopwatch()
 
@@ -156,7 +156,7 @@ Friend NotInheritable Class ClassifierTrayApp
 			' SetupTrayIcon must run before Initialize, which logs through mobjLog and loads the
 			' engine created there.
 			objClassifierApp.SetupTrayIcon(New Log(AppLog.ResolveLogFile( _
-			 StringTable.GetString(1770417831)), AppEnvironment.GetVersionText(), StringTable.GetString(1770417885)))
+			 StringTable.GetString(1770417831)), AppEnvironment.GetLogLevel(), StringTable.GetString(1770417885)))
 
 			objClassifierApp.Initialize()
 
@@ -633,7 +633,7 @@ Friend NotInheritable Class ClassifierTrayApp
 	Public Sub SetupTrayIcon(ByVal objLog As Log)
 
 		mobjLog = objLog
-		mobjResultArchiver = New ResultArchiver(New Log(objLog.LogFile, AppEnvironment.GetVersionText(), StringTable.GetString(1770428819)))
+		mobjResultArchiver = New ResultArchiver(New Log(objLog.LogFile, AppEnvironment.GetLogLevel(), StringTable.GetString(1770428819)))
 
 		m_namedPipeServer = New PipeServer()
 
@@ -656,13 +656,13 @@ Friend NotInheritable Class ClassifierTrayApp
 
 			m_objMainMenu = New ContextMenu()
 			' The pause/resume item must stay at index 0, which ExecuteJob relies on.
-			m_objMainMenu.MenuItems.Add(LocalizedText.GetText(100, StringTable.GetString(1770415262)), _
+			m_objMainMenu.MenuItems.Add(Localizer.GetString(100, StringTable.GetString(1770415262)), _
 			 New EventHandler(AddressOf mnuToggle_Click))
 			m_objNotifyIcon.ContextMenu = m_objMainMenu
 
 			m_objMainMenu.MenuItems.Add(New MenuItem(StringTable.GetString(1770417411)))
 
-			m_objMainMenu.MenuItems.Add(LocalizedText.GetText(101, StringTable.GetString(1770415229)), _
+			m_objMainMenu.MenuItems.Add(Localizer.GetString(101, StringTable.GetString(1770415229)), _
 			 New EventHandler(AddressOf mnuExit_Click))
 
 			m_objNotifyIcon.ContextMenu = m_objMainMenu
@@ -751,7 +751,7 @@ Friend NotInheritable Class ClassifierTrayApp
 
 		sqlCreate.Append(StringTable.GetString(1770425534))
 		sqlCreate.Append(StringTable.GetString(1770416093))
-		If mobjControlDatabase.Kind = DatabaseKind.SQLite Then
+		If mobjControlDatabase.Kind = DatabaseKind.SQLIteDB Then
 			sqlCreate.Append(StringTable.GetString(1770416055))
 		ElseIf mobjControlDatabase.Kind = DatabaseKind.MySql Then
 			sqlCreate.Append(StringTable.GetString(1770415987))
@@ -769,7 +769,7 @@ Friend NotInheritable Class ClassifierTrayApp
 		sqlCreate.Append(StringTable.GetString(1770420237))
 		sqlCreate.Append(StringTable.GetString(1770420726))
 		sqlCreate.Append(StringTable.GetString(1770420700))
-		If mobjControlDatabase.Kind <> DatabaseKind.SQLite Then
+		If mobjControlDatabase.Kind <> DatabaseKind.SQLIteDB Then
 			sqlCreate.Append(StringTable.GetString(1770420667))
 		End If
 		sqlCreate.Append(StringTable.GetString(1770425742))
@@ -791,12 +791,12 @@ Friend NotInheritable Class ClassifierTrayApp
 		Dim mnuItem As MenuItem = CType(sender, MenuItem)
 		' The menu text is the only record of the toggle state. The click compares it with the
 		' localized pause text, and mblnProcessingEnabled follows from that.
-		Dim blnPause As Boolean = mnuItem.Text.Equals(LocalizedText.GetText(100, StringTable.GetString(1770415262)))
+		Dim blnPause As Boolean = mnuItem.Text.Equals(Localizer.GetString(100, StringTable.GetString(1770415262)))
 
 		If blnPause Then
-			mnuItem.Text = LocalizedText.GetText(102, StringTable.GetString(1770420544))
+			mnuItem.Text = Localizer.GetString(102, StringTable.GetString(1770420544))
 		Else
-			mnuItem.Text = LocalizedText.GetText(100, StringTable.GetString(1770415262))
+			mnuItem.Text = Localizer.GetString(100, StringTable.GetString(1770415262))
 		End If
 
 		mblnProcessingEnabled = Not blnPause
@@ -824,8 +824,8 @@ Friend NotInheritable Class ClassifierTrayApp
 			CleanupStaleInstances()
 			RegisterInstance()
 
-			m_namedPipeServer.SendMessage(StringTable.GetString(1770429104))
-			m_namedPipeServer.StartListening()
+			m_namedPipeServer.SaveByPipe(StringTable.GetString(1770429104))
+			m_namedPipeServer.startNamedPipeServer()
 
 			If useThread Then
 				' The queue runs on a below-normal thread, so Application.Run in StartApplication
@@ -868,8 +868,8 @@ Friend NotInheritable Class ClassifierTrayApp
 			' default), for a busy job before the worker thread is aborted.
 			Do While intRetries > 0 AndAlso mblnBusy
 
-				m_objNotifyIcon.BalloonTipTitle = LocalizedText.GetText(101, StringTable.GetString(1770415229))
-				m_objNotifyIcon.BalloonTipText = LocalizedText.GetText(116, StringTable.GetString(1770420917))
+				m_objNotifyIcon.BalloonTipTitle = Localizer.GetString(101, StringTable.GetString(1770415229))
+				m_objNotifyIcon.BalloonTipText = Localizer.GetString(116, StringTable.GetString(1770420917))
 				m_objNotifyIcon.ShowBalloonTip(1000)
 
 				mobjLog.LogMessage(2, StringTable.GetString(1770420872), intRetries.ToString)
@@ -935,7 +935,7 @@ Friend NotInheritable Class ClassifierTrayApp
 				' database.
 				UnregisterInstance()
 
-				m_namedPipeServer.StopListening()
+				m_namedPipeServer.Dispose()
 
 				mobjLog.LogMessage(2, StringTable.GetString(1770420761))
 
@@ -1060,7 +1060,7 @@ Friend NotInheritable Class ClassifierTrayApp
 
 				mblnSkipWait = False
 
-				WaitWithCountdown(LocalizedText.GetText(115, StringTable.GetString(1770421429)))
+				WaitWithCountdown(Localizer.GetString(115, StringTable.GetString(1770421429)))
 
 				intErrors = 0
 
@@ -1142,7 +1142,7 @@ Friend NotInheritable Class ClassifierTrayApp
 		End If
 
 		sqlJob.Append(StringTable.GetString(1770424670))
-		If mobjControlDatabase.Kind = DatabaseKind.SqlServer Or mobjControlDatabase.Kind = DatabaseKind.Access Then
+		If mobjControlDatabase.Kind = DatabaseKind.SqlServer Or mobjControlDatabase.Kind = DatabaseKind.MSAccess Then
 			sqlJob.Append(StringTable.GetString(1770421315))
 		End If
 		sqlJob.Append(StringTable.GetString(1770421329))
@@ -1169,7 +1169,7 @@ Friend NotInheritable Class ClassifierTrayApp
 		sqlJob.Append(StringTable.GetString(1770421600))
 		If mobjControlDatabase.Kind <> DatabaseKind.SqlServer Then
 			sqlJob.Append(StringTable.GetString(1770421616))
-			If mobjControlDatabase.Kind <> DatabaseKind.SQLite Then
+			If mobjControlDatabase.Kind <> DatabaseKind.SQLIteDB Then
 				sqlJob.Append(StringTable.GetString(1770421568))
 			End If
 		End If
@@ -1177,7 +1177,7 @@ Friend NotInheritable Class ClassifierTrayApp
 		Dim objCommand As IDbCommand = mobjControlDatabase.CreateCommand(sqlJob.ToString)
 		' The select and the claiming update share this Serializable transaction and commit
 		' together, so the row is read and marked Running in one unit of work.
-		Dim objTransaction As IDbTransaction = mobjControlDatabase.Connection.BeginTransaction(IsolationLevel.Serializable)
+		Dim objTransaction As IDbTransaction = mobjControlDatabase.GetConnection().BeginTransaction(IsolationLevel.Serializable)
 		objCommand.Transaction = objTransaction
 
 		Try
@@ -1236,7 +1236,7 @@ Friend NotInheritable Class ClassifierTrayApp
 		Dim strParameters() As String = job.Parameters.Split(";"c)
 
 		If Not mblnLocalMode Then
-			strDatabase = Environment.NewLine & String.Format(LocalizedText.GetText(105, StringTable.GetString(1770421554)), _
+			strDatabase = Environment.NewLine & String.Format(Localizer.GetString(105, StringTable.GetString(1770421554)), _
 			 Path.GetFileNameWithoutExtension(mobjDataDatabase.DatabasePath))
 		End If
 
@@ -1247,7 +1247,7 @@ Friend NotInheritable Class ClassifierTrayApp
 			mobjLog.LogMessage(3, StringTable.GetString(1770421519), intStep, mobjJobStopwatch.ElapsedMilliseconds)
 			intStep += 1
 
-			SetTrayText(String.Format(LocalizedText.GetText(106, StringTable.GetString(1770422000)), _
+			SetTrayText(String.Format(Localizer.GetString(106, StringTable.GetString(1770422000)), _
 			 ComputeProgressPercent().ToString, strDatabase), String.Empty)
 
 			mobjLog.LogMessage(2, _
@@ -1278,7 +1278,7 @@ Friend NotInheritable Class ClassifierTrayApp
 
 		ElseIf job.JobType = StringTable.GetString(1770414291) Then
 
-			SetTrayText(String.Format(LocalizedText.GetText(106, StringTable.GetString(1770422000)), _
+			SetTrayText(String.Format(Localizer.GetString(106, StringTable.GetString(1770422000)), _
 			 ComputeProgressPercent().ToString, strDatabase), String.Empty)
 
 			mobjLog.LogMessage(2, _
@@ -1313,7 +1313,7 @@ Friend NotInheritable Class ClassifierTrayApp
 
 		ElseIf job.JobType = StringTable.GetString(1770417942) Then
 
-			SetTrayText(String.Format(LocalizedText.GetText(103, StringTable.GetString(1770421854)), _
+			SetTrayText(String.Format(Localizer.GetString(103, StringTable.GetString(1770421854)), _
 			 GetItemName(job.ItemId)), String.Empty)
 
 			mobjLog.LogMessage(2, StringTable.GetString(1770421822), job.ItemId.ToString)
@@ -1322,7 +1322,7 @@ Friend NotInheritable Class ClassifierTrayApp
 
 		ElseIf job.JobType = StringTable.GetString(1770418030) Then
 
-			SetTrayText(String.Format(LocalizedText.GetText(104, StringTable.GetString(1770421787)), strDatabase), String.Empty)
+			SetTrayText(String.Format(Localizer.GetString(104, StringTable.GetString(1770421787)), strDatabase), String.Empty)
 
 			mobjLog.LogMessage(2, StringTable.GetString(1770422211), strDatabase.Trim)
 
@@ -1341,7 +1341,7 @@ Friend NotInheritable Class ClassifierTrayApp
 						' MenuItems(0) must stay the pause/resume item added first in
 						' SetupTrayIcon. Setting its text here to the resume text lets the next
 						' click turn processing back on.
-						m_objMainMenu.MenuItems(0).Text = LocalizedText.GetText(102, StringTable.GetString(1770420544))
+						m_objMainMenu.MenuItems(0).Text = Localizer.GetString(102, StringTable.GetString(1770420544))
 						mobjLog.LogMessage(2, StringTable.GetString(1770422149))
 					End If
 
@@ -1392,10 +1392,10 @@ Friend NotInheritable Class ClassifierTrayApp
 		' shown.
 		Dim frmMessage As New TelvoTra.frmClassifierMessage()
 
-		NativeMethods.SetWindowLong(frmMessage.Handle, GWL_HWNDPARENT, New IntPtr(owner))
+		ShellNative.SetWindowLong(frmMessage.Handle, GWL_HWNDPARENT, New IntPtr(owner))
 
-		Dim rcOwner As NativeMethods.WindowRect
-		NativeMethods.GetWindowRect(New IntPtr(owner), rcOwner)
+		Dim rcOwner As ShellNative.WindowRect
+		ShellNative.GetWindowRect(New IntPtr(owner), rcOwner)
 
 		Dim rcBounds As Rectangle
 
@@ -1436,13 +1436,13 @@ Friend NotInheritable Class ClassifierTrayApp
 		Dim blnResult As Boolean = True
 		Dim frmMessage As New TelvoTra.frmClassifierMessage()
 
-		NativeMethods.SetWindowLong(frmMessage.Handle, GWL_HWNDPARENT, New IntPtr(owner))
+		ShellNative.SetWindowLong(frmMessage.Handle, GWL_HWNDPARENT, New IntPtr(owner))
 
-		Dim rcOwner As NativeMethods.WindowRect
+		Dim rcOwner As ShellNative.WindowRect
 
 		If owner <> 0 Then
 
-			NativeMethods.GetWindowRect(New IntPtr(owner), rcOwner)
+			ShellNative.GetWindowRect(New IntPtr(owner), rcOwner)
 
 			frmMessage.TopMost = False
 
@@ -1509,7 +1509,7 @@ Friend NotInheritable Class ClassifierTrayApp
 					' The importer is created on first use and kept in a Shared field, so a pipe
 					' cancel request can reach it.
 					If mobjFileImporter Is Nothing Then
-						mobjFileImporter = New FileImporter(mobjLog)
+						mobjFileImporter = New PdfOcrWorker(mobjLog)
 					End If
 
 					mobjFileImporter.Import(strFile)

@@ -283,10 +283,14 @@ Public NotInheritable Class Logger
 
 End Class
 
-'WriteLog under the name that the word stores of 004_TelvoTraDrasaRel call it by.
+'WriteLog under the names that the word stores of 004_TelvoTraDrasaRel and 001_NClassifier call it by.
 Partial Public NotInheritable Class Logger
 
   Public Sub cmj(ByVal level As Integer, ByVal Message As String, ByVal ParamArray args() As Object)
+    WriteLog(level, Message, args)
+  End Sub
+
+  Public Sub dua(ByVal level As Integer, ByVal Message As String, ByVal ParamArray args() As Object)
     WriteLog(level, Message, args)
   End Sub
 

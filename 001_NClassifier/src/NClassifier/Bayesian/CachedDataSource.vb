@@ -218,7 +218,7 @@ Namespace NClassifier.Bayesian
 				End If
 			Catch ex As Exception
 				log.dua(1, "CreateWordsDBStructure() - Caught exception: ", New Object() {ex})
-				Throw New WordsDataSourceException("Error creating data store structure.", ex)
+				Throw New ClassifierException("Error creating data store structure.", ex)
 			Finally
 				If Not conn Is Nothing Then
 					Try
@@ -253,7 +253,7 @@ Namespace NClassifier.Bayesian
 				End If
 			Catch ex As Exception
 				log.dua(1, "CreateWordsDBStructure() - Caught exception: ", New Object() {ex})
-				Throw New WordsDataSourceException("Error creating classifiable data store structure.", ex)
+				Throw New ClassifierException("Error creating classifiable data store structure.", ex)
 			Finally
 				If Not conn Is Nothing Then
 					Try
@@ -350,7 +350,7 @@ Namespace NClassifier.Bayesian
 				End If
 			Catch ex As Exception
 				log.dua(1, "AddDB() - Exception: ", New Object() {ex})
-				Throw New WordsDataSourceException("Error adding new word to data store", ex)
+				Throw New ClassifierException("Error adding new word to data store", ex)
 			End Try
 		End Sub
 
@@ -392,7 +392,7 @@ Namespace NClassifier.Bayesian
 				SetCachedWordCountDB(totalCount, words.Count)
 			Catch ex As Exception
 				log.dua(1, "UpdateDB() - Exception: ", New Object() {ex})
-				Throw New WordsDataSourceException("Error updating word in data store", ex)
+				Throw New ClassifierException("Error updating word in data store", ex)
 			End Try
 		End Sub
 
@@ -675,7 +675,7 @@ Namespace NClassifier.Bayesian
 				End Try
 			Catch ex As Exception
 				log.dua(1, "CreateWordsDBStructure() - Caught exception: ", New Object() {ex})
-				Throw New WordsDataSourceException("Error creating classifiable data store structure.", ex)
+				Throw New ClassifierException("Error creating classifiable data store structure.", ex)
 			Finally
 				If Not conn Is Nothing Then
 					Try
@@ -702,7 +702,7 @@ Namespace NClassifier.Bayesian
 				cmd.ExecuteNonQuery()
 			Catch ex As Exception
 				log.dua(1, "SetCachedWordCountDB() - Caught exception: ", New Object() {ex})
-				Throw New WordsDataSourceException("Error creating classifiable data store structure.", ex)
+				Throw New ClassifierException("Error creating classifiable data store structure.", ex)
 			Finally
 				If Not conn Is Nothing Then
 					Try
