@@ -1309,8 +1309,6 @@ Friend NotInheritable Class ClassifierTrayApp
 
 			End Try
 
-			enmResult = ClassifyJob.JobStatus.Completed
-
 		ElseIf job.JobType = StringTable.GetString(1770417942) Then
 
 			SetTrayText(String.Format(Localizer.GetString(103, StringTable.GetString(1770421854)), _
