@@ -6,8 +6,7 @@ Imports TelvoTra.Utils
 ''' <summary>
 ''' The classifier of the tray: a Bayesian classifier over the words that CachedDataSource keeps in
 ''' the target database, one category per folder (by its id). The text given to Classify for an item
-''' is kept, so that a later Train teaches it to the item's folder. Training runs in one transaction
-''' from Prepare to SaveChanges.
+''' is kept, so that a later Train teaches it to the item's folder.
 ''' </summary>
 Friend NotInheritable Class ClassifierEngine
 
@@ -136,24 +135,25 @@ Friend NotInheritable Class ClassifierEngine
     End Function
 
     ''' <summary>
-    ''' Starts the changes of a job: loads the classifier if it is not, and begins a transaction.
+    ''' Readies the classifier for a job: loads it where it is not.
     ''' </summary>
     Public Sub Prepare()
         If m_objDataSource Is Nothing Then
             Load()
         End If
-        m_objDataSource.BeginTransaction()
-        m_blnDirty = True
     End Sub
 
     ''' <summary>
-    ''' Teaches the text last classified for the item as a match of category, the item's folder.
+    ''' Teaches the text last classified for the item as a match of category, the item's folder, in
+    ''' a transaction that SaveChanges commits.
     ''' </summary>
     Public Sub Train(ByVal itemId As Integer, ByVal category As String, ByVal saveNow As Boolean)
         Dim strText As String = Nothing
         If Not m_objTexts.TryGetValue(itemId, strText) Then
             Throw New ClassifierException(String.Format("No text known for item {0}", itemId))
         End If
+        m_objDataSource.BeginTransaction()
+        m_blnDirty = True
         m_objClassifier.TeachMatch(category, strText)
         If saveNow Then
             SaveChanges()
@@ -161,10 +161,10 @@ Friend NotInheritable Class ClassifierEngine
     End Sub
 
     ''' <summary>
-    ''' Makes the folder a classifiable category again, its words read anew from the database.
+    ''' Makes the folder a classifiable category; where the classifier does not hold it yet, its
+    ''' words are read from the database.
     ''' </summary>
     Public Sub Rebuild(ByVal folderId As Integer, ByVal saveNow As Boolean)
-        m_objDataSource.SetClassifiable(folderId, False)
         m_objDataSource.SetClassifiable(folderId, True)
         If saveNow Then
             SaveChanges()
@@ -176,7 +176,7 @@ Friend NotInheritable Class ClassifierEngine
     End Function
 
     ''' <summary>
-    ''' Commits the changes begun by Prepare.
+    ''' Commits the changes of Train.
     ''' </summary>
     Public Sub SaveChanges()
         If m_blnDirty Then
