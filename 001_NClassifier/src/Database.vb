@@ -3,10 +3,11 @@ Imports TelvoTra.Utils
 
 ''' <summary>
 ''' A database behind a thin layer that hides its client classes, so that the callers run alike
-''' against SQLite, ODBC and other engines (003's DbProviderBase follows the same plan). Each engine
-''' overrides one member per slot: GetConnection, GetDatabaseKind, LogStatus, GetDatabaseName,
-''' TableExists, ExecuteNonQuery, ExecuteReader, CreateCommand and Close. The connection string is
-''' kept in connect_string, the DBMS found on connecting in _dbtype; Kind tells the SQL dialect.
+''' against SQLite, ODBC and other engines (003's DbProviderBase follows the same plan). Each
+''' engine overrides one member per slot: GetConnection, GetDatabaseKind, LogConnectionState,
+''' GetDatabaseName, TableExists, ExecuteNonQuery, ExecuteReader, CreateCommand and Close. The
+''' connection string is kept in connect_string (also named ConString), the DBMS found on
+''' connecting in _dbtype (also named DBType); Kind tells the SQL dialect.
 ''' </summary>
 Friend MustInherit Class Database
 
@@ -26,9 +27,27 @@ Friend MustInherit Class Database
     Friend _dbtype As DbConnectionState = DbConnectionState.NoType
     Friend Kind As DatabaseKind = DatabaseKind.Unknown
 
+    Protected Property ConString() As String
+        Get
+            Return connect_string
+        End Get
+        Set(ByVal value As String)
+            connect_string = value
+        End Set
+    End Property
+
+    Protected Property DBType() As DbConnectionState
+        Get
+            Return _dbtype
+        End Get
+        Set(ByVal value As DbConnectionState)
+            _dbtype = value
+        End Set
+    End Property
+
     Public MustOverride Function GetConnection() As IDbConnection
     Public MustOverride Function GetDatabaseKind() As DbConnectionState
-    Public MustOverride Sub LogStatus(ByVal logger As Log)
+    Public MustOverride Sub LogConnectionState(ByVal log As Log)
     Public MustOverride Function GetDatabaseName() As String
     Public MustOverride Function TableExists(ByVal tableName As String) As Boolean
     Public MustOverride Function ExecuteNonQuery(ByVal sql As String) As Integer

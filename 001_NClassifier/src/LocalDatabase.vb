@@ -30,8 +30,8 @@ Friend Class LocalDatabase
         Return _dbtype
     End Function
 
-    Public Overrides Sub LogStatus(ByVal logger As Log)
-        logger.LogMessage(3, "Database {0}: {1}", DatabasePath, If(_connection Is Nothing, ConnectionState.Closed, _connection.State))
+    Public Overrides Sub LogConnectionState(ByVal log As Log)
+        log.LogMessage(3, "Database {0}: {1}", DatabasePath, If(_connection Is Nothing, ConnectionState.Closed, _connection.State))
     End Sub
 
     ''' <summary>
@@ -89,7 +89,7 @@ Friend NotInheritable Class FileDatabase
 
     Friend Sub New(ByVal log As Log, ByVal path As String)
         MyBase.New(New SQLiteConnectionStringBuilder() With {.DataSource = path}.ToString)
-        LogStatus(log)
+        LogConnectionState(log)
     End Sub
 
 End Class
