@@ -4,12 +4,16 @@
 ''' </summary>
 Partial Friend Class KeyStateAxHost
 
+    ''' <summary>
+    ''' The OLE colour number (&amp;HBBGGRR), as AxHost gives it; Mono's AxHost has no COM, so the
+    ''' colour translator does the conversion.
+    ''' </summary>
     Friend Shared Function ColorToOLE(ByVal value As Color) As Integer
-        Return CInt(GetOleColorFromColor(value))
+        Return ColorTranslator.ToOle(value)
     End Function
 
     Friend Shared Function OleToColor(ByVal value As Integer) As Color
-        Return GetColorFromOleColor(CUInt(value))
+        Return ColorTranslator.FromOle(value)
     End Function
 
     ''' <summary>

@@ -11,8 +11,8 @@ Partial Friend Class LoginForm
         txtUserName = New TextBox With {.Location = New Point(100, 10), .Width = 160}
         lblPassword = New Label With {.Text = "Password", .Location = New Point(10, 42), .AutoSize = True}
         txtPassword = New TextBox With {.Location = New Point(100, 40), .Width = 160, .UseSystemPasswordChar = True}
-        btnLogin = New FlatButton With {.Text = "OK", .Location = New Point(100, 72)}
-        btnCancelLogin = New FlatButton With {.Text = "Cancel", .Location = New Point(185, 72)}
+        btnLogin = New FlatButton With {.Text = "OK", .Location = New Point(100, 72), .DialogResult = DialogResult.OK}
+        btnCancelLogin = New FlatButton With {.Text = "Cancel", .Location = New Point(185, 72), .DialogResult = DialogResult.Cancel}
         loginPanel.Controls.AddRange(New Control() {lblUserName, txtUserName, lblPassword, txtPassword, btnLogin, btnCancelLogin})
         licenseePanel = New Panel With {.Dock = DockStyle.Fill, .Visible = False}
         lblLicensedTo = New Label With {.Location = New Point(10, 12), .AutoSize = True}

@@ -99,6 +99,13 @@ Public Class ToolStripZoomControl
         AddHandler Zoom.MenuItemClick, Sub(s, e) RaiseEvent MenuItemClick(s, e)
     End Sub
 
+    ''' <summary>
+    ''' The tool strip keeps the size the designer gives the box.
+    ''' </summary>
+    Public Overrides Function GetPreferredSize(ByVal constrainingSize As Size) As Size
+        Return Size
+    End Function
+
     Private ReadOnly Property Zoom() As ZoomControl
         Get
             Return CType(Control, ZoomControl)

@@ -1,7 +1,13 @@
+Imports TelvoTra
+Imports TelvoTra.FTR
+
 ''' <summary>
-''' Example host of the suite's controls. The thumbnail viewer shows a thumbs database that it makes
-''' with CreateThumbsDatabase and fills with WriteThumb; a click on a thumbnail is shown below it.
-''' Start: Host.exe [thumbs database file], by default thumbs-example.db in the temp folder.
+''' Example host of the suite's controls: the toolbar, the tabs, the info control, the scroll bar
+''' and the thumbnail viewer on one form, each event shown in the status line; the menu opens the
+''' rules wizard on a rules file and the login form. The thumbnail viewer shows a thumbs database
+''' that it makes with CreateThumbsDatabase and fills with WriteThumb.
+''' Start: Host.exe [thumbs database file [rules file]], by default thumbs-example.db and
+''' rules-example.xml in the temp folder.
 ''' </summary>
 Module Program
 
@@ -9,13 +15,50 @@ Module Program
     Sub Main(ByVal args() As String)
         Application.EnableVisualStyles()
         Dim sDatabase As String = If(args.Length > 0, args(0), Path.Combine(Path.GetTempPath(), "thumbs-example.db"))
+        Dim sRules As String = If(args.Length > 1, args(1), Path.Combine(Path.GetTempPath(), "rules-example.xml"))
 
-        Dim frm As New Form With {.Text = "Example host", .Size = New Size(720, 520)}
-        Dim status As New Label With {.Dock = DockStyle.Bottom, .Height = 24, .Text = "Click a thumbnail."}
-        Dim viewer As New TelvoTra.ThumbViewerCtl With {.Dock = DockStyle.Fill}
-        frm.Controls.Add(viewer)
-        frm.Controls.Add(status)
-        AddHandler viewer.ItemClick, Sub(nIndex As Integer, sKey As String) status.Text = String.Format("ItemClick: index {0}, key {1}", nIndex, sKey)
+        Dim frm As New Form With {.Text = "Example host", .Size = New Size(1000, 640)}
+        Dim status As New Label With {.Dock = DockStyle.Bottom, .Height = 24, .Text = "Click a control."}
+        Dim menu As New MenuStrip
+        Dim toolbar As New RsToolBar With {.Dock = DockStyle.Top}
+        Dim side As New Panel With {.Dock = DockStyle.Left, .Width = 245}
+        Dim tabs As New TabCtl With {.Dock = DockStyle.Top, .Height = 64}
+        Dim info As New DocInfoCtl With {.Location = New Point(95, 90)}
+        Dim scroll As New VScrollCtl With {.Dock = DockStyle.Right, .MaxValue = 11, .LargeChange = 1}
+        Dim viewer As New ThumbViewerCtl With {.Dock = DockStyle.Fill}
+        side.Controls.AddRange(New Control() {info, tabs})
+        frm.Controls.AddRange(New Control() {viewer, scroll, side, toolbar, menu, status})
+
+        Dim show As Action(Of String) = Sub(sText) status.Text = sText
+        AddHandler Application.ThreadException, Sub(sender, e) show("Error: " & e.Exception.Message)
+        AddHandler toolbar.Action, Sub(nKey) show("Toolbar Action: key " & nKey)
+        AddHandler toolbar.HeightChanged, Sub(nHeight) show("Toolbar HeightChanged: " & nHeight)
+        AddHandler toolbar.ZoomModeChanged, Sub(nMode) show("Toolbar ZoomModeChanged: mode " & nMode)
+        AddHandler toolbar.ZoomFactorChanged, Sub(nFactor) show("Toolbar ZoomFactorChanged: " & nFactor & "%")
+        AddHandler tabs.OnTabButtonChanged, Sub(nIndex) show("Tabs OnTabButtonChanged: " & nIndex)
+        AddHandler scroll.OnValueChanged, Sub(nValue) show("Scroll bar OnValueChanged: " & nValue)
+        AddHandler info.OnTooltipShow, Sub() show("Info OnTooltipShow")
+        AddHandler info.OnHideInfoRequest, Sub() show("Info OnHideInfoRequest")
+        AddHandler viewer.ItemClick, Sub(nIndex As Integer, sKey As String) show(String.Format("ItemClick: index {0}, key {1}", nIndex, sKey))
+        menu.Items.Add("Rules wizard", Nothing, Sub() show(ShowRules(frm, sRules)))
+        menu.Items.Add("Login", Nothing, Sub() show(ShowLogin(frm)))
+
+        tabs.SetTabButtonText(0, "Documents")
+        tabs.SetTabButtonText(1, "Search results")
+        tabs.SetTabButtonText(2, "Processed")
+        info.SetMenuItemText("Hide the info")
+        info.SetInfoText("Document info", "Three pages, scanned today.")
+        ' The toolbar clears its zoom menu when it loads, so the zoom entries come once it is shown.
+        AddHandler frm.Shown, Sub()
+                                  toolbar.AddPredefinedZoom("Fit width", 1)
+                                  toolbar.AddPredefinedZoom("Fit page", 2)
+                                  toolbar.AddPredefinedZoom(String.Empty, 0)
+                                  toolbar.AddPredefinedZoom("50%", 50)
+                                  toolbar.AddPredefinedZoom("100%", 100)
+                                  toolbar.AddPredefinedZoom("200%", 200)
+                                  toolbar.ZoomFactorValue = 100
+                                  toolbar.ZoomMode = 3
+                              End Sub
 
         ' The thumbs database upgrades an archive's Item_B2 table; a new file gets an empty one.
         viewer.EnableLog(3, sDatabase & ".log")
@@ -48,6 +91,26 @@ Module Program
         Application.Run(frm)
         viewer.Disconnect()
     End Sub
+
+    ''' <summary>
+    ''' The rules wizard on the rules file: it loads the file and saves each change to it.
+    ''' </summary>
+    Private Function ShowRules(ByVal owner As Form, ByVal sRules As String) As String
+        Using wizard As New frmRules
+            wizard.ComHelper = New ComUtils
+            wizard.RulesFileName = sRules
+            wizard.RulesManager = New RulesMngr
+            wizard.ShowDialog(owner)
+            Return String.Format("Rules wizard closed: {0} rules in {1}", wizard.RulesManager.Rules.Count, sRules)
+        End Using
+    End Function
+
+    Private Function ShowLogin(ByVal owner As Form) As String
+        Using login As New TelvoTra.LoginForm
+            Dim result As DialogResult = login.ShowDialog(owner)
+            Return String.Format("LoginForm: {0}, user {1}", result, login.txtUserName.Text)
+        End Using
+    End Function
 
     Private Const ArchiveTable As String = "CREATE TABLE Item_B2 (LINK INTEGER PRIMARY KEY, GOB2_multipage_id, GOB2_page_number, " &
         "GOB2_total_pages, GOB2jpg1, GOB2_1_jpg_width, GOB2_1_jpg_height, GOB2jpg2, GOB2_2_jpg_width, GOB2_2_jpg_height, GOB2jpg3, " &
