@@ -63,6 +63,9 @@ Namespace Part002
             wizard.ConditionEditor.Conditions(0).Argument = sArgument
             Click(wizard.NextButton)
             Assert.True(wizard.TargetPanel.Visible)
+            Click(wizard.PrevButton)
+            Assert.True(wizard.EditPanel.Visible)
+            Click(wizard.NextButton)
             wizard.DocNameBox.Text = sDescription & "-%n"
             wizard.TargetFolderBox.Text = "/archive/" & sDescription
             Click(wizard.NextButton)
@@ -109,10 +112,13 @@ Namespace Part002
                 Assert.Equal("Mail", wizard.RulesList.SelectedItems(0).Text)
                 wizard.RulesList.Items(1).Selected = True
                 Assert.Equal(1, Answering(DialogResult.Yes, Sub() Click(wizard.RemoveRuleButton)))
+                ' Unchecking a rule disables it.
+                wizard.RulesList.Items(1).Checked = False
             End Using
             Dim rules As List(Of ProcessingRule) = SavedRules()
             Assert.Equal({"Mail 1", "Orders 2"}, rules.Select(Function(r) r.Description & " " & r.Priority))
             Assert.True(rules(0).Conditions.Single().Negate)
+            Assert.Equal({True, False}, rules.Select(Function(r) r.Enabled))
         End Sub
 
         <Fact>
