@@ -1,16 +1,8 @@
-Imports Microsoft.Win32
-
 ''' <summary>
-''' What the installation keeps in the registry (HKEY_CURRENT_USER\Software\TelvoTra), and the
-''' folders and log level the loggers take from it.
+''' What the installation records (the [Registration] section of the settings file), and the folders
+''' and log level the loggers take.
 ''' </summary>
 Friend NotInheritable Class RegistryHelper
-
-    Friend Const KeyPath As String = "HKEY_CURRENT_USER\Software\TelvoTra"
-
-    Private Shared Function ReadValue(ByVal name As String) As String
-        Return If(Registry.GetValue(KeyPath, name, Nothing), String.Empty).ToString
-    End Function
 
     ''' <summary>
     ''' The folder the Logger writes to.
@@ -34,7 +26,7 @@ Friend NotInheritable Class RegistryHelper
     End Function
 
     Friend Shared Function GetEditionName() As String
-        Return ReadValue("Edition")
+        Return Localizer.GetString("Registration", "Edition")
     End Function
 
     Friend Shared Function GetLocalMajorVersion() As Integer
@@ -58,7 +50,7 @@ Friend NotInheritable Class RegistryHelper
     ''' The registration code kept by the installation, with the title after it.
     ''' </summary>
     Friend Shared Function BuildRegistrationCode(ByVal useProductTitle As Boolean, ByVal title As String) As String
-        Return ReadValue("RegistrationCode") & title
+        Return Localizer.GetString("Registration", "Code") & title
     End Function
 
 End Class

@@ -1,22 +1,24 @@
-Imports Microsoft.Win32
+Imports System.IO
 
 ''' <summary>
-''' The trial's record in the registry: the user who last signed in, when that was, and how many
-''' sends there have been. The trial is valid while a signed-in user is on record.
+''' The trial's record (Trial.dat beside the settings file): the user who last signed in, when that
+''' was, and how many sends there have been. The trial is valid while a signed-in user is on record.
 ''' </summary>
 Friend NotInheritable Class TrialTracker
 
-    Private Const TrialKey As String = RegistryHelper.KeyPath & "\Trial"
+    Private Shared ReadOnly RecordFile As String = Path.Combine(AppDirectory.LogFolder, "Trial.dat")
 
     Private _user As String = String.Empty
     Private _lastCheck As DateTime = DateTime.MinValue
+    Private _uses As Integer = 0
 
     Public Sub Load()
-        _user = If(Registry.GetValue(TrialKey, "User", Nothing), String.Empty).ToString
-        Dim lastCheck As String = If(Registry.GetValue(TrialKey, "LastCheck", Nothing), String.Empty).ToString
-        If Not DateTime.TryParse(lastCheck, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind, _lastCheck) Then
-            _lastCheck = DateTime.MinValue
-        End If
+        If Not File.Exists(RecordFile) Then Return
+        Dim lines() As String = File.ReadAllLines(RecordFile)
+        If lines.Length < 3 Then Return
+        _user = lines(0)
+        DateTime.TryParse(lines(1), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind, _lastCheck)
+        Integer.TryParse(lines(2), _uses)
     End Sub
 
     Public Function GetLastCheck() As DateTime
@@ -35,15 +37,20 @@ Friend NotInheritable Class TrialTracker
     ''' Records the user who has just signed in, at this time.
     ''' </summary>
     Public Sub SetUser(ByVal userName As String)
+        Load()
         _user = userName
         _lastCheck = DateTime.Now
-        Registry.SetValue(TrialKey, "User", _user)
-        Registry.SetValue(TrialKey, "LastCheck", _lastCheck.ToString("o"))
+        Save()
     End Sub
 
     Public Sub RegisterUse()
-        Dim uses As Integer = CInt(If(Registry.GetValue(TrialKey, "Uses", Nothing), 0))
-        Registry.SetValue(TrialKey, "Uses", uses + 1)
+        _uses += 1
+        Save()
+    End Sub
+
+    Private Sub Save()
+        Directory.CreateDirectory(AppDirectory.LogFolder)
+        File.WriteAllLines(RecordFile, New String() {_user, _lastCheck.ToString("o"), _uses.ToString})
     End Sub
 
 End Class
