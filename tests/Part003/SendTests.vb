@@ -56,7 +56,7 @@ Namespace Part003
             Dim copier As New FileCopier()
             Dim clicks As Integer = 0
             RunWithDialogs(Sub()
-                               copier.HandleCommand("s221375064 " & folder)
+                               copier.QueueMessage(False, folder, False)
                                DirectCast(GetField(GetType(FileCopier), Nothing, "debugWindow"), Form).Dispose()
                            End Sub,
                            Answer(Sub(form)
