@@ -51,20 +51,24 @@ Friend NotInheritable Class NativeMethods
     ''' ("mono-sgen"): a process of the runtime counts by the program its command line runs.
     ''' </summary>
     Friend Shared Function GetProcessesByName(ByVal processName As String) As Process()
-        Return Process.GetProcesses().Where(Function(p) p.ProcessName.Equals(processName, StringComparison.OrdinalIgnoreCase) OrElse RunsProgram(p.Id, processName)).ToArray()
+        Return Process.GetProcesses().Where(Function(candidate) IsNamed(candidate, processName)).ToArray()
     End Function
 
-    Private Shared Function RunsProgram(ByVal processId As Integer, ByVal processName As String) As Boolean
+    Private Shared Function IsNamed(ByVal candidate As Process, ByVal processName As String) As Boolean
         Try
-            Dim args() As String = File.ReadAllText("/proc/" & processId & "/cmdline").Split(ControlChars.NullChar)
+            If candidate.ProcessName.Equals(processName, StringComparison.OrdinalIgnoreCase) Then Return True
+            Dim args() As String = File.ReadAllText("/proc/" & candidate.Id & "/cmdline").Split(ControlChars.NullChar)
             Return Path.GetFileName(args(0)).StartsWith("mono") AndAlso args.Any(Function(arg) arg.EndsWith(".exe", StringComparison.OrdinalIgnoreCase) AndAlso Path.GetFileNameWithoutExtension(arg).Equals(processName, StringComparison.OrdinalIgnoreCase))
         Catch ex As Exception
+            ' The process has ended meanwhile, or shows no command line.
             Return False
         End Try
     End Function
 
     Private Shared Function FindForm(ByVal title As String) As Form
-        For Each form As Form In Application.OpenForms
+        ' By index, backwards: the window's own thread may open or close a form meanwhile.
+        For index As Integer = Application.OpenForms.Count - 1 To 0 Step -1
+            Dim form As Form = Application.OpenForms(index)
             If form.Text = title Then Return form
         Next
         Return Nothing

@@ -32,6 +32,14 @@ Namespace Part003
             Return package
         End Function
 
+        ''' <summary>What HandleCommand does with a main file before the sign-in.</summary>
+        Private Function TakeMainFile(ByVal copier As FileCopier, ByVal package As String) As FileSelection
+            Dim selection As FileSelection = DirectCast(GetField(GetType(FileCopier), copier, "selection"), FileSelection)
+            selection.SetMainFile(package)
+            selection.Extract()
+            Return selection
+        End Function
+
         ''' <summary>Notes and closes a message box; anything else goes to the test's own answer.</summary>
         Private Function Answer(ByVal other As Action(Of Form)) As Action(Of Form)
             Return Sub(form)
@@ -139,9 +147,7 @@ Namespace Part003
         Public Sub TheMainFileShowsProgressAndIsCancelledByAnotherInstance()
             Dim package As String = MakePackage()
             Dim copier As New FileCopier()
-            Dim selection As FileSelection = DirectCast(GetField(GetType(FileCopier), copier, "selection"), FileSelection)
-            selection.SetMainFile(package)
-            selection.Extract()
+            Dim selection As FileSelection = TakeMainFile(copier, package)
             Dim receiver As DebugForm = Nothing
             Dim progress As Integer = -1
             Send(copier, "s221374467 " & package,
@@ -181,9 +187,7 @@ Namespace Part003
         Public Sub TheFilesOfAMainFileAreRenamedApartOrSentAsTheArchive()
             Dim package As String = MakePackage()
             Dim copier As New FileCopier()
-            Dim selection As FileSelection = DirectCast(GetField(GetType(FileCopier), copier, "selection"), FileSelection)
-            selection.SetMainFile(package)
-            selection.Extract()
+            Dim selection As FileSelection = TakeMainFile(copier, package)
             Using form As New SelectionForm()
                 CallPrivate(copier, "CollectFiles", form)
                 Dim renamed As List(Of String) = DirectCast(GetField(GetType(FileCopier), copier, "files"), List(Of String))
