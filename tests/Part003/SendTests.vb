@@ -82,6 +82,21 @@ Namespace Part003
         End Sub
 
         <Fact>
+        Public Sub ALockedMainFileIsLeftAlone()
+            Dim package As String = MakePackage()
+            Dim copier As New FileCopier()
+            Using holder As New FileStream(package, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                RunWithDialogs(Sub()
+                                   copier.HandleCommand("s221374467 " & package)
+                                   DirectCast(GetField(GetType(FileCopier), Nothing, "debugWindow"), Form).Dispose()
+                               End Sub, Answer(Sub(form)
+                                                   If TypeOf form Is LoginForm Then form.Close()
+                                               End Sub))
+            End Using
+            Assert.Empty(shown)
+        End Sub
+
+        <Fact>
         Public Sub AllFilesOfAFolderAreOffered()
             Dim files() As String = {MakeFile("in/a.txt"), MakeFile("in/b.txt")}
             Dim offered As List(Of String) = Nothing
