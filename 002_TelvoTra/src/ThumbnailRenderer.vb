@@ -23,14 +23,15 @@ Friend NotInheritable Class ThumbnailRenderer
     End Function
 
     ''' <summary>
-    ''' Nothing when no thumbnail of this size is stored or it cannot be read.
+    ''' Nothing when no thumbnail of this size is stored or it cannot be read. The query numbers the
+    ''' sizes from 1 and answers the image in its second column.
     ''' </summary>
     Public Function GetStoredThumbnail(ByVal nId As Integer, ByVal size As ThumbSizeEnum) As Image
         Try
-            Using reader As IDataReader = m_archive.CurrentDataConnection.Database.RunQuery(GlobalQueryEnum.ThumbsQuery01, nId.ToString, CInt(size).ToString)
+            Using reader As IDataReader = m_archive.CurrentDataConnection.Database.RunQuery(GlobalQueryEnum.ThumbsQuery01, nId.ToString, (CInt(size) + 1).ToString)
                 If reader IsNot Nothing AndAlso reader.Read Then
                     Dim data() As Byte = Nothing
-                    If DataReaderHelper.AnyByteArray(reader, data, False, 0) > 0 Then
+                    If DataReaderHelper.AnyByteArray(reader, data, True, 1) > 0 Then
                         Return Image.FromStream(New IO.MemoryStream(data))
                     End If
                 End If
