@@ -333,7 +333,7 @@ Public NotInheritable Class AppSettings
             ' the same key. Encoding.ASCII turns non-ASCII characters into "?", so paths that
             ' differ only in those characters also share a key. A path of Nothing throws.
             Dim data As Byte() = Encoding.ASCII.GetBytes(aPath.ToLower)
-            Dim strhash As String = FileArchiver.BytesToHex(m_passwordHasher.ComputeHash(data))
+            Dim strhash As String = FileArchiver.ToHexString(m_passwordHasher.ComputeHash(data))
 
             Dim sPassword As String = DatabasePaths.ReadKeyedValue(StringTable.GetString(1423650373), strhash, String.Empty)
             ' An empty or missing stored value keeps LocalFolder. In database mode LocalFolder is
@@ -353,7 +353,7 @@ Public NotInheritable Class AppSettings
             ' The key must be built exactly as in ResolveFolder, or the saved folder will not be
             ' found on load.
             Dim data As Byte() = Encoding.ASCII.GetBytes(DatabasePath.ToLower)
-            Dim strhash As String = FileArchiver.BytesToHex(m_passwordHasher.ComputeHash(data))
+            Dim strhash As String = FileArchiver.ToHexString(m_passwordHasher.ComputeHash(data))
             DatabasePaths.WriteKeyedString(StringTable.GetString(1423650373), strhash, LocalFolder)
         End If
 

@@ -56,7 +56,7 @@ Partial Public NotInheritable Class ArchiveJob
         ' The archive adapter appends to the same log file, with the same level and prefix as the
         ' application log.
         m_archive.SetApplicationPath(System.Windows.Forms.Application.StartupPath)
-        m_archive.SetTempFolder(FileArchiver.GetAppTempFolder())
+        m_archive.SetTempFolder(FileArchiver.GetTempRootDirectory())
         m_archive.GetLogOptions.SetLoggingEnabled(True)
         m_archive.GetLogOptions.SetLogFile(m_log.LogFile)
         m_archive.GetLogOptions.SetLogLevel(m_log.LogLevel)
@@ -156,7 +156,7 @@ Partial Public NotInheritable Class ArchiveJob
     '*******************************************************************
     Private Sub DeleteOldTempRFDFolder(ByVal pDummy As Object)
         Dim OldTempRFDFolder As String
-        OldTempRFDFolder = FileArchiver.CombinePathSafe(FileArchiver.GetAppTempFolder(), StringTable.GetString(1423649259))
+        OldTempRFDFolder = FileArchiver.CombineRelativePath(FileArchiver.GetTempRootDirectory(), StringTable.GetString(1423649259))
         ' Failures are only logged. An unhandled exception on a worker thread would end the
         ' process.
         Try
@@ -280,7 +280,7 @@ Partial Public NotInheritable Class ArchiveJob
     Private Sub UpdateRecords(ByVal folderId As Integer, ByVal folderName As String, ByVal folderPath As String, ByVal relativeFileName As String, _
                 ByVal keepExisting As Boolean, ByVal forceUpdate As Boolean, ByVal archive As AdapterSource)
         m_TotalNoDirectories = m_TotalNoDirectories + 1
-        folderPath = FileArchiver.CombinePathSafe(folderPath, folderName)
+        folderPath = FileArchiver.CombineRelativePath(folderPath, folderName)
         ' The relative path is the full path minus the prefix and one separator, so every folder
         ' path must start with the prefix and be longer than it. With a prefix of "C:\Out\Arc" (10
         ' characters), "C:\Out\Arc\Sub" shows as "Sub" (Substring(11)).
@@ -288,7 +288,7 @@ Partial Public NotInheritable Class ArchiveJob
         ' update process status
         m_StatusFile.ShowStatus(PrintProgressForm.StatusType.StatusTypeProgress, relativeFileName)
         m_StatusFile.UpdateProgress(m_StatusFile.GetProcessedCount + 1)
-        Dim settingsPath As String = FileArchiver.CombinePathSafe(folderPath, StringTable.GetString(1423650233))
+        Dim settingsPath As String = FileArchiver.CombineRelativePath(folderPath, StringTable.GetString(1423650233))
         ' The index file is opened before its folder may exist. It is first written by Save calls
         ' made after CreateDirectory below.
         Dim settingsFile As New XmlSettingsFile(settingsPath)
@@ -414,7 +414,7 @@ Partial Public NotInheritable Class ArchiveJob
         ' archive. Their names are removed from fileNames so the orphan pass neither deletes nor
         ' counts them again. The index entry goes even when the file is already missing.
         For Each item As ItemRecord In knownFiles.Values
-            Dim filePath As String = FileArchiver.CombinePathSafe(folderPath, item.GetFileName)
+            Dim filePath As String = FileArchiver.CombineRelativePath(folderPath, item.GetFileName)
             If IO.File.Exists(filePath) Then
                 IO.File.Delete(filePath)
                 fileNames.Remove(item.GetFileName)
@@ -429,7 +429,7 @@ Partial Public NotInheritable Class ArchiveJob
         ' Same rule as DeleteRemovedFiles, for folders. A directory is counted only when it still
         ' exists, and it is deleted with everything inside it.
         For Each record As FileRecord In knownFolders.Values
-            Dim dirPath As String = FileArchiver.CombinePathSafe(folderPath, record.GetName)
+            Dim dirPath As String = FileArchiver.CombineRelativePath(folderPath, record.GetName)
             If IO.Directory.Exists(dirPath) Then
                 m_FoldersDeleted = m_FoldersDeleted + 1
                 IO.Directory.Delete(dirPath, True)
@@ -469,12 +469,12 @@ Partial Public NotInheritable Class ArchiveJob
                 knownFiles.Remove(descriptor.GetId)
                 If item Is Nothing Then
                     fileExists = False
-                    filePath = FileArchiver.CombinePathSafe(folderPath, GeneralizeDATFileName(descriptor.GetName))
+                    filePath = FileArchiver.CombineRelativePath(folderPath, GeneralizeDATFileName(descriptor.GetName))
                     If m_log.LogLevel > 1 Then
                         m_log.LogMessage(2, StringTable.GetString(1423648746), descriptor.GetId, descriptor.GetName)
                     End If
                 Else
-                    filePath = FileArchiver.CombinePathSafe(folderPath, GeneralizeDATFileName(item.GetFileName))
+                    filePath = FileArchiver.CombineRelativePath(folderPath, GeneralizeDATFileName(item.GetFileName))
                     Dim extensionHost As ComHostBase = Nothing
                     Dim extension As String = IO.Path.GetExtension(filePath)
                     ' The index lists the file but it is gone from disk, so the entry is dropped
@@ -525,7 +525,7 @@ Partial Public NotInheritable Class ArchiveJob
                     ' If the export wrote no file, the stored document is extracted instead, under
                     ' the sanitized archive name plus its extension.
                     If Not IO.File.Exists(filePath) Then
-                        filePath = FileArchiver.CombinePathSafe(folderPath, GeneralizeDATFileName(descriptor.GetName))
+                        filePath = FileArchiver.CombineRelativePath(folderPath, GeneralizeDATFileName(descriptor.GetName))
                         Dim originalPath As String = ValueConverter.ResolveText(filePath & descriptor.GetExtension)
                         m_archive.ExtractFile(descriptor.GetId, originalPath)
                     End If
@@ -545,7 +545,7 @@ Partial Public NotInheritable Class ArchiveJob
                         UpdateProcessStatus(descriptor.GetId, ErrorKind.ExportFailed, errorMessage, folderPath)
                     End If
                 ElseIf m_processorContext.UseProxy Then
-                    filePath = FileArchiver.CombinePathSafe(folderPath, item.GetFileName)
+                    filePath = FileArchiver.CombineRelativePath(folderPath, item.GetFileName)
                     Dim extraFile As String = filePath & StringTable.GetString(1423648542)
                     If Not IO.File.Exists(extraFile) Then
                         item.SetExtraFile(extraFile)
@@ -599,7 +599,7 @@ Partial Public NotInheritable Class ArchiveJob
                 isChanged = False
                 record = DirectCast(knownFolders(subCategory.GetId), FileRecord)
                 knownFolders.Remove(subCategory.GetId)
-                subfolderPath = FileArchiver.CombinePathSafe(folderPath, categoryName)
+                subfolderPath = FileArchiver.CombineRelativePath(folderPath, categoryName)
                 If record Is Nothing Then
                     existed = False
                     uniquePath = FileArchiver.GetUniqueDirectoryPath(subfolderPath)
@@ -613,12 +613,12 @@ Partial Public NotInheritable Class ArchiveJob
                     If dirNames.Contains(record.GetFolderName) Then
                         dirNames.Remove(record.GetFolderName)
                     Else
-                        subfolderPath = FileArchiver.CombinePathSafe(folderPath, record.GetFolderName)
+                        subfolderPath = FileArchiver.CombineRelativePath(folderPath, record.GetFolderName)
                         If IO.Directory.Exists(subfolderPath) Then
                             If m_log.LogLevel > 1 Then
                                 m_log.LogMessage(2, StringTable.GetString(1423648351), record.GetFolderName)
                             End If
-                            subfolderPath = FileArchiver.CombinePathSafe(folderPath, categoryName)
+                            subfolderPath = FileArchiver.CombineRelativePath(folderPath, categoryName)
                             uniquePath = FileArchiver.GetUniqueDirectoryPath(subfolderPath)
                             record.SetFolderName(uniquePath)
                         End If
@@ -630,8 +630,8 @@ Partial Public NotInheritable Class ArchiveJob
                     ' the Catch below logs it, and this subfolder gets no ChangeRecord, so it is
                     ' not visited this run.
                     If Not categoryName.Equals(storedName) Then
-                        subfolderPath = FileArchiver.CombinePathSafe(folderPath, categoryName)
-                        oldPath = FileArchiver.CombinePathSafe(folderPath, storedName)
+                        subfolderPath = FileArchiver.CombineRelativePath(folderPath, categoryName)
+                        oldPath = FileArchiver.CombineRelativePath(folderPath, storedName)
                         If m_log.LogLevel > 1 Then
                             m_log.LogMessage(2, StringTable.GetString(1423648303), oldPath, subfolderPath)
                         End If
@@ -667,7 +667,7 @@ Partial Public NotInheritable Class ArchiveJob
             If Not m_stopped Then
                 If change.IsChanged Or Not keepExisting Or Not change.Exists Then
                     If Not change.Exists Then
-                        subfolderPath = FileArchiver.CombinePathSafe(change.GetParentPath, change.GetName)
+                        subfolderPath = FileArchiver.CombineRelativePath(change.GetParentPath, change.GetName)
                         change.SetName(IO.Path.GetFileName(FileArchiver.GetUniqueDirectoryPath(subfolderPath)))
                     End If
                     record = New FileRecord
@@ -713,7 +713,7 @@ Partial Public NotInheritable Class ArchiveJob
             ' Every file name on disk is listed, including the folder's index file, which must
             ' survive. The comparison is case-sensitive.
             If Not fileName.Equals(StringTable.GetString(1423650233)) Then
-                Dim filePath As String = FileArchiver.CombinePathSafe(folderPath, fileName)
+                Dim filePath As String = FileArchiver.CombineRelativePath(folderPath, fileName)
                 IO.File.Delete(filePath)
                 m_FilesDeleted = m_FilesDeleted + 1
                 If m_log.LogLevel > 1 Then
@@ -734,7 +734,7 @@ Partial Public NotInheritable Class ArchiveJob
 
     Private Sub DeleteOrphanFolders(ByVal folderPath As String, ByVal dirNames As ArrayList)
         For Each dirName As String In dirNames
-            Dim dirPath As String = FileArchiver.CombinePathSafe(folderPath, dirName)
+            Dim dirPath As String = FileArchiver.CombineRelativePath(folderPath, dirName)
             If IO.Directory.Exists(dirPath) Then
                 m_FoldersDeleted = m_FoldersDeleted + 1
                 IO.Directory.Delete(dirPath, True)
@@ -764,11 +764,11 @@ Partial Public NotInheritable Class ArchiveJob
     Private Sub UpdateProcessStatus(ByVal itemId As Integer, ByVal kind As ErrorKind, ByVal message As String, ByVal location As String)
         Dim statusPath As String = RegistryHelper.ReadUserPathOrFallback()
         Try
-            statusPath = FileArchiver.CombinePathSafe(statusPath, StringTable.GetString(1423648044))
+            statusPath = FileArchiver.CombineRelativePath(statusPath, StringTable.GetString(1423648044))
             If Not IO.Directory.Exists(statusPath) Then
                 IO.Directory.CreateDirectory(statusPath)
             End If
-            statusPath = FileArchiver.CombinePathSafe(statusPath, StringTable.GetString(1423648027))
+            statusPath = FileArchiver.CombineRelativePath(statusPath, StringTable.GetString(1423648027))
             If kind = ErrorKind.None Then
                 If IO.File.Exists(statusPath) Then
                     IO.File.Delete(statusPath)
@@ -793,7 +793,7 @@ Partial Public NotInheritable Class ArchiveJob
     Private Function GeneralizeDATFileName(ByVal fileName As String) As String
         Dim result As String = fileName
         result = FileArchiver.SanitizeFileName(result, StringTable.GetString(1423647936))
-        result = FileArchiver.TrimTrailingSeparators(result)
+        result = FileArchiver.TrimTrailingSeparator(result)
         Return result
     End Function
 

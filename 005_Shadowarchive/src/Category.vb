@@ -95,7 +95,7 @@ Public NotInheritable Class Category
     ''' </summary>
     ''' <returns>Count of child categories</returns>
     Private Function LoadChildren() As Integer
-        m_Children = m_Store.hod().__n3945f5a8e6fad911c8d1bf8f(m_Id)
+        m_Children = m_Store.GetImageService().DocPagelistGet(m_Id)
         Return m_Children.Count()
     End Function
 
@@ -104,7 +104,7 @@ Public NotInheritable Class Category
     ''' </summary>
     ''' <returns>Count of items</returns>
     Private Function LoadItems() As Integer
-        m_Items = m_Store.hod().__n3945f5a8e6fad911c8d1bf8f(m_Id)
+        m_Items = m_Store.GetImageService().DocFolderListasabm(m_Id)
         Return m_Items.Count()
     End Function
 #End Region
@@ -149,7 +149,7 @@ Public NotInheritable Class Category
         ' Only a parent that was found, or one given through SetParent, is cached; if the store
         ' returns Nothing, the lookup runs again on the next call.
         If m_Parent Is Nothing Then
-            m_Parent = m_Store.kqj(m_ParentId)
+            m_Parent = m_Store.GetFolder(m_ParentId)
         End If
         Return m_Parent
     End Function
@@ -262,7 +262,7 @@ Public NotInheritable Class Category
         If a_id = 0 Then
             Return Nothing
         Else
-            Return a_store.kqj(a_id)
+            Return a_store.GetFolder(a_id)
         End If
     End Function
 
@@ -273,7 +273,7 @@ Public NotInheritable Class Category
         ' Ids of 0 or below are never reloaded, and if the store has no category with this id, the
         ' current state is kept unchanged.
         If m_Id > 0 Then
-            Dim stored_category = m_Store.kqj(m_Id)
+            Dim stored_category = m_Store.GetFolder(m_Id)
             If stored_category IsNot Nothing Then
                 ' Every field is rebuilt from the stored copy, including the lock flag, so a lock
                 ' set in the store applies here after the refresh.

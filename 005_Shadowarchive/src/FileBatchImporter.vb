@@ -162,7 +162,7 @@ Public NotInheritable Class FileBatchImporter
 
     Private Function ApplyDokument(ByVal AFile As String, ByVal AFormat As ItemRecord) As String
         ' The name returned by GetUniqueFilePath is both the output target and the return value.
-        Dim sFileName2 As String = FileArchiver.CombinePathSafe(System.IO.Path.GetDirectoryName(AFile), System.IO.Path.GetFileNameWithoutExtension(AFile) & StringTable.GetString(1423653462))
+        Dim sFileName2 As String = FileArchiver.CombineRelativePath(System.IO.Path.GetDirectoryName(AFile), System.IO.Path.GetFileNameWithoutExtension(AFile) & StringTable.GetString(1423653462))
         sFileName2 = FileArchiver.GetUniqueFilePath(sFileName2)
         Dim nbr As Integer
 

@@ -17,7 +17,7 @@ Friend NotInheritable Class FrameImageExporter
         End If
 
         ' temporary folder for the exported file
-        Dim temp As String = FileArchiver.GetAppTempFolder()
+        Dim temp As String = FileArchiver.GetTempRootDirectory()
         Dim fn As String
         Dim newFormat As System.Drawing.Imaging.ImageFormat
         If i.PixelFormat = System.Drawing.Imaging.PixelFormat.Format1bppIndexed Then
@@ -28,7 +28,7 @@ Friend NotInheritable Class FrameImageExporter
             newFormat = System.Drawing.Imaging.ImageFormat.Jpeg
         End If
         Dim dest As String = System.IO.Path.GetFileNameWithoutExtension(fPath) & fn
-        dest = FileArchiver.CombinePathSafe(temp, dest)
+        dest = FileArchiver.CombineRelativePath(temp, dest)
         i.Save(dest, newFormat)
         i.Dispose()
         Return dest

@@ -4,11 +4,13 @@ Imports System.IO
 ''' Renders, exports and caches page images and thumbnails, addressed by page id.
 ''' </summary>
 Friend Interface IImageService
-    Sub SetCacheEnabled(ByVal enabled As Boolean)
+    Property UseFolderIdCache() As Boolean
     Function GetPageCount(ByVal documentId As Integer) As Integer
     Function SetThumbnailSize(ByVal width As Integer, ByVal height As Integer) As Integer
     Function GetDocumentId(ByVal pageId As Integer) As Integer
     Function GetPageNumber(ByVal pageId As Integer) As Integer
+    Function FolderIdGet(ByVal documentId As Integer) As Integer
+    Function FolderdockeyGet(ByVal folderId As Integer) As Integer
     Function SavePageText(ByVal pageId As Integer, ByVal text As String) As Boolean
     ''' <summary>
     ''' The page bytes come back through the ByRef data array; the Integer result is separate from
@@ -27,11 +29,16 @@ Friend Interface IImageService
     ''' <summary>
     ''' Results come back three ways: the String return plus the ByRef childIds list and childCount.
     ''' </summary>
-    Function GetChildIds(ByVal parentId As Integer, ByRef childIds As List(Of Integer), ByRef childCount As Integer) As String
+    Function GetChildIds(ByVal parentId As Integer, Optional ByRef childIds As List(Of Integer) = Nothing, Optional ByRef childCount As Integer = 0) As String
     ''' <summary>
     ''' fullPath is ByRef as well, so an implementation may overwrite the caller's variable while
     ''' filling the parts.
     ''' </summary>
     Sub SplitPathParts(ByRef fullPath As String, ByRef drive As String, ByRef folder As String, ByRef fileName As String)
     Sub ClearImageCache()
+    ''' <summary>
+    ''' Appends the ids of the folder's children, and of their children in turn, to ids.
+    ''' </summary>
+    Function FindNumbers(ByVal folderId As Integer, ByRef ids() As Integer, ByVal fileSystem As Boolean, ByVal isSearchTemplate As Boolean) As Integer
+    Function GetDatabase() As WebSessionClient.ArchiveDatabase
 End Interface

@@ -8,7 +8,7 @@ Friend Interface ISearchService
     Function GetIncludeArchived() As Boolean
     Sub SetIncludeArchived(ByVal includeArchived As Boolean)
     Function HasResults() As Boolean
-    Function IsSearching() As Boolean
+    Function HasError() As Boolean
     Sub AddResultCallback(ByVal callback As SearchResultCallback)
     Sub RemoveResultCallback(ByVal callback As SearchResultCallback)
     Function SearchPages(ByVal searchText As String, ByVal startIndex As Integer, ByVal count As Integer) As List(Of AdapterSource.CacheRow)

@@ -135,7 +135,7 @@ Public NotInheritable Class ImageExporter
         Dim dbFolder As String = IO.Path.GetDirectoryName(dbfile)
         Dim dbName As String = IO.Path.GetFileNameWithoutExtension(dbfile)
         dbName = dbName & StringTable.GetString(1423653104) & id.ToString & StringTable.GetString(1423653096)
-        dbFolder = FileArchiver.CombinePathSafe(dbFolder, dbName)
+        dbFolder = FileArchiver.CombineRelativePath(dbFolder, dbName)
         Dim dbPath As String = DatabasePaths.BuildPath(dbFolder, StringTable.GetString(1423653491))
         Return New FileDatabase(m_log, dbPath)
     End Function

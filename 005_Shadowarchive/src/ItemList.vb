@@ -26,9 +26,9 @@ Partial Public NotInheritable Class ItemList
     ''' </summary>
     ''' <param name="a_item">The item</param>
     Public Sub Add(a_item As FileDescriptor)
-        ' The key is ktj read at the time of adding, and a duplicate key throws ArgumentException.
-        ' If ktj changes later, Remove and ContainsItem use the new value.
-        m_Items.Add(a_item.ktj, a_item)
+        ' The key is GetId read at the time of adding, and a duplicate key throws ArgumentException.
+        ' If GetId changes later, Remove and ContainsItem use the new value.
+        m_Items.Add(a_item.GetId, a_item)
     End Sub
 
     ''' <summary>
@@ -49,7 +49,7 @@ Partial Public NotInheritable Class ItemList
     ''' <param name="a_item">The item</param>
     ''' <returns>True if item is included in the collection</returns>
     Public Function ContainsItem(a_item As FileDescriptor) As Boolean
-        Return m_Items.ContainsKey(a_item.ktj)
+        Return m_Items.ContainsKey(a_item.GetId)
     End Function
 
     ''' <summary>
@@ -83,7 +83,7 @@ Partial Public NotInheritable Class ItemList
     ''' <param name="a_item">The item to be removed</param>
     ''' <returns>True if item is successfully removed; False if the item was not in the collection.</returns>
     Public Function Remove(a_item As FileDescriptor) As Boolean
-        Return m_Items.Remove(a_item.ktj)
+        Return m_Items.Remove(a_item.GetId)
     End Function
 
     ''' <summary>
@@ -242,14 +242,14 @@ Partial Public NotInheritable Class ItemList
 
                     Select Case sort_item(sortlevel)
                         Case ItemSortKey.SortById
-                            compare_res = x.ktj - y.ktj
+                            compare_res = x.GetId - y.GetId
                         Case ItemSortKey.SortByName
-                            compare_res = String.Compare(x.ktl, y.ktl)
+                            compare_res = String.Compare(x.GetName, y.GetName)
                         Case ItemSortKey.SortByDate
-                            ' If either ktq value fails the check, this level yields 0, so the
+                            ' If either GetDate value fails the check, this level yields 0, so the
                             ' pair ties and falls through to the next level.
-                            If DateHelper.IsValidDate(x.ktq) And DateHelper.IsValidDate(y.ktq) Then
-                                compare_res = Integer.Parse(x.ktq) - Integer.Parse(y.ktq)
+                            If DateHelper.IsValidDate(x.GetDate) And DateHelper.IsValidDate(y.GetDate) Then
+                                compare_res = Integer.Parse(x.GetDate) - Integer.Parse(y.GetDate)
                             End If
                     End Select
 
@@ -260,9 +260,9 @@ Partial Public NotInheritable Class ItemList
                 End While
 
             Catch ex As Exception
-                ' An exception is logged with both ktj values, and whatever result was reached so
+                ' An exception is logged with both GetId values, and whatever result was reached so
                 ' far is returned, so the sort goes on instead of failing.
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423603674), x.ktj.ToString, y.ktj.ToString, ex.ToString)
+                AppContext.fuw.LogMessage(1, StringTable.GetString(1423603674), x.GetId.ToString, y.GetId.ToString, ex.ToString)
             End Try
 
             Return compare_res

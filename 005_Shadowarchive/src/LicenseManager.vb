@@ -68,7 +68,7 @@ Partial Friend NotInheritable Class LicenseManager
         Dim plainText As String
 
         Try
-            plainText = Encoding.ASCII.GetString(CipherUtil.XorFromHexWithKey(liccontent, Encoding.ASCII.GetBytes(strSysID)))
+            plainText = Encoding.ASCII.GetString(CipherUtil.DecodeHexToBytes(liccontent, Encoding.ASCII.GetBytes(strSysID)))
 
             If (plainText.Length = 2) Then
                 isDemo = plainText.StartsWith(StringTable.GetString(1423603318))
@@ -139,7 +139,7 @@ Partial Friend NotInheritable Class LicenseManager
 
         Try
             If code.Length = 10 Then
-                code = Encoding.ASCII.GetString(CipherUtil.XorFromHexWithKey(code.Substring(2, 6), Encoding.ASCII.GetBytes(strSysID)))
+                code = Encoding.ASCII.GetString(CipherUtil.DecodeHexToBytes(code.Substring(2, 6), Encoding.ASCII.GetBytes(strSysID)))
 
                 If Not code.ToUpper().Equals(StringTable.GetString(1423598605)) Then
                     isActive = True
@@ -147,7 +147,7 @@ Partial Friend NotInheritable Class LicenseManager
 
                 ret = True
             ElseIf code.Length = 18 Then
-                code = Encoding.ASCII.GetString(CipherUtil.XorFromHexWithKey(code.Substring(1, 6), Encoding.ASCII.GetBytes(strSysID)))
+                code = Encoding.ASCII.GetString(CipherUtil.DecodeHexToBytes(code.Substring(1, 6), Encoding.ASCII.GetBytes(strSysID)))
 
                 If Not code.ToUpper().Equals(StringTable.GetString(1423598605)) Then
                     isActive = True
@@ -256,11 +256,11 @@ Partial Friend NotInheritable Class LicenseManager
 
             If sysId.Equals(StringTable.GetString(1423698444)) Then
 
-                newsysid = StringTable.GetString(1423598247) & CipherUtil.XorToHexString(Encoding.ASCII.GetBytes(licencode), Encoding.ASCII.GetBytes(sysId)) & StringTable.GetString(1423598236)
+                newsysid = StringTable.GetString(1423598247) & CipherUtil.XorToHexText(Encoding.ASCII.GetBytes(licencode), Encoding.ASCII.GetBytes(sysId)) & StringTable.GetString(1423598236)
 
                 retCode = Me.licenseQueries.ExecuteCommand(SessionCommand.InsertLicenseData, sysId, expirationDate, modules, comment, newsysid)
             Else
-                newsysid = StringTable.GetString(1423647936) & CipherUtil.XorToHexString(Encoding.ASCII.GetBytes(licencode), Encoding.ASCII.GetBytes(sysId)) & StringTable.GetString(1423647936) & Now.ToString(StringTable.GetString(1423598229)) & Now.ToString(StringTable.GetString(1423598214))
+                newsysid = StringTable.GetString(1423647936) & CipherUtil.XorToHexText(Encoding.ASCII.GetBytes(licencode), Encoding.ASCII.GetBytes(sysId)) & StringTable.GetString(1423647936) & Now.ToString(StringTable.GetString(1423598229)) & Now.ToString(StringTable.GetString(1423598214))
 
                 retCode = Me.licenseQueries.ExecuteCommand(SessionCommand.InsertLicenseData02, expirationDate, modules, comment, newsysid, sysId)
             End If

@@ -147,12 +147,12 @@ Public Class Main
                     databaseName = System.IO.Path.GetFileNameWithoutExtension(databaseName)
                 End If
                 databaseName = FileArchiver.SanitizeFileName(databaseName, "_")
-                databaseName = FileArchiver.TrimTrailingSeparators(databaseName)
-                Dim targetFolder As String = FileArchiver.CombinePathSafe(exportFolder, databaseName)
+                databaseName = FileArchiver.TrimTrailingSeparator(databaseName)
+                Dim targetFolder As String = FileArchiver.CombineRelativePath(exportFolder, databaseName)
                 ' A missing or empty target folder is accepted. A non-empty one is accepted only
                 ' if it holds index.xml, which marks a folder this tool wrote before.
                 If System.IO.Directory.Exists(targetFolder) AndAlso (System.IO.Directory.GetFiles(targetFolder).Length > 0 Or System.IO.Directory.GetDirectories(targetFolder).Length > 0) Then
-                    Dim markerFile As String = FileArchiver.CombinePathSafe(targetFolder, "index.xml")
+                    Dim markerFile As String = FileArchiver.CombineRelativePath(targetFolder, "index.xml")
                     If Not System.IO.File.Exists(markerFile) Then
                         Dim folderMessage As String = DatabasePaths.GetText(138, "The folder {0} is not empty and was not created by this program.")
                         folderMessage = String.Format(folderMessage, targetFolder)

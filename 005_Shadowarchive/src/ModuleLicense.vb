@@ -119,7 +119,7 @@ Friend NotInheritable Class ModuleLicense
             If (Len(modules) > 0) Then
                 key = System.Text.Encoding.ASCII.GetBytes(moduleId.ToString())
 
-                decModules = CipherUtil.XorFromHexWithKey(modules, key)
+                decModules = CipherUtil.DecodeHexToBytes(modules, key)
 
                 If (decModules.Length > 0) Then
                     For x As Integer = 0 To decModules(0) - 1

@@ -20,11 +20,11 @@ Partial Public NotInheritable Class OdbcDataAccess
     End Sub
 #Region "properties"
 
-    Public Function GetDatabase() As String
+    Public Function GetDatabase() As String Implements IQueryGateway.GetDataSource
         Return _databaseName
     End Function
 
-    Public Sub SetDatabase(value As String) Implements IQueryGateway.__n35917ca9b3ebbe23aac89e07
+    Public Sub SetDatabase(value As String) Implements IQueryGateway.SetDataSource
         _databaseName = value
     End Sub
 
@@ -36,7 +36,7 @@ Partial Public NotInheritable Class OdbcDataAccess
         _passwordText = value
     End Sub
 
-    Public Function GetPageSize() As Integer
+    Public Function GetPageSize() As Integer Implements IQueryGateway.GetPageSize
         Return Port
     End Function
 
@@ -48,7 +48,7 @@ Partial Public NotInheritable Class OdbcDataAccess
         Return _serverIp
     End Function
 
-    Public Sub SetServerIp(value As String)
+    Public Sub SetServerIp(value As String) Implements IQueryGateway.SetServerName
         _serverIp = value
     End Sub
 
@@ -73,7 +73,7 @@ Partial Public NotInheritable Class OdbcDataAccess
         End If
     End Function
 
-    Public Function TestParams() As Boolean
+    Public Function TestParams() As Boolean Implements IQueryGateway.IsConnected
         Dim valid = False
         If isService Then
             Try
@@ -170,7 +170,7 @@ Partial Public NotInheritable Class OdbcDataAccess
         Return connectionStatus
     End Function
 
-    Public Function VerifyConnection() As LoginResult
+    Public Function VerifyConnection() As LoginResult Implements IQueryGateway.Open
         TestParams()
         Return TestConnection(_connection)
     End Function
@@ -182,7 +182,7 @@ Partial Public NotInheritable Class OdbcDataAccess
         Return connectionStatus
     End Function
 
-    Public Sub Disconnect()
+    Public Sub Disconnect() Implements IQueryGateway.Close
         CloseConnection(_connection)
     End Sub
 #End Region
@@ -292,7 +292,7 @@ Partial Public NotInheritable Class OdbcDataAccess
         Return value.Replace(StringTable.GetString(1423638646), StringTable.GetString(1423672970))
     End Function
 
-    Public Function ExecuteGetReader(query As String) As IDataReader
+    Public Function ExecuteGetReader(query As String) As IDataReader Implements IQueryGateway.ExecuteSql
         Return ExecuteReader(query)
     End Function
 
@@ -414,7 +414,7 @@ Partial Public NotInheritable Class OdbcDataAccess
         Return data
     End Function
 
-    Public Function ExecuteCursorReader(whichData As QueryId, ParamArray arguments As Object()) As IDataReader Implements IQueryGateway.__n35917ca9b3ebbe23aac89e07
+    Public Function ExecuteCursorReader(whichData As QueryId, ParamArray arguments As Object()) As IDataReader Implements IQueryGateway.ExecuteSequentialQueryReader
         Me.useCursor = True
         Dim data As IDataReader = ExecuteQueryReader(whichData, arguments)
         Me.useCursor = False

@@ -50,7 +50,7 @@ Friend NotInheritable Class OdbcDatabaseConnection : Inherits Database
         Return _dbtype
     End Function
 
-    Public Overrides Sub LogStatus(ByVal logger As Log)
+    Public Overrides Sub LogConnectionState(ByVal logger As Log)
         logger.LogMessage(2, StringTable.GetString(1423638697))
     End Sub
 
@@ -158,7 +158,7 @@ Friend NotInheritable Class OdbcDatabaseConnection : Inherits Database
     ''' Creates Odbc command.
     ''' </summary>
     ''' <returns>null if the connection could not be opened.</returns>
-    Public Overrides Function GetCommand(ByVal cmdText As String) As IDbCommand
+    Public Overrides Function CreateCommand(ByVal cmdText As String) As IDbCommand
         Dim cmd As OdbcCommand = Nothing
         If Open() Then
             cmd = New OdbcCommand(cmdText.ToString(), _connection)

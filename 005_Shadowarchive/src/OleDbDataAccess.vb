@@ -28,10 +28,10 @@ Partial Public NotInheritable Class OleDbDataAccess
       Private _escapeValues As Boolean = True
       Private _lastError As String = String.Empty
 
-      Public Function GetDataSource() As String
+      Public Function GetDataSource() As String Implements IQueryGateway.GetDataSource
             Return _dataSource
       End Function
-      Public Sub SetDataSource(ByVal e As String) Implements IQueryGateway.__n35917ca9b3ebbe23aac89e07
+      Public Sub SetDataSource(ByVal e As String) Implements IQueryGateway.SetDataSource
             _dataSource = e
       End Sub
 
@@ -45,7 +45,7 @@ Partial Public NotInheritable Class OleDbDataAccess
             _password = e
       End Sub
 
-      Public Function GetPageSize() As Integer
+      Public Function GetPageSize() As Integer Implements IQueryGateway.GetPageSize
             Return 0
       End Function
       Public Sub SetPageSize(ByVal e As Integer) Implements IQueryGateway.SetPageSize
@@ -81,7 +81,7 @@ Partial Public NotInheritable Class OleDbDataAccess
             End If
       End Function
 
-      Public Function IsConnected() As Boolean
+      Public Function IsConnected() As Boolean Implements IQueryGateway.IsConnected
             Return IsOpen(_connection)
       End Function
 
@@ -200,7 +200,7 @@ Partial Public NotInheritable Class OleDbDataAccess
 
             Return result
       End Function
-      Public Function Connect() As LoginResult
+      Public Function Connect() As LoginResult Implements IQueryGateway.Open
             Close2()
             Return EstablishConnection(Me._connection)
       End Function
@@ -212,7 +212,7 @@ Partial Public NotInheritable Class OleDbDataAccess
             Return result
       End Function
 
-      Public Sub Close2()
+      Public Sub Close2() Implements IQueryGateway.Close
             CloseConnection(Me._connection)
       End Sub
 
@@ -352,7 +352,7 @@ Partial Public NotInheritable Class OleDbDataAccess
       ''' The text runs without placeholder binding, so any {n} in it reaches the database
       ''' unchanged.
       ''' </summary>
-      Public Function ExecuteQuery(ByVal query As String) As System.Data.IDataReader
+      Public Function ExecuteQuery(ByVal query As String) As System.Data.IDataReader Implements IQueryGateway.ExecuteSql
             Return Me.ExecuteReader(query)
       End Function
 
@@ -486,7 +486,7 @@ Partial Public NotInheritable Class OleDbDataAccess
       ''' "XP processed SQL code -- always returns sequential read only data reader with MoveNext function."
       ''' The reader should consume all data from the data reader before processing the data!!!
       ''' </summary>
-      Public Function ExecuteSequentialQueryReader(ByVal [query] As QueryId, ByVal ParamArray [as] As Object()) As IDataReader Implements IQueryGateway.__n35917ca9b3ebbe23aac89e07
+      Public Function ExecuteSequentialQueryReader(ByVal [query] As QueryId, ByVal ParamArray [as] As Object()) As IDataReader Implements IQueryGateway.ExecuteSequentialQueryReader
             ' The flag is an instance field, read by ExecuteReader during this call. Concurrent
             ' calls on the same instance would see each other's setting.
             _sequentialAccess = True

@@ -23,7 +23,7 @@ Friend NotInheritable Class PageLoader
     Public Sub New(ByVal source As AdapterSource)
 
         owner = source
-        imageService = owner.hod()
+        imageService = owner.GetImageService()
         searchTerms = New List(Of String)
         includeArchived = True
 
@@ -121,7 +121,7 @@ Friend NotInheritable Class PageLoader
             whereClause = StringTable.GetString(1423597241)
             If folderId > 0 Then
                 folderList = folderId.ToString()
-                imageService.__n3945f5a8e6fad911c8d1bf8f(folderId, childFolders, True, False)
+                imageService.FindNumbers(folderId, childFolders, True, False)
                 If childFolders.Length > 0 Then
                     folderList = String.Concat(folderList, StringTable.GetString(1423651863), String.Join(StringTable.GetString(1423651863), Array.ConvertAll(Of Integer, String)(childFolders, AddressOf Convert.ToString)))
                 End If
@@ -173,12 +173,12 @@ Friend NotInheritable Class PageLoader
                 limitClause = String.Concat(StringTable.GetString(1423596522), maxResults.ToString())
             End If
 
-            If imageService.__n3945f5a8e6fad911c8d1bf8f().ftr() Then
+            If imageService.GetDatabase().HasFullTextIndex() Then
                 query = StringTable.GetString(1423596513)
                 query = String.Format(query, limitClause, whereClause)
             Else
                 query = StringTable.GetString(1423596299)
-                query = String.Format(query, limitClause, whereClause, imageService.__n3945f5a8e6fad911c8d1bf8f().kgy(), imageService.__n3945f5a8e6fad911c8d1bf8f().kha())
+                query = String.Format(query, limitClause, whereClause, imageService.GetDatabase().Key(), imageService.GetDatabase().CsKey())
             End If
 
         End If
@@ -186,7 +186,7 @@ Friend NotInheritable Class PageLoader
         Dim limitReached As Boolean = False
 
         Try
-            Using reader As IDataReader = imageService.__n3945f5a8e6fad911c8d1bf8f().__nd7129ef4e27b4a6c57a22571(query)
+            Using reader As IDataReader = imageService.GetDatabase().GetDataReader(query)
                 AppContext.fuw.LogMessage(2, StringTable.GetString(1423595901), totalWatch.ElapsedMilliseconds.ToString())
 
                 readWatch = Stopwatch.StartNew
@@ -316,7 +316,7 @@ Friend NotInheritable Class PageLoader
             whereClause = StringTable.GetString(1423597241)
             If folderId > 0 Then
                 folderList = folderId.ToString()
-                imageService.__n3945f5a8e6fad911c8d1bf8f(folderId, childFolders, True, False)
+                imageService.FindNumbers(folderId, childFolders, True, False)
                 If childFolders.Length > 0 Then
                     folderList = String.Concat(folderList, StringTable.GetString(1423651863), String.Join(StringTable.GetString(1423651863), Array.ConvertAll(Of Integer, String)(childFolders, AddressOf Convert.ToString)))
                 End If
@@ -409,12 +409,12 @@ Friend NotInheritable Class PageLoader
                 limitClause = String.Concat(StringTable.GetString(1423596522), maxResults.ToString())
             End If
 
-            If imageService.__n3945f5a8e6fad911c8d1bf8f().ftr() Then
+            If imageService.GetDatabase().HasFullTextIndex() Then
                 query = StringTable.GetString(1423596513)
                 query = String.Format(query, limitClause, whereClause)
             Else
                 query = StringTable.GetString(1423594320)
-                query = String.Format(query, limitClause, whereClause, imageService.__n3945f5a8e6fad911c8d1bf8f().kgy(), imageService.__n3945f5a8e6fad911c8d1bf8f().kha())
+                query = String.Format(query, limitClause, whereClause, imageService.GetDatabase().Key(), imageService.GetDatabase().CsKey())
             End If
         End If
 
@@ -422,7 +422,7 @@ Friend NotInheritable Class PageLoader
 
         limitReached = False
         Try
-            Using reader As IDataReader = imageService.__n3945f5a8e6fad911c8d1bf8f().__nd7129ef4e27b4a6c57a22571(query)
+            Using reader As IDataReader = imageService.GetDatabase().GetDataReader(query)
                 AppContext.fuw.LogMessage(2, StringTable.GetString(1423593880), totalWatch.ElapsedMilliseconds.ToString())
 
                 readWatch = Stopwatch.StartNew
@@ -481,9 +481,9 @@ Friend NotInheritable Class PageLoader
         AppContext.fuw.LogMessage(2, StringTable.GetString(1423593653))
 
         For Each row As AdapterSource.CacheRow In rows
-            If row.hpv() > 1 And row.hpt() > 0 Then
-                Using reader As IDataReader = imageService.__n3945f5a8e6fad911c8d1bf8f().__nd7129ef4e27b4a6c57a22571(String.Format(StringTable.GetString(1423593609), row.hpt()))
-                    If reader.Read() Then row.hps(DataReaderHelper.ReadStringColumn(0, reader))
+            If row.PageNr > 1 And row.ItemId > 0 Then
+                Using reader As IDataReader = imageService.GetDatabase().GetDataReader(String.Format(StringTable.GetString(1423593609), row.ItemId))
+                    If reader.Read() Then row.FromRelationString(DataReaderHelper.ReadStringColumn(0, reader))
                 End Using
             End If
         Next

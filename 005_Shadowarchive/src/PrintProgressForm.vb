@@ -186,8 +186,8 @@ Partial Public NotInheritable Class PrintProgressForm
                     Dim strMessage As String = String.Format(strFormat, New Object() {total, processed, pages, pagesOK, pagesError, pagesSkipped, publishError})
                     If (MessageBox.Show(strMessage, DatabasePaths.GetText(402, ""), MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.Yes) Then
                         Dim strPath As String = RegistryHelper.ReadUserPathOrFallback()
-                        strPath = FileArchiver.CombinePathSafe(strPath, "\Fehler\")
-                        strPath = FileArchiver.CombinePathSafe(strPath, "")
+                        strPath = FileArchiver.CombineRelativePath(strPath, "\Fehler\")
+                        strPath = FileArchiver.CombineRelativePath(strPath, "")
                         System.Diagnostics.Process.Start(strPath)
                     End If
                 Else

@@ -54,7 +54,7 @@ Public NotInheritable Class Record
         ' The value 0 marks an id that has not been resolved yet, so a lookup that yields 0 is
         ' repeated on every call.
         If (m_DataId = 0) Then
-            m_DataId = m_Descriptor.hyv.hod(m_Descriptor.ktj, m_RawMetadataId)
+            m_DataId = m_Descriptor.GetStore.GetPageId(m_Descriptor.GetId, m_RawMetadataId)
         End If
 
         Return m_DataId
@@ -75,7 +75,7 @@ Public NotInheritable Class Record
     Public Function GetName() As String
         ' Each getter calls ResolveId first, so whichever getter is called first triggers the
         ' lookup.
-        Return m_Descriptor.hyv.kqe(ResolveId())
+        Return m_Descriptor.GetStore.GetPageContent(ResolveId())
     End Function
 
     ''' <summary>
@@ -83,7 +83,7 @@ Public NotInheritable Class Record
     ''' </summary>
     ''' <returns>List of tags.</returns>
     Public Function GetTags() As List(Of String)
-        Return m_Descriptor.hyv.kqf(ResolveId())
+        Return m_Descriptor.GetStore.GetPageBarcodes(ResolveId())
     End Function
 
     ''' <summary>
@@ -91,7 +91,7 @@ Public NotInheritable Class Record
     ''' </summary>
     ''' <returns>Annotation object.</returns>
     Public Function GetDetails() As Annotation
-        Return m_Descriptor.hyv.kqg(ResolveId())
+        Return m_Descriptor.GetStore.GetPageMetaData(ResolveId())
     End Function
 
 #End Region

@@ -8,7 +8,7 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
         MyBase.New(source, gateway)
     End Sub
 
-    Public Overrides Function GetRights(id As Integer) As Integer
+    Public Overrides Function DocCountGet(id As Integer) As Integer
         ' All eight low bits are set, which reports full access for every document.
         Return 255
     End Function
@@ -59,7 +59,7 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
                 ' file name without its extension, and the shadow database number.
                 Dim shadowConnection As String = String.Format(StringTable.GetString(1423686159), mainConnection.Substring(0, mainConnection.LastIndexOf(StringTable.GetString(1423696480)) + 1), Path.GetFileNameWithoutExtension(mainConnection), dbNumber)
                 shadowDb = New OleDbDataAccess
-                shadowDb.SetConnectionString(shadowConnection)
+                shadowDb.SetDataSource(shadowConnection)
                 shadowDb.SetDatabaseName(DataAccess.GetDatabaseName())
                 Dim status As LoginResult = shadowDb.Open()
                 AppContext.Logger.LogMessage(2, StringTable.GetString(1423686128), shadowConnection, status)
@@ -87,7 +87,7 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
                 If sequential Then
                     ' Sequential reads use the blob reader, and ReadBinaryColumn is told the same
                     ' mode.
-                    reader = shadowDb.ExecuteBlobReader(QueryId.GetShadowDocument, New Object() {id.ToString})
+                    reader = shadowDb.ExecuteSequentialQueryReader(QueryId.GetShadowDocument, New Object() {id.ToString})
                 Else
                     reader = shadowDb.ExecuteQueryReader(QueryId.GetShadowDocument, New Object() {id.ToString})
                 End If
@@ -130,7 +130,7 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
             If Not OpenShadowDatabase(id) Then
                 AppContext.Logger.LogMessage(1, StringTable.GetString(1423686049), id.ToString)
             Else
-                Using reader As IDataReader = shadowDb.ExecuteBlobReader(QueryId.GetShadowDocument, New Object() {id.ToString})
+                Using reader As IDataReader = shadowDb.ExecuteSequentialQueryReader(QueryId.GetShadowDocument, New Object() {id.ToString})
                     If reader.Read() Then
                         Dim tempFile As String = FilePathUtil.BuildTimestampedPath(Host.GetTempFolder(), StringTable.GetString(1423677356), id.ToString)
                         DataReaderHelper.SaveColumnBytesToFile(0, reader, tempFile, 131072)
@@ -172,7 +172,7 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
             If Not OpenShadowDatabase(id) Then
                 AppContext.Logger.LogMessage(1, StringTable.GetString(1423686049), id.ToString)
             Else
-                reader = shadowDb.ExecuteBlobReader(QueryId.GetShadowDocument, New Object() {id.ToString})
+                reader = shadowDb.ExecuteSequentialQueryReader(QueryId.GetShadowDocument, New Object() {id.ToString})
                 If reader.Read() Then
                     Dim tempFile As String = FilePathUtil.BuildTimestampedPath(Host.GetTempFolder(), StringTable.GetString(1423677356), id.ToString)
                     DataReaderHelper.SaveColumnBytesToFile(0, reader, tempFile, 131072)
@@ -212,20 +212,20 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
         part4 = String.Empty
     End Sub
 
-    Public Overrides Function GetFileDescriptor(id As Integer) As FileDescriptor
-        Dim descriptor As FileDescriptor = MyBase.GetFileDescriptor(id)
-        ' Rights on the descriptor come from the base class's effective rights, not from
-        ' GetRights.
-        descriptor.SetRights(MyBase.GetEffectiveRights(descriptor.GetId()))
+    Public Overrides Function DocFolderlistGet(id As Integer) As FileDescriptor
+        Dim descriptor As FileDescriptor = MyBase.DocFolderlistGet(id)
+        ' Rights on the descriptor come from the base class's effective rights, not from this
+        ' class's DocCountGet.
+        descriptor.SetRights(MyBase.DocCountGet(descriptor.GetId()))
         Return descriptor
     End Function
 
-    Public Overrides Function GetItemList(id As Integer) As ItemList
-        Dim list As ItemList = MyBase.GetItemList(id)
+    Public Overrides Function DocFolderListasabm(id As Integer) As ItemList
+        Dim list As ItemList = MyBase.DocFolderListasabm(id)
         Dim items() As FileDescriptor = list.ToArray()
         For index As Integer = 0 To items.Length - 1
             Dim item As FileDescriptor = items(index)
-            item.SetRights(MyBase.GetEffectiveRights(item.GetId()))
+            item.SetRights(MyBase.DocCountGet(item.GetId()))
         Next
         Return list
     End Function

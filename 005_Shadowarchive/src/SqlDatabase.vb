@@ -32,7 +32,7 @@ Partial Public NotInheritable Class SqlDatabase
         _password = value
     End Sub
 
-    Public Function GetPageSize() As Integer
+    Public Function GetPageSize() As Integer Implements IQueryGateway.GetPageSize
         Return _pageSize
     End Function
 
@@ -168,7 +168,7 @@ Partial Public NotInheritable Class SqlDatabase
         Return retVal
     End Function
 
-    Public Function Connect() As LoginResult
+    Public Function Connect() As LoginResult Implements IQueryGateway.Open
         Disconnect()
         Return _GetConUsePool(_conn)
     End Function
@@ -180,7 +180,7 @@ Partial Public NotInheritable Class SqlDatabase
         Return retVal
     End Function
 
-    Public Sub Disconnect()
+    Public Sub Disconnect() Implements IQueryGateway.Close
         _CloseCon(_conn)
     End Sub
 
@@ -293,7 +293,7 @@ Partial Public NotInheritable Class SqlDatabase
         Return value.Replace(StringTable.GetString(1423638646), StringTable.GetString(1423672970))
     End Function
 
-    Public Function ExecuteReader(ByVal strSQL As String) As IDataReader
+    Public Function ExecuteReader(ByVal strSQL As String) As IDataReader Implements IQueryGateway.ExecuteSql
         Return _NewReaderUsePool(strSQL)
     End Function
 

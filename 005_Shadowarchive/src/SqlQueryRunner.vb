@@ -66,7 +66,7 @@ Friend NotInheritable Class SqlQueryRunner
         Return Me.hasMore_
     End Function
 
-    Public Function HasUnsupportedConstructs() As Boolean Implements ISearchService.HasUnsupportedConstructs
+    Public Function HasUnsupportedConstructs() As Boolean Implements ISearchService.HasError
         Return Me.hasUnsupported_
     End Function
 
@@ -681,13 +681,13 @@ Friend NotInheritable Class SqlQueryRunner
 
         For Each rsi As AdapterSource.CacheRow In records
 
-            If rsi.GetEventId() > 1 And rsi.GetCatalogueLine() > 0 Then
+            If rsi.PageNr > 1 And rsi.ItemId > 0 Then
 
                 Using reader As IDataReader = Me.imageService_.GetDatabase().GetDataReader(String.Format(StringTable.GetString(1423593609),
-                                                                                                        rsi.GetCatalogueLine()))
+                                                                                                        rsi.ItemId))
                     If reader.Read() Then
 
-                        rsi.SetSubject(DataReaderHelper.ReadStringColumn(0, reader))
+                        rsi.FromRelationString(DataReaderHelper.ReadStringColumn(0, reader))
 
                     End If
 

@@ -76,13 +76,11 @@ Friend NotInheritable Class SqliteDatabase
     End Function
 
 #Region "Properties"
-    Public Overrides ReadOnly Property GetConnection() As IDbConnection
-        Get
-            ' m_SQLite is returned even if connect failed, so it may be Nothing or closed.
-            Me.connect()
-            Return m_SQLite
-        End Get
-    End Property
+    Public Overrides Function GetConnection() As IDbConnection
+        ' m_SQLite is returned even if connect failed, so it may be Nothing or closed.
+        Me.connect()
+        Return m_SQLite
+    End Function
 #End Region
 
     Public Overrides Function GetDatabaseName() As String
@@ -114,7 +112,7 @@ Friend NotInheritable Class SqliteDatabase
         Return oReader
     End Function
 
-    Public Overrides Function GetState() As DbConnectionState
+    Public Overrides Function GetDatabaseKind() As DbConnectionState
         ' you actually need to connect to retrieve the state!
         If Not Me.connect() Then
             DBType = CType(0, DbConnectionState)
@@ -133,7 +131,7 @@ Friend NotInheritable Class SqliteDatabase
         log.LogMessage(3, sLog)
     End Sub
 
-    Public Overrides Sub CloseConnection()
+    Public Overrides Sub Close()
         disconnect()
     End Sub
 

@@ -162,7 +162,7 @@ Friend NotInheritable Class TextSystemHelpers
         Dim md5 As New System.Security.Cryptography.MD5CryptoServiceProvider()
         ' The value depends on session and user SID, not the machine name.
         Dim hash As Byte() = md5.ComputeHash(System.Text.Encoding.ASCII.GetBytes(GetSessionId() & "-" & GetUserSid()))
-        Return CipherUtil.ToHexPairs(hash)
+        Return CipherUtil.ToHexString(hash)
     End Function
 
     Public Shared Function IsHexString(ByVal text As String) As Boolean

@@ -1,7 +1,7 @@
 Imports System.Drawing
 Imports System.IO
 
-Friend Class WebSessionClient
+Partial Friend Class WebSessionClient
     Implements IImageService
 
 #Region "Properties"
@@ -73,7 +73,7 @@ Friend Class WebSessionClient
     End Property
 
     'toggle folder caching
-    Public Property UseFolderIdCache() As Boolean Implements IImageService.SetCacheEnabled
+    Public Property UseFolderIdCache() As Boolean Implements IImageService.UseFolderIdCache
         Get
             Return Me._useFileCache
         End Get
@@ -301,7 +301,7 @@ Friend Class WebSessionClient
                 ' Both branches run the same query. The flag only picks the reader kind and is
                 ' passed on to ReadBinaryColumn.
                 If isThumbNail Then
-                    rs = Me.DataAccess.ExecuteSequentialReader(QueryId.ImagesGetThumbnail, dockey.ToString())
+                    rs = Me.DataAccess.ExecuteSequentialQueryReader(QueryId.ImagesGetThumbnail, dockey.ToString())
                 Else
                     rs = Me.DataAccess.ExecuteQueryReader(QueryId.ImagesGetThumbnail, dockey.ToString())
                 End If
@@ -338,7 +338,7 @@ Friend Class WebSessionClient
 
         If DocCountGet(dockey) > 0 Then
             Try
-                Using rs As IDataReader = Me.DataAccess.ExecuteSequentialReader(QueryId.ImagesGetThumbnail, dockey.ToString())
+                Using rs As IDataReader = Me.DataAccess.ExecuteSequentialQueryReader(QueryId.ImagesGetThumbnail, dockey.ToString())
 
                     If rs.Read Then
 
@@ -396,7 +396,7 @@ Friend Class WebSessionClient
         If DocCountGet(dockey) > 0 Then
             Dim b As Boolean = False
             Try
-                Dim rs As IDataReader = Me.DataAccess.ExecuteSequentialReader(QueryId.ImagesGetThumbnail, dockey.ToString())
+                Dim rs As IDataReader = Me.DataAccess.ExecuteSequentialQueryReader(QueryId.ImagesGetThumbnail, dockey.ToString())
 
                 If rs.Read Then
                     Dim aThumbFilePath As String = FilePathUtil.BuildTimestampedPath(Me.Host.DataPath, StringTable.GetString(1423677356), dockey.ToString())
@@ -644,7 +644,7 @@ Friend Class WebSessionClient
 #Region "Convenience Functions Up High Because I Am Lazy"
 
     'appends the ids of all children of docid to pageIds, descending into the children that have children of their own
-    Friend Overridable Function CollectChildIds(ByVal docid As Integer, ByRef pageIds() As Integer, ByVal fileSystem As Boolean, ByVal isSearchTemplate As Boolean) As Integer
+    Friend Overridable Function CollectChildIds(ByVal docid As Integer, ByRef pageIds() As Integer, ByVal fileSystem As Boolean, ByVal isSearchTemplate As Boolean) As Integer Implements IImageService.FindNumbers
         ' Ids are appended after whatever pageIds already holds. All direct children of docid come
         ' first, then each flagged child's subtree in turn. The reader is closed before the
         ' recursive calls, so only one reader is open at a time.

@@ -1,0 +1,18 @@
+Namespace My
+
+    ''' <summary>
+    ''' The program's My.Settings (AppSettings2.GetSettings): it defines no settings of its own, as
+    ''' they are kept in DatabasePaths' settings file.
+    ''' </summary>
+    Partial Friend NotInheritable Class MySettings
+        Inherits Global.System.Configuration.ApplicationSettingsBase
+
+        Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings), MySettings)
+
+        Public Shared ReadOnly Property [Default]() As MySettings
+            Get
+                Return defaultInstance
+            End Get
+        End Property
+    End Class
+End Namespace
