@@ -6,7 +6,7 @@ Public NotInheritable Class ComAutomationHost
     Dim wmpl As Object = Nothing
     Private Shared logger As TelvoTra.Utils.Log
 
-    Friend Function Connect() As Boolean
+    Friend Overrides Function Connect() As Boolean
         Return initExtractEngine()
     End Function
 
@@ -14,7 +14,7 @@ Public NotInheritable Class ComAutomationHost
     ''' Uppercasing first makes the match case-insensitive. Any other value, including empty, gives
     ''' False. Nothing throws.
     ''' </summary>
-    Friend Function ParseBoolean(ByVal value As String) As Boolean
+    Friend Overrides Function ParseBoolean(ByVal value As String) As Boolean
         Dim res As Boolean = False
 
         value = value.ToUpper()

@@ -482,7 +482,7 @@ Partial Friend NotInheritable Class LicenseManager
         Private userLimit As Integer
         Private licenseId As Integer
         Private systemLicense As Integer
-        Private settings As LicenseSettings
+        Private settings As LicenseInfo
         Private validUntil As Integer
         Private validAsOf As Integer
         Private isDemo As Boolean

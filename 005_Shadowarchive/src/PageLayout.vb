@@ -148,11 +148,11 @@ Partial Public NotInheritable Class PageLayout
                 ' The item cid is the list position and is rewritten on every save.
                 XmlHelper.AppendAttribute(rsPackageDoc, childNode, "cid", nCntr.ToString)          ' Add the item cid attribute
                 Dim ValueBit As String = "False"
-                If mItems(nCntr).jrq() Then ValueBit = "True"
-                XmlHelper.AppendElement(rsPackageDoc, childNode, "FormatType", Convert.ToInt32(mItems(nCntr).jro()).ToString)
-                XmlHelper.AppendElement(rsPackageDoc, childNode, "FormatId", Convert.ToInt32(mItems(nCntr).byh()).ToString)
+                If mItems(nCntr).IsExportable() Then ValueBit = "True"
+                XmlHelper.AppendElement(rsPackageDoc, childNode, "FormatType", Convert.ToInt32(mItems(nCntr).GetKind()).ToString)
+                XmlHelper.AppendElement(rsPackageDoc, childNode, "FormatId", Convert.ToInt32(mItems(nCntr).GetAlignment()).ToString)
                 XmlHelper.AppendElement(rsPackageDoc, childNode, "Exportable", ValueBit)
-                XmlHelper.AppendElement(rsPackageDoc, childNode, "Data", mItems(nCntr).jrp())
+                XmlHelper.AppendElement(rsPackageDoc, childNode, "Data", mItems(nCntr).GetData())
                 FiltersNode.AppendChild(childNode)                              ' add the node to the parent
             Next
             FormatNode.AppendChild(FiltersNode)
@@ -180,10 +180,10 @@ Partial Public NotInheritable Class PageLayout
         End Sub
 
         Public Sub New(kind As ItemKind, alignment As ItemAlignment, data As String, exportable As Boolean)
-            byh(alignment)
-            byh(kind)
-            byh(data)
-            byh(exportable)
+            SetAlignment(alignment)
+            SetKind(kind)
+            SetData(data)
+            SetExportable(exportable)
         End Sub
     End Class
 End Class

@@ -235,8 +235,8 @@ Public NotInheritable Class PdfBuilder
         mEngine.fnp(IdFPage)
         ' Only the RGB channels are passed, so the alpha value of lColor is not used. Any non-zero
         ' result counts as success.
-        Return (mEngine.fjp(r.fvo() / 1700, r.fvp() / 1023, 0, r.fvp() / 1023, r.fvp() / 1023, r.fvq(), _
-                               r.fvr(), fText, r.kho(), _
+        Return (mEngine.fjp(r.GetLeft() / 1700, r.GetTop() / 1023, 0, r.GetTop() / 1023, r.GetTop() / 1023, r.GetWidth(), _
+                               r.GetHeight(), fText, r.GetText(), _
                     Convert.ToDouble(lColor.R), Convert.ToDouble(lColor.G), Convert.ToDouble(lColor.B), 1) <> 0)
     End Function
 

@@ -58,7 +58,7 @@ Friend NotInheritable Class PipeServer
     ''' Creates the named pipe that the server listens on.
     ''' </summary>
     Friend Sub CreateServer(ByVal path As String)
-        If _log.GetLogLevel() > 1 Then
+        If _log.LogLevel > 1 Then
             _log.LogMessage(2, StringTable.GetString(1423697011), path, Thread.CurrentThread.Priority)
         End If
         _pipe_name = path

@@ -15,7 +15,7 @@ Partial Friend Class WebSessionClient
     Private _useFileCache As Boolean
     Private _folderCache As Dictionary(Of Integer, String)
     Private _folderCacheHits As Integer
-    Private _thumbnailer As ThumbnailProvider
+    Private _thumbnailer As ImageUtilities
     Private _sctSessionId As String
     Private _sctValidated As Boolean
 #End Region
@@ -41,7 +41,7 @@ Partial Friend Class WebSessionClient
             Me.ImageRenderer.SetScaleMode(ImageTools.ScaleMode.Standard)
         End If
 
-        Me._thumbnailer = New ThumbnailProvider(source)
+        Me._thumbnailer = New ImageUtilities(source)
         Me._thumbnailer.SetUseShellIcons(True)
 
         Me._useFileCache = True
