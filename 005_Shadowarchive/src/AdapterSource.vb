@@ -114,6 +114,28 @@ Public NotInheritable Class AdapterSource
         Return m_service.GetChildIds(folderId, ids, depth)
     End Function
 
+    ''' <summary>
+    ''' The icon of a file type (text holds its extension), as the session's image service loads it.
+    ''' </summary>
+    Public Function GetIcon(ByVal kind As ImageSourceKind, ByVal mode As ImageLoadMode, ByVal text As String) As Image
+        Return m_service.LoadImageFile(text, mode)
+    End Function
+
+    ''' <summary>
+    ''' Where the thumbnail of a document comes from: its stored file (with that file's
+    ''' extension), its page images, or, for a document that is not found, an icon.
+    ''' </summary>
+    Public Sub GetIcon(ByVal documentId As Integer, ByRef kind As ImageSourceKind, ByRef extension As String)
+        Dim descriptor As FileDescriptor = m_service.DocFolderlistGet(documentId)
+        If descriptor Is Nothing Then
+            kind = ImageSourceKind.Icon
+            extension = String.Empty
+        Else
+            extension = descriptor.GetExtension()
+            kind = If(String.IsNullOrEmpty(extension), ImageSourceKind.Page, ImageSourceKind.File)
+        End If
+    End Sub
+
     Public Function GetFolder(ByVal folderId As Integer) As Category
         Return m_service.PageFolderlistGet(folderId)
     End Function

@@ -446,7 +446,7 @@ Partial Public NotInheritable Class ArchiveJob
         Dim count As Integer = 0
         Dim knownFiles As Hashtable = settingsFile.GetOptions(folderId)
         fileNames = GetFileNames(folderPath)
-        Dim descriptors As FileDescriptor() = archive.GetFileList(folderId).GetItems()
+        Dim descriptors As FileDescriptor() = archive.GetFileList(folderId).ToArray()
         For Each descriptor As FileDescriptor In descriptors
             Dim isModified As Boolean
             Dim item As ItemRecord
@@ -584,7 +584,7 @@ Partial Public NotInheritable Class ArchiveJob
         Dim changes As New List(Of ChangeRecord)
         knownFolders = settingsFile.GetChildEntries(folderId)
         dirNames = GetDirectoryNames(folderPath)
-        Dim categories As Category() = archive.GetSubfolderList(folderId).GetItems()
+        Dim categories As Category() = archive.GetSubfolderList(folderId).ToArray()
         Dim categoryName As String
         Dim isChanged As Boolean
         Dim record As FileRecord

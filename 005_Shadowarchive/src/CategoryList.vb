@@ -180,8 +180,8 @@ Partial Public NotInheritable Class CategoryList
 
         ' With SortByNothing no level is set and every comparison yields 0; Array.Sort is not
         ' stable, so the result order is then unspecified.
-        If a_sort_items <> CategorySortKey.SortByNothing Then sorter.iae(0, a_sort_items)
-        If a_sort_items <> CategorySortKey.SortByNothing Then sorter.iae(1, a_sort_order)
+        If a_sort_items <> CategorySortKey.SortByNothing Then sorter.SetSortBy(0, a_sort_items)
+        If a_sort_items <> CategorySortKey.SortByNothing Then sorter.SetSortOrder(0, a_sort_order)
 
         AppContext.fuw.LogMessage(2, StringTable.GetString(1423603577), count.ToString)
         ' The array starts in the dictionary's enumeration order before sorting.

@@ -20,11 +20,13 @@ Public Enum IconSizeKind
 End Enum
 
 ''' <summary>
-''' Where a thumbnail comes from: the document's own file, or an icon for its file type.
+''' Where a thumbnail comes from: the document's own file, an icon for its file type, or the
+''' document's stored page images.
 ''' </summary>
 Public Enum ImageSourceKind
     File
     Icon
+    Page
 End Enum
 
 ''' <summary>

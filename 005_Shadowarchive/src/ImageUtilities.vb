@@ -100,7 +100,7 @@ Friend NotInheritable Class ImageUtilities
         imgTmp = _nativeDB.GetIcon(blobFormat, ImageLoadMode.Extension, txt)
         If imgTmp Is Nothing Then
             AppContext.Log.LogMessage(1, "Icon is nothing for: {0}", txt)                           'easiest to assume error at this point
-            imgTmp = IconExtractor.ExtractIconByIndex(1, NativeMethods.FallbackIconKind.Closed)
+            imgTmp = IconExtractor.GetShellIcon(1, TelvoTra.API.IconTypes.Large)
         End If
         If imgTmp Is Nothing Then
             imgTmp = System.Drawing.SystemIcons.Exclamation.ToBitmap
@@ -144,9 +144,9 @@ Friend NotInheritable Class ImageUtilities
     End Function
 
     Public Function GetFileThumbnail(ByVal ext As String, ByVal size As System.Drawing.Size) As Image
-        Dim desktopFolder As NativeMethods.IShellFolder = Nothing
-        Dim parentFolder As NativeMethods.IShellFolder = Nothing
-        Dim ei As NativeMethods.IExtractImage = Nothing
+        Dim desktopFolder As ShellNative.IShellFolder = Nothing
+        Dim parentFolder As ShellNative.IShellFolder = Nothing
+        Dim ei As ShellNative.IExtractImage = Nothing
         Dim pidlParent As IntPtr = IntPtr.Zero
         Dim pidlImage As IntPtr = IntPtr.Zero
 
@@ -195,7 +195,7 @@ Friend NotInheritable Class ImageUtilities
             Dim fileInfo As String = System.IO.Path.GetFileName(ext)
 
             ' Retrieve the desktop shell interface.
-            NativeMethods.SHGetDesktopFolder(desktopFolder)
+            ShellNative.SHGetDesktopFolder(desktopFolder)
 
             ' Initialize an ITEMIDLIST that identifies the folder indicated by
             ' the filename variable.
@@ -227,7 +227,7 @@ Friend NotInheritable Class ImageUtilities
 
                 ' The 256 bytes allocated here must match the buffer length passed to GetLocation.
                 ptrName = Marshal.AllocHGlobal(256)
-                Dim prgSize As NativeMethods.ThumbnailSizeInfo
+                Dim prgSize As ShellNative.SizeInfo
                 prgSize.Width = size.Width
                 prgSize.Height = size.Height
 
@@ -304,11 +304,11 @@ Friend NotInheritable Class ImageUtilities
                     Try
                         ' The temp name keeps the original extension because GetFileThumbnail
                         ' picks files by extension.
-                        Dim ex As String = FilePathUtil.BuildTimestampedPath(_nativeDB.GetTempPath(), String.Format("~extract{0}", count), ext)
-                        If _nativeDB.GetFileSystem().DownloadFile(count, ex) Then
+                        Dim ex As String = FilePathUtil.BuildTimestampedPath(_nativeDB.GetTempFolder(), String.Format("~extract{0}", count), ext)
+                        If _nativeDB.ExtractFile(count, ex) Then
                             ' .msg files are rendered as a first page only when the mail database
                             ' reports support. Otherwise they go through the shell path.
-                            If ext.ToLower.Equals(".msg") AndAlso _nativeDB.GetMailDB().IsMailSupported() Then
+                            If ext.ToLower.Equals(".msg") AndAlso MailMessage.IsMailSupported() Then
                                 Dim utilMail As New PdfImageExporter(_nativeDB)
                                 For i As Integer = 0 To tries - 1
                                     imgs(i) = utilMail.RenderFirstPage(ex, sizes(i))
@@ -351,11 +351,11 @@ Friend NotInheritable Class ImageUtilities
                 Dim currImg As System.Drawing.Image = Nothing
 
                 Try
-                    Using reader As IDataReader = _nativeDB.GetFileSystem().GetQueryGateway().Execute(QueryId.PageImageThumbsDB, count.ToString)
+                    Using reader As IDataReader = _nativeDB.GetQueryGateway().ExecuteQueryReader(QueryId.PageImageThumbsDB, count.ToString)
                         If reader.Read Then
                             ' The blob in column 0 is written to a file because ConnectDB takes a
                             ' path.
-                            Dim tmpPath As String = FilePathUtil.BuildTimestampedPath(_nativeDB.GetTempPath(), String.Format("~extract{0}", count), String.Empty)
+                            Dim tmpPath As String = FilePathUtil.BuildTimestampedPath(_nativeDB.GetTempFolder(), String.Format("~extract{0}", count), String.Empty)
                             DataReaderHelper.SaveColumnBytesToFile(0, reader, tmpPath, 131072)
 
                             ' The lock comes from the class, not from this instance. It serializes
@@ -407,7 +407,7 @@ Friend NotInheritable Class ImageUtilities
         ' The query expects sizes numbered from 1, so IconSizeKind 0 is sent as "1".
         Dim index As Integer = Convert.ToInt32(size) + 1
 
-        Using reader As IDataReader = _nativeDB.GetFileSystem().GetQueryGateway().Execute(QueryId.PageImageSingleSize, fileId.ToString, index.ToString)
+        Using reader As IDataReader = _nativeDB.GetQueryGateway().ExecuteQueryReader(QueryId.PageImageSingleSize, fileId.ToString, index.ToString)
             If reader.Read Then
                 DataReaderHelper.ReadBinaryColumn(reader, data, True, 1)
             End If
@@ -441,7 +441,7 @@ Friend NotInheritable Class ImageUtilities
         Dim img As Image = Nothing
         Dim cntr As Integer = 0
 
-        Using reader As IDataReader = _nativeDB.GetFileSystem().GetQueryGateway().Execute(QueryId.PageImageAllSizes, fileId.ToString)
+        Using reader As IDataReader = _nativeDB.GetQueryGateway().ExecuteQueryReader(QueryId.PageImageAllSizes, fileId.ToString)
             If reader.Read Then
                 For i As Integer = 0 To 2
                     img = Nothing

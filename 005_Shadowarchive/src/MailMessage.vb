@@ -60,7 +60,7 @@ Partial Public NotInheritable Class MailMessage
         ' open the file right away.
         LizenzAngeben(StringTable.GetString(1423580246), forceNew)
         _source = source
-        _subject = source.hoe()
+        _subject = String.Empty
         _initialized = True
     End Sub
 

@@ -653,7 +653,7 @@ Partial Public NotInheritable Class OleDbDataAccess
             ''' is suppressed so cleanup does not run a second time.
             ''' </summary>
             Public Sub Dispose() Implements IDisposable.Dispose
-                  Me.__n4bed1a21d48fedc12cd718d3(True)
+                  Me.Dispose(True)
                   GC.SuppressFinalize(Me)
             End Sub
       End Class

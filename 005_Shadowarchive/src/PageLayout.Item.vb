@@ -3,17 +3,19 @@ Partial Public NotInheritable Class PageLayout
     Partial Public NotInheritable Class LayoutItem
 
         ''' <summary>
-        ''' The kind of an item, as a layout file numbers it (FormatType).
+        ''' What an item (a rule of the layout) looks at: the file's name or its text. A layout file
+        ''' stores it as its number (FormatType).
         ''' </summary>
         Public Enum ItemKind
-            Unknown = 0
+            Name = 1
+            Content = 2
         End Enum
 
         ''' <summary>
-        ''' The alignment of an item, as a layout file numbers it (FormatId).
+        ''' How the item's data is looked for, stored as its number (FormatId): contained.
         ''' </summary>
         Public Enum ItemAlignment
-            Unknown = 0
+            Contains = 2
         End Enum
 
         Public Function GetAlignment() As ItemAlignment
@@ -40,6 +42,9 @@ Partial Public NotInheritable Class PageLayout
             byf = value
         End Sub
 
+        ''' <summary>
+        ''' An exportable item matches where its data is not found.
+        ''' </summary>
         Public Function IsExportable() As Boolean
             Return byg
         End Function

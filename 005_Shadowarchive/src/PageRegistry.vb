@@ -28,7 +28,7 @@ Partial Public NotInheritable Class PageRegistry
 
         ' add the layout title
         If Not String.IsNullOrEmpty(emUnit.Title()) Then
-            Record.Settings.SetTitle(emUnit.Title())
+            Record.Settings.Name = emUnit.Title()
         End If
 
         Record.Label = emUnit.Comment()

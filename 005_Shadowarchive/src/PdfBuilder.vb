@@ -211,11 +211,11 @@ Public NotInheritable Class PdfBuilder
                 ' round up.
                 Dim widthFactor As Double = fW / mEngine.flu()
                 Dim heightFactor As Double = fH / mEngine.flp()
-                For Each mWord As OCRContent.WordInfo In ocrText.kzi()
+                For Each mWord As OCRContent.WordInfo In ocrText.GetWords()
                     ' Linear conversion for position and size
-                    mWord.jij(New Rectangle(Convert.ToInt32(Math.Floor(mWord.kzm().X * widthFactor)), _
-                        Convert.ToInt32(Math.Floor(mWord.kzm().Y * heightFactor)), Convert.ToInt32(Math.Ceiling(mWord.kzm().Width * widthFactor)), _
-                        Convert.ToInt32(Math.Ceiling(mWord.kzm().Height * heightFactor))))
+                    mWord.SetBounds(New Rectangle(Convert.ToInt32(Math.Floor(mWord.GetBounds().X * widthFactor)), _
+                        Convert.ToInt32(Math.Floor(mWord.GetBounds().Y * heightFactor)), Convert.ToInt32(Math.Ceiling(mWord.GetBounds().Width * widthFactor)), _
+                        Convert.ToInt32(Math.Ceiling(mWord.GetBounds().Height * heightFactor))))
                 Next
             End If
         End If
@@ -223,7 +223,7 @@ Public NotInheritable Class PdfBuilder
         mEngine.fjp(0.0, 0.0, CDbl(fW), CDbl(fH))
         AppContext.fuw.LogMessage(2, StringTable.GetString(1423577391), fW, fH)
         ' Add OCR MetaData
-        If ocrText IsNot Nothing Then mOCRText.jil().Add(ocrText)
+        If ocrText IsNot Nothing Then mOCRText.GetPageContent().Add(ocrText)
         Return ipageId <> 0
     End Function
 
@@ -256,7 +256,7 @@ Public NotInheritable Class PdfBuilder
     Friend Sub SetPageLabels(value As List(Of String))
         ' Throws unless at least one page was added with OCR text. Before BeginDocument or
         ' BeginFileDocument, mOCRText is Nothing and this line throws NullReferenceException.
-        If mOCRText.jil().Count = 0 Then
+        If mOCRText.GetPageContent().Count = 0 Then
             Throw New InvalidOperationException("SetOCRText can only follow support WriteImage")
         End If
         _Formats = value
@@ -272,7 +272,7 @@ Public NotInheritable Class PdfBuilder
             ' take effect.
             mEngine.fke(5, OwnerPassword())
             mEngine.fke(6, UserPassword())
-            If mOCRText.jil().Count > 0 Then PdfOcrProcessor.HighlightMatches(mEngine, _Formats, mOCRText)
+            If mOCRText.GetPageContent().Count > 0 Then PdfOcrProcessor.HighlightMatches(mEngine, _Formats, mOCRText)
             Return mEngine.kcp()
 
         Catch ex As Exception
@@ -308,7 +308,7 @@ Public NotInheritable Class PdfBuilder
             mEngine.fke(6, UserPassword())
             ' And evaluates both sides. If mOCRText is Nothing this throws and is handled by the
             ' Catch.
-            If mOCRText.jil().Count > 0 And (_Formats IsNot Nothing AndAlso _Formats.Count > 0) Then
+            If mOCRText.GetPageContent().Count > 0 And (_Formats IsNot Nothing AndAlso _Formats.Count > 0) Then
                 PdfOcrProcessor.HighlightMatches(mEngine, _Formats, mOCRText)
             End If
             ' The result is True only when fkm returns 1. An exception leaves False and marks the
@@ -327,9 +327,9 @@ Public NotInheritable Class PdfBuilder
         Catch ex As Exception
             AppContext.fuw.LogMessage(1, "Exception in GetDirectoryName {0}", ex.ToString)
         End Try
-        AppContext.fuw.LogMessage(2, "Loading object FTR ExApi at Path {0}", Path.Combine(mSource.kpq(), "ftrExApi.dll"))
+        AppContext.fuw.LogMessage(2, "Loading object FTR ExApi at Path {0}", Path.Combine(mSource.GetBasePath(), "ftrExApi.dll"))
         AppContext.fuw.LogMessage(2, "Using provided path = {0}", tmpP)
-        mEngine = New PdfEngine(Path.Combine(mSource.kpq(), "ftrExApi.dll"))
+        mEngine = New PdfEngine(Path.Combine(mSource.GetBasePath(), "ftrExApi.dll"))
         ' flb must return 1, otherwise construction fails with SystemException.
         If mEngine.flb("FTRVIEW") <> 1 Then
             AppContext.fuw.LogMessage(1, "Error Finding Verify object")

@@ -60,10 +60,10 @@ Friend NotInheritable Class PdfOcrProcessor
             AppContext.Log.LogMessage(1, "DLL Find exception: {0}", ex.ToString)
         End Try
 
-        AppContext.Log.LogMessage(2, "Shadow Path: {0}", System.IO.Path.Combine(m_Assignment.GetShadowPath, StringTable.GetString(1423579835)))
+        AppContext.Log.LogMessage(2, "Shadow Path: {0}", System.IO.Path.Combine(m_Assignment.GetBasePath(), StringTable.GetString(1423579835)))
 
         AppContext.Log.LogMessage(2, "RSOCR Path: {0}", rsocrPath)
-        RsOcr = New PdfEngine(System.IO.Path.Combine(m_Assignment.GetShadowPath, StringTable.GetString(1423579835)))
+        RsOcr = New PdfEngine(System.IO.Path.Combine(m_Assignment.GetBasePath(), StringTable.GetString(1423579835)))
         ' LogFile must return exactly 1; any other value aborts startup by throwing.
         If RsOcr.LogFile(StringTable.GetString(1423650919)) <> 1 Then
             AppContext.Log.LogMessage(1, "DLL Initialization Failed.")
@@ -76,7 +76,7 @@ Friend NotInheritable Class PdfOcrProcessor
 
     ''' <summary>
     ''' Returns 0 when every page with matches was drawn, and -2 on a page-count mismatch or the
-    ''' first failing engine call. Engine pages are 1-based and PageSpan is 0-based.
+    ''' first failing engine call. Engine pages are 1-based and GetPageContent is 0-based.
     ''' </summary>
     Public Shared Function HighlightMatches(ByVal emRsOCR As PdfEngine, ByVal searchtext As List(Of String), ByVal emPDF As FTR.PDFContent) As Integer
         Dim PageCount As Integer
@@ -85,9 +85,9 @@ Friend NotInheritable Class PdfOcrProcessor
         PageCount = emRsOCR.PDFGetPageCount
 
         ' verify the shadow data with PDF
-        If emPDF.PageSpan.Count <> PageCount Then
+        If emPDF.GetPageContent().Count <> PageCount Then
             AppContext.Log.LogMessage(1, "The FTR has {0} page(s), but the shadow has {1} page(s).", _
-                                 emPDF.PageSpan.Count, PageCount)
+                                 emPDF.GetPageContent().Count, PageCount)
             Return -2
         End If
 
@@ -100,22 +100,22 @@ Friend NotInheritable Class PdfOcrProcessor
         For ndx = 1 To PageCount
 
             Dim Indexer As Integer = ndx - 1 ' 0-based index
-            Dim thisPDFContent As FTR.OCRContent = emPDF.PageSpan(Indexer)
+            Dim thisPDFContent As FTR.OCRContent = emPDF.GetPageContent()(Indexer)
             Dim MyRect As New List(Of Rectangle)
 
             ' Each word is looked up separately, so one word found three times on a page adds
             ' three rectangles.
             If searchtext.Count > 0 Then
                 For thisIndex As Integer = 0 To searchtext.Count - 1
-                    MyRect.AddRange(thisPDFContent.GetCoord(searchtext(thisIndex)))
+                    MyRect.AddRange(thisPDFContent.FindRectangles(searchtext(thisIndex)))
                 Next
             Else
-                MyRect = thisPDFContent.GetCoord(String.Join(StringTable.GetString(1423652405), searchtext.ToArray).Trim)
+                MyRect = thisPDFContent.FindRectangles(String.Join(StringTable.GetString(1423652405), searchtext.ToArray).Trim)
             End If
 
 
             AppContext.Log.LogMessage(2, "Finding on Page {0}. Words found: {1} Number of OCRContent Objects: {2}", _
-                                 ndx, MyRect.Count, thisPDFContent.OcrContent.Count)
+                                 ndx, MyRect.Count, thisPDFContent.GetWords().Count)
 
             If AppContext.Log.LogLevel > 2 Then
                 For lp As Integer = 0 To MyRect.Count - 1
@@ -262,7 +262,7 @@ Friend NotInheritable Class PdfOcrProcessor
 
             AppContext.Log.LogMessage(2, "Getting the PDFContent Object. Stream Size: {0} {1}", myStream.Length, sw.ElapsedMilliseconds)
             AppContext.Log.LogMessage(2, "Stream is created.")
-            Dim emPDF As FTR.PDFContent = FTR.PDFContent.LoadFrom(myStream, True)
+            Dim emPDF As FTR.PDFContent = FTR.PDFContent.FromStream(myStream, True)
             AppContext.Log.LogMessage(2, "PDFContent loaded {0}", sw.ElapsedMilliseconds)
             ret = HighlightToFile(PDFFilePath, searchtext, emPDF)
         Catch ex As Exception
@@ -297,8 +297,8 @@ Friend NotInheritable Class PdfOcrProcessor
         ' Each page's text is followed by a formatted marker line carrying its 1-based page
         ' number.
         Using aStream As New IO.MemoryStream(CType(PDFStream, Byte()))
-            Dim emPDF As FTR.PDFContent = FTR.PDFContent.LoadFrom(aStream, True)
-            For Each Page As FTR.OCRContent In emPDF.PageSpan
+            Dim emPDF As FTR.PDFContent = FTR.PDFContent.FromStream(aStream, True)
+            For Each Page As FTR.OCRContent In emPDF.GetPageContent()
                 localPage += 1
                 str.AppendLine(Page.GetText())
                 str.AppendFormat(StringTable.GetString(1423575698), localPage)
@@ -328,7 +328,7 @@ Friend NotInheritable Class PdfOcrProcessor
 
         AppContext.Log.LogMessage(2, "Page {0}/{1}. on thread {2} ", CurrentPage + 1, TotalPages, Threading.Thread.CurrentThread.ManagedThreadId.ToString)
 
-        RetrievedPDF.LoadFrom(ThisProgressString)
+        RetrievedPDF.AddPage(ThisProgressString)
 
         ' Copying to a local means a listener removed between the check and Invoke does not cause
         ' a call on Nothing.
@@ -382,7 +382,7 @@ Friend NotInheritable Class PdfOcrProcessor
             ' loaded.
             ret = ExtractPDFCoords(PDFFile, New CoordinateCallback(AddressOf RequestCoordinates))
             If ret = 0 Then
-                RetrievedPDF.LoadFrom(ContentFile, True)
+                RetrievedPDF = FTR.PDFContent.LoadFile(ContentFile, True)
             End If
 
         Catch ex As Exception

@@ -51,4 +51,39 @@ Public Enum QueryId
     GetInfoPageCount
     GetInfoDocumentCount
     GetInfoFolderCount
+    DocumentCount
+    DocumentGet
+    DocumentNodeGet
+    FolderSubFolderParentIdGet
+    GetShadowDocument
+    GetUsersQuery20
+    ImagesGetByParent
+    ImagesGetByParents
+    ImagesGetByProperties
+    ImagesGetParents
+    ImagesGetParentsByProperties
+    ImagesGetThumbnail
+    LicenseLockQuery
+    MenuChildGet
+    MenuMutableGet
+    MenuParentGet
+    ModuleInformationQuery
+    PageImageAllSizes
+    PageImageSingleSize
+    PageImageThumbsDB
+    RetrieveLicenseFromString
+    SearchTemplateCount
+    SearchTemplateGet
+    SearchTemplateGetByParents
+    SearchTemplateGetByProperties
+    SearchTemplateNameGet
+    SearchTemplateNameGetFolderParent
+    SearchTemplateNameGetPath
+    SearchTemplateParentIdGet
+    SearchTemplatesGet
+    SearchTemplatesGetByParents
+    SearchTemplatesGetByProperties
+    SearchTemplatesGetSubFiles
+    SearchTemplatesGetSubFolders
+    SystemExpirationQuery
 End Enum

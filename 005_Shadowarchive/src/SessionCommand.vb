@@ -9,4 +9,9 @@ Public Enum SessionCommand
     SetSessionDetails01
     UpdateUserEmail01
     UpdateWidthHeight
+    DocumentSetResolution
+    InsertLicenseData
+    InsertLicenseData02
+    RemoveLockLicTable
+    UpdateSystemExpirationDate
 End Enum

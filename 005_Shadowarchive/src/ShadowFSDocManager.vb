@@ -61,7 +61,7 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
                 shadowDb = New OleDbDataAccess
                 shadowDb.SetDataSource(shadowConnection)
                 shadowDb.SetDatabaseName(DataAccess.GetDatabaseName())
-                Dim status As LoginResult = shadowDb.Open()
+                Dim status As LoginResult = shadowDb.Connect()
                 AppContext.Logger.LogMessage(2, StringTable.GetString(1423686128), shadowConnection, status)
                 If shadowDb.IsConnected() Then shadowDbNumber = dbNumber
             End If
@@ -137,13 +137,13 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
                         ' ImageRenderer is used through shared members. Loading and rendering stay
                         ' under one lock so another thread cannot load a different file between
                         ' the two calls.
-                        SyncLock ImageTools.ConversionController.GetLock()
-                            ImageRenderer.LoadFile(tempFile)
+                        SyncLock ImageTools.ConversionController.Lock
+                            ImageRenderer.SetFile(tempFile)
                             ' Size.Empty selects the render overload that takes no target size.
                             If targetSize.IsEmpty Then
-                                result = ImageRenderer.Render(format)
+                                result = ImageRenderer.GetThumbnail(format)
                             Else
-                                result = ImageRenderer.Render(targetSize, format)
+                                result = ImageRenderer.GetThumbnail(targetSize, format)
                             End If
                         End SyncLock
                     End If
@@ -176,12 +176,12 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
                 If reader.Read() Then
                     Dim tempFile As String = FilePathUtil.BuildTimestampedPath(Host.GetTempFolder(), StringTable.GetString(1423677356), id.ToString)
                     DataReaderHelper.SaveColumnBytesToFile(0, reader, tempFile, 131072)
-                    SyncLock ImageTools.ConversionController.GetLock()
-                        ImageRenderer.LoadFile(tempFile)
+                    SyncLock ImageTools.ConversionController.Lock
+                        ImageRenderer.SetFile(tempFile)
                         If targetSize.IsEmpty Then
-                            result = ImageRenderer.RenderToStream(target, format)
+                            result = ImageRenderer.GetThumbnail(target, format)
                         Else
-                            result = ImageRenderer.RenderToStream(target, targetSize, format)
+                            result = ImageRenderer.GetThumbnail(target, targetSize, format)
                         End If
                     End SyncLock
                 End If
@@ -242,7 +242,7 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
         If result = LoginResult.Connected Then
             Dim str_pwd As String = String.Empty
             Dim db_passwd As Boolean = False
-            LicenseChecker.CheckLicense(DataAccess.GetSessionToken(), str_pwd, db_passwd)
+            LicenseChecker.LoadLicense(DataAccess.GetSessionToken(), str_pwd, db_passwd)
             ' IsLoggedIn is set only after CheckLicense returns. If that call throws, the flag
             ' stays unchanged.
             IsLoggedIn = True

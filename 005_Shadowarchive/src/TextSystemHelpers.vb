@@ -120,7 +120,7 @@ Friend NotInheritable Class TextSystemHelpers
     End Function
 
     Public Shared Sub SetFormTopMost(ByVal form As System.Windows.Forms.Form)
-        NativeMethods.SetWindowPos(form.Handle, New System.IntPtr(-1L), form.Left, form.Top, form.Width, form.Height, 96)
+        NativeWindow.SetWindowPos(form.Handle, New System.IntPtr(-1L), form.Left, form.Top, form.Width, form.Height, 96)
     End Sub
 
     Public Shared Function ToHexString(ByVal bytes() As Byte) As String

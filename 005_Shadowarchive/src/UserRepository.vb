@@ -30,8 +30,8 @@ Partial Public NotInheritable Class UserRepository
     Public Function GetUserNames() As List(Of String)
         Dim usrs As New List(Of String)
 
-        If _archive.GetDB().GetQueryGateway().IsConnected() Then
-            Using r As IDataReader = _archive.GetDB().GetQueryGateway().ExecuteQueryReader(QueryId.GetUsersQuery01, New Object() {})
+        If _archive.GetQueryGateway().IsConnected() Then
+            Using r As IDataReader = _archive.GetQueryGateway().ExecuteQueryReader(QueryId.GetUsersQuery01, New Object() {})
                 Do While r.Read
                     ' Examine each Data row.
                     usrs.Add(DataReaderHelper.ReadStringColumn(1, r))
@@ -52,7 +52,7 @@ Partial Public NotInheritable Class UserRepository
         ' Group 0 is a built-in entry always placed first. GetGroupById answers 0 with the same
         ' entry without a query.
         grps.Add(New GroupInfo(0, StringTable.GetString(1423679220), True))
-        Using r As IDataReader = _archive.GetDB().GetQueryGateway().ExecuteQueryReader(QueryId.GetUserGroups01, New Object() {})
+        Using r As IDataReader = _archive.GetQueryGateway().ExecuteQueryReader(QueryId.GetUserGroups01, New Object() {})
             Do While r.Read
                 ' Examine each Data row.
                 grps.Add(New GroupInfo(DataReaderHelper.ReadIntColumn(0, r), DataReaderHelper.ReadStringColumn(1, r), True))
@@ -88,7 +88,7 @@ Partial Public NotInheritable Class UserRepository
         Try
             ' Returns Nothing when no row matches or any exception occurs.
             If Not grpid = 0 Then
-                Dim objArchDB As IQueryGateway = _archive.GetDB().GetQueryGateway()
+                Dim objArchDB As IQueryGateway = _archive.GetQueryGateway()
                 Using r As IDataReader = objArchDB.ExecuteQueryReader(QueryId.GetUserGroups02, New Object() {grpid.ToString()})
                     If r.Read() Then
                         Return New GroupInfo(grpid, DataReaderHelper.ReadStringColumn(1, r), False)
@@ -134,14 +134,14 @@ Partial Public NotInheritable Class UserRepository
             ' Loaded before the connection check; GetUserGroups queries without testing
             ' IsConnected.
             Dim grplst As List(Of GroupInfo) = GetUserGroups()
-            If (_archive.GetDB().GetQueryGateway().IsConnected()) Then
+            If (_archive.GetQueryGateway().IsConnected()) Then
                 If String.IsNullOrEmpty(lastUser) Then
-                    dr = _archive.GetDB().GetQueryGateway().ExecuteQueryReader(QueryId.UsersQuery02, New Object() {})
+                    dr = _archive.GetQueryGateway().ExecuteQueryReader(QueryId.UsersQuery02, New Object() {})
                 Else
-                    dr = _archive.GetDB().GetQueryGateway().ExecuteQueryReader(QueryId.GetUsersQuery20, New Object() {lastUser})
+                    dr = _archive.GetQueryGateway().ExecuteQueryReader(QueryId.GetUsersQuery20, New Object() {lastUser})
                 End If
-            ElseIf lastUser.Equals(_archive.GetDB().GetQueryGateway().GetSessionToken()) Then
-                dr = _archive.GetDB().GetQueryGateway().ExecuteQueryReader(QueryId.GetUsersQuery20, New Object() {lastUser})
+            ElseIf lastUser.Equals(_archive.GetQueryGateway().GetSessionToken()) Then
+                dr = _archive.GetQueryGateway().ExecuteQueryReader(QueryId.GetUsersQuery20, New Object() {lastUser})
             Else
                 AppContext.Log.LogMessage(1, StringTable.GetString(1423679193))
             End If

@@ -344,7 +344,7 @@ Partial Friend Class WebSessionClient
 
                         ' Each call writes the blob to a new timestamped file under DataPath
                         ' before rendering.
-                        Dim aThumbFileString As String = FilePathUtil.BuildTimestampedPath(Me.Host.DataPath, StringTable.GetString(1423677356), dockey.ToString())
+                        Dim aThumbFileString As String = FilePathUtil.BuildTimestampedPath(Me.Host.GetTempFolder(), StringTable.GetString(1423677356), dockey.ToString())
 
                         DataReaderHelper.SaveColumnBytesToFile(0, rs, aThumbFileString, 1024 * 128)
 
@@ -399,7 +399,7 @@ Partial Friend Class WebSessionClient
                 Dim rs As IDataReader = Me.DataAccess.ExecuteSequentialQueryReader(QueryId.ImagesGetThumbnail, dockey.ToString())
 
                 If rs.Read Then
-                    Dim aThumbFilePath As String = FilePathUtil.BuildTimestampedPath(Me.Host.DataPath, StringTable.GetString(1423677356), dockey.ToString())
+                    Dim aThumbFilePath As String = FilePathUtil.BuildTimestampedPath(Me.Host.GetTempFolder(), StringTable.GetString(1423677356), dockey.ToString())
 
                     DataReaderHelper.SaveColumnBytesToFile(0, rs, aThumbFilePath, 1024 * 128)
 

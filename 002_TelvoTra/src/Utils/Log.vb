@@ -35,6 +35,14 @@ Namespace Utils
         End Sub
 
         ''' <summary>
+        ''' Logger of a class: the default logger object, with the class's name as its prefix.
+        ''' </summary>
+        Public Sub New(ByVal type As Type)
+            Me.New()
+            m_sPrefix = type.Name
+        End Sub
+
+        ''' <summary>
         ''' Explicit logger object (single log file, single prefix)
         ''' </summary>
         ''' <param name="sFileName">Log file</param>
