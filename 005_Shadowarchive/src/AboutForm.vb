@@ -29,7 +29,9 @@ Public NotInheritable Class AboutForm
         MaximizeBox = False
         MinimizeBox = False
         StartPosition = FormStartPosition.CenterParent
-        ClientSize = New Size(380, 115)
+        AutoSize = True
+        AutoSizeMode = AutoSizeMode.GrowAndShrink
+        Padding = New Padding(0, 0, 12, 12)
         AcceptButton = okButton
         Controls.Add(info)
         Controls.Add(okButton)

@@ -58,7 +58,7 @@ Partial Class Main
         Me.CloseButton.Name = "CloseButton"
         Me.CloseButton.Size = New System.Drawing.Size(93, 25)
         Me.CloseButton.TabIndex = 11
-        Me.CloseButton.Text = "Run"
+        Me.CloseButton.Text = "Close"
         Me.CloseButton.UseVisualStyleBackColor = True
         '
         'RunButton
@@ -68,7 +68,7 @@ Partial Class Main
         Me.RunButton.Name = "RunButton"
         Me.RunButton.Size = New System.Drawing.Size(93, 25)
         Me.RunButton.TabIndex = 10
-        Me.RunButton.Text = "Close"
+        Me.RunButton.Text = "Run"
         Me.RunButton.UseVisualStyleBackColor = True
         '
         'MainTablePanel
@@ -100,7 +100,7 @@ Partial Class Main
         Me.ArchiveLabel.Name = "ArchiveLabel"
         Me.ArchiveLabel.Size = New System.Drawing.Size(70, 28)
         Me.ArchiveLabel.TabIndex = 0
-        Me.ArchiveLabel.Text = "Destination:"
+        Me.ArchiveLabel.Text = "Source:"
         Me.ArchiveLabel.TextAlign = System.Drawing.ContentAlignment.MiddleRight
         '
         'SelectOutputDirButton
@@ -129,7 +129,7 @@ Partial Class Main
         Me.OutputDirLabel.Name = "OutputDirLabel"
         Me.OutputDirLabel.Size = New System.Drawing.Size(70, 28)
         Me.OutputDirLabel.TabIndex = 3
-        Me.OutputDirLabel.Text = "Source:"
+        Me.OutputDirLabel.Text = "Destination:"
         Me.OutputDirLabel.TextAlign = System.Drawing.ContentAlignment.MiddleRight
         '
         'SelectArchiveButton

@@ -50,15 +50,15 @@ Public Class Main
 
 #Region "Language"
     Private Sub InitLanguage()
-        CloseButton.Text = DatabasePaths.GetText(109, "Run")
+        RunButton.Text = DatabasePaths.GetText(109, "Run")
         PdfaGroupBox.Text = DatabasePaths.GetText(110, "Archive")
-        RunButton.Text = DatabasePaths.GetText(117, "Close")
+        CloseButton.Text = DatabasePaths.GetText(117, "Close")
         TelvoTraDocsCheckBox.Text = DatabasePaths.GetText(111, "Restore Metadata file")
         OtherDocsCheckBox.Text = DatabasePaths.GetText(112, "Extract OCR files")
         MetaDataExportCheckBox.Text = DatabasePaths.GetText(113, "Overwrite existing documents (in case the file has already been exported)")
         UpdateCheckBox.Text = DatabasePaths.GetText(114, "Include non MVOFFICEPDF documents")
-        ArchiveLabel.Text = DatabasePaths.GetText(120, "Destination:")
-        OutputDirLabel.Text = DatabasePaths.GetText(121, "Source:")
+        OutputDirLabel.Text = DatabasePaths.GetText(120, "Destination:")
+        ArchiveLabel.Text = DatabasePaths.GetText(121, "Source:")
         Text = DatabasePaths.GetText(107, "RS Shadow Archive Exporter")
     End Sub
 #End Region
