@@ -461,7 +461,7 @@ Partial Public NotInheritable Class PrintProgressForm
         If args.Length = 1 Then
             Return
         End If
-        m_cmdArgs = New KeyValueParser(Environment.GetCommandLineArgs())
+        m_cmdArgs = New KeyValueParser(args)
         m_log.LogMessage(2, "CMDLine: {0}", m_cmdArgs.ToString())
         ' kopieren
         If m_cmdArgs.ContainsKey("/autoexit") Then
