@@ -20,6 +20,9 @@ Namespace Part005
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            ' The log's one appender writes into the folder it was last given: it is taken away
+            ' first, or it writes the folder back.
+            Shadowarchive.Main.m_log.LogFile = String.Empty
             DatabasePaths.SettingsFile = m_settingsFile
             Directory.Delete(m_folder, True)
         End Sub
