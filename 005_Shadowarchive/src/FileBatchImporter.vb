@@ -162,7 +162,7 @@ Public NotInheritable Class FileBatchImporter
 
     Private Function ApplyDokument(ByVal AFile As String, ByVal AFormat As ItemRecord) As String
         ' The name returned by GetUniqueFilePath is both the output target and the return value.
-        Dim sFileName2 As String = FileArchiver.CombinePathSafe(System.IO.Path.GetDirectoryName(AFile), System.IO.Path.GetFileNameWithoutExtension(AFile) & StringTable.GetString(1423653462))
+        Dim sFileName2 As String = FileArchiver.CombineRelativePath(System.IO.Path.GetDirectoryName(AFile), System.IO.Path.GetFileNameWithoutExtension(AFile) & StringTable.GetString(1423653462))
         sFileName2 = FileArchiver.GetUniqueFilePath(sFileName2)
         Dim nbr As Integer
 
@@ -235,7 +235,7 @@ Public NotInheritable Class FileBatchImporter
         For Each area As PageRecord In list
             ' set page
             m_confAdapt.SetActivePage(area.GetPageNumber() - 1)
-            m_confAdapt.AddRedactionArea(area.GetLeft() / 1700, area.GetTop() / 1023, 0, area.GetTop() / 1023, area.GetTop() / 1023, 100, 100, DatabasePaths.ReadValue(129, StringTable.GetString(1423652119)), area.GetText(), 122, 0, 122, 1)
+            m_confAdapt.AddRedactionArea(area.GetLeft() / 1700, area.GetTop() / 1023, 0, area.GetTop() / 1023, area.GetTop() / 1023, 100, 100, DatabasePaths.GetText(129, StringTable.GetString(1423652119)), area.GetText(), 122, 0, 122, 1)
         Next area
     End Sub
 

@@ -50,15 +50,15 @@ Public Class Main
 
 #Region "Language"
     Private Sub InitLanguage()
-        CloseButton.Text = DatabasePaths.GetText(109, "Run")
+        RunButton.Text = DatabasePaths.GetText(109, "Run")
         PdfaGroupBox.Text = DatabasePaths.GetText(110, "Archive")
-        RunButton.Text = DatabasePaths.GetText(117, "Close")
+        CloseButton.Text = DatabasePaths.GetText(117, "Close")
         TelvoTraDocsCheckBox.Text = DatabasePaths.GetText(111, "Restore Metadata file")
         OtherDocsCheckBox.Text = DatabasePaths.GetText(112, "Extract OCR files")
         MetaDataExportCheckBox.Text = DatabasePaths.GetText(113, "Overwrite existing documents (in case the file has already been exported)")
         UpdateCheckBox.Text = DatabasePaths.GetText(114, "Include non MVOFFICEPDF documents")
-        ArchiveLabel.Text = DatabasePaths.GetText(120, "Destination:")
-        OutputDirLabel.Text = DatabasePaths.GetText(121, "Source:")
+        OutputDirLabel.Text = DatabasePaths.GetText(120, "Destination:")
+        ArchiveLabel.Text = DatabasePaths.GetText(121, "Source:")
         Text = DatabasePaths.GetText(107, "RS Shadow Archive Exporter")
     End Sub
 #End Region
@@ -147,12 +147,12 @@ Public Class Main
                     databaseName = System.IO.Path.GetFileNameWithoutExtension(databaseName)
                 End If
                 databaseName = FileArchiver.SanitizeFileName(databaseName, "_")
-                databaseName = FileArchiver.TrimTrailingSeparators(databaseName)
-                Dim targetFolder As String = FileArchiver.CombinePathSafe(exportFolder, databaseName)
+                databaseName = FileArchiver.TrimTrailingSeparator(databaseName)
+                Dim targetFolder As String = FileArchiver.CombineRelativePath(exportFolder, databaseName)
                 ' A missing or empty target folder is accepted. A non-empty one is accepted only
                 ' if it holds index.xml, which marks a folder this tool wrote before.
                 If System.IO.Directory.Exists(targetFolder) AndAlso (System.IO.Directory.GetFiles(targetFolder).Length > 0 Or System.IO.Directory.GetDirectories(targetFolder).Length > 0) Then
-                    Dim markerFile As String = FileArchiver.CombinePathSafe(targetFolder, "index.xml")
+                    Dim markerFile As String = FileArchiver.CombineRelativePath(targetFolder, "index.xml")
                     If Not System.IO.File.Exists(markerFile) Then
                         Dim folderMessage As String = DatabasePaths.GetText(138, "The folder {0} is not empty and was not created by this program.")
                         folderMessage = String.Format(folderMessage, targetFolder)

@@ -186,8 +186,8 @@ Partial Public NotInheritable Class PrintProgressForm
                     Dim strMessage As String = String.Format(strFormat, New Object() {total, processed, pages, pagesOK, pagesError, pagesSkipped, publishError})
                     If (MessageBox.Show(strMessage, DatabasePaths.GetText(402, ""), MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.Yes) Then
                         Dim strPath As String = RegistryHelper.ReadUserPathOrFallback()
-                        strPath = FileArchiver.CombinePathSafe(strPath, "\Fehler\")
-                        strPath = FileArchiver.CombinePathSafe(strPath, "")
+                        strPath = FileArchiver.CombineRelativePath(strPath, "\Fehler\")
+                        strPath = FileArchiver.CombineRelativePath(strPath, "")
                         System.Diagnostics.Process.Start(strPath)
                     End If
                 Else
@@ -461,7 +461,7 @@ Partial Public NotInheritable Class PrintProgressForm
         If args.Length = 1 Then
             Return
         End If
-        m_cmdArgs = New KeyValueParser(Environment.GetCommandLineArgs())
+        m_cmdArgs = New KeyValueParser(args)
         m_log.LogMessage(2, "CMDLine: {0}", m_cmdArgs.ToString())
         ' kopieren
         If m_cmdArgs.ContainsKey("/autoexit") Then

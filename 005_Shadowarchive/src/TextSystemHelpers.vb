@@ -120,7 +120,7 @@ Friend NotInheritable Class TextSystemHelpers
     End Function
 
     Public Shared Sub SetFormTopMost(ByVal form As System.Windows.Forms.Form)
-        NativeMethods.SetWindowPos(form.Handle, New System.IntPtr(-1L), form.Left, form.Top, form.Width, form.Height, 96)
+        NativeWindow.SetWindowPos(form.Handle, New System.IntPtr(-1L), form.Left, form.Top, form.Width, form.Height, 96)
     End Sub
 
     Public Shared Function ToHexString(ByVal bytes() As Byte) As String
@@ -162,7 +162,7 @@ Friend NotInheritable Class TextSystemHelpers
         Dim md5 As New System.Security.Cryptography.MD5CryptoServiceProvider()
         ' The value depends on session and user SID, not the machine name.
         Dim hash As Byte() = md5.ComputeHash(System.Text.Encoding.ASCII.GetBytes(GetSessionId() & "-" & GetUserSid()))
-        Return CipherUtil.ToHexPairs(hash)
+        Return CipherUtil.ToHexString(hash)
     End Function
 
     Public Shared Function IsHexString(ByVal text As String) As Boolean

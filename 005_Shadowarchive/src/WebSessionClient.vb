@@ -1,7 +1,7 @@
 Imports System.Drawing
 Imports System.IO
 
-Friend Class WebSessionClient
+Partial Friend Class WebSessionClient
     Implements IImageService
 
 #Region "Properties"
@@ -15,7 +15,7 @@ Friend Class WebSessionClient
     Private _useFileCache As Boolean
     Private _folderCache As Dictionary(Of Integer, String)
     Private _folderCacheHits As Integer
-    Private _thumbnailer As ThumbnailProvider
+    Private _thumbnailer As ImageUtilities
     Private _sctSessionId As String
     Private _sctValidated As Boolean
 #End Region
@@ -41,7 +41,7 @@ Friend Class WebSessionClient
             Me.ImageRenderer.SetScaleMode(ImageTools.ScaleMode.Standard)
         End If
 
-        Me._thumbnailer = New ThumbnailProvider(source)
+        Me._thumbnailer = New ImageUtilities(source)
         Me._thumbnailer.SetUseShellIcons(True)
 
         Me._useFileCache = True
@@ -73,7 +73,7 @@ Friend Class WebSessionClient
     End Property
 
     'toggle folder caching
-    Public Property UseFolderIdCache() As Boolean Implements IImageService.SetCacheEnabled
+    Public Property UseFolderIdCache() As Boolean Implements IImageService.UseFolderIdCache
         Get
             Return Me._useFileCache
         End Get
@@ -301,7 +301,7 @@ Friend Class WebSessionClient
                 ' Both branches run the same query. The flag only picks the reader kind and is
                 ' passed on to ReadBinaryColumn.
                 If isThumbNail Then
-                    rs = Me.DataAccess.ExecuteSequentialReader(QueryId.ImagesGetThumbnail, dockey.ToString())
+                    rs = Me.DataAccess.ExecuteSequentialQueryReader(QueryId.ImagesGetThumbnail, dockey.ToString())
                 Else
                     rs = Me.DataAccess.ExecuteQueryReader(QueryId.ImagesGetThumbnail, dockey.ToString())
                 End If
@@ -338,13 +338,13 @@ Friend Class WebSessionClient
 
         If DocCountGet(dockey) > 0 Then
             Try
-                Using rs As IDataReader = Me.DataAccess.ExecuteSequentialReader(QueryId.ImagesGetThumbnail, dockey.ToString())
+                Using rs As IDataReader = Me.DataAccess.ExecuteSequentialQueryReader(QueryId.ImagesGetThumbnail, dockey.ToString())
 
                     If rs.Read Then
 
                         ' Each call writes the blob to a new timestamped file under DataPath
                         ' before rendering.
-                        Dim aThumbFileString As String = FilePathUtil.BuildTimestampedPath(Me.Host.DataPath, StringTable.GetString(1423677356), dockey.ToString())
+                        Dim aThumbFileString As String = FilePathUtil.BuildTimestampedPath(Me.Host.GetTempFolder(), StringTable.GetString(1423677356), dockey.ToString())
 
                         DataReaderHelper.SaveColumnBytesToFile(0, rs, aThumbFileString, 1024 * 128)
 
@@ -396,10 +396,10 @@ Friend Class WebSessionClient
         If DocCountGet(dockey) > 0 Then
             Dim b As Boolean = False
             Try
-                Dim rs As IDataReader = Me.DataAccess.ExecuteSequentialReader(QueryId.ImagesGetThumbnail, dockey.ToString())
+                Dim rs As IDataReader = Me.DataAccess.ExecuteSequentialQueryReader(QueryId.ImagesGetThumbnail, dockey.ToString())
 
                 If rs.Read Then
-                    Dim aThumbFilePath As String = FilePathUtil.BuildTimestampedPath(Me.Host.DataPath, StringTable.GetString(1423677356), dockey.ToString())
+                    Dim aThumbFilePath As String = FilePathUtil.BuildTimestampedPath(Me.Host.GetTempFolder(), StringTable.GetString(1423677356), dockey.ToString())
 
                     DataReaderHelper.SaveColumnBytesToFile(0, rs, aThumbFilePath, 1024 * 128)
 
@@ -644,7 +644,7 @@ Friend Class WebSessionClient
 #Region "Convenience Functions Up High Because I Am Lazy"
 
     'appends the ids of all children of docid to pageIds, descending into the children that have children of their own
-    Friend Overridable Function CollectChildIds(ByVal docid As Integer, ByRef pageIds() As Integer, ByVal fileSystem As Boolean, ByVal isSearchTemplate As Boolean) As Integer
+    Friend Overridable Function CollectChildIds(ByVal docid As Integer, ByRef pageIds() As Integer, ByVal fileSystem As Boolean, ByVal isSearchTemplate As Boolean) As Integer Implements IImageService.FindNumbers
         ' Ids are appended after whatever pageIds already holds. All direct children of docid come
         ' first, then each flagged child's subtree in turn. The reader is closed before the
         ' recursive calls, so only one reader is open at a time.
