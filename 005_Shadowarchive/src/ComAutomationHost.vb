@@ -35,7 +35,7 @@ Public NotInheritable Class ComAutomationHost
         Dim res As Boolean = True
         If wmpl Is Nothing Then
             Dim initArgs(0) As Object
-            Dim wmpType As Type = Type.GetTypeFromProgID(StringTable.GetString(1423647635))
+            Dim wmpType As Type = ComActivation.GetTypeFromProgID(StringTable.GetString(1423647635))
 
             If (wmpType Is Nothing) Then
                 logger.LogMessage(1, StringTable.GetString(1423651643), StringTable.GetString(1423647635))

@@ -52,7 +52,7 @@ Public NotInheritable Class ExtractionManifest
 
     Friend Shared Function ReadProfileString(ByVal docD As String, ByVal structureP As String, ByVal valuekey As String, ByVal defaultValue As String) As String
         Dim src(511) As Byte
-        Dim len As Integer = NativeWindow.GetPrivateProfileStringW(structureP, valuekey, defaultValue, src, 512, docD)
+        Dim len As Integer = Kernel32.GetPrivateProfileStringW(structureP, valuekey, defaultValue, src, 512, docD)
         ' 512 bytes decode as 256 UTF-16 characters, and the unused tail is zero characters.
         Dim tmp As String = New String(Encoding.Unicode.GetChars(src))
 

@@ -5,8 +5,8 @@ Imports System.Threading
 Partial Public NotInheritable Class ImageConverter
 
     ''' <summary>
-    ''' What a conversion gives: a thumbnail (Small), the whole image (Large), or the whole image as
-    ''' a bitmap.
+    ''' What a conversion gives: a thumbnail (Small), or the whole image as it is stored (Large, and
+    ''' Bitmap for an Image object to work on).
     ''' </summary>
     Friend Enum OutputFormat
         Small
@@ -95,14 +95,15 @@ Partial Public NotInheritable Class ImageConverter
                 handle.Free()
             End Try
             Try
-                Using source As Image = Image.FromStream(New MemoryStream(data, 0, If(data Is inputData, inputLength, data.Length)))
-                    Select Case sizeMode
-                        Case OutputFormat.Small
-                            resultImage = ImageTools.ImageResizer.ResizeImage(New Bitmap(source), SmallEdge, SmallEdge, Drawing2D.InterpolationMode.HighQualityBicubic)
-                        Case Else
-                            resultImage = New Bitmap(source)
-                    End Select
-                End Using
+                ' The whole image keeps its own format and pixel format (a one-bit TIFF stays one).
+                ' Its stream stays open, as GDI+ reads from it for the lifetime of the image.
+                Dim source As Image = Image.FromStream(New MemoryStream(data, 0, If(data Is inputData, inputLength, data.Length)))
+                If sizeMode = OutputFormat.Small Then
+                    resultImage = ImageTools.ImageResizer.ResizeImage(New Bitmap(source), SmallEdge, SmallEdge, Drawing2D.InterpolationMode.HighQualityBicubic)
+                    source.Dispose()
+                Else
+                    resultImage = source
+                End If
             Catch ex As ArgumentException
                 lastError = ex.Message
                 resultImage = Nothing

@@ -10,7 +10,7 @@ Friend NotInheritable Class PdfOcrProcessor
     Private RsOcr As PdfEngine
     Dim Cancel As Boolean = False
     Dim LastActiveThread As Integer = 0
-    Private m_Parser As TextLineParser
+    Private m_Parser As New TextLineParser
     Dim RetrievedPDF As FTR.PDFContent
     Private m_AsyncOperation As System.ComponentModel.AsyncOperation
     Private m_ProgressCallback As New Threading.SendOrPostCallback(AddressOf PDFProgress)

@@ -14,37 +14,6 @@ Friend NotInheritable Class PipeServer
     Private _pipe_name As String = String.Empty
     Public Event OnDataCome As DataReceivedHandler
 
-    Private Declare Auto Function CreateNamedPipe Lib "kernel32" ( _
-        ByVal lpName As String, _
-        ByVal dwOpenMode As Integer, _
-        ByVal dwPipeMode As Integer, _
-        ByVal nMaxInstances As Integer, _
-        ByVal OutBufSize As Integer, _
-        ByVal InBufSize As Integer, _
-        ByVal dwTimeOut As Integer, _
-        ByVal lpSecurityAttributes As IntPtr) As IntPtr
-
-    Private Declare Function ConnectNamedPipe Lib "kernel32" (ByVal hNamedPipe As IntPtr, ByVal lpOverlapped As IntPtr) As Boolean
-
-    Private Declare Function DisconnectNamedPipe Lib "kernel32" (ByVal hNamedPipe As IntPtr) As Integer
-
-    Public Declare Function CallNamedPipeA Lib "kernel32" ( _
-          ByVal lpNamedPipeName As String, _
-          ByRef lpInBuffer As Byte, _
-          ByVal nInBufferSize As Integer, _
-          ByRef lpOutBuffer As Byte, _
-          ByVal nOutBufferSize As Integer, _
-          ByRef lpBytesRead As Integer, _
-          ByVal nTimeOut As Integer) As Integer
-
-    Public Declare Function WriteFile Lib "kernel32" (ByVal hFile As IntPtr, ByRef lpBuffer As Byte, ByVal nNumberOfBytesToWrite As Integer, ByRef lpNumberOfBytesWritten As Integer, ByVal lpOverlapped As IntPtr) As Integer
-
-    Private Declare Function ReadFile Lib "kernel32" (ByVal hFile As IntPtr, ByVal lpBuffer As Byte(), ByVal nNumberOfBytesToRead As Integer, ByRef lpNumberOfBytesRead As Integer, ByVal lpOverlapped As IntPtr) As Integer
-
-    Private Declare Function FlushFileBuffers Lib "kernel32" (ByVal hFile As IntPtr) As Integer
-
-    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Integer
-
     Private Shared _log As DiagnosticLogger = New DiagnosticLogger(StringTable.GetString(1423697041), StringTable.GetString(1423697039))
 
     Public Sub New()
@@ -96,7 +65,7 @@ Friend NotInheritable Class PipeServer
 
                 If (res.Length > 0) Then
                     Dim Write() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(res)
-                    i = WriteFile(_OpenHandle, Write(0), Write.Length, cnt, IntPtr.Zero)
+                    i = WriteFile(_OpenHandle, Write, Write.Length, cnt, IntPtr.Zero)
                 End If
                 i = FlushFileBuffers(_OpenHandle)
                 i = DisconnectNamedPipe(_OpenHandle)
@@ -128,8 +97,8 @@ Friend NotInheritable Class PipeServer
         Write = System.Text.ASCIIEncoding.ASCII.GetBytes(command)
         Dim result As Integer = CallNamedPipeA( _
             StringTable.GetString(1423696967) & server, _
-            Write(0), Write.Length, _
-            ReadBuf(0), ReadBuf.Length, _
+            Write, Write.Length, _
+            ReadBuf, ReadBuf.Length, _
             Connected, 30000)
         If (result = 0) Then
             _log.LogMessage(1, StringTable.GetString(1423696752), command)

@@ -14,15 +14,6 @@ Friend NotInheritable Class PipeServer2
     Private _pipeName As String = String.Empty
     Private _messageHandler As MessageHandler
 
-    Private Declare Auto Function CreateNamedPipe Lib "kernel32" (ByVal lpName As String, ByVal dwOpenMode As Integer, ByVal dwPipeMode As Integer, ByVal nMaxInstances As Integer, ByVal nOutBufferSize As Integer, ByVal nInBufferSize As Integer, ByVal nDefaultTimeOut As Integer, ByVal lpSecurityAttributes As IntPtr) As IntPtr
-    Private Declare Function ConnectNamedPipe Lib "kernel32" (ByVal hNamedPipe As IntPtr, ByVal lpOverlapped As IntPtr) As Boolean
-    Private Declare Function DisconnectNamedPipe Lib "kernel32" (ByVal hNamedPipe As IntPtr) As Integer
-    Public Declare Function CallNamedPipeA Lib "kernel32" (ByVal lpNamedPipeName As String, ByRef lpInBuffer As Byte, ByVal nInBufferSize As Integer, ByRef lpOutBuffer As Byte, ByVal nOutBufferSize As Integer, ByRef lpBytesRead As Integer, ByVal nTimeOut As Integer) As Integer
-    Public Declare Function WriteFile Lib "kernel32" (ByVal hFile As IntPtr, ByRef lpBuffer As Byte, ByVal nNumberOfBytesToWrite As Integer, ByRef lpNumberOfBytesWritten As Integer, ByVal lpOverlapped As IntPtr) As Integer
-    Private Declare Function ReadFile Lib "kernel32" (ByVal hFile As IntPtr, ByVal lpBuffer As Byte(), ByVal nNumberOfBytesToRead As Integer, ByRef lpNumberOfBytesRead As Integer, ByVal lpOverlapped As IntPtr) As Integer
-    Private Declare Function FlushFileBuffers Lib "kernel32" (ByVal hFile As IntPtr) As Integer
-    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Integer
-
     <MethodImpl(MethodImplOptions.Synchronized)>
     Public Sub AddMessageHandler(ByVal handler As MessageHandler)
         ' Synchronized so concurrent add and remove calls don't lose a handler. Combine with a
@@ -101,8 +92,7 @@ Friend NotInheritable Class PipeServer2
                 ' An empty reply writes nothing, and the client only sees the disconnect.
                 If reply.Length > 0 Then
                     Dim replyBytes As Byte() = Encoding.ASCII.GetBytes(reply)
-                    ' The length check above guarantees that element 0 exists.
-                    result = WriteFile(_pipeHandle, replyBytes(0), replyBytes.Length, bytesRead, IntPtr.Zero)
+                    result = WriteFile(_pipeHandle, replyBytes, replyBytes.Length, bytesRead, IntPtr.Zero)
                 End If
                 ' Waits until the client has read the reply. Disconnecting first would discard the
                 ' unread data.
@@ -138,7 +128,7 @@ Friend NotInheritable Class PipeServer2
         AppContext.Logger.LogMessage(3, StringTable.GetString(1423696801), pipeName, message)
         sendBuffer = Encoding.ASCII.GetBytes(message)
         Dim bytesRead As Integer
-        Dim result As Integer = CallNamedPipeA(StringTable.GetString(1423696967) & pipeName, sendBuffer(0), sendBuffer.Length, receiveBuffer(0), receiveBuffer.Length, bytesRead, 30000)
+        Dim result As Integer = CallNamedPipeA(StringTable.GetString(1423696967) & pipeName, sendBuffer, sendBuffer.Length, receiveBuffer, receiveBuffer.Length, bytesRead, 30000)
         ' A failure is only logged. Whatever was read is still decoded and returned.
         If result = 0 Then
             AppContext.Logger.LogMessage(1, StringTable.GetString(1423696752), message)

@@ -411,7 +411,7 @@ Public Class BinaryScaler
         Catch ex As Exception
         Finally
             If hData <> IntPtr.Zero Then
-                GlobalFree(hData)
+                Marshal.FreeHGlobal(hData)
             End If
         End Try
         ' Nothing when allocation fails, the native call returns zero, or any step throws.
