@@ -1,9 +1,10 @@
 ' Stand-in for the kernel32 calls of the archive exporter (005_Shadowarchive) that have no
 ' Windows DLL here: the named pipes of PipeServer and PipeServer2, and the INI reading of
 ' ExtractionManifest. The pipes run on System.IO.Pipes: a handle stands for a pipe server of this
-' process, and a message and its reply each go over as one write and one read, as a message-mode
-' pipe passes them. The INI reader reads the "key=value" lines under a "[section]" line, names
-' compared without regard to case. As in kernel32, a call that fails returns 0 (a handle of -1).
+' process; a message goes over as one write and one read, and its reply is all that the server
+' writes before it lets go of the client, so each comes whole, as a message-mode pipe passes it.
+' The INI reader reads the "key=value" lines under a "[section]" line, names compared without
+' regard to case. As in kernel32, a call that fails returns 0 (a handle of -1).
 
 Imports System.IO
 Imports System.IO.Pipes
@@ -68,13 +69,11 @@ Friend Module Kernel32
     End Function
 
     ''' <summary>
-    ''' Waits until the client has read what was written to it and let go of the pipe.
+    ''' What was written stays in the pipe for the client, also once the server lets go of it.
     ''' </summary>
     Friend Function FlushFileBuffers(ByVal hFile As IntPtr) As Integer
         Try
-            Dim server As NamedPipeServerStream = Pipe(hFile)
-            While server.ReadByte() >= 0
-            End While
+            Pipe(hFile).Flush()
             Return 1
         Catch ex As Exception
             Return 0
@@ -101,8 +100,8 @@ Friend Module Kernel32
     End Function
 
     ''' <summary>
-    ''' Connects to the pipe (waiting up to nTimeOut milliseconds), sends the message, reads one
-    ''' reply and closes.
+    ''' Connects to the pipe (waiting up to nTimeOut milliseconds), sends the message and reads the
+    ''' reply: all that the server writes until it lets go of the pipe.
     ''' </summary>
     Friend Function CallNamedPipeA(ByVal lpNamedPipeName As String, ByVal lpInBuffer As Byte(), ByVal nInBufferSize As Integer, ByVal lpOutBuffer As Byte(), ByVal nOutBufferSize As Integer, ByRef lpBytesRead As Integer, ByVal nTimeOut As Integer) As Integer
         lpBytesRead = 0
@@ -111,7 +110,11 @@ Friend Module Kernel32
                 client.Connect(nTimeOut)
                 client.Write(lpInBuffer, 0, nInBufferSize)
                 client.Flush()
-                lpBytesRead = client.Read(lpOutBuffer, 0, nOutBufferSize)
+                Dim count As Integer = -1
+                While count <> 0 AndAlso lpBytesRead < nOutBufferSize
+                    count = client.Read(lpOutBuffer, lpBytesRead, nOutBufferSize - lpBytesRead)
+                    lpBytesRead += count
+                End While
             End Using
             Return 1
         Catch ex As Exception

@@ -193,5 +193,215 @@ Namespace Part005
             Assert.Equal(String.Empty, parser.ParseText(records, engine))
         End Sub
 
+        <Fact>
+        Public Sub MailFileOpensWithBodyAndAttachments()
+            Dim mailFile As String = Path.Combine(m_folder, "offer.eml")
+            IO.File.WriteAllText(mailFile, String.Join(vbCrLf, {
+                "From: Anna <anna@example.org>", "To: bob@example.org", "Cc: carl@example.org", "Subject: Offer",
+                "Message-ID: <1@example.org>", "MIME-Version: 1.0", "Content-Type: multipart/mixed; boundary=""m""", "",
+                "--m", "Content-Type: multipart/alternative; boundary=""a""", "",
+                "--a", "Content-Type: text/plain; charset=utf-8", "", "Please find the offer.",
+                "--a", "Content-Type: text/html; charset=utf-8", "", "<html><body><p>Please find the offer.</p></body></html>", "--a--",
+                "--m", "Content-Type: text/plain; name=""offer.txt""", "Content-Disposition: attachment; filename=""offer.txt""", "", "price 10",
+                "--m--", ""}))
+            Dim mail As New MailMessage(m_source, mailFile)
+            Assert.True(MailMessage.IsMailSupported())
+            Assert.Equal("Offer", mail.GetSubject())
+            Assert.Equal("anna@example.org", mail.GetSender())
+            Assert.Equal({"bob@example.org"}, mail.GetToAddresses())
+            Assert.Equal({"carl@example.org"}, mail.GetCcAddresses())
+            Assert.StartsWith("Please find the offer.", mail.GetPlainText())
+            Assert.True(mail.GetHtmlBody())
+            Assert.Equal(Path.Combine(m_source.GetTempFolder(), "offer_body.html"), mail.GetFilePath())
+            Assert.Contains("<p>Please find the offer.</p>", mail.ReadFileText())
+            Dim attachment As String = mail.GetTempFiles().Single().CurrentPath
+            Assert.Equal("price 10", IO.File.ReadAllText(attachment).Trim())
+            ' A file that is no mail leaves the message empty, its parked files gone.
+            Dim broken As String = Path.Combine(m_folder, "broken.msg")
+            IO.File.WriteAllText(broken, "no mail")
+            Assert.False(mail.Open(broken))
+            Assert.False(IO.File.Exists(attachment))
+            Assert.Empty(mail.GetToAddresses())
+        End Sub
+
+        <Fact>
+        Public Sub PageFilesImportIntoOnePdf()
+            Dim pages As String = Path.Combine(m_folder, "import.tif")
+            IO.File.WriteAllBytes(pages & "0s1423653145", PageBlob(ImageFormat.Jpeg))
+            IO.File.WriteAllBytes(pages & "1s1423653125", PageBlob(ImageFormat.Png))
+            IO.File.WriteAllBytes(pages & "3s1423653145", PageBlob(ImageFormat.Png))
+            Dim importer As New FileBatchImporter()
+            Dim target As String
+            Using progress As New PrintProgressForm(New AppSettings())
+                target = importer.ImportFiles(pages, New ArrayList From {New PageRecord(1, 170, 102, "checked")}, Nothing, progress)
+            End Using
+            ' The pages run up to the first gap in their numbers; the note goes on its page.
+            Assert.Equal(Path.Combine(m_folder, "imports1423653462"), target)
+            Using doc As UglyToad.PdfPig.PdfDocument = UglyToad.PdfPig.PdfDocument.Open(target)
+                Assert.Equal(2, doc.NumberOfPages)
+                Assert.Equal("checked", doc.GetPage(1).ExperimentalAccess.GetAnnotations().Single().Content)
+                Assert.Equal(1, doc.GetPage(2).GetImages().Count())
+            End Using
+            ' From a list: a file that is no image is left out.
+            IO.File.WriteAllText(Path.Combine(m_folder, "note.txt"), "no image")
+            target = importer.ImportFileList(pages, {pages & "3s1423653145", Path.Combine(m_folder, "note.txt")}, Nothing)
+            Assert.Equal(Path.Combine(m_folder, "imports14236534621"), target)
+            Using doc As UglyToad.PdfPig.PdfDocument = UglyToad.PdfPig.PdfDocument.Open(target)
+                Assert.Equal(1, doc.NumberOfPages)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub AutomationHostWithoutItsProgramIsLeftOut()
+            ' No class of the program has the host's ProgID: it can't connect, and a conversion fails.
+            Dim host As New ComAutomationHost()
+            Assert.False(host.Connect())
+            Assert.False(host.RunScript(Path.Combine(m_folder, "a.wav"), Path.Combine(m_folder, "a.mp3")))
+        End Sub
+
+        <Fact>
+        Public Sub PipeClientsGetTheirReplies()
+            Dim name As String = "media" & Guid.NewGuid().ToString("N")
+            Dim server As New PipeServer()
+            AddHandler server.OnDataCome, Sub(data As String, ByRef response As String) response = "got " & data
+            server.CreateServer(name)
+            server.StartListening()
+            Assert.Equal("got ping", PipeServer.CallPipe(name, "ping"))
+            ' An empty command goes as the default one.
+            Assert.Equal("got s1423652405", PipeServer.CallPipe(name, String.Empty))
+            server.StopListening()
+
+            ' A handler that fails leaves the default reply.
+            Dim second As New PipeServer2()
+            second.AddMessageHandler(Sub(message As String, ByRef reply As String)
+                                         If message = "fail" Then Throw New InvalidOperationException()
+                                         reply = message.ToUpper()
+                                     End Sub)
+            second.SendMessage(name & "2")
+            second.StartReading()
+            Assert.Equal("PING", PipeServer2.ExchangeMessage(name & "2", "ping"))
+            Assert.Equal("s1423696951", PipeServer2.ExchangeMessage(name & "2", "fail"))
+            second.Stop()
+        End Sub
+
+        <Fact>
+        Public Sub MessageWindowListsTheTextItIsHanded()
+            Using window As New WindowMessageReceiver()
+                Dim data As New Shadowarchive.NativeWindow.CopyDataStruct()
+                data.Payload = Runtime.InteropServices.Marshal.StringToHGlobalUni("export done")
+                data.DataSize = 24
+                Dim block As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(Runtime.InteropServices.Marshal.SizeOf(data))
+                Try
+                    Runtime.InteropServices.Marshal.StructureToPtr(data, block, False)
+                    Dim wndProc As Reflection.MethodInfo = GetType(Control).GetMethod("WndProc", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                    wndProc.Invoke(window, New Object() {Message.Create(window.Handle, &H4A, IntPtr.Zero, block)})
+                    wndProc.Invoke(window, New Object() {Message.Create(window.Handle, &HC, IntPtr.Zero, IntPtr.Zero)})
+                Finally
+                    Runtime.InteropServices.Marshal.FreeHGlobal(data.Payload)
+                    Runtime.InteropServices.Marshal.FreeHGlobal(block)
+                End Try
+                Assert.Equal({"export done"}, window.debugListBox.Items.Cast(Of String)())
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ManifestListsTheFilesToDelete()
+            Dim manifest As String = Path.Combine(m_folder, "job.ini")
+            Dim files() As String = {Path.Combine(m_folder, "p1.jpg"), Path.Combine(m_folder, "p2.jpg"), Path.Combine(m_folder, "all.tif")}
+            For Each f As String In files
+                IO.File.WriteAllText(f, "x")
+            Next
+            IO.File.WriteAllLines(manifest, {"[s1423651835]", "s1423652192 = Scan job", "[S1423647875]", "s1423647865=2",
+                "s14236478320=" & files(0), "s14236478321=" & files(1), "[s1423647801]", "s1423647865=1", "s14236478320=" & files(2)})
+            Dim extraction As New ExtractionManifest()
+            extraction.Load(manifest)
+            Assert.Equal("Scan job", extraction.GetTitle())
+            Assert.Equal({files(0), files(1)}, extraction.GetPrimaryPaths())
+            extraction.DeleteTempFiles()
+            Assert.Empty(Directory.GetFiles(m_folder))
+            ' A manifest without its counts can't be read.
+            IO.File.WriteAllLines(manifest, {"[s1423651835]", "s1423652192=Scan job"})
+            Assert.Throws(Of FormatException)(Sub() extraction.Load(manifest))
+        End Sub
+
+        <Fact>
+        Public Sub MessagesComeFromTheResourceFile()
+            Using writer As New Resources.ResourceWriter(Path.Combine(m_folder, "s1423679464.resources"))
+                writer.AddResource("101", "Export finished")
+            End Using
+            Dim loader As New ResourceLoader(m_folder, Nothing)
+            Assert.Equal("Export finished", loader.GetResourceString("101"))
+            Assert.Null(loader.GetResourceString("102"))
+            ' Without the file, a message is its own id.
+            Assert.Equal("101", New ResourceLoader(Path.Combine(m_folder, "temp"), Nothing).GetResourceString("101"))
+        End Sub
+
+        <Fact>
+        Public Sub LayoutRulesPickTheFirstMatchingActiveLayout()
+            Dim rules As String = Path.Combine(m_folder, "rules.xml")
+            Dim layout As String = "<RSPackage cid=""{0}""><Description>{1}</Description><Reserved>{2}</Reserved><s1423603332>{3}</s1423603332>" &
+                "<s1423603310>{1} title</s1423603310><s1423603282>booked</s1423603282><Formats>{4}</Formats></RSPackage>"
+            Dim rule As String = "<Format cid=""0""><FormatType>{0}</FormatType><FormatId>2</FormatId><Exportable>{1}</Exportable><Data>{2}</Data></Format>"
+            IO.File.WriteAllText(rules, "<s1423602663 Version=""1.15.729"">" &
+                String.Format(layout, 0, "Invoices", 9, "True", String.Format(rule, 1, "False", "INV") & String.Format(rule, 2, "True", "draft")) &
+                String.Format(layout, 1, "Letters", 4, "False", String.Format(rule, 1, "False", "inv")) &
+                String.Format(layout, 2, "Any", 5, "True", String.Empty) & "<broken/></s1423602663>")
+            Dim registry As New PageRegistry()
+            Assert.Equal(3, registry.LoadFromXml(rules))
+            ' Sorted by their numbers, which are then counted from 1.
+            Assert.Equal({"Letters", "Any", "Invoices"}, registry.GetEntries().Select(Function(l) l.Name()))
+            Assert.Equal({1, 2, 3}, registry.GetEntries().Select(Function(l) l.Index()))
+            ' Every rule holds: the name contains INV (case ignored) and the text no "draft".
+            Assert.Equal("Invoices", registry.FindMatchingEntry("inv_2024.pdf", "total due").Name())
+            Assert.Null(registry.FindMatchingEntry("inv_2024.pdf", "Draft total"))
+            Assert.Null(registry.FindMatchingEntry("letter.pdf", "total due"))
+            ' An inactive layout is still found by its name.
+            Assert.False(registry.FindEntryByName("letters").IsActive())
+            ' Another version is set aside under its version's name and not loaded.
+            IO.File.WriteAllText(rules, "<s1423602663 Version=""1.14.0""/>")
+            Assert.Equal(0, registry.LoadFromXml(rules))
+            Assert.Empty(registry.GetEntries())
+            Assert.True(IO.File.Exists(Path.Combine(m_folder, "rules1.14.0.xml")))
+        End Sub
+
+        <Fact>
+        Public Sub TemplateLoadsItsRegionsConditionsAndPages()
+            Dim xml As String = "<s1423600367><s1423600272 s1423600268=""3"" s1423600255=""1""/>" &
+                "<s1423600140><r s1423603371=""4""><s1423652099>7</s1423652099><s1423600126>3</s1423600126><s1423600117>32</s1423600117>" &
+                "<s1423600091>10</s1423600091><s1423600073>20</s1423600073><s1423600062>30</s1423600062><s1423600045>40</s1423600045></r></s1423600140>" &
+                "<s1423599933><c><s1423599916>4</s1423599916><s1423603227>2</s1423603227><s1423603209>total</s1423603209><s1423599846>90</s1423599846>" &
+                "<s1423599825>1</s1423599825></c></s1423599933><s1423603310>form_x0020_1</s1423603310><s1423603282>bills</s1423603282>" &
+                String.Concat(Enumerable.Range(1, 5).Select(Function(i) String.Format("<s1423599717{0}>f{0}</s1423599717{0}>", i))) &
+                "<s1423599689>scan</s1423599689><s1423599664>ab12</s1423599664><s1423599629>True</s1423599629><s1423599594>False</s1423599594>" &
+                "<s1423599583>True</s1423599583><s1423599565>True</s1423599565><s1423599530>False</s1423599530></s1423600367>"
+            Dim file As String = Path.Combine(m_folder, "bill.tpl")
+            Using stream As New IO.Compression.GZipStream(IO.File.Create(file), IO.Compression.CompressionMode.Compress), writer As New BinaryWriter(stream)
+                Dim page() As Byte = PageBlob(ImageFormat.Png)
+                writer.Write(xml)
+                writer.Write(CShort(1))
+                writer.Write(page.Length)
+                writer.Write(page)
+            End Using
+            Dim template As New FormTemplate(file, True)
+            Assert.Equal("bill", template.GetName())
+            Assert.Equal(3, template.GetRevision())
+            Assert.Equal(New Size(80, 60), template.GetPages().Single().GetSize())
+            Dim region As FormTemplate.Region = template.FindRegion(4)
+            Assert.Equal(7, region.GetRegionId())
+            Assert.Equal(FormTemplate.BarcodeType.BarcodeTypeEAN13, region.GetBarcodeType())
+            Assert.Equal(New RectangleF(10, 20, 30, 40), New RectangleF(region.GetPosition(), region.GetRegionSize()))
+            Dim condition As FormTemplate.RegionCondition = template.GetConditions().Single()
+            Assert.Same(region, condition.GetRegion())
+            Assert.True(template.ContainsRegion(region))
+            Assert.Equal({"total", "90", "True"}, {condition.GetStringValue().ToString(), condition.GetThreshold().ToString(), condition.GetCaseSensitive().ToString()})
+            Assert.Equal({"form 1", "bills", "f1", "f5", "scan", "ab12"}, {template.GetId(), template.GetCategory(), template.GetFieldValue(0), template.GetFieldValue(4), template.GetSource(), template.GetChecksum()})
+            Assert.True(template.GetUseGrayscale() AndAlso template.GetAllowRotation() AndAlso Not template.GetUseInvert())
+            ' A file that is no template leaves the template empty.
+            IO.File.WriteAllText(file, "no template")
+            Assert.False(template.LoadTemplate(file, True))
+            Assert.Equal(0, template.GetRegionCount())
+            Assert.Throws(Of ArgumentException)(Function() New FormTemplate(Path.Combine(m_folder, "none.tpl"), False))
+        End Sub
+
     End Class
 End Namespace
