@@ -357,6 +357,14 @@ Namespace Part005
             Assert.Null(registry.FindMatchingEntry("letter.pdf", "total due"))
             ' An inactive layout is still found by its name.
             Assert.False(registry.FindEntryByName("letters").IsActive())
+            ' Saved, the layouts keep their order, numbers and rules.
+            Dim saved As String = Path.Combine(m_folder, "saved.xml")
+            registry.SaveToXml(saved)
+            Dim doc As New Xml.XmlDocument()
+            doc.Load(saved)
+            Assert.Equal("1.15.729", doc.DocumentElement.GetAttribute("Version"))
+            Assert.Equal({"Letters1", "Any2", "Invoices3"}, doc.SelectNodes("/Assignments/RSPackage").Cast(Of Xml.XmlElement).Select(Function(n) n("Description").InnerText & n("Reserved").InnerText))
+            Assert.Equal({"1", "2", "False", "INV", "2", "2", "True", "draft"}, doc.SelectNodes("/Assignments/RSPackage[3]/Formats/Format/*").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText))
             ' Another version is set aside under its version's name and not loaded.
             IO.File.WriteAllText(rules, "<s1423602663 Version=""1.14.0""/>")
             Assert.Equal(0, registry.LoadFromXml(rules))
@@ -401,6 +409,58 @@ Namespace Part005
             Assert.False(template.LoadTemplate(file, True))
             Assert.Equal(0, template.GetRegionCount())
             Assert.Throws(Of ArgumentException)(Function() New FormTemplate(Path.Combine(m_folder, "none.tpl"), False))
+        End Sub
+
+        ''' <summary>True when a dark line runs level from x 30 to x 190.</summary>
+        Private Shared Function HasLevelLine(ByVal page As Bitmap) As Boolean
+            Return Enumerable.Range(0, page.Height).Any(Function(y) page.GetPixel(30, y).GetBrightness() < 0.5 AndAlso page.GetPixel(190, y).GetBrightness() < 0.5)
+        End Function
+
+        <Fact>
+        Public Sub SkewedPageIsTurnedUpright()
+            ' Text lines falling 3 degrees to the right are found and turned back.
+            Using page As New Bitmap(240, 160)
+                Using g As Graphics = Graphics.FromImage(page)
+                    g.Clear(Color.White)
+                    g.RotateTransform(3)
+                    For y As Integer = 20 To 120 Step 20
+                        g.FillRectangle(Brushes.Black, 20, y, 180, 4)
+                    Next
+                End Using
+                Assert.False(HasLevelLine(page))
+                Using upright As Image = ImageTools.AutoRotateImage(page)
+                    Assert.True(HasLevelLine(New Bitmap(upright)))
+                End Using
+                Using turned As Image = ImageTools.RotateImage(page, 90)
+                    Assert.Equal(New Size(160, 240), turned.Size)
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub OcrBoxesTheKeywordsInAPdf()
+            Dim pdf As String = Path.Combine(m_folder, "letter.pdf")
+            Dim builder As New PdfBuilder(m_source)
+            builder.BeginDocument(False)
+            Using page As Image = Image.FromStream(New MemoryStream(PageBlob(ImageFormat.Jpeg)))
+                builder.AddImage(page)
+            End Using
+            Assert.True(builder.SaveFile(pdf))
+            Dim content As New TelvoTra.FTR.PDFContent()
+            content.AddPage("2" & vbTab & "2" & vbTab & "6" & vbTab & "2" & vbTab & "due" & vbCrLf & "2" & vbTab & "5" & vbTab & "6" & vbTab & "2" & vbTab & "date" & vbCrLf)
+            Dim ocr As New PdfOcrProcessor(m_source)
+            Assert.Equal(0, ocr.HighlightWithKeywords(pdf, """due"" total", content))
+            Using doc As UglyToad.PdfPig.PdfDocument = UglyToad.PdfPig.PdfDocument.Open(pdf)
+                Assert.NotEmpty(doc.GetPage(1).ExperimentalAccess.Paths)
+            End Using
+            ' The text of each page is followed by its marker.
+            Using ms As New MemoryStream()
+                content.WriteTo(ms, True)
+                Assert.Equal("due" & vbTab & "date" & vbTab & Environment.NewLine & "s1423575698" & Environment.NewLine, ocr.ExtractText(ms.ToArray()))
+            End Using
+            ' The content must have as many pages as the PDF.
+            content.AddPage("1" & vbTab & "1" & vbTab & "1" & vbTab & "1" & vbTab & "x" & vbCrLf)
+            Assert.Equal(-2, ocr.HighlightWithKeywords(pdf, "due", content))
         End Sub
 
     End Class
