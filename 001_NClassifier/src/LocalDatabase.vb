@@ -35,10 +35,10 @@ Friend Class LocalDatabase
     End Sub
 
     ''' <summary>
-    ''' The folder that holds the database file.
+    ''' The database file, which the exporter opens again by it.
     ''' </summary>
     Public Overrides Function GetDatabaseName() As String
-        Return Path.GetDirectoryName(DatabasePath)
+        Return DatabasePath
     End Function
 
     Public Overrides Function TableExists(ByVal tableName As String) As Boolean

@@ -242,6 +242,7 @@ Public NotInheritable Class AppSettings
         LocalFolder = DatabasePaths.ReadValue(StringTable.GetString(1423650824), String.Empty)
         DatabasePath = RegistryHelper.ResolveLicenseText(False, String.Empty)
         If Not UseDatabase Then
+            DatabasePath = DatabasePaths.ReadValue(StringTable.GetString(1423650345), DatabasePath)
             LocalFolder = ResolveFolder(DatabasePath)
         End If
 

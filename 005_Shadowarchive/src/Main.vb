@@ -3,7 +3,7 @@ Public Class Main
     ''' A Shared field is built when the type is first used, so the log exists before the
     ''' constructor logs through it.
     ''' </summary>
-    Public Shared m_log As New TelvoTra.Utils.Log(DatabasePaths.LogPath, RegistryHelper.ReadUserIntValue(), Nothing)
+    Public Shared m_log As New TelvoTra.Utils.Log(DatabasePaths.LogPath, RegistryHelper.ReadUserIntValue(), "Shadowarchive")
     Dim m_ini As New AppSettings
     Dim m_progressDlg As PrintProgressForm
 

@@ -215,8 +215,8 @@ Partial Public NotInheritable Class PrintProgressForm
                 Dim d As New FinishHandler(Sub() CompleteAndClose(False))
                 Me.Invoke(d)
             Else
-                ' This is set before disposing, so every later status, progress and count update
-                ' from the worker becomes a no-op instead of touching a disposed form.
+                ' This is set before closing, so every later status, progress and count update
+                ' from the worker becomes a no-op instead of touching a closed form.
                 m_bTerminated = True
                 m_objNotifyIcon.Visible = False
                 m_objNotifyIcon.Dispose()
@@ -226,7 +226,7 @@ Partial Public NotInheritable Class PrintProgressForm
                 End If
                 m_bCompleted = False
                 m_log.LogMessage(1, "m_blnMinimize = False")
-                Me.Dispose()
+                Me.Close()
             End If
         Catch ex As Exception
             m_log.LogMessage(1, "HandlePrintQueueFinished() Fehler: {0}", ex.ToString())

@@ -1,14 +1,18 @@
 Imports System.Collections
+Imports System.Reflection
+Imports System.Threading
 Imports System.Windows.Forms
 Imports Shadowarchive
 Imports Tests.Part003.Dialogs
 
 Namespace Part005
     ''' <summary>
-    ''' The exporter's jobs on a settings file of their own: the start, the settings kept across a
-    ''' restart, the progress form's command line, the export job's error summary, the orphan rules
-    ''' and the sign-in.
+    ''' The exporter's jobs on a settings file of their own: the start, the choices kept across a
+    ''' restart, the settings round trip, Run and the progress form (command line, tray, cancel,
+    ''' rerun countdown, error summary), the index file's rules and the sign-in. Other classes that
+    ''' change DatabasePaths.SettingsFile join this collection.
     ''' </summary>
+    <Collection("Part005 settings")>
     Public Class ExporterTests
         Implements IDisposable
 
@@ -25,22 +29,49 @@ Namespace Part005
             Shadowarchive.Main.m_log.LogFile = String.Empty
             DatabasePaths.SettingsFile = m_settingsFile
             Directory.Delete(m_folder, True)
+            ' What the hidden names put in the working folder: the archive database of the hidden
+            ' connection template and the folder of the error status file.
+            File.Delete(Path.Combine(Environment.CurrentDirectory, "s1423653491"))
+            Dim statusFolder As String = Path.Combine(Environment.CurrentDirectory, "s1423648044")
+            If Directory.Exists(statusFolder) Then Directory.Delete(statusFolder, True)
         End Sub
+
+        Private Shared Sub SetMember(ByVal target As Object, ByVal name As String, ByVal value As Object)
+            Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+            Dim field As FieldInfo = target.GetType().GetField(name, flags)
+            If field IsNot Nothing Then field.SetValue(target, value) Else target.GetType().GetProperty(name, flags).SetValue(target, value)
+        End Sub
+
+        Private Shared Function Values(ByVal settings As AppSettings) As Object()
+            Return New Object() {settings.ShowPreview, settings.VerboseLogging, settings.RememberFolder, settings.SkipHidden, settings.ShowSplash,
+                settings.ServerAddress, settings.TimeoutSeconds, settings.RetryCount, settings.ShowNotifications, settings.CompressBackups,
+                settings.ConfirmDelete, settings.UseProxy, settings.RunAtStartup, settings.DatabasePath, settings.LocalFolder}
+        End Function
 
         <Fact>
         Public Sub StartMakesTheMainFormFromTheSettings()
             DatabasePaths.WriteKeyedString("Language", "107", "Exporter")
             DatabasePaths.WriteString("s1423650824", m_folder)
-            Using form As Form = Bootstrapper.GetInstance().GetForm()
-                Dim main As Main = Assert.IsType(Of Main)(form)
-                Assert.Equal("Exporter", main.Text)
-                Assert.Equal(m_folder, main.ExportPathBox.Text)
-                Assert.Equal("Run", main.RunButton.Text)
-            End Using
+            ' With its log on (a level in the registry), the start writes to it.
+            Dim log As String = Path.Combine(m_folder, "Shadowarchive.log")
+            Dim level As Integer = Shadowarchive.Main.m_log.LogLevel
+            Shadowarchive.Main.m_log.LogFile = log
+            Shadowarchive.Main.m_log.LogLevel = 2
+            Try
+                Using form As Form = Bootstrapper.GetInstance().GetForm()
+                    Dim main As Main = Assert.IsType(Of Main)(form)
+                    Assert.Equal("Exporter", main.Text)
+                    Assert.Equal(m_folder, main.ExportPathBox.Text)
+                    Assert.Equal("Run", main.RunButton.Text)
+                End Using
+            Finally
+                Shadowarchive.Main.m_log.LogLevel = level
+            End Try
+            Assert.Contains("Started", File.ReadAllText(log))
         End Sub
 
         <Fact>
-        Public Sub FolderChoicesAreKeptAcrossARestart()
+        Public Sub FolderAndArchiveChoicesAreKeptAcrossARestart()
             Dim archive As String = Path.Combine(m_folder, "Archive.mdb")
             Dim export As String = Path.Combine(m_folder, "export")
             Using first As New Main()
@@ -49,6 +80,7 @@ Namespace Part005
                 first.Main_FormClosing(first, New FormClosingEventArgs(CloseReason.UserClosing, False))
             End Using
             Using second As New Main()
+                Assert.Equal(archive, second.ArchivePathBox.Text)
                 Assert.Equal(export, second.ExportPathBox.Text)
             End Using
             ' Each archive keeps its own export folder, found whatever the case of its path; the
@@ -57,6 +89,63 @@ Namespace Part005
             Assert.Equal(export, settings.ResolveFolder(archive.ToUpper()))
             Assert.Equal(settings.LocalFolder, settings.ResolveFolder(Path.Combine(m_folder, "other.mdb")))
             Assert.True(settings.IsUnregistered)
+        End Sub
+
+        <Fact>
+        Public Sub SettingsComeBackAsTheyWereSaved()
+            Assert.Equal(New Object() {True, True, False, False, False, "s1423650699", 600, 0, False, True, False, False, False, String.Empty, String.Empty},
+                         Values(New AppSettings()))
+            Dim saved As New AppSettings()
+            saved.ShowPreview = False
+            saved.VerboseLogging = False
+            saved.RememberFolder = True
+            saved.SkipHidden = True
+            saved.ShowSplash = True
+            saved.ServerAddress = "|SRV1|SRV2|"
+            saved.TimeoutSeconds = 30
+            saved.RetryCount = 7
+            saved.ShowNotifications = True
+            saved.CompressBackups = False
+            saved.ConfirmDelete = True
+            saved.UseProxy = True
+            saved.RunAtStartup = True
+            saved.DatabasePath = Path.Combine(m_folder, "Archive.mdb")
+            saved.LocalFolder = Path.Combine(m_folder, "export")
+            saved.SaveSettings()
+            Assert.Equal(Values(saved), Values(New AppSettings()))
+        End Sub
+
+        <Fact>
+        Public Sub RunOpensTheProgressFormWhichStopsAtTheConnect()
+            DatabasePaths.WriteKeyedString("Language", "202", "no connection")
+            Dim export As String = Path.Combine(m_folder, "export")
+            Directory.CreateDirectory(export)
+            DatabasePaths.WriteString("s1423650824", export)
+            Dim messages As New List(Of String)
+            Dim loading As Boolean = False
+            Dim progress As PrintProgressForm = Nothing
+            RunWithDialogs(Sub()
+                               Using main As New Main()
+                                   CallPrivate(main, "RunButton_Click", main.RunButton, EventArgs.Empty)
+                                   progress = DirectCast(GetField(GetType(Main), main, "m_progressDlg"), PrintProgressForm)
+                               End Using
+                           End Sub,
+                           Sub(dialog)
+                               If TypeOf dialog Is PrintProgressForm Then
+                                   loading = True
+                               Else
+                                   messages.Add(MessageText(dialog))
+                                   dialog.Close()
+                               End If
+                           End Sub)
+            ' The archive opens through its hidden connection template, the licence in it is not
+            ' refused, so the progress form loads and starts the job; the archive's connect fails
+            ' (no data source), and the form closes after its message.
+            Assert.Equal(New String() {"no connection"}, messages.ToArray())
+            Assert.True(loading)
+            Assert.False(progress.Visible)
+            Assert.False(progress.HasCompleted())
+            Assert.Equal(export, DatabasePaths.ReadValue("s1423650824", String.Empty))
         End Sub
 
         <Fact>
@@ -83,52 +172,91 @@ Namespace Part005
         End Sub
 
         <Fact>
-        Public Sub ExportJobEndsInItsErrorSummary()
-            DatabasePaths.WriteKeyedString("Language", "202", "no connection")
-            DatabasePaths.WriteKeyedString("Language", "401", "folders {0}, failed {6}")
+        Public Sub HiddenProgressGoesToTheTrayWhoseExitCancels()
             Dim settings As New AppSettings()
-            settings.UseDatabase = True
-            settings.LocalFolder = m_folder
-            settings.CompressBackups = True
-            Dim messages As New List(Of String)
-            Dim started As Boolean = True
-            RunWithDialogs(Sub()
-                               Dim job As New ArchiveJob(settings)
-                               Using form As New PrintProgressForm(settings)
-                                   started = job.Start(settings, form)
-                                   job.RunJob(Nothing)
-                               End Using
-                           End Sub,
-                           Sub(dialog)
-                               messages.Add(MessageText(dialog))
-                               dialog.Close()
-                           End Sub)
-            ' The database gets no user, so the connect stops; the job then fails as a whole and
-            ' the summary counts that failure. Its error line goes to the status file.
-            Assert.False(started)
-            Assert.Equal(New String() {"no connection", "folders -1, failed 1"}, messages.ToArray())
-            Dim statusFolder As String = Path.Combine(Environment.CurrentDirectory, "s1423648044")
-            Try
-                Dim line As String = File.ReadAllText(Path.Combine(statusFolder, "s1423648027"))
-                Assert.Equal("s1423648012" & Environment.NewLine, line)
-            Finally
-                Directory.Delete(statusFolder, True)
-            End Try
+            settings.CompressBackups = False
+            Using form As New PrintProgressForm(settings)
+                Dim job As New ArchiveJob(settings)
+                SetMember(form, "m_objShadowArchive", job)
+                Dim tray As NotifyIcon = DirectCast(GetField(GetType(PrintProgressForm), form, "_m_objNotifyIcon"), NotifyIcon)
+                CallPrivate(form, "btnHide_Click", form.btnHide, EventArgs.Empty)
+                Assert.True(tray.Visible)
+                form.ShowStatus(PrintProgressForm.StatusType.StatusTypeProgress, "Invoices")
+                form.SetTotalCount("4")
+                form.UpdateProgress(1)
+                Assert.Equal("Invoices25", tray.Text)
+                Assert.Equal(0, form.ctlProgress.Value)
+
+                CallPrivate(form, "m_mnuExit_Click", tray, EventArgs.Empty)
+                Assert.True(CBool(GetField(GetType(ArchiveJob), job, "m_stopped")))
+                Assert.True(settings.CompressBackups)
+                Assert.False(tray.Visible)
+                Assert.True(CBool(GetField(GetType(PrintProgressForm), form, "m_bTerminated")))
+            End Using
         End Sub
 
         <Fact>
-        Public Sub OrphansGoButTheIndexStays()
+        Public Sub ExportJobEndsInItsErrorSummaryAndRunsAgainAfterTheCountdown()
+            DatabasePaths.WriteKeyedString("Language", "202", "no connection")
+            DatabasePaths.WriteKeyedString("Language", "401", "folders {0}, failed {6}")
+            DatabasePaths.WriteKeyedString("Language", "122", "Exit")
             Dim settings As New AppSettings()
-            settings.UseDatabase = True
-            Dim job As New ArchiveJob(settings)
+            settings.LocalFolder = m_folder
+            settings.CompressBackups = False
+            Dim messages As New List(Of String)
+            Dim started As Boolean = True
+            Dim form As PrintProgressForm = Nothing
+            RunWithDialogs(Sub()
+                               form = New PrintProgressForm(settings)
+                               ' The job's threads call the form, which hands the calls to this thread.
+                               Dim handle As IntPtr = form.Handle
+                               Dim job As New ArchiveJob(settings)
+                               SetMember(form, "m_objShadowArchive", job)
+                               SetMember(form, "m_intNextScanTime", 1)
+                               started = job.Start(settings, form)
+                               CallPrivate(form, "CheckForNextRun")
+                               While Not CBool(GetField(GetType(PrintProgressForm), form, "m_bTerminated"))
+                                   Application.DoEvents()
+                                   Thread.Sleep(20)
+                               End While
+                           End Sub,
+                           Sub(dialog)
+                               messages.Add(MessageText(dialog))
+                               ' After the rerun's summary, /terminate ends the form.
+                               If messages.Count = 3 Then settings.CompressBackups = True
+                               dialog.Close()
+                           End Sub)
+            ' The archive gets no data source, so the connect stops; each run then fails as a whole
+            ' and its summary counts that failure, and the countdown (its Exit button) starts the
+            ' next run. The failure's line goes to the status file.
+            Assert.False(started)
+            Assert.Equal(New String() {"no connection", "folders -1, failed 1", "folders -1, failed 1"}, messages.ToArray())
+            Assert.Equal("Exit", form.btnCancel.Text)
+            Assert.False(form.HasCompleted())
+            Dim line As String = File.ReadAllText(Path.Combine(Environment.CurrentDirectory, "s1423648044", "s1423648027"))
+            Assert.Equal("s1423648012" & Environment.NewLine, line)
+            form.Dispose()
+        End Sub
+
+        <Fact>
+        Public Sub RemovedAndOrphanItemsGoButTheIndexStays()
+            Dim job As New ArchiveJob(New AppSettings())
+            Dim index As String = Path.Combine(m_folder, "s1423650233")
+            File.WriteAllText(index, "index")
+            File.WriteAllText(Path.Combine(m_folder, "removed.pdf"), "x")
             File.WriteAllText(Path.Combine(m_folder, "gone.pdf"), "x")
-            File.WriteAllText(Path.Combine(m_folder, "s1423650233"), "index")
             Directory.CreateDirectory(Path.Combine(m_folder, "old", "sub"))
-            CallPrivate(job, "DeleteOrphanFiles", m_folder, New ArrayList(New String() {"gone.pdf", "s1423650233"}))
+            Dim fileNames As New ArrayList(New String() {"s1423650233", "removed.pdf", "gone.pdf"})
+            ' An item the archive no longer has loses its file, which the orphan pass then skips;
+            ' its index entry is found by a hidden XPath, where the removal stops.
+            Dim known As New Hashtable()
+            known.Add(5, New ItemRecord With {.Id = 5, .Name = "removed.pdf"})
+            Assert.ThrowsAny(Of TargetInvocationException)(Sub() CallPrivate(job, "DeleteRemovedFiles", New XmlSettingsFile(index), known, 0, m_folder, fileNames))
+            CallPrivate(job, "DeleteOrphanFiles", m_folder, fileNames)
             CallPrivate(job, "DeleteOrphanFolders", m_folder, New ArrayList(New String() {"old", "never"}))
             Assert.Equal(New String() {"s1423650233"}, Directory.GetFiles(m_folder).Select(Function(f) Path.GetFileName(f)).Where(Function(f) f <> "Shadowarchive.ini").ToArray())
             Assert.False(Directory.Exists(Path.Combine(m_folder, "old")))
-            Assert.Equal(1, CInt(GetField(GetType(ArchiveJob), job, "m_FilesDeleted")))
+            Assert.Equal(2, CInt(GetField(GetType(ArchiveJob), job, "m_FilesDeleted")))
             Assert.Equal(1, CInt(GetField(GetType(ArchiveJob), job, "m_FoldersDeleted")))
         End Sub
 
