@@ -51,17 +51,9 @@ Public Enum QueryId
     GetInfoPageCount
     GetInfoDocumentCount
     GetInfoFolderCount
-    DocumentCount
-    DocumentGet
-    DocumentNodeGet
     FolderSubFolderParentIdGet
     GetShadowDocument
-    GetUsersQuery20
     ImagesGetByParent
-    ImagesGetByParents
-    ImagesGetByProperties
-    ImagesGetParents
-    ImagesGetParentsByProperties
     ImagesGetThumbnail
     LicenseLockQuery
     MenuChildGet
@@ -72,18 +64,27 @@ Public Enum QueryId
     PageImageSingleSize
     PageImageThumbsDB
     RetrieveLicenseFromString
-    SearchTemplateCount
     SearchTemplateGet
-    SearchTemplateGetByParents
-    SearchTemplateGetByProperties
-    SearchTemplateNameGet
     SearchTemplateNameGetFolderParent
     SearchTemplateNameGetPath
     SearchTemplateParentIdGet
     SearchTemplatesGet
-    SearchTemplatesGetByParents
-    SearchTemplatesGetByProperties
-    SearchTemplatesGetSubFiles
     SearchTemplatesGetSubFolders
     SystemExpirationQuery
+    ' The callers' names of queries that the gateways run under another name.
+    DocumentCount = GetInfoDocumentCount
+    DocumentGet = GetImageInfoQuery
+    DocumentNodeGet = DocumentQuery01
+    GetUsersQuery20 = UsersQuery01
+    ImagesGetByParents = GetFoldersQuery01
+    ImagesGetByProperties = GetFoldersQuery02
+    ImagesGetParents = GetFolderQuery01
+    ImagesGetParentsByProperties = GetFolderQuery02
+    SearchTemplateCount = GetInfoPageCount
+    SearchTemplateGetByParents = GetDocumentQuery01
+    SearchTemplateGetByProperties = GetDocumentQuery02
+    SearchTemplateNameGet = ItemTypeQuery
+    SearchTemplatesGetByParents = GetDocumentsQuery01
+    SearchTemplatesGetByProperties = GetDocumentsQuery02
+    SearchTemplatesGetSubFiles = GetChildIdsQuery01
 End Enum

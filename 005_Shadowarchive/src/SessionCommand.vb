@@ -9,9 +9,10 @@ Public Enum SessionCommand
     SetSessionDetails01
     UpdateUserEmail01
     UpdateWidthHeight
-    DocumentSetResolution
     InsertLicenseData
     InsertLicenseData02
-    RemoveLockLicTable
     UpdateSystemExpirationDate
+    ' The callers' names of commands that the gateways run under another name.
+    DocumentSetResolution = UpdateWidthHeight
+    RemoveLockLicTable = RemoveLock02
 End Enum
