@@ -9,8 +9,6 @@ Friend Interface IImageService
     Function SetThumbnailSize(ByVal width As Integer, ByVal height As Integer) As Integer
     Function GetDocumentId(ByVal pageId As Integer) As Integer
     Function GetPageNumber(ByVal pageId As Integer) As Integer
-    Function FolderIdGet(ByVal documentId As Integer) As Integer
-    Function FolderdockeyGet(ByVal folderId As Integer) As Integer
     Function SavePageText(ByVal pageId As Integer, ByVal text As String) As Boolean
     ''' <summary>
     ''' The page bytes come back through the ByRef data array; the Integer result is separate from

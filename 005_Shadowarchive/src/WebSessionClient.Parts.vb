@@ -1,25 +1,5 @@
 Partial Friend Class WebSessionClient
 
-    ''' <summary>
-    ''' The document a page belongs to; 0 when there is no such page.
-    ''' </summary>
-    Public Overridable Function GetDocumentId(ByVal pageId As Integer) As Integer Implements IImageService.GetDocumentId
-        Using rs As IDataReader = Me.DataAccess.ExecuteQueryReader(QueryId.GetDocumentIdQuery, pageId.ToString())
-            If rs IsNot Nothing AndAlso rs.Read Then Return DataReaderHelper.ReadIntColumn(0, rs)
-        End Using
-        Return 0
-    End Function
-
-    ''' <summary>
-    ''' The number of a page in its document; 0 when there is no such page.
-    ''' </summary>
-    Public Overridable Function GetPageNumber(ByVal pageId As Integer) As Integer Implements IImageService.GetPageNumber
-        Using rs As IDataReader = Me.DataAccess.ExecuteQueryReader(QueryId.GetPageNrQuery, pageId.ToString())
-            If rs IsNot Nothing AndAlso rs.Read Then Return DataReaderHelper.ReadIntColumn(0, rs)
-        End Using
-        Return 0
-    End Function
-
     Public Function GetDatabase() As ArchiveDatabase Implements IImageService.GetDatabase
         Return New ArchiveDatabase(Me.DataAccess)
     End Function

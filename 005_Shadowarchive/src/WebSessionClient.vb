@@ -123,7 +123,7 @@ Partial Friend Class WebSessionClient
     End Function
 
     'this gets the folder id for a docid
-    Public Overridable Function FolderIdGet(ByVal documentId As Integer) As Integer Implements IImageService.FolderIdGet
+    Public Overridable Function FolderIdGet(ByVal documentId As Integer) As Integer Implements IImageService.GetDocumentId
         Dim parentFolderId As Integer = 0
 
         Using _ds As IDataReader = Me.DataAccess.ExecuteQueryReader(QueryId.SearchTemplateGet, documentId.ToString())
@@ -240,7 +240,7 @@ Partial Friend Class WebSessionClient
         Return names
     End Function
 
-    Public Overridable Function FolderdockeyGet(ByVal folderId As Integer) As Integer Implements IImageService.FolderdockeyGet
+    Public Overridable Function FolderdockeyGet(ByVal folderId As Integer) As Integer Implements IImageService.GetPageNumber
         Dim aFolder As Integer = 0
 
         Try
