@@ -1,7 +1,7 @@
 ''' <summary>
 ''' One document of the archive as its row holds it: id, folder, name, date, page count, whether it
-''' is graphical, its file extension and whether it is read-only, plus the access rights read for
-''' it. Its pages, text and notes are read from the archive when asked for.
+''' is graphical, its file extension and whether it is read-only. Its pages, text and notes are
+''' read from the archive when asked for.
 ''' </summary>
 Public NotInheritable Class FileDescriptor
 
@@ -14,7 +14,6 @@ Public NotInheritable Class FileDescriptor
     Private m_isGraphical As Boolean
     Private m_extension As String
     Private m_isReadOnly As Boolean
-    Private m_rights As Integer
 
     Friend Sub New(ByVal store As AdapterSource, ByVal id As Integer, ByVal folderId As Integer, ByVal name As String, ByVal isoDate As String, ByVal pageCount As Integer, ByVal isGraphical As Boolean, ByVal extension As String, ByVal isReadOnly As Boolean)
         m_store = store
@@ -70,12 +69,12 @@ Public NotInheritable Class FileDescriptor
         Return m_isReadOnly
     End Function
 
-    Public Function GetRights() As Integer
-        Return m_rights
-    End Function
-
-    Friend Sub SetRights(ByVal rights As Integer)
-        m_rights = rights
+    ''' <summary>
+    ''' The page count, where the archive counts the pages apart from the document's row (a
+    ''' database file).
+    ''' </summary>
+    Friend Sub SetRights(ByVal pageCount As Integer)
+        m_pageCount = pageCount
     End Sub
 
     ''' <summary>

@@ -214,9 +214,8 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
 
     Public Overrides Function DocFolderlistGet(id As Integer) As FileDescriptor
         Dim descriptor As FileDescriptor = MyBase.DocFolderlistGet(id)
-        ' Rights on the descriptor come from the base class's effective rights, not from this
-        ' class's DocCountGet.
-        descriptor.SetRights(MyBase.DocCountGet(descriptor.GetId()))
+        ' The page count on the descriptor is read with the base class's count query.
+        descriptor.SetRights(MyBase.FolderdockeyGet(descriptor.GetId()))
         Return descriptor
     End Function
 
@@ -225,7 +224,7 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
         Dim items() As FileDescriptor = list.ToArray()
         For index As Integer = 0 To items.Length - 1
             Dim item As FileDescriptor = items(index)
-            item.SetRights(MyBase.DocCountGet(item.GetId()))
+            item.SetRights(MyBase.FolderdockeyGet(item.GetId()))
         Next
         Return list
     End Function
