@@ -61,7 +61,7 @@ Public NotInheritable Class AdapterSource
     ''' <summary>
     ''' Logs in on the database of the gateway: a database file (OleDb) as a shadow archive, any
     ''' other database through a session client. The session's own checks (licence, user rights)
-    ''' decide the result; only Connected keeps the session.
+    ''' decide the result; only Connected keeps the session and its gateway.
     ''' </summary>
     Public Function Connect(ByVal gateway As IQueryGateway) As LoginResult
         Disconnect()
@@ -72,13 +72,14 @@ Public NotInheritable Class AdapterSource
             m_service = New WebSessionClient(Me, gateway)
         End If
         Dim result As LoginResult = m_service.Login()
-        If result <> LoginResult.Connected Then m_service = Nothing
+        If result <> LoginResult.Connected Then Disconnect()
         Return result
     End Function
 
     Public Sub Disconnect()
         If m_service IsNot Nothing Then m_service.ClearImageCache()
         m_service = Nothing
+        m_gateway = Nothing
     End Sub
 
     Friend Function GetImageService() As WebSessionClient

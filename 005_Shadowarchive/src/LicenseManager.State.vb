@@ -23,15 +23,12 @@ Partial Friend NotInheritable Class LicenseManager
         End Sub
 
         ''' <summary>
-        ''' Reads the licence of the system: its product code, decoded with the system id, must be
-        ''' active. The serial it carries is kept.
+        ''' The licence of the system. Its format and keys are not in the repository, so no licence
+        ''' reads here: ReadLicense refuses every licence and leaves the state reset.
         ''' </summary>
         Friend Function ReadLicense(ByVal passwd As String, ByVal sysId As String, ByVal liccontent As String) As Boolean
             Init()
-            If LicenseManager.ParseProductCode(sysId, liccontent, isRegistered, serialNumber) Then
-                settings = New LicenseInfo(serialNumber, 0L)
-                isValid = isRegistered
-            End If
+            AppContext.Logger.LogMessage(1, "The licence of system {0} cannot be read here.", sysId)
             Return isValid
         End Function
 
