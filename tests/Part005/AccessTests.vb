@@ -81,8 +81,9 @@ Namespace Part005
         ''' <summary>
         ''' The searcher each server gateway makes splits the search text: terms at spaces or line
         ''' ends, a leading minus excludes a term and a plus takes it back, quotes keep a phrase
-        ''' (handed on quoted), a minus inside a word stays; "$name = value" criteria are read with
-        ''' or without quotes. A database file has no searcher.
+        ''' (handed on quoted), a minus inside a word stays; "$name=value" criteria are read with or
+        ''' without quotes (the blank they may skip around "=" is a hidden string). A database file
+        ''' has no searcher. The searches themselves need a logged-in session: behind the licence.
         ''' </summary>
         <Fact>
         Public Sub SearchersSplitTheSearchText()
