@@ -3,10 +3,8 @@ Imports System.Text
 Partial Friend NotInheritable Class LicenseChecker
 
     ''' <summary>
-    ''' The licence text of the archive, decoded. It is Xor-ed hex text under the checker's key
-    ''' followed by the machine id it was issued for, and reads
-    ''' "type|major|minor|kind|from|to|days|flags|owner" with the dates as yyyyMMdd (0: open). A
-    ''' licence is valid only on its own machine, decoded in full and not past its end date.
+    ''' The licence text of the archive. Its format and keys are not in the repository, so no
+    ''' licence decodes here: Decode refuses every licence and leaves the state reset.
     ''' </summary>
     Partial Friend NotInheritable Class LicenseState
 
@@ -29,37 +27,7 @@ Partial Friend NotInheritable Class LicenseChecker
 
         Public Function Decode(ByVal key As String, ByVal machineId As String, ByVal license As String) As Boolean
             Reset()
-            If Not String.Equals(machineId, machineNumber, StringComparison.OrdinalIgnoreCase) Then
-                AppLogger.Logger.LogMessage(1, "The licence is issued for machine {0}, this is {1}.", machineId, machineNumber)
-                Return False
-            End If
-            Try
-                Dim text As String = Encoding.ASCII.GetString(TelvoTra.Utils.Encryption.DecryptB(license, Encoding.ASCII.GetBytes(key & machineId)))
-                Dim parts() As String = text.Split("|"c)
-                If parts.Length <> 9 Then
-                    AppLogger.Logger.LogMessage(1, "The licence text cannot be read.")
-                    Return False
-                End If
-                typeCode = Integer.Parse(parts(0))
-                majorVersion = Integer.Parse(parts(1))
-                minorVersion = Integer.Parse(parts(2))
-                kind = CType(Integer.Parse(parts(3)), LicenseKind)
-                rangeStart = Integer.Parse(parts(4))
-                rangeEnd = Integer.Parse(parts(5))
-                dayCount = Integer.Parse(parts(6))
-                isRegular = parts(7).Contains("R")
-                isExtra = parts(7).Contains("X")
-                isLocked = parts(7).Contains("L")
-                ownerText = parts(8)
-                licenseText = text
-                Dim today As Integer = Integer.Parse(Date.Today.ToString("yyyyMMdd"))
-                isExpired = (rangeEnd > 0 AndAlso today > rangeEnd) OrElse (rangeStart > 0 AndAlso today < rangeStart)
-                isValid = Not isExpired AndAlso Not isLocked
-                If isExpired Then AppLogger.Logger.LogMessage(1, "The licence of {0} is out of its dates.", ownerText)
-            Catch ex As Exception
-                AppLogger.Logger.LogMessage(1, "The licence cannot be decoded: {0}", ex.ToString())
-                Reset()
-            End Try
+            AppLogger.Logger.LogMessage(1, "The licence for machine {0} cannot be decoded here.", machineId)
             Return isValid
         End Function
     End Class
