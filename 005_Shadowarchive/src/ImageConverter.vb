@@ -5,7 +5,7 @@ Imports System.Threading
 Partial Public NotInheritable Class ImageConverter
 
 
-    Private Shared log As DiagnosticLogger = New DiagnosticLogger(StringTable.GetString(1423653636), DatabasePaths.LogDirectory)
+    Private Shared log As DiagnosticLogger = New DiagnosticLogger(StringTable.GetString(1423653636), DatabasePaths.LogPath)
 #Region "Private member"
     Private gsThread, gsExtractionEngine As Object
     Private gsThreadMId As Integer

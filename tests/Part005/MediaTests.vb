@@ -80,6 +80,24 @@ Namespace Part005
         End Sub
 
         <Fact>
+        Public Sub PageOfAnImageIsSavedByItsPixelFormat()
+            Dim scan As String = Path.Combine(m_folder, "scan.tif")
+            IO.File.WriteAllBytes(scan, PageBlob(ImageFormat.Tiff))
+            Dim page As String = ImageHelper.SavePageAsImage(scan, m_folder, 1)
+            Assert.Equal(Path.Combine(m_folder, "scans1423675565"), page)
+            Assert.Equal(ImageFormat.Jpeg, FormatOf(page))
+            ' A page past the last one is refused before anything is written.
+            Assert.Throws(Of ArgumentException)(Function() ImageHelper.SavePageAsImage(scan, m_folder, 2))
+            Assert.Throws(Of ArgumentException)(Function() FrameImageExporter.SaveFrameImage(scan, 2))
+            ' A one-bit image asked for as JPEG is saved as PNG.
+            Using bw As Image = Image.FromStream(New MemoryStream(PageBlob(ImageFormat.Png, True)))
+                Dim saved As String = ImageHelper.SaveImageAs(bw, Path.Combine(m_folder, "bw"), ImageFormat.Jpeg)
+                Assert.Equal(Path.Combine(m_folder, "bws1423653053"), saved)
+                Assert.Equal(ImageFormat.Png, FormatOf(saved))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ComConverterSavesTheBlobAsAFile()
             Dim converter As New ComImageConverter()
             Dim target As String = Path.Combine(m_folder, "page.tif")
