@@ -100,8 +100,9 @@ Friend Module Kernel32
     End Function
 
     ''' <summary>
-    ''' Connects to the pipe (waiting up to nTimeOut milliseconds), sends the message and reads the
-    ''' reply: all that the server writes until it lets go of the pipe.
+    ''' Connects to the pipe, sends the message and reads the reply: all that the server writes until
+    ''' it lets go of the pipe. Waiting for the server, to connect or to answer, ends after nTimeOut
+    ''' milliseconds.
     ''' </summary>
     Friend Function CallNamedPipeA(ByVal lpNamedPipeName As String, ByVal lpInBuffer As Byte(), ByVal nInBufferSize As Integer, ByVal lpOutBuffer As Byte(), ByVal nOutBufferSize As Integer, ByRef lpBytesRead As Integer, ByVal nTimeOut As Integer) As Integer
         lpBytesRead = 0
@@ -112,7 +113,9 @@ Friend Module Kernel32
                 client.Flush()
                 Dim count As Integer = -1
                 While count <> 0 AndAlso lpBytesRead < nOutBufferSize
-                    count = client.Read(lpOutBuffer, lpBytesRead, nOutBufferSize - lpBytesRead)
+                    Dim reading As Threading.Tasks.Task(Of Integer) = client.ReadAsync(lpOutBuffer, lpBytesRead, nOutBufferSize - lpBytesRead)
+                    If Not reading.Wait(nTimeOut) Then Return 0
+                    count = reading.Result
                     lpBytesRead += count
                 End While
             End Using
