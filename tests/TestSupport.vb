@@ -1,3 +1,7 @@
+' The tests show forms and message boxes, start the suite's programs and open named pipes: they run one
+' at a time, so that one test's windows, processes and pipes are not taken for another's.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Paths of the suite's built programs and temporary folders for the tests.</summary>
 Public Module TestSupport
     ''' <summary>The repository's root folder, found above the test assembly.</summary>
