@@ -5,7 +5,7 @@ Imports TelvoTra.FTR
 ''' Example host of the suite's controls: the toolbar, the tabs, the info control, the scroll bar
 ''' and the thumbnail viewer on one form, each event shown in the status line; the menu opens the
 ''' rules wizard on a rules file and the login form. The thumbnail viewer shows a thumbs database
-''' that it makes with CreateThumbsDatabase and fills with WriteThumb.
+''' that it makes with CreateThumbsDatabase and fills with WriteThumb where the file is missing.
 ''' Start: Host.exe [thumbs database file [rules file]], by default thumbs-example.db and
 ''' rules-example.xml in the temp folder.
 ''' </summary>
@@ -60,33 +60,45 @@ Module Program
                                   toolbar.ZoomMode = 3
                               End Sub
 
-        ' The thumbs database upgrades an archive's Item_B2 table; a new file gets an empty one.
+        ' The thumbs database upgrades an archive's Item_B2 table; a new file gets an empty one and
+        ' twelve thumbs, a file that is there is shown as it is.
         viewer.EnableLog(3, sDatabase & ".log")
-        File.Delete(sDatabase)
-        Using db As New System.Data.SQLite.SQLiteConnection("data source=" & sDatabase)
-            db.Open()
-            Using cmd As New System.Data.SQLite.SQLiteCommand(ArchiveTable, db)
-                cmd.ExecuteNonQuery()
+        Dim bNew As Boolean = Not File.Exists(sDatabase)
+        If bNew Then
+            Using db As New System.Data.SQLite.SQLiteConnection("data source=" & sDatabase)
+                db.Open()
+                Using cmd As New System.Data.SQLite.SQLiteCommand(ArchiveTable, db)
+                    cmd.ExecuteNonQuery()
+                End Using
             End Using
-        End Using
-        ' CreateThumbsDatabase gives False here: it upgrades the table, then its views, which take a
-        ' parameter, are refused by SQLite. 20 is the DBMS number of SQLite.
-        viewer.CreateThumbsDatabase(sDatabase)
+            ' CreateThumbsDatabase gives False here: it upgrades the table, then its views, which take
+            ' a parameter, are refused by SQLite.
+            viewer.CreateThumbsDatabase(sDatabase)
+        End If
+        ' 20 is the DBMS number of SQLite.
         If Not viewer.Connect("localhost", sDatabase, "", "", 20, 0, False) Then
             status.Text = "No connection to the thumbs database " & sDatabase
         End If
 
         viewer.SetThumbSize(120, 90)
         Dim colors() As Color = {Color.SteelBlue, Color.IndianRed, Color.SeaGreen, Color.Goldenrod, Color.MediumPurple, Color.Teal}
-        For nId As Integer = 1 To 12
+        For nId As Integer = 1 To If(bNew, 12, 0)
             Using bmp As New Bitmap(160, 120), g As Graphics = Graphics.FromImage(bmp), ms As New MemoryStream()
                 g.Clear(colors(nId Mod colors.Length))
                 g.DrawString(nId.ToString(), New Font(FontFamily.GenericSansSerif, 40), Brushes.White, 50, 25)
                 bmp.Save(ms, Imaging.ImageFormat.Png)
                 viewer.WriteThumb(nId, 1, ms.ToArray(), bmp.Width, bmp.Height)
             End Using
-            viewer.AddThumb("Document " & nId, "S-" & nId)
         Next
+        ' Each item of the archive table is a thumb, by its LINK.
+        Using db As New System.Data.SQLite.SQLiteConnection("data source=" & sDatabase), cmd As New System.Data.SQLite.SQLiteCommand("SELECT LINK FROM Item_B2 ORDER BY LINK", db)
+            db.Open()
+            Using rd As System.Data.SQLite.SQLiteDataReader = cmd.ExecuteReader()
+                While rd.Read()
+                    viewer.AddThumb("Document " & rd.GetInt64(0), "S-" & rd.GetInt64(0))
+                End While
+            End Using
+        End Using
 
         Application.Run(frm)
         viewer.Disconnect()
