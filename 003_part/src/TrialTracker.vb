@@ -2,7 +2,9 @@ Imports System.IO
 
 ''' <summary>
 ''' The trial's record (Trial.dat beside the settings file): the user who last signed in, when that
-''' was, and how many sends there have been. The trial is valid while a signed-in user is on record.
+''' was, and how many sends there have been. Whether the trial is valid is the licence server's to
+''' say; its terms are not in the repository and its stand-in (stubs/LicenseStore.vb) refuses, so
+''' IsValid refuses too, whatever the record holds.
 ''' </summary>
 Friend NotInheritable Class TrialTracker
 
@@ -30,7 +32,7 @@ Friend NotInheritable Class TrialTracker
     End Function
 
     Public Function IsValid() As Boolean
-        Return _user.Length > 0
+        Return False
     End Function
 
     ''' <summary>

@@ -4,8 +4,8 @@ Imports System.Windows.Forms
 Namespace Part003
     ''' <summary>
     ''' FileCopier's send job in this process. HandleCommand stops at the trial's sign-in, which the
-    ''' licence stand-in refuses; the modes of SendFiles and what lies behind that check are called
-    ''' directly.
+    ''' licence stand-in refuses, or for a saved user at the trial check behind the dialog; the modes
+    ''' of SendFiles and what lies behind that check are called directly.
     ''' </summary>
     Public Class SendTests
         Implements IDisposable
@@ -79,6 +79,30 @@ Namespace Part003
             ' The stand-in refuses the user's credentials (133); cancelled, the sign-in fails (132).
             Assert.Equal({"s221371379", "s221375481"}, shown)
             Assert.True(Directory.Exists(folder))
+        End Sub
+
+        <Fact>
+        Public Sub ASavedUserSignsInButTheTrialStopsTheSend()
+            Dim source As String = Path.GetDirectoryName(MakeFile("in/a.txt"))
+            MakeFile("in/b.txt")
+            Dim destination As String = Directory.CreateDirectory(Path.Combine(folder, "to")).FullName
+            Directory.CreateDirectory(AppDirectory.LogFolder)
+            File.WriteAllLines(AppDirectory.SettingsFile, {"[s221376019]", "s221376012=bob"})
+            Try
+                RunWithDialogs(Sub() Call New FileCopier().HandleCommand("s221375064 " & source),
+                               Answer(Sub(form)
+                                          Dim dialog As SelectionForm = TryCast(form, SelectionForm)
+                                          If dialog Is Nothing Then Return
+                                          dialog.DestinationBox.Text = destination
+                                          dialog.OkButton.PerformClick()
+                                      End Sub))
+            Finally
+                File.Delete(AppDirectory.SettingsFile)
+            End Try
+
+            ' No sign-in form: the saved user is taken; the trial refuses (139) and nothing is copied.
+            Assert.Equal({"s221375203"}, shown)
+            Assert.Empty(Directory.GetFiles(destination))
         End Sub
 
         <Fact>
