@@ -115,23 +115,40 @@ Friend NotInheritable Class ClassifierEngine
     End Function
 
     ''' <summary>
-    ''' The folder whose words fit the text best, as its id, or empty where none reaches the match
-    ''' cut-off.
+    ''' The folder whose words fit the text best (by the log ratio, which does not round off as the
+    ''' probability does), as its id, or empty where it does not reach the match cut-off or two
+    ''' folders fit alike.
     ''' </summary>
     Public Function Classify(ByVal itemId As Integer, ByVal text As String) As String
         Dim strBest As String = String.Empty
-        Dim dblBest As Double = 0
+        Dim dblBest As Double = Double.MaxValue
+        Dim blnTie As Boolean = False
         m_objTexts(itemId) = text
+        For Each strCategory As String In GetCategories()
+            Dim dblLogRatio As Double = m_objClassifier.GetLogRatio(strCategory, text)
+            If dblLogRatio < dblBest Then
+                strBest = strCategory
+                dblBest = dblLogRatio
+                blnTie = False
+            ElseIf dblLogRatio = dblBest Then
+                blnTie = True
+            End If
+        Next
+        Dim dblProbability As Double = 1 / (1 + Math.Exp(dblBest))
+        If blnTie OrElse Not m_objClassifier.IsMatch(dblProbability) Then
+            strBest = String.Empty
+        End If
+        m_objLog.LogMessage(3, "Item {0} classified as '{1}' ({2})", itemId, strBest, dblProbability)
+        Return strBest
+    End Function
+
+    Private Function GetCategories() As List(Of String)
+        Dim lstCategories As New List(Of String)
         Dim objCategories As IDictionaryEnumerator = m_objDataSource.GetAll()
         Do While objCategories.MoveNext()
-            Dim dblProbability As Double = m_objClassifier.Classify(objCategories.Key.ToString, text)
-            If m_objClassifier.IsMatch(dblProbability) AndAlso dblProbability > dblBest Then
-                strBest = objCategories.Key.ToString
-                dblBest = dblProbability
-            End If
+            lstCategories.Add(objCategories.Key.ToString)
         Loop
-        m_objLog.LogMessage(3, "Item {0} classified as '{1}' ({2})", itemId, strBest, dblBest)
-        Return strBest
+        Return lstCategories
     End Function
 
     ''' <summary>
@@ -144,8 +161,8 @@ Friend NotInheritable Class ClassifierEngine
     End Sub
 
     ''' <summary>
-    ''' Teaches the text last classified for the item as a match of category, the item's folder, in
-    ''' a transaction that SaveChanges commits.
+    ''' Teaches the text last classified for the item as a match of category, the item's folder, and
+    ''' as a non-match of every other folder, in a transaction that SaveChanges commits.
     ''' </summary>
     Public Sub Train(ByVal itemId As Integer, ByVal category As String, ByVal saveNow As Boolean)
         Dim strText As String = Nothing
@@ -154,7 +171,24 @@ Friend NotInheritable Class ClassifierEngine
         End If
         m_objDataSource.BeginTransaction()
         m_blnDirty = True
+        Dim lstOthers As List(Of String) = GetCategories()
+        If Not lstOthers.Remove(category) Then
+            ' A new folder: the words taught to the others count against it, as if it had been there.
+            Dim lstTaught As New List(Of String)
+            Dim objCategories As IDictionaryEnumerator = m_objDataSource.GetAll()
+            Do While objCategories.MoveNext()
+                For Each objWord As DictionaryEntry In DirectCast(objCategories.Value, Hashtable)
+                    lstTaught.AddRange(Enumerable.Repeat(objWord.Key.ToString, CInt(DirectCast(objWord.Value, Long())(0))))
+                Next
+            Loop
+            For Each strWord As String In lstTaught
+                m_objDataSource.AddNonMatch(category, strWord)
+            Next
+        End If
         m_objClassifier.TeachMatch(category, strText)
+        For Each strOther As String In lstOthers
+            m_objClassifier.TeachNonMatch(strOther, strText)
+        Next
         If saveNow Then
             SaveChanges()
         End If

@@ -144,7 +144,7 @@ Friend NotInheritable Class ClassifierTrayApp
 
 			' The count includes this process, so more than 1 means another copy is already
 			' running. It returns before any tray icon or database is touched.
-			If NativeMethods.GetProcessesByName(Process.GetCurrentProcess().ProcessName).Length > 1 Then
+			If ProcessLookup.GetProcessesByName(Process.GetCurrentProcess().ProcessName).Length > 1 Then
 
 				appLog = New AppLog(StringTable.GetString(1770417885), StringTable.GetString(1770417831))
 				appLog.LogMessage(2, StringTable.GetString(1770417843))

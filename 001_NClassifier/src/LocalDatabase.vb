@@ -81,14 +81,14 @@ Friend NotInheritable Class SqlDatabase
 End Class
 
 ''' <summary>
-''' A SQLite database file given by its path: the data database of the remote mode and the
-''' exporter's archive database.
+''' A SQLite database file named by its connection string: the data database of the remote mode
+''' and the exporter's archive database.
 ''' </summary>
 Friend NotInheritable Class FileDatabase
     Inherits LocalDatabase
 
-    Friend Sub New(ByVal log As Log, ByVal path As String)
-        MyBase.New(New SQLiteConnectionStringBuilder() With {.DataSource = path}.ToString)
+    Friend Sub New(ByVal log As Log, ByVal connection As String)
+        MyBase.New(connection)
         LogConnectionState(log)
     End Sub
 

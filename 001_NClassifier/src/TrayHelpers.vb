@@ -1,12 +1,13 @@
+Imports System.Data.SQLite
 Imports System.IO
 
 ''' <summary>
-''' Builds the path of a database file from its folder and file name.
+''' Builds the connection string of a SQLite database file from its folder and file name.
 ''' </summary>
 Friend NotInheritable Class LocalizedText
 
     Friend Shared Function BuildConnectionString(ByVal folder As String, ByVal fileName As String) As String
-        Return Path.Combine(folder, fileName)
+        Return New SQLiteConnectionStringBuilder() With {.DataSource = Path.Combine(folder, fileName)}.ToString
     End Function
 
 End Class

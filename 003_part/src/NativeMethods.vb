@@ -4,12 +4,37 @@ Imports System.Reflection
 Imports System.Runtime.InteropServices
 
 ''' <summary>
+''' The process list by which a program counts its other instances: Process.GetProcessesByName,
+''' which under Mono names the other processes after the runtime ("mono-sgen"), so a process of the
+''' runtime counts by the program its command line runs. It opens no pipe, so the classifier tray
+''' (001) counts its instances by it too.
+''' </summary>
+Friend NotInheritable Class ProcessLookup
+
+    Friend Shared Function GetProcessesByName(ByVal processName As String) As Process()
+        Return Process.GetProcesses().Where(Function(candidate) IsNamed(candidate, processName)).ToArray()
+    End Function
+
+    Private Shared Function IsNamed(ByVal candidate As Process, ByVal processName As String) As Boolean
+        Try
+            If candidate.ProcessName.Equals(processName, StringComparison.OrdinalIgnoreCase) Then Return True
+            Dim args() As String = File.ReadAllText("/proc/" & candidate.Id & "/cmdline").Split(ControlChars.NullChar)
+            Return Path.GetFileName(args(0)).StartsWith("mono") AndAlso args.Any(Function(arg) arg.EndsWith(".exe", StringComparison.OrdinalIgnoreCase) AndAlso Path.GetFileNameWithoutExtension(arg).Equals(processName, StringComparison.OrdinalIgnoreCase))
+        Catch ex As Exception
+            ' The process has ended meanwhile, or shows no command line.
+            Return False
+        End Try
+    End Function
+
+End Class
+
+''' <summary>
 ''' FindWindow and SendMessage with WM_COPYDATA, by which one instance of the program finds the
-''' hidden window of another and hands it a text, and the process list by which it counts the other
-''' instances. user32 has no such calls under Mono, so each
-''' instance answers for its own open forms on a named pipe of its own ("App.&lt;process id&gt;"):
-''' FindWindow asks the other instances of the program for a form with that title, and SendMessage
-''' has the instance that owns the window hand WM_COPYDATA to the form's WndProc.
+''' hidden window of another and hands it a text. user32 has no such calls under Mono, so each
+''' instance answers for its own open forms on a named pipe of its own ("App.&lt;process id&gt;"),
+''' which it opens when it first uses this class: FindWindow asks the other instances of the program
+''' for a form with that title, and SendMessage has the instance that owns the window hand
+''' WM_COPYDATA to the form's WndProc.
 ''' </summary>
 Friend NotInheritable Class NativeMethods
 
@@ -46,25 +71,6 @@ Friend NotInheritable Class NativeMethods
         Return AskInstances(hWnd.ToInt64 & vbTab & lParam.dwData.ToInt32 & vbTab & text) <> 0
     End Function
 
-    ''' <summary>
-    ''' Process.GetProcessesByName, which under Mono names the other processes after the runtime
-    ''' ("mono-sgen"): a process of the runtime counts by the program its command line runs.
-    ''' </summary>
-    Friend Shared Function GetProcessesByName(ByVal processName As String) As Process()
-        Return Process.GetProcesses().Where(Function(candidate) IsNamed(candidate, processName)).ToArray()
-    End Function
-
-    Private Shared Function IsNamed(ByVal candidate As Process, ByVal processName As String) As Boolean
-        Try
-            If candidate.ProcessName.Equals(processName, StringComparison.OrdinalIgnoreCase) Then Return True
-            Dim args() As String = File.ReadAllText("/proc/" & candidate.Id & "/cmdline").Split(ControlChars.NullChar)
-            Return Path.GetFileName(args(0)).StartsWith("mono") AndAlso args.Any(Function(arg) arg.EndsWith(".exe", StringComparison.OrdinalIgnoreCase) AndAlso Path.GetFileNameWithoutExtension(arg).Equals(processName, StringComparison.OrdinalIgnoreCase))
-        Catch ex As Exception
-            ' The process has ended meanwhile, or shows no command line.
-            Return False
-        End Try
-    End Function
-
     Private Shared Function FindForm(ByVal title As String) As Form
         ' By index, backwards: the window's own thread may open or close a form meanwhile.
         For index As Integer = Application.OpenForms.Count - 1 To 0 Step -1
@@ -83,7 +89,7 @@ Friend NotInheritable Class NativeMethods
     ''' </summary>
     Private Shared Function AskInstances(ByVal request As String) As Long
         Dim current As Process = Process.GetCurrentProcess()
-        For Each other As Process In GetProcessesByName(current.ProcessName)
+        For Each other As Process In ProcessLookup.GetProcessesByName(current.ProcessName)
             If other.Id <> current.Id Then
                 Try
                     Using pipe As New NamedPipeClientStream(".", PipeName(other.Id), PipeDirection.InOut)

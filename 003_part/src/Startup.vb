@@ -75,7 +75,7 @@ Module Startup
 
         ' Check if there is another instance of the app running.
         Dim procs() As Process
-        procs = NativeMethods.GetProcessesByName(fileName)
+        procs = ProcessLookup.GetProcessesByName(fileName)
         If procs.Length > 1 Then
             result = False
             If loggerMain.GetLevel() > 1 Then

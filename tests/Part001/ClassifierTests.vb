@@ -46,6 +46,38 @@ Namespace Part001
             End Try
         End Sub
 
+        ''' <summary>
+        ''' Words that both folders were taught weigh nothing, so a long text, whose words would each
+        ''' push both folders to 1.0, goes to the folder whose own words it holds.
+        ''' </summary>
+        <Fact>
+        Public Sub ALongTextGoesToTheFolderWhoseWordsFitItBest()
+            Dim folder As String = NewTempFolder()
+            Dim engine As ClassifierEngine = NewEngine(folder)
+            Dim taught() As String = {
+                "The team won the match and the fans sang in the stadium",
+                "The striker scored a goal and the keeper saved a penalty",
+                "The coach and the players trained on the pitch for the league",
+                "The referee stopped the match and the team lost the game",
+                "The cook stirred the soup and the bread baked in the oven",
+                "The recipe needs flour and sugar and the butter for the cake",
+                "The chef chopped the onions and the garlic for the sauce",
+                "The kitchen smelled of the bread and the soup on the stove"}
+            Try
+                For nItem As Integer = 0 To taught.Length - 1
+                    engine.Classify(nItem, taught(nItem))
+                    engine.Train(nItem, If(nItem < 4, "101", "202"), True)
+                Next
+                Assert.Equal("101", engine.Classify(10, "The fans and the team saw the striker score a goal and the keeper miss the penalty as the coach and the players won the league match in the stadium"))
+                Assert.Equal("202", engine.Classify(11, "The chef and the cook baked the bread and the cake in the oven as the soup and the sauce of onions and garlic stood on the stove in the kitchen"))
+                ' Words of both folders alone fit neither.
+                Assert.Equal(String.Empty, engine.Classify(12, "the and the and the"))
+            Finally
+                engine.Unload()
+                Directory.Delete(folder, True)
+            End Try
+        End Sub
+
         <Fact>
         Public Sub FoldersAreMadeClassifiableAndTheirStateIsRead()
             Dim folder As String = NewTempFolder()

@@ -73,6 +73,8 @@ Namespace Part001
                 Assert.True(HasTable(database, "words"))
                 Thread.Sleep(2000)
                 Assert.False(first.HasExited)
+                ' The one-instance check opens no pipe of the file sender's (003) in the tray.
+                Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), "CoreFxPipe_App." & first.Id)))
                 ' The queue's hidden SQL fails in StartService, which logs it and goes on.
                 Using reader As New StreamReader(New FileStream(Path.Combine(home, "TelvoTra", "TelvoTraArchive.log"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
                     Assert.Contains(Token(1770420986), reader.ReadToEnd())
@@ -86,6 +88,36 @@ Namespace Part001
                     first.WaitForExit()
                 End If
                 Directory.Delete(home, True)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub InRemoteModeTheClassifierLoadsTheWordsFileOfItsConnectionFolder()
+            Dim folder As String = NewTempFolder()
+            ' A words file as the engine writes it, under the data database's name.
+            Dim words As New ClassifierEngine(New Log())
+            words.SetTargetDatabase("Data Source=" & Path.Combine(folder, Token(1770418505)))
+            words.Load()
+            words.Classify(1, "apple pear plum")
+            words.Train(1, "10", True)
+            words.Unload()
+            Directory.CreateDirectory(AppDirectory.LogFolder)
+            File.WriteAllLines(AppDirectory.SettingsFile, {"[NClassifier]", "Standalone=False", "ConnectionString=" & folder})
+            Dim tray As New ClassifierTrayApp()
+            tray.SetupTrayIcon(New Log())
+            Try
+                ' The control database's connection string is a hidden template: Initialize stops at
+                ' its tables, after the engine has been pointed at the words file.
+                Assert.False(tray.Initialize())
+                Dim engine As ClassifierEngine = DirectCast(Member("m_Classifier").GetValue(tray), ClassifierEngine)
+                engine.Load()
+                Assert.Equal("10", engine.Classify(2, "a ripe pear"))
+            Finally
+                File.Delete(AppDirectory.SettingsFile)
+                tray.ReleaseResources()
+                Member("mobjControlDatabase").SetValue(Nothing, Nothing)
+                Member("mobjDataDatabase").SetValue(Nothing, Nothing)
+                Directory.Delete(folder, True)
             End Try
         End Sub
 

@@ -29,9 +29,7 @@ Namespace Part005
             Shadowarchive.Main.m_log.LogFile = String.Empty
             DatabasePaths.SettingsFile = m_settingsFile
             Directory.Delete(m_folder, True)
-            ' What the hidden names put in the working folder: the archive database of the hidden
-            ' connection template and the folder of the error status file.
-            File.Delete(Path.Combine(Environment.CurrentDirectory, "s1423653491"))
+            ' What the hidden names put in the working folder: the folder of the error status file.
             Dim statusFolder As String = Path.Combine(Environment.CurrentDirectory, "s1423648044")
             If Directory.Exists(statusFolder) Then Directory.Delete(statusFolder, True)
         End Sub
@@ -138,9 +136,9 @@ Namespace Part005
                                    dialog.Close()
                                End If
                            End Sub)
-            ' The archive opens through its hidden connection template, the licence in it is not
-            ' refused, so the progress form loads and starts the job; the archive's connect fails
-            ' (no data source), and the form closes after its message.
+            ' The archive's hidden connection template opens nothing, which the licence check does
+            ' not count as a refusal, so the progress form loads and starts the job; the archive's
+            ' connect fails (no data source), and the form closes after its message.
             Assert.Equal(New String() {"no connection"}, messages.ToArray())
             Assert.True(loading)
             Assert.False(progress.Visible)

@@ -57,13 +57,20 @@ Namespace NClassifier.Bayesian
         End Function
 
         Public Function Classify(ByVal category As String, ByVal input As String) As Double Implements ICategorizedClassifier.Classify
-            ' ln((1-p1)...(1-pn) / (p1...pn)); the result is 1 / (1 + e^that).
+            Return 1 / (1 + Math.Exp(GetLogRatio(category, input)))
+        End Function
+
+        ''' <summary>
+        ''' ln((1-p1)...(1-pn) / (p1...pn)): the lower, the better the text fits the category. Unlike
+        ''' the probability, it does not round to 1.0 for a long text.
+        ''' </summary>
+        Friend Function GetLogRatio(ByVal category As String, ByVal input As String) As Double
             Dim dblLogRatio As Double = 0
             For Each strWord As String In GetWords(input)
                 Dim dblProbability As Double = GetProbability(_dataSource.GetWordProbability(category, strWord))
                 dblLogRatio += Math.Log(1 - dblProbability) - Math.Log(dblProbability)
             Next
-            Return 1 / (1 + Math.Exp(dblLogRatio))
+            Return dblLogRatio
         End Function
 
         Public Function IsMatch(ByVal input As String) As Boolean Implements IClassifier.IsMatch
