@@ -15,6 +15,7 @@ Friend NotInheritable Class ImageFrameSaver
             image.Dispose()
             Throw New ArgumentException(String.Format(StringTable.dvx(1770398663), pageNumber, frameCount))
         End If
+        Try
         If pageNumber > 0 Then
             image.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, pageNumber - 1)
         End If
@@ -35,8 +36,10 @@ Friend NotInheritable Class ImageFrameSaver
         Dim fileName As String = System.IO.Path.GetFileNameWithoutExtension(sourceFile) & extension
         fileName = TelvoTra.Utils.CFileHelper.CombineRelativePath(tempDir, fileName)
         image.Save(fileName, format)
-        image.Dispose()
         Return fileName
+        Finally
+            image.Dispose()
+        End Try
     End Function
     ''' <summary>
     ''' Returns the first installed encoder whose MIME type matches, or Nothing when none does.
