@@ -144,6 +144,13 @@ Namespace NClassifier.Bayesian
 					tran.Commit()
 				Catch ex As Exception
 					log.dua(1, "CommitTransaction() - Exception: ", New Object() {ex})
+					Try
+						tran.Rollback()
+					Catch rbEx As Exception
+						log.dua(1, "CommitTransaction() - Rollback exception: ", New Object() {rbEx})
+					End Try
+					tran = Nothing
+					Throw New ClassifierException("Error committing transaction", ex)
 				End Try
 			Else
 				log.dua(1, "CommitTransaction() - Connection unavailable, skipping commit.", New Object() {})
@@ -279,6 +286,7 @@ Namespace NClassifier.Bayesian
 
 			Dim conn As SQLiteConnection = connectionManager.GetConnection()
 			Dim dr As IDataReader = Nothing
+			Dim failed As Boolean = True
 			Dim selectCmd As SQLiteCommand
 
 			Try
@@ -306,6 +314,7 @@ Namespace NClassifier.Bayesian
 
 					addCount(cat, word, counts)
 				End While
+				failed = False
 				' On cancel, totalCount keeps the value read from the database and is not saved.
 				If Not blnCancel Then
 					totalCount = currentCount
@@ -319,10 +328,13 @@ Namespace NClassifier.Bayesian
 				End If
 			End Try
 
-			' An exception while reading is only logged. Unless a cancel arrived, the cache is
-			' still marked initialized with the rows read so far.
+			' An exception while reading is only logged. Like a cancel, it leaves the cache
+			' cleared and not initialized.
 			If blnCancel Then
 				log.dua(2, "PopulateAll() - In the middle of population but a cancel signal was received. Clearing data and returning.", New Object() {})
+				initialized = False
+				words.Clear()
+			ElseIf failed Then
 				initialized = False
 				words.Clear()
 			Else
@@ -698,6 +710,8 @@ Namespace NClassifier.Bayesian
 			Try
 				conn = connectionManager.GetConnection()
 				Dim cmd As SQLiteCommand = Nothing
+				cmd = New SQLiteCommand("DELETE FROM " + tableName + " WHERE " + matchCountColumn + "=0 AND " + nonMatchCountColumn + "=0;", conn)
+				cmd.ExecuteNonQuery()
 				cmd = New SQLiteCommand("REPLACE INTO " + tableName + "(" + categoryColumn + ", " + wordColumn + "," + matchCountColumn + ", " + nonMatchCountColumn + ") VALUES (" + newCategoryCount.ToString + ", '" + newCount.ToString + "', 0, 0);", conn)
 				cmd.ExecuteNonQuery()
 			Catch ex As Exception
