@@ -50,6 +50,7 @@ Friend NotInheritable Class PipeServer
         _pipeHandle = CreateNamedPipe(StringTable.dvx(1770398528) & pipeName, &H80000003, 6, 10, 10000, 2000, 10000, IntPtr.Zero)
     End Sub
     Friend Sub StartListening()
+        _listening = True
         Dim callback As New System.Threading.WaitCallback(AddressOf ListenLoop)
         System.Threading.ThreadPool.QueueUserWorkItem(callback)
     End Sub
@@ -60,10 +61,9 @@ Friend NotInheritable Class PipeServer
     Private Sub ListenLoop(ByVal state As Object)
         ' Holds 257 bytes (indexes 0 to 256), the most one read takes here.
         Dim buffer(256) As Byte
-        _listening = True
         Dim connected As Boolean, bytesRead As Integer, result As Long, received As String, reply As String
         Try
-            While _listening
+            Do
                 connected = ConnectNamedPipe(_pipeHandle, IntPtr.Zero) ' Accept a client connect (blocking call)
                 bytesRead = buffer.Length
                 result = ReadFile(_pipeHandle, buffer, buffer.Length, bytesRead, IntPtr.Zero)
@@ -97,7 +97,7 @@ Friend NotInheritable Class PipeServer
                 ' would discard unread data.
                 result = FlushFileBuffers(_pipeHandle)
                 result = DisconnectNamedPipe(_pipeHandle)
-            End While
+            Loop While _listening
         Catch ex As Exception
             _log.LogMessage(1, StringTable.dvx(1770398944), ex)
         End Try
