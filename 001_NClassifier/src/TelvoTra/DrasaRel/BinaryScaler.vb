@@ -104,7 +104,7 @@ Public Class BinaryScaler
 
         ' SizeImage may be zero for uncompressed DIBs, so it is derived when missing.
         If bmfh.SizeImage = 0 Then
-            bmfh.SizeImage = Convert.ToInt32(Convert.ToInt64((bmfh.Width * bmfh.BitCount + 31) / 32) >> 3) * Math.Abs(bmfh.Height)
+            bmfh.SizeImage = Convert.ToInt32(Convert.ToInt64((bmfh.Width * bmfh.BitCount + 31) \ 32) << 2) * Math.Abs(bmfh.Height)
         End If
         '--if no colors are used then compute it anyway, unless it is a 16 bit or higher bitmap (has no color table)
         If bmfh.ColorsUsed = 0 And bmfh.BitCount < &H10 Then
@@ -246,7 +246,7 @@ Public Class BinaryScaler
             End If
 
             bmi.Compression = 0
-            bmi.Height = bitmapclone.Height
+            bmi.Height = -bitmapclone.Height
             bmi.Width = bitmapclone.Width
             bmi.Planes = 1
 
@@ -254,7 +254,7 @@ Public Class BinaryScaler
             ' Stride is the GDI+ row length padded to 4 bytes. Example: width 100 at 1 bpp gives a
             ' stride of 16, so height 50 gives 800.
             bmi.SizeImage = bmd.Stride * bmd.Height
-            bmi.Size = Marshal.SizeOf(GetType(BitmapInfoHeader)) + bmi.SizeImage + bitmapclone.Palette.Entries.Length * 4
+            bmi.Size = Marshal.SizeOf(GetType(BitmapInfoHeader))
 
             ' Converts dots per inch to pixels per metre with rounding. Example: 300 dpi gives
             ' 11811.
@@ -291,6 +291,7 @@ Public Class BinaryScaler
             ' Scan0 is valid only while the bits are locked. The Finally block unlocks them and
             ' frees the palette block once this call returns.
             SetImageSourceFromData(_hImgSrc, pBi, bmd.Scan0, pPalCol)
+            Marshal.FreeHGlobal(pBi)
 
         Catch ex As Exception
             Throw New ApplicationException(String.Format("Can't transform image. Error:{0}", ex.ToString()))
