@@ -229,11 +229,10 @@ Friend NotInheritable Class OCRContent
 
                 Do While index > -1
                     Dim i As Integer = 0
-                    ' The span is 1-based to match word offsets, and its length ignores spaces in
-                    ' the pattern.
+                    ' The span is 1-based to match word offsets, and its length covers the whole
+                    ' pattern, spaces included.
                     Dim iStartOffset As Integer = index + 1
-                    Dim spt As String = sPattern.Replace(" ", String.Empty)
-                    Dim iEndOffset As Integer = index + 1 + spt.Length
+                    Dim iEndOffset As Integer = index + sPattern.Length
                     Dim rect As Rectangle = Rectangle.Empty
                     Do While i < m_words.Count AndAlso m_words(i).GetOffset() <= iEndOffset
                         If m_words(i).GetOffset() + m_words(i).GetText().Length >= iStartOffset Then
