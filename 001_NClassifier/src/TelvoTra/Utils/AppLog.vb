@@ -101,7 +101,7 @@ Public Class AppLog
 			If (Me.LogLevel >= nLevel) And (GetLogFilePath().Length > 0) Then
 				sw = New StreamWriter(GetLogFilePath(), True)
 
-				sLine = m_sPrefix + ": " + (Now.ToString("dd/MM/yyyy") + " @ " + Now.ToString("hh:mm:ss") + "  ")
+				sLine = m_sPrefix + ": " + (Now.ToString("dd/MM/yyyy") + " @ " + Now.ToString("HH:mm:ss") + "  ")
 				' Continuation lines get the same prefix and timestamp, so every line of a
 				' multi-line message can be traced to its module.
 				sInputMsg = sInputMsg.Replace(Environment.NewLine, Environment.NewLine + sLine)
@@ -110,6 +110,13 @@ Public Class AppLog
 				sw.Close()
 			End If
 		Catch exp As Exception
+		Finally
+			If sw IsNot Nothing Then
+				Try
+					sw.Close()
+				Catch
+				End Try
+			End If
 		End Try
 	End Sub
 
