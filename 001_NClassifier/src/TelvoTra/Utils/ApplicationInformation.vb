@@ -64,9 +64,9 @@ Public Class ApplicationInformation
 		End Try
 		Dim dt As New DateTime(1970, 1, 1, 0, 0, 0)
 		dt = dt.AddSeconds(System.BitConverter.ToInt32(b, System.BitConverter.ToInt32(b, nPeHeaderOffset) + nLinkerTimestampOffset))
-		' Only the whole hours of the local UTC offset are added, so a +05:30 zone shifts the time
-		' by 5 hours.
-		Return dt.AddHours(System.TimeZone.CurrentTimeZone.GetUtcOffset(dt).Hours)
+		' The full local UTC offset is added, so a +05:30 zone shifts the time
+		' by 5 hours and 30 minutes.
+		Return dt.Add(System.TimeZone.CurrentTimeZone.GetUtcOffset(dt))
 	End Function
 End Class
 End Namespace
