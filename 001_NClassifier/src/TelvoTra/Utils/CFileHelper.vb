@@ -71,7 +71,7 @@ Public Class CFileHelper
 			Dim szFileNameRoot As String = System.IO.Path.GetFileNameWithoutExtension(szName)
 
 			Do While File.Exists(f)
-				Dim szFileName As String = String.Format(szFileNameRoot + "{0}" + szExt, nPos)
+				Dim szFileName As String = szFileNameRoot + nPos.ToString() + szExt
 				f = CombineRelativePath(szPath, szFileName)
 				nPos = nPos + 1
 			Loop
@@ -90,7 +90,7 @@ Public Class CFileHelper
 		Do While Directory.Exists(f)
 			' The trailing backslash is trimmed so "C:\out\" becomes "C:\out1" rather than
 			' "C:\out\1".
-			f = String.Format(szName.TrimEnd("\"c) + "{0}", nPos)
+			f = szName.TrimEnd("\"c) + nPos.ToString()
 			nPos = nPos + 1
 		Loop
 
@@ -173,9 +173,9 @@ Public Class CFileHelper
 			oProgress.BeginPhase(Convert.ToInt32(lFileSize))
 
 			Using fsDest As FileStream = File.Create(szDest)
-				' Archive header: the number of non-empty entries as ASCII digits plus "|", e.g.
-				' "3|". Empty names are neither counted nor written.
-				Dim sNumFiles As String = String.Format("{0}|", nCountFiles)
+				' Archive header: the number of non-empty entries as three ASCII digits, e.g.
+				' "003". Empty names are neither counted nor written.
+				Dim sNumFiles As String = String.Format("{0:D3}", nCountFiles)
 				fsDest.Write(oBytes.GetBytes(sNumFiles.ToCharArray()), 0, sNumFiles.Length)
 				For Each f As String In szSourceFiles
 					If Not String.IsNullOrEmpty(f) Then
@@ -219,6 +219,7 @@ Public Class CFileHelper
 	Private Sub WriteToStream(ByVal szFileName As String, ByVal fsCipher As Stream, ByVal oProgress As ProgressTracker, ByRef bCancelWrite As Boolean)
 		Dim sNewFileName As String = String.Empty
 		Dim fiSourceFile As FileInfo
+		Try
 		' A PDF is archived from a temporary copy that is deleted afterwards. GetTempFileName
 		' creates an empty file, so it is removed before the copy.
 		If Path.GetExtension(szFileName).ToLower.Equals(".pdf") Then
@@ -247,7 +248,7 @@ Public Class CFileHelper
 		End If
 
 		'saving file name to the output stream
-		Dim sFN As String = String.Format("{0}|", Path.GetFileName(szFileName))
+		Dim sFN As String = String.Format("{0,255}", Path.GetFileName(szFileName))
 		fsCipher.Write(oBytes.GetBytes(sFN.ToCharArray()), 0, sFN.Length)
 
 		' At most 10 hex digits are allowed, so only lengths below 16^10 bytes (1 TiB) pass.
@@ -255,7 +256,7 @@ Public Class CFileHelper
 			Throw New Exception(String.Format("Impossibile incapsulare il file {0}. Dimensione superiore a 1Tb!", szFileName))
 		End If
 
-		Dim sFl As String = String.Format("{0}|", sFileLen)
+		Dim sFl As String = String.Format("{0,10}", sFileLen)
 		fsCipher.Write(oBytes.GetBytes(sFl.ToCharArray()), 0, sFl.Length)
 
 		Dim nOldPercentage As Integer
@@ -282,6 +283,7 @@ Public Class CFileHelper
 			fsFileToEncrypt.Close()
 		End Using
 
+		Finally
 		' Failures here are ignored. For a non-PDF, sNewFileName is empty and File.Exists returns
 		' False.
 		Try
@@ -289,6 +291,7 @@ Public Class CFileHelper
 				File.Delete(sNewFileName)
 			End If
 		Catch
+		End Try
 		End Try
 
 	End Sub
@@ -370,7 +373,7 @@ Public Class CFileHelper
 		fsSorgente.Read(bFileSize, 0, bFileSize.Length)
 		Dim sFileSize As String = oBytes.GetString(bFileSize).Trim
 		' The size is parsed as hex: "100000" gives 1,048,576.
-		Dim nFileSize As Integer = Convert.ToInt32(sFileSize, 16)
+		Dim nFileSize As Long = Convert.ToInt64(sFileSize, 16)
 		Dim buffer As Byte() = New [Byte](15) {}
 		Dim szExtension As String = System.IO.Path.GetExtension(sFileName).ToLower
 
@@ -398,10 +401,10 @@ Public Class CFileHelper
 
 			' The loop makes size\4096 + 1 passes. For 8192 bytes the reads are 4096, 4096, then
 			' 0.
-			For nSizeRead As Integer = 0 To nFileSize Step buffer2.Length
+			For nSizeRead As Long = 0 To nFileSize Step buffer2.Length
 				nBytesToRead = buffer2.Length
 				If (nFileSize - nSizeRead) < buffer2.Length Then
-					nBytesToRead = (nFileSize - nSizeRead)
+					nBytesToRead = CInt(nFileSize - nSizeRead)
 				End If
 
 				nBytesReadFromMessage = fsSorgente.Read(buffer2, 0, nBytesToRead)
@@ -490,7 +493,7 @@ Public Class CFileHelper
 		Dim bFileSize() As Byte = New Byte(9) {}
 		fsSorgente.Read(bFileSize, 0, bFileSize.Length)
 		Dim sFileSize As String = oBytes.GetString(bFileSize).Trim
-		Dim nFileSize As Integer = Convert.ToInt32(sFileSize, 16)
+		Dim nFileSize As Long = Convert.ToInt64(sFileSize, 16)
 		Dim buffer As Byte() = New [Byte](15) {}
 
 		' The prefix goes straight before the stored name: "x_" and "doc.pdf" give "x_doc.pdf".
@@ -503,10 +506,10 @@ Public Class CFileHelper
 			Dim buffer2 As Byte() = New [Byte](4095) {}
 			Dim nBytesToRead, nBytesReadFromMessage As Integer
 
-			For nSizeRead As Integer = 0 To nFileSize Step buffer2.Length
+			For nSizeRead As Long = 0 To nFileSize Step buffer2.Length
 				nBytesToRead = buffer2.Length
 				If (nFileSize - nSizeRead) < buffer2.Length Then
-					nBytesToRead = (nFileSize - nSizeRead)
+					nBytesToRead = CInt(nFileSize - nSizeRead)
 				End If
 
 				nBytesReadFromMessage = fsSorgente.Read(buffer2, 0, nBytesToRead)
@@ -549,12 +552,13 @@ Public Class CFileHelper
 	''' The file is read back from disk, so the check covers the bytes that were actually written.
 	''' </summary>
 	Private Function ComputeDigest(ByVal fileName As String) As Byte()
-		Dim fs As New FileStream(fileName, FileMode.Open)
+		Using fs As New FileStream(fileName, FileMode.Open)
 
 		Dim rsp As New System.Security.Cryptography.MD5CryptoServiceProvider
 		Dim dig() As Byte = rsp.ComputeHash(fs)
 		fs.Close()
 		Return rsp.Hash
+		End Using
 	End Function
 
 	''' <summary>
