@@ -120,8 +120,15 @@ Public Class Log
         End If
         ' The logger is fetched on each call, so a changed Prefix applies to the next message.
         Dim m_Logger As log4net.ILog = log4net.LogManager.GetLogger(m_sPrefix)
-        ' Every "%s" becomes "{0}", so "%s of %s" with args ("a", "b") prints "a of a".
-        sExpression = sExpression.Replace("%s", "{0}")
+        ' Each "%s" becomes the next index in turn, so "%s of %s" with args ("a", "b") prints "a of b".
+        Dim nArgIndex As Integer = 0
+        Dim nPos As Integer = sExpression.IndexOf("%s", StringComparison.Ordinal)
+        While nPos >= 0
+            Dim sToken As String = "{" & nArgIndex.ToString() & "}"
+            sExpression = sExpression.Substring(0, nPos) & sToken & sExpression.Substring(nPos + 2)
+            nArgIndex += 1
+            nPos = sExpression.IndexOf("%s", nPos + sToken.Length, StringComparison.Ordinal)
+        End While
 
         Try
             ' Level 1 passes every threshold set here, 2 needs LogLevel 2 or 3, and 3 needs
