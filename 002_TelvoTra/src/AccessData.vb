@@ -170,7 +170,7 @@ Public Class AccessData
     Private Function OpenConnection(ByRef oleDbConnection As System.Data.OleDb.OleDbConnection) As ConnectResultEnum
         Dim result As ConnectResultEnum = ConnectResultEnum.SystemError
         CloseConnection(oleDbConnection)  'close the connection if it's possible
-        If String.IsNullOrEmpty(m_sDatabaseName) Or String.IsNullOrEmpty(m_sPassword) Then
+        If String.IsNullOrEmpty(m_sDatabaseName) Then
             result = ConnectResultEnum.MissingParameter
         Else
             Try
@@ -432,9 +432,11 @@ Public Class AccessData
     ''' <remarks></remarks>
     Public Function RunQuerySequentialAccess(ByVal query As GlobalQueryEnum, ByVal ParamArray args() As [Object]) As System.Data.IDataReader Implements TelvoTra.Data.IDatabase.RunQuerySequentialAccess
         m_bStreamlineIsActive = True
-        Dim reader As System.Data.IDataReader = RunQuery(query, args)
-        m_bStreamlineIsActive = False
-        Return reader
+        Try
+            Return RunQuery(query, args)
+        Finally
+            m_bStreamlineIsActive = False
+        End Try
     End Function
 
     Public Function RequestSearchInstance(ByVal archive As Archive) As Object Implements IDatabase.RequestSearchInstance
