@@ -112,11 +112,14 @@ Friend NotInheritable Class AccessDataSource
                 Else
                     reader = ardData.RunQuery(GlobalQueryEnum.SelectFileDataByDocId, docId.ToString)
                 End If
-                If reader.Read() Then
-                    DataReaderHelper.dataReadByteArray(reader, retrievedData, isSequential, 0)
-                End If
-                reader.Close()
-                reader.Dispose()
+                Try
+                    If reader.Read() Then
+                        DataReaderHelper.dataReadByteArray(reader, retrievedData, isSequential, 0)
+                    End If
+                Finally
+                    reader.Close()
+                    reader.Dispose()
+                End Try
             Catch ex As Exception
                 AppLogger.Logger.LogMessage(1, "ERROR LOADING DOCUMENT ID {0}", docId.ToString())
             End Try
