@@ -689,7 +689,7 @@ Friend NotInheritable Class ArchiveSearcher
         Dim i As Integer
         Dim l As Integer
         l = InputString.Length
-        i = InputString.IndexOf("$"c, 0)
+        i = InputString.IndexOf("$" & searchTag, 0, StringComparison.OrdinalIgnoreCase)
         Dim GoOn As Boolean
         Dim EqualPos As Integer
         Dim c As Char
