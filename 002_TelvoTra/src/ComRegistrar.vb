@@ -23,13 +23,14 @@ Friend Module ComRegistrar
             ' The CLSID key must already exist. If it does not, key is Nothing, the next call
             ' throws, and the error is reported.
             Using key As RegistryKey = Registry.ClassesRoot.OpenSubKey(clsidKeyName, True)
-                Dim controlKey As RegistryKey = key.OpenSubKey("Control", True)
+                Using controlKey As RegistryKey = key.OpenSubKey("Control", True)
 
                 ' The default value is set only on a Control key that already exists. A missing
                 ' one is created below with no value.
                 If Not controlKey Is Nothing Then
                     controlKey.SetValue(Nothing, Environment.SystemDirectory & "\deploytk.dll")
                 End If
+                End Using
 
 
                 ' Create Control subkey.
