@@ -301,7 +301,7 @@ Partial Public Class DocInfoCtl
         If miWrapTooltipInfoTextLength > 0 Then
             ' Lines are only broken when the length is above zero; zero or a negative value
             ' returns the text unchanged.
-            Return Regex.Replace(sHintText, "(.){" & miWrapTooltipInfoTextLength.ToString & "," & "}", "$1" & vbLf)
+            Return Regex.Replace(sHintText, "(.{" & miWrapTooltipInfoTextLength.ToString & "})", "$1" & vbLf)
         End If
 
         Return sHintText
@@ -383,7 +383,7 @@ Partial Public Class DocInfoCtl
                     End If
                 Next
 
-                If x = 0 Then Exit For
+                If x < 0 Then Exit For
             Next
 
 
@@ -391,20 +391,21 @@ Partial Public Class DocInfoCtl
 
         End If
 
+        bmpBitmap.Dispose()
         Return gpPath
     End Function
 
     Private Sub DocInfoCtl_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
 
-        Dim gpPath As New GraphicsPath()
-        gpPath = convertImageToPath()
+        Dim gpPath As GraphicsPath = convertImageToPath()
         Try
             ' Any exception from building the region is swallowed, and the control keeps its
             ' previous Region.
             Me.Region = New System.Drawing.Region(gpPath)
         Catch ex As Exception
         End Try
+        gpPath.Dispose()
 
     End Sub
 
@@ -458,9 +459,9 @@ Partial Public Class DocInfoCtl
     Private Sub animatedGif_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles animatedGif.MouseUp
         mbIsOver = True
         toolTip.Active = True
-        ' Tooltip settings are re-applied on every button release. SetInfoText must already have
-        ' run, since msInfoText would otherwise be Nothing and the Replace call would throw.
-        SetInfoText(msTitleText, msInfoText)
+        ' Tooltip settings are re-applied on every button release. Until SetInfoText has run,
+        ' msInfoText is Nothing and nothing is re-applied.
+        If msInfoText IsNot Nothing Then SetInfoText(msTitleText, msInfoText)
     End Sub
 #End Region
 End Class
