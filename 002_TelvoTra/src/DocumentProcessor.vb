@@ -82,10 +82,15 @@ Friend NotInheritable Class DocumentProcessor
 
         Dim res As New List(Of Drawing.Image)
         Dim pic As Drawing.Image = Nothing
+        If m_PDFClass Is Nothing Then
+            AppLogger.Logger.LogMessage(1, "PDF object not init")
+            Return res
+        End If
         Dim handle As Integer = m_PDFClass.duv(file, String.Empty)
         Dim pagecount As Integer = m_PDFClass.dvk(handle)
         Dim ms As IO.MemoryStream = Nothing
         Dim w As Stopwatch = Stopwatch.StartNew
+        Try
 
         ' Zero means the first page for fromPage and the last page for toPage.
         If fromPage = 0 Then
@@ -118,7 +123,7 @@ Friend NotInheritable Class DocumentProcessor
                 res.Add(pic)
                 ms = Nothing
 
-                AppLogger.Logger.LogMessage(2, "Render page {0} {1}ms, scale {2}ms", w1.ElapsedMilliseconds, i, ww1)
+                AppLogger.Logger.LogMessage(2, "Render page {0} {1}ms, scale {2}ms", i, w1.ElapsedMilliseconds, ww1)
             Else
 
                 pic = New Drawing.Bitmap(CellSize.Width, CellSize.Height)
@@ -129,13 +134,15 @@ Friend NotInheritable Class DocumentProcessor
 
                 ms = Nothing
 
-                AppLogger.Logger.LogMessage(2, "Render page {0}, page is missing", w1.ElapsedMilliseconds, i)
+                AppLogger.Logger.LogMessage(2, "Render page {0}, page is missing", i, w1.ElapsedMilliseconds)
 
             End If
 
         Next
 
-        m_PDFClass.dvc(handle)
+        Finally
+            m_PDFClass.dvc(handle)
+        End Try
 
         AppLogger.Logger.LogMessage(2, "Render pages {0} / {1}ms", pagecount, w.ElapsedMilliseconds)
 
@@ -209,7 +216,7 @@ Friend NotInheritable Class DocumentProcessor
 
 
         Dim dd As TimeSpan = Date.Now - t
-        AppLogger.Logger.LogMessage(2, "Process PDF {0} ms, result {1}", dd.Milliseconds.ToString, PDFType.ToString)
+        AppLogger.Logger.LogMessage(2, "Process PDF {0} ms, result {1}", dd.TotalMilliseconds.ToString, PDFType.ToString)
 
         Return pages
 
@@ -344,7 +351,7 @@ Friend NotInheritable Class DocumentProcessor
                         If handler IsNot Nothing Then
                             ' Updates progress between whole pages, so the bar moves while the
                             ' images of one page are handled.
-                            handler.Invoke(Convert.ToInt32((pagenum + imageno / imageCount) / pagecount * 100), canceled)
+                            handler.Invoke(Convert.ToInt32((pagenum - 1 + imageno / imageCount) / pagecount * 100), canceled)
                         End If
 
                         ' Exit Try skips the rest of the work, but Finally still closes the handle
@@ -384,7 +391,7 @@ Friend NotInheritable Class DocumentProcessor
 
                             AppLogger.Logger.LogMessage(3, "Validate text")
 
-                            If checkstr.IndexOf("Subset") > 0 Then
+                            If checkstr.IndexOf("Subset") >= 0 Then
                                 AppLogger.Logger.LogMessage(3, "PDF has text and it is subset")
                                 PDFType = PDFTypesEnum.PDFTypeSearchable
                             Else
@@ -655,6 +662,9 @@ Friend NotInheritable Class DocumentProcessor
                     ' then marks the file Unknown and stops.
                     If PrevPoint IsNot Nothing AndAlso ImagePoint(0).Equals(PrevPoint(0)) AndAlso ImagePoint(1).Equals(PrevPoint(1)) AndAlso ImagePoint(2).Equals(PrevPoint(2)) Then
                         AppLogger.Logger.LogMessage(1, "Not draw 2 or more image in same place, continue")
+                        part.Dispose()
+                        d.Dispose()
+                        newPoint.Dispose()
                         Return Nothing
                     End If
 
