@@ -241,8 +241,7 @@ Friend NotInheritable Class OCRContent
                     'skip the words whose offset is smaller then offset of text we are looking for 
                     Dim i As Integer = 0
                     Dim minOff As Integer = nIndex + 1
-                    Dim cleanData As String = data.Replace(vbTab, String.Empty)
-                    Dim maxOff = nIndex + 1 + cleanData.Length
+                    Dim maxOff = nIndex + data.Length
                     Dim currentRectangle As Rectangle = Rectangle.Empty
                     ' Every word overlapping the match's offset range is merged into the current
                     ' rectangle.
@@ -255,10 +254,10 @@ Friend NotInheritable Class OCRContent
                                 currentRectangle.X = m_words(i).GetBounds().X
                             Else
                                 If m_words(i).GetBounds().X < currentRectangle.X Then
-                                    ' A word that lies both further left and higher than the
+                                    ' A word that lies both further left and lower than the
                                     ' rectangle stores the finished rectangle and starts a new
                                     ' one.
-                                    If m_words(i).GetBounds().Y < currentRectangle.Y Then
+                                    If m_words(i).GetBounds().Y > currentRectangle.Y Then
                                         rects.Add(currentRectangle)
                                         currentRectangle = Rectangle.Empty
                                         currentRectangle.X = m_words(i).GetBounds().X
