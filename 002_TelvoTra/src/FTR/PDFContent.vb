@@ -85,7 +85,7 @@ Friend NotInheritable Class PDFContent
 
     Friend Shared Function LoadFile(ByVal sPath As String, ByVal bZipped As Boolean) As PDFContent
         Dim pdfc As PDFContent = Nothing
-        Using fs As FileStream = New FileStream(sPath, FileMode.Open)
+        Using fs As FileStream = New FileStream(sPath, FileMode.Open, FileAccess.Read)
             pdfc = New PDFContent(fs, bZipped)
             fs.Close()
         End Using
