@@ -75,6 +75,7 @@ Public Class RulesMngr
                 End If
             Catch ex As Exception
                 AppLogger.Logger.LogMessage(1, My.Resources.MatchesRule_Exception_evaluating_rule__0__for_rule__1, condition.Argument, rule.Description)
+                b = False
             End Try
 
             If Not b Then
