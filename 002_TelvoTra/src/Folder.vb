@@ -158,13 +158,13 @@ Public ReadOnly Property Documents() As DocumentCollection
 
     ''' <summary>
     ''' Refreshes only for positive ids, and keeps the current values if the archive returns
-    ''' Nothing. Reading Fld.Parent.Id loads that folder's parent from the archive.
+    ''' Nothing. The parent id is taken from the stored ParentId of the loaded folder.
     ''' </summary>
     Friend Sub Reload()
         If m_nId > 0 Then
             Dim Fld As Folder = m_archive.GetFolder(m_nId)
             If Not Fld Is Nothing Then
-                Init(m_archive, Fld.Id, Fld.Parent.Id, Fld.Name, Fld.IsoDate, Fld.Notes, Fld.IsReadOnly)
+                Init(m_archive, Fld.Id, Fld.ParentId, Fld.Name, Fld.IsoDate, Fld.Notes, Fld.IsReadOnly)
             End If
         End If
     End Sub
