@@ -16,7 +16,7 @@ Friend Class KeyStateAxHost
 #End Region
 
     Friend Sub New()
-        MyBase.New(Nothing)
+        MyBase.New(Guid.Empty.ToString())
     End Sub
 
 End Class
