@@ -25,11 +25,14 @@ Module LocaleSettings
 					sValue = Microsoft.Win32.Registry.GetValue(
 					"HKEY_CURRENT_USER\Control Panel\Desktop\MuiCached", "Languages", Nothing)
 				End If
-				' Only text that parses as a whole integer is taken as the locale id. For example,
-				' the text 1031 selects German and 1043 selects Dutch. Any other text falls
+				' The text 1031 or the first language tag, e.g. de-DE, selects German; 1043 or nl-NL
+				' selects Dutch. Any other text falls
 				' through to English.
+				If TypeOf sValue Is String() AndAlso CType(sValue, String()).Length > 0 Then sValue = CType(sValue, String())(0)
 				If Not sValue Is Nothing AndAlso Int32.TryParse(sValue.ToString, ms_nLCID) Then Return ms_nLCID
-				' A failed TryParse has just written 0 into the cache. Storing 1033 makes English
+				If Not sValue Is Nothing Then ms_nLCID = New System.Globalization.CultureInfo(sValue.ToString).LCID
+				If ms_nLCID <> 0 Then Return ms_nLCID
+				' No locale id was found. Storing 1033 makes English
 				' the remembered result, so the registry is not read again.
 				ms_nLCID = 1033 'EN
 			Catch ex As Exception
@@ -137,7 +140,7 @@ Module LocaleSettings
 				"Die (""tabulare) Extraktionsmethode wird automatisch auf die folgenden Inhaltstypen angewandt, sobald der Inhaltsfilter 'intellicept.internal; ShipperControl' <b> kein </b> Typ: <b> MIME Typen </b>: text/rsims-invoice ,text/rsims-delnote <b>Dateinamensmuster für Glob</b>: *.INV; *.DEL; *.ASC; *.asc; *.inv; *.del; *.asc.*;" & _
 				"*.inv.*;*.del.*; Eine derartige Filterung kann auch auf Metadatenbasis erfolgen, zum Beispiel auf Dateiname, MIME-Typ, Dateigröße, Dateierstellungs-/-modifikationsdatum sowie beliebige Metadata-Daten, die als Ergebnis einer erfolgreichen Transformation hinzugefügt werden oder von Skripten durch Benutzerskriptanweisungen gesetzt wurden." & vbCrLf & vbCrLf & _
 				"Um Tabulardaten zu verarbeiten, dafür gibt es keine vordefinierten Typen, muss ein benutzerdefinierter Inhaltstyp erstellt werden. Die Rechtsabteilung untersagt die Verteilung von tabellarischen Informationen ohne ordnungsgemäße Forderung, dass die erforderlichen<b> Felder </b> definiert und eingeschlossen werden." & vbCrLf & vbCrLf & _
-				"Ein Beispiel kann unter <b>Filter->Inhalt</b> im Konfigurationsmodul gefunden werden. Inhaltstyp: tabellarisch, Untertyp: DOE.ausgelierter Tabulartyp, Feldeigenschaft: Beginn Feld 1,End Feld 11, Semikolon separiert, enthält:<b>UPS</b> in Feld 2 und Feld 5, wobei die Kopfzeile definiert ist als:Rechnungen:\n" _
+				"Ein Beispiel kann unter <b>Filter->Inhalt</b> im Konfigurationsmodul gefunden werden. Inhaltstyp: tabellarisch, Untertyp: DOE.ausgelierter Tabulartyp, Feldeigenschaft: Beginn Feld 1,End Feld 11, Semikolon separiert, enthält:<b>UPS</b> in Feld 2 und Feld 5, wobei die Kopfzeile definiert ist als:Rechnungen:" & vbCrLf _
 				& "Rechnungnr;Rechnungdatum;Kundennr;iNNr.;AbschnittNr;ErstellDatum;Fakturaart;KennungEmpfänger;KostenStelle;" _
 				& "KennungVerursachungsstelle;Land;Postleitzahl;Empfängerort;Absenderort;Bedingung;Skontosatz;" _
 				& "Skontodatum;Skontobetrag;Rechnungsbetrag MwSt;Mehrwertsteuersatz;Mehrwertsteuerbetrag;" _
@@ -248,7 +251,7 @@ Module LocaleSettings
 							"As there are no standard types to specify tabular extraction content types for, the user must create a custom content type. As distributing tabular information without consent is a legal violation, it is forced upon the user to define<b> fields </b> and include them in a tabular definition." & vbCrLf & vbCrLf & _
 							"An example of this can be found under Filter->Content in the configuration module. Content type tabular, sub-type TEAM.GROUPED Tabular type, field attribute:starting field:1,ending field:11,semicolumn separated, containing:<b>UPS</b> in field 2 and field 5, enclosing as header:" & vbCrLf & _
 							"Invoices:" & vbCrLf & _
-							"InvoiceNo;INVOICEDATE;CusNo;iNNr.;Abschnitt Nr;ErstellDatum;FAKTURAART;KennungEmpfänger;KOSTENSTELLE;KENNUNGVERURSACHUNGSSTELLE;LAND;POSTLEITZAHL;Empfängerort;Absenderort;BEDINGUNG;SKONTOSATZinvalidRequestSource_WithDetails_WithDetails;SKONTODATUM;SKONTOBETRAG;RECHNUNGSBETRAG MWST;MWST SATZ;MWST BETRAG;ENDBETRAG;NEUER KONTOSTAND?"
+							"InvoiceNo;INVOICEDATE;CusNo;iNNr.;Abschnitt Nr;ErstellDatum;FAKTURAART;KennungEmpfänger;KOSTENSTELLE;KENNUNGVERURSACHUNGSSTELLE;LAND;POSTLEITZAHL;Empfängerort;Absenderort;BEDINGUNG;SKONTOSATZ;SKONTODATUM;SKONTOBETRAG;RECHNUNGSBETRAG MWST;MWST SATZ;MWST BETRAG;ENDBETRAG;NEUER KONTOSTAND?"
 					Case  125 ' Err_Read_Filter_PDF_Rule01
 						Return "Invoer-fout in filter-regel <%1>: Het bestand '%2' kan niet worden verwerkt.<br>Is het beschadigd?"
 					Case  126 ' invalidCity_WithDetails
