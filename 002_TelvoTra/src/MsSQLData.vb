@@ -516,8 +516,12 @@ Partial Public Class MsSQLData
 
     Public Function RunQuerySequentialAccess(ByVal query As GlobalQueryEnum, ByVal ParamArray args() As Object) As IDataReader Implements IDatabase.RunQuerySequentialAccess
         m_autoCommit = True
-        Dim dataReader As IDataReader = RunQuery(query, args)
-        m_autoCommit = False
+        Dim dataReader As IDataReader = Nothing
+        Try
+            dataReader = RunQuery(query, args)
+        Finally
+            m_autoCommit = False
+        End Try
         Return dataReader
     End Function
 
