@@ -447,8 +447,12 @@ Public Class MySqlData
 
     Public Function RunQuerySequentialAccess(ByVal query As GlobalQueryEnum, ByVal ParamArray args() As Object) As System.Data.IDataReader Implements IDatabase.RunQuerySequentialAccess
         bLoadAllRecords = True 'True = All records are loaded at once
-        Dim oReader As IDataReader = RunQuery(query, args)
-        bLoadAllRecords = False
+        Dim oReader As IDataReader = Nothing
+        Try
+            oReader = RunQuery(query, args)
+        Finally
+            bLoadAllRecords = False
+        End Try
         Return oReader
     End Function
 
