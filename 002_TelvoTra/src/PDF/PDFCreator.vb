@@ -144,8 +144,7 @@ Namespace PDF
 
         ''' <summary>
         ''' Dispatches on the lowercased extension. PDFs are imported or inserted, listed image
-        ''' types become a new page, and .ttf loads a font. The .ttf branch and unknown extensions
-        ''' always return False.
+        ''' types become a new page, and .ttf loads a font. Unknown extensions return False.
         ''' </summary>
         Friend Function AddFileWithOcr(ByVal FileToConvert As String, ByVal FTREntities As TelvoTra.FTR.OCRContent) As Boolean
 
@@ -157,7 +156,7 @@ Namespace PDF
             Dim extension As String = Path.GetExtension(FileToConvert).ToLower()
 
             If extension.Equals(".pdf") Then
-                If fFTR AndAlso IsPDFOCRed(FileToConvert) Then
+                If fFTR AndAlso Not IsPDFOCRed(FileToConvert) Then
                     AppLogger.Logger.LogMessage(1, "FTR Mode enabled for a not OCRed doc")
                 End If
                 ' The first PDF is imported directly. Later ones are inserted using the id eimport
@@ -182,9 +181,10 @@ Namespace PDF
                     Return True
                 End If
             ElseIf extension.Equals(".ttf") Then
-                If fHtm.eLoadFontData(FileToConvert, 0, 0) = 0 Then
-                    AppLogger.Logger.LogMessage(1, "Failed to load TrueType font")
+                If fHtm.eLoadFontData(FileToConvert, 0, 0) <> 0 Then
+                    Return True
                 End If
+                AppLogger.Logger.LogMessage(1, "Failed to load TrueType font")
             End If
             Return False
         End Function
@@ -205,7 +205,7 @@ Namespace PDF
         Private Function AddPageFromFile(ByVal FileToConvert As String, ByVal FTREntities As TelvoTra.FTR.OCRContent) As Boolean
 
             Dim iHandle As Integer = fHtm.eLoadFromFile(FileToConvert, 0)
-            Return AddPageFromEncodedImage(iHandle, FTREntities)
+            Return iHandle > 0 AndAlso AddPageFromEncodedImage(iHandle, FTREntities)
 
         End Function
 
