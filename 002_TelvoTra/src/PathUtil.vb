@@ -1034,10 +1034,9 @@ Friend NotInheritable Class PathUtil
         End If
 
         ' Each candidate is built from the fixed fileN, not from the previous candidate, so
-        ' suffixes never stack: "a(1)", "a(2)", never "a(1)(2)". fileN and fileE become part of
-        ' the format string, so a "{" or "}" in the name makes String.Format throw
-        ' FormatException.
-        Dim fname As String = String.Format((fileN & "({0})") + fileE, counter)
+        ' suffixes never stack: "a(1)", "a(2)", never "a(1)(2)". fileN and fileE are passed as
+        ' format arguments, so a "{" or "}" in the name is kept as it is.
+        Dim fname As String = String.Format("{0}({1}){2}", fileN, counter, fileE)
         ' fname never starts with a separator and is not rooted, so it passes CombineRelativePath
         ' unchanged. When basePath has no folder part, fileParent is empty and the candidate is
         ' the bare file name.
@@ -1067,8 +1066,8 @@ Friend NotInheritable Class PathUtil
     While Directory.Exists(destinationFolder)
       ' Only trailing backslashes are trimmed before the suffix, so "C:\Docs\" gives "C:\Docs(1)",
       ' then "C:\Docs(2)". A trailing "/" stays, and the suffix goes after it. Each candidate
-      ' starts again from basePath, and a brace in basePath makes String.Format throw.
-      Dim fName As String = String.Format(basePath.TrimEnd("\"c) & "({0})", counter)
+      ' starts again from basePath, which is passed as a format argument, so a brace in it is kept.
+      Dim fName As String = String.Format("{0}({1})", basePath.TrimEnd("\"c), counter)
       destinationFolder = fName
       counter += 1
     End While
