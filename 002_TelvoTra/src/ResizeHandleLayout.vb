@@ -89,7 +89,9 @@ Friend NotInheritable Class ResizeHandleLayout
         ' does not reset it. Example: text 300 over a zone 100 wide gives 3. A positive text width
         ' over a zero zone width gives Infinity, which the cap turns into 4.5.
         Dim ratio As Double = textWidth / zoneWidth
-        scaleFactor = Math.Max(ratio, scaleFactor)
+        If Not Double.IsNaN(ratio) Then
+            scaleFactor = Math.Max(ratio, scaleFactor)
+        End If
 
         If (scaleFactor > 4.5) Then
             scaleFactor = 4.5
