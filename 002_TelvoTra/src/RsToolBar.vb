@@ -151,10 +151,11 @@ Public Class RsToolBar
                         OnEnter(New EventArgs)
                     End If
                 End If
-            ' Disposes the control when its window is destroyed. The guard prevents
-            ' re-entering disposal. The message still passes to the base handler afterwards.
+            ' Disposes the control when its window is destroyed, unless the handle is only
+            ' being recreated. The guard prevents re-entering disposal. The message still
+            ' passes to the base handler afterwards.
             Case WM_DESTROY
-                If Not Me.IsDisposed AndAlso Not Me.Disposing Then
+                If Not Me.RecreatingHandle AndAlso Not Me.IsDisposed AndAlso Not Me.Disposing Then
                     Dispose()
                 End If
         End Select
