@@ -141,7 +141,7 @@ Friend NotInheritable Class TextBlockParser
                     buff.Top = TextHelper.ParseDouble(bufArray(8))
                     buff.Width = TextHelper.ParseDouble(bufArray(5)) - TextHelper.ParseDouble(bufArray(3))
                     buff.Height = TextHelper.ParseDouble(bufArray(10)) - TextHelper.ParseDouble(bufArray(4))
-                    buff.Text = TextHelper.TrimQuotes(bufArray(11).ToString)
+                    buff.Text = TextHelper.TrimQuotes(RestoreQuotedCommas(bufArray(11).ToString))
 
                     If buff.Text.Length > 0 Then
                         If buff.Height = 0 Then
@@ -179,8 +179,6 @@ Friend NotInheritable Class TextBlockParser
                 End If
             Next
 
-            ' TemplateLayout is overwritten only here, so an error inside the loop returns the
-            ' input unchanged.
             TemplateLayout = String.Empty
             For Each item As TextBlock In PrintableObjects
                 TemplateLayout += String.Format(StringResources.DecodeString(1342517906), item.Left, item.Top, item.Width, item.Height, item.Text, StringResources.DecodeString(1342540069))
@@ -188,6 +186,8 @@ Friend NotInheritable Class TextBlockParser
 
         Catch ex As Exception
             AppLogger.Logger.LogMessage(1, StringResources.DecodeString(1342518137), ex.ToString)
+            ' After a failure, an empty string is returned.
+            TemplateLayout = String.Empty
         End Try
 
         Return TemplateLayout
