@@ -128,7 +128,7 @@ Namespace Utils
                             currArg &= character
                         End If
                     ElseIf character.Equals(" "c) Or character.Equals(ControlChars.Tab) Then
-                        args.Add(currArg)
+                        If currArg.Length > 0 Then args.Add(currArg)
                         currArg = String.Empty
                     Else
                         currArg &= character
