@@ -16,7 +16,10 @@ Namespace Utils
 
             fIconH = System.Drawing.Icon.FromHandle(hIcon)
             fIcon = DirectCast(fIconH.Clone, Icon)
-            fIcon.ToBitmap.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
+            Using bmp As Bitmap = fIcon.ToBitmap
+                bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
+            End Using
+            fIcon.Dispose()
             Return System.Drawing.Image.FromStream(ms)
         End Function
 
@@ -116,7 +119,11 @@ Namespace Utils
                                     End If
 
                                     If nIcons = 1 AndAlso hIcon(0).Equals(System.IntPtr.Zero) = False Then
-                                        img = IconHandleToImage(hIcon(0))
+                                        Try
+                                            img = IconHandleToImage(hIcon(0))
+                                        Finally
+                                            API.DestroyIcon(hIcon(0))
+                                        End Try
                                     End If
                                 End If
                             End If
