@@ -56,16 +56,25 @@ Public Class frmRules
                     Return 0
                 Else
                     If (current_direction = SortOrder.Ascending) Then
-                        Return String.Compare(CType(x, ListViewItem).SubItems(column).Text, CType(y, ListViewItem).SubItems(column).Text)
+                        Return CompareText(CType(x, ListViewItem).SubItems(column).Text, CType(y, ListViewItem).SubItems(column).Text)
                     Else
                         ' Descending order negates the ascending result instead of swapping the
                         ' arguments.
-                        Return -(String.Compare(CType(x, ListViewItem).SubItems(column).Text, CType(y, ListViewItem).SubItems(column).Text))
+                        Return -(CompareText(CType(x, ListViewItem).SubItems(column).Text, CType(y, ListViewItem).SubItems(column).Text))
                     End If
                 End If
             Catch
                 Return 0
             End Try
+        End Function
+
+        Private Shared Function CompareText(ByVal a As String, ByVal b As String) As Integer
+            Dim na As Integer
+            Dim nb As Integer
+            If Integer.TryParse(a, na) AndAlso Integer.TryParse(b, nb) Then
+                Return na.CompareTo(nb)
+            End If
+            Return String.Compare(a, b)
         End Function
     End Class
 
