@@ -220,12 +220,13 @@ Public NotInheritable Class ArchiveLogger
             End If
 
             If GetLevel() >= lev And GetLogPath().Length > 0 Then
-                Dim writer As New IO.StreamWriter(GetLogPath(), True)
+                Using writer As New IO.StreamWriter(GetLogPath(), True)
                 Dim header As String = LogPrefix & StringResources.GetString(221365838) & Now.ToString(StringResources.GetString(221365879)) & StringResources.GetString(221365860) & Now.ToString(StringResources.GetString(221365866)) & StringResources.GetString(221365789)
                 text = text.Replace(Environment.NewLine, Environment.NewLine + header)
                 writer.WriteLine(header + text)
                 writer.Flush()
                 writer.Close()
+                End Using
             End If
 
         Catch ex As Exception
