@@ -101,7 +101,7 @@ Public NotInheritable Class ArchiveManager
 
       Do While File.Exists(current_file) 'Loop until a unique filepath is found
 
-        Dim new_name As String = String.Format(base_name & StringResources.wd(221364722) & ext, counter)
+        Dim new_name As String = base_name & String.Format(StringResources.wd(221364722), counter) & ext
 
         current_file = CombinePaths(directory_path, new_name)
 
@@ -130,7 +130,7 @@ Public NotInheritable Class ArchiveManager
     Do While Directory.Exists(current_dir)
 
       'Set new path by appending the counter value.
-      current_dir = String.Format(DirectoryPath.TrimEnd("\"c) + StringResources.wd(221364722), counter)
+      current_dir = DirectoryPath.TrimEnd("\"c) + String.Format(StringResources.wd(221364722), counter)
 
       'Increase the counter.
       counter += 1
@@ -477,7 +477,7 @@ Public NotInheritable Class ArchiveManager
 
     'Write the file length.
     Dim length_header As String = String.Format(StringResources.wd(221365079), hex_length)
-    ' The readers parse this field as a base-16 Int32.
+    ' The readers parse this field as a base-16 Int64.
     ArchiveStream.Write(enc.GetBytes(length_header.ToCharArray), 0, length_header.Length)
 
     Dim buffer() As Byte
@@ -692,7 +692,7 @@ Public NotInheritable Class ArchiveManager
     Dim str_length As String = enc.GetString(FileLengthFromArchive).Trim
 
     'Set the actual file length.
-    Dim filelength As Integer = Convert.ToInt32(str_length, 16)
+    Dim filelength As Long = Convert.ToInt64(str_length, 16)
 
     'Create an array of bytes that will store the hash stored after the file.
     Dim eofmarker(15) As Byte
@@ -750,7 +750,7 @@ Public NotInheritable Class ArchiveManager
       ' The bound is inclusive, so there are filelength\4096 + 1 passes. 5000 bytes are read as
       ' 4096 then 904; 8192 bytes as 4096, 4096, then 0; an empty file makes one 0-byte pass.
       ' Every pass advances progress once.
-      For i As Integer = 0 To filelength Step out.Length
+      For i As Long = 0 To filelength Step out.Length
 
         'Set the size of this chunk.
         chunksize = out.Length
@@ -921,7 +921,7 @@ Public NotInheritable Class ArchiveManager
     ByteStream.Read(FileLengthFromArchive, 0, FileLengthFromArchive.Length)
     Dim str_length As String = enc.GetString(FileLengthFromArchive).Trim
     ' Non-hex text throws FormatException, which ExtractArchive turns into an empty result.
-    Dim filelength As Integer = Convert.ToInt32(str_length, 16)
+    Dim filelength As Long = Convert.ToInt64(str_length, 16)
 
     'Create an array of bytes that will store the hash stored after the file.
     Dim eofmarker(15) As Byte
@@ -952,7 +952,7 @@ Public NotInheritable Class ArchiveManager
       out = New Byte(4095) {}
 
       ' Inclusive bound: filelength\4096 + 1 passes, the last possibly of 0 bytes.
-      For i As Integer = 0 To filelength Step out.Length
+      For i As Long = 0 To filelength Step out.Length
 
         'Set the size of this chunk.
         chunksize = out.Length
