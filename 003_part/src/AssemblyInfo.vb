@@ -61,7 +61,7 @@ Public NotInheritable Class AssemblyInfo
 
         Dim dt As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
         dt = dt.AddSeconds(BitConverter.ToInt32(b, BitConverter.ToInt32(b, c_PeHeaderOffset) + c_LinkerTimestampOffset))
-        dt = dt.AddHours(TimeZone.CurrentTimeZone.GetUtcOffset(dt).Hours)
+        dt = dt.Add(TimeZone.CurrentTimeZone.GetUtcOffset(dt))
         Return dt
     End Function
 
