@@ -58,7 +58,7 @@ Partial Friend MustInherit Class DbDialectBase
             Case DialectKind.MSSQL2005
                 Return "MS SQL2005"
             Case DialectKind.MSSQL2008
-                Return "MS SQL2005"
+                Return "MS SQL2008"
             Case DialectKind.SQLIteDB
                 Return String.Empty
             Case Else
