@@ -61,7 +61,7 @@ Partial Friend MustInherit Class DbProviderBase
             Case DatabaseKind.MSSQL2005
                 Return "MS SQL2005"
             Case DatabaseKind.MSSQL2008
-                Return "MS SQL2005"
+                Return "MS SQL2008"
             Case DatabaseKind.SQLIteDB
                 Return String.Empty
             Case Else
