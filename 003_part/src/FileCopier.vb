@@ -35,6 +35,7 @@ Public NotInheritable Class FileCopier
 
     Public Sub CopyFilesTo(ByVal destination As String, Optional ByVal prefix As String = "")
         Dim copied As Boolean = False
+        Dim failed As Boolean = False
         Dim keepCopy As Boolean = False
         For Each source As String In files
             Try
@@ -56,6 +57,7 @@ Public NotInheritable Class FileCopier
 
                 Dim extension As String = Path.GetExtension(target)
                 Dim lowerExtension As String = extension.ToLower
+                keepCopy = False
                 If lowerExtension = StringResources.GetString(221376337) Then
                     keepCopy = True
                 ElseIf lowerExtension = StringResources.GetString(221376324) Then
@@ -77,11 +79,11 @@ Public NotInheritable Class FileCopier
 
                 copied = True
             Catch ex As Exception
-                copied = False
+                failed = True
                 log.WriteLog(1, StringResources.GetString(221376331), ex)
             End Try
         Next
-        If copied Then
+        If copied AndAlso Not failed Then
             MessageBox.Show(Localizer.GetString(108, StringResources.GetString(221376287)), Localizer.GetString(105, StringResources.GetString(221371448)), MessageBoxButtons.OK, MessageBoxIcon.Information)
         Else
             log.WriteLog(1, StringResources.GetString(221376471))
@@ -122,8 +124,9 @@ Public NotInheritable Class FileCopier
     End Sub
 
     Private Function GetDropDownWidth(combo As ComboBox) As Integer
-        Dim graphics As Graphics = Graphics.FromImage(New Bitmap(1, 1))
         Dim maxWidth As Integer = 0
+        Using image As Bitmap = New Bitmap(1, 1)
+        Using graphics As Graphics = Graphics.FromImage(image)
         For index As Integer = 0 To combo.Items.Count - 1
             Dim itemText As String = combo.Items(index).ToString
             Dim textSize As SizeF = graphics.MeasureString(itemText, combo.Font)
@@ -132,6 +135,8 @@ Public NotInheritable Class FileCopier
                 maxWidth = width
             End If
         Next
+        End Using
+        End Using
         Return maxWidth
     End Function
 
@@ -200,6 +205,7 @@ Public NotInheritable Class FileCopier
         Dim userName As String = String.Empty
         Dim password As String = String.Empty
         Dim authorized As Boolean = False
+        Dim createdWindow As Boolean = False
         Dim registrationCode As String = String.Empty
         Dim text As String = DirectCast(command, String)
 
@@ -212,6 +218,7 @@ Public NotInheritable Class FileCopier
             debugWindow.WindowState = FormWindowState.Minimized
             debugWindow.Opacity = 0
             debugWindow.Show()
+            createdWindow = True
         Else
             If text.Contains(StringResources.GetString(221374480)) Then
                 alreadyOpen = True
@@ -264,6 +271,7 @@ Public NotInheritable Class FileCopier
                 MessageBox.Show(Localizer.GetString(132, StringResources.GetString(221375481)), Localizer.GetString(124, StringResources.GetString(221375270)), MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
         End If
+        If createdWindow AndAlso Not debugWindow.IsDisposed Then debugWindow.Dispose()
     End Sub
 
 #End Region
@@ -362,6 +370,7 @@ Public NotInheritable Class FileCopier
             If Not File.Exists(listFile) Then
                 log.WriteLog(1, StringResources.GetString(221375102), listFile)
                 MessageBox.Show(StringResources.GetString(221375000))
+                sendForm.Dispose()
                 Return
             End If
             If Not skipDialog Then
@@ -445,7 +454,7 @@ Public NotInheritable Class FileCopier
 
         Try
             sendForm.Dispose()
-            debugWindow.Dispose()
+            If debugWindow IsNot Nothing Then debugWindow.Dispose()
             cancelRequested = False
         Catch ex As Exception
             log.WriteLog(1, StringResources.GetString(221377794), ex)
