@@ -150,9 +150,9 @@ Public NotInheritable Class Logger
   'Returns the default path of the log file.
   Friend Shared Function GetDefaultLogPath(ByVal FileName As String) As String
 
-    ' Returns the bare file name resource unless the edition's version is above 0 and the
+    ' Returns the bare file name unless the edition's version is above 0 and the
     ' registered folder exists. In that case the name is placed in that folder.
-    Dim log_path As String = StringResources.wd(221366269)
+    Dim log_path As String = FileName
     Dim version As Integer
 
     If RegistryHelper.GetEditionName().Equals(StringResources.wd(221366162)) Then
@@ -165,7 +165,7 @@ Public NotInheritable Class Logger
       Dim level As Integer = RegistryHelper.GetCounter()
       Dim folder As String = RegistryHelper.GetRegisteredUser()
       If Directory.Exists(folder) Then
-        log_path = Path.Combine(folder, StringResources.wd(221366269))
+        log_path = Path.Combine(folder, FileName)
       End If
     End If
 
@@ -255,7 +255,7 @@ Public NotInheritable Class Logger
       If (GetLevel() >= level) And (GetLogPath().Length > 0) Then
 
         'Write data to file.
-        Dim fstr As New StreamWriter(GetLogPath(), True)
+        Using fstr As New StreamWriter(GetLogPath(), True)
 
         'Build the prefix from the log prefix, date and time.
         Dim prefix As String = _logPrefix & StringResources.wd(221365838) & Now.ToString(StringResources.wd(221365879)) & StringResources.wd(221365860) & Now.ToString(StringResources.wd(221365866)) & StringResources.wd(221365789)
@@ -268,6 +268,7 @@ Public NotInheritable Class Logger
         fstr.WriteLine(prefix + LogData)
         fstr.Flush()
         fstr.Close()
+        End Using
 
       End If
 
