@@ -45,7 +45,7 @@ Friend NotInheritable Class MulticastListener
 
             'bind to local endpoint
             Dim loc As New IPEndPoint(IPAddress.Any, pintPort)
-            SocketBroadcast.SetSocketOption(SocketOptionLevel.Udp, SocketOptionName.Debug, 1)
+            SocketBroadcast.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Debug, 1)
             SocketBroadcast.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, 1)
             SocketBroadcast.Bind(loc)
 
@@ -149,7 +149,11 @@ Friend NotInheritable Class MulticastListener
             loggerMulticast.WriteLog(2, "UDP multicast received : [{0}]", text)
 
             'Raise an event giving the recieved data
-            RaiseEvent BroadcastReceivedAsString(text)
+            Try
+                RaiseEvent BroadcastReceivedAsString(text)
+            Catch handlerEx As Exception
+                loggerMulticast.WriteLog(1, "WaitFor_Data Callback: [{0}]", handlerEx)
+            End Try
 
             'Re-call
             s.BeginReceiveFrom(st.ReadBuffer, 0, 256, SocketFlags.None, rcvLoc, New AsyncCallback(AddressOf WaitForDataCallback), st)
