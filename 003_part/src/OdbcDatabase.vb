@@ -59,7 +59,9 @@ Friend NotInheritable Class OdbcDatabase
     Dim rows() As DataRow
 
     'Open the connection to the current database.
-    openconnection()
+    If Not openconnection() Then
+      Return False
+    End If
 
     'Get the rows of the schema that describe the table, with quotes in the name escaped.
     rows = mconnection.GetSchema(StringResources.wd(221366603)).Select(StringResources.wd(221366652) + If(TableName, String.Empty).Replace("'", "''") + StringResources.wd(221366633))
