@@ -18,6 +18,7 @@ Partial Public NotInheritable Class ShellNative
     ''' Field order and the fixed lengths of 260 and 80 characters follow SHFILEINFO. SHGetFileInfo
     ''' writes into this layout, so do not reorder or resize the fields.
     ''' </summary>
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto)> _
     Public Structure FileInfo2
         Public Icon As IntPtr
         Public IconIndex As Integer
@@ -214,7 +215,7 @@ Partial Public NotInheritable Class ShellNative
 
 #End Region
 #Region "GetComputerName"
-    <DllImport("user32.dll", EntryPoint:="GetComputerNameW", CharSet:=CharSet.Auto)> _
+    <DllImport("Kernel32.dll", EntryPoint:="GetComputerNameW", CharSet:=CharSet.Auto)> _
     Friend Shared Function GetComputerNameW(ByVal lpBuffer As String, ByVal nSize As Integer) As Integer
     End Function
 #End Region
