@@ -120,7 +120,12 @@ Friend NotInheritable Class TextHelper
             Dim integerPart As String = text.Substring(0, separatorIndex).Replace(MainForm.GetThousendSeparator, String.Empty).Replace(MainForm.GetDecimalSeparator, String.Empty)
             Dim fractionPart As String = text.Substring(separatorIndex + 1)
             ' Example: "12,75" gives 12 + 75 / 10^2 = 12.75.
-            Return Convert.ToDouble(integerPart) + Convert.ToDouble(fractionPart) / Math.Pow(10, fractionPart.Length)
+            Dim integerValue As Double = Convert.ToDouble(integerPart)
+            Dim fractionValue As Double = Convert.ToDouble(fractionPart) / Math.Pow(10, fractionPart.Length)
+            If integerPart.TrimStart.StartsWith("-") Then
+                Return integerValue - fractionValue
+            End If
+            Return integerValue + fractionValue
         Else
             Return Convert.ToDouble(text)
         End If
@@ -169,11 +174,13 @@ Friend NotInheritable Class TextHelper
     ''' Returns the 16-byte hash, which ToHexString turns into 32 characters.
     ''' </summary>
     Public Shared Function ComputeFileMd5(ByVal path As String) As Byte()
-        Dim stream As New System.IO.FileStream(path, IO.FileMode.Open)
-        Dim md5 As New System.Security.Cryptography.MD5CryptoServiceProvider
-        Dim hash As Byte() = md5.ComputeHash(stream)
-        stream.Close()
-        Return md5.Hash
+        Using stream As New System.IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+            Using md5 As New System.Security.Cryptography.MD5CryptoServiceProvider
+                Dim hash As Byte() = md5.ComputeHash(stream)
+                stream.Close()
+                Return md5.Hash
+            End Using
+        End Using
     End Function
 
     Public Shared Function GetMachineName() As String
