@@ -70,7 +70,7 @@ Public NotInheritable Class FilePackager
 
             'Keep looping through until we find a new filename
             Do While File.Exists(fullFilePathWithModifier)
-                Dim NewFileNameOnly As String = String.Format(PathOnly & " {0}" & Extension, intFileNameModifier)
+                Dim NewFileNameOnly As String = PathOnly & " " & intFileNameModifier.ToString() & Extension
                 fullFilePathWithModifier = CombineRelativePath(FileNameOnly, NewFileNameOnly)
                 intFileNameModifier += 1
             Loop
@@ -85,7 +85,7 @@ Public NotInheritable Class FilePackager
         Do While Directory.Exists(incrPath)
             ' A trailing backslash is dropped first, so "C:\out\" yields "C:\out 1", then "C:\out
             ' 2".
-            incrPath = String.Format(fullpath.TrimEnd(New Char() {"\"c}) & " {0}", intFileNameModifier)
+            incrPath = fullpath.TrimEnd(New Char() {"\"c}) & " " & intFileNameModifier.ToString()
             intFileNameModifier += 1
         Loop
         Return incrPath
@@ -219,7 +219,7 @@ Public NotInheritable Class FilePackager
 
         ' files with a .storage extension are packed from a temporary copy
         If Path.GetExtension(filepath).ToLower.Equals(".storage") Then
-            If mylogger.GetLevel() = 3 Then mylogger.WriteLog(3, "WriteFileToStream checking file {0}.", New Object() {})
+            If mylogger.GetLevel() = 3 Then mylogger.WriteLog(3, "WriteFileToStream checking file {0}.", New Object() {filepath})
             ' Packing a copy means the length and hash written below describe the same snapshot of
             ' the file.
             tempfile = Path.GetTempFileName
@@ -249,7 +249,6 @@ Public NotInheritable Class FilePackager
         Dim r_header_data As Byte() = encoder.GetBytes(header_string.ToCharArray)
         output.Write(r_header_data, 0, r_header_data.Length)
 
-        ' The reader parses this field as a hex Int32, so only lengths up to 7FFFFFFF round-trip.
         If hexlen.Length > 10 Then Throw New Exception(String.Format("File length of [{0}] sent for packing exceed max length of 10 bytes.", filepath))
         ' Space-padded on the left to 10 characters; the reader trims them.
         Dim header_string2 As String = String.Format("{0,10:D10}", hexlen)
@@ -371,7 +370,7 @@ Public NotInheritable Class FilePackager
         Dim filelength_data(9) As Byte
         inputsteam.Read(filelength_data, 0, filelength_data.Length)
         Dim length_Str As String = encoder.GetString(filelength_data).Trim
-        Dim file_length As Integer = Convert.ToInt32(length_Str, 16)
+        Dim file_length As Long = Convert.ToInt64(length_Str, 16)
         Dim encryptdata_val(15) As Byte
         ' Extensions are lowercased, except that .storage keeps its stored case. "Pic.JPG" with
         ' name "x" unpacks as "Pic_x.jpg", and "Data.STORAGE" as "Data_x.STORAGE".
@@ -396,7 +395,7 @@ Public NotInheritable Class FilePackager
             Dim totalRead As Integer = 0
             ' Runs length/4096 + 1 times. For 10000 bytes it reads 4096, 4096 and 1808. For 8192
             ' the last pass reads 0, and an empty file makes one 0-byte pass.
-            For subtotal As Integer = 0 To file_length Step unpackBuffer.Length
+            For subtotal As Long = 0 To file_length Step unpackBuffer.Length
                 Dim rSize As Integer = unpackBuffer.Length
                 'determine the last chunk size
                 If file_length - subtotal < unpackBuffer.Length Then
@@ -485,7 +484,7 @@ Public NotInheritable Class FilePackager
         inputsteam.Read(filelength_data, 0, filelength_data.Length)
         Dim length_Str As String = r_encoder.GetString(filelength_data).Trim
 
-        Dim file_length As Integer = Convert.ToInt32(length_Str, 16)
+        Dim file_length As Long = Convert.ToInt64(length_Str, 16)
         Dim encryptdata_val(15) As Byte
         ' Example: prefix "job1_" and stored "a.txt" give "job1_a.txt". A rooted stored name
         ' throws in CombineRelativePath, and the caller returns empty.
@@ -498,7 +497,7 @@ Public NotInheritable Class FilePackager
             Dim unpackBuffer(4095) As Byte
             Dim totalRead As Integer = 0
 
-            For subtotal As Integer = 0 To file_length Step unpackBuffer.Length
+            For subtotal As Long = 0 To file_length Step unpackBuffer.Length
                 Dim rSize As Integer = unpackBuffer.Length
                 'determine the last chunk size
                 If file_length - subtotal < unpackBuffer.Length Then
