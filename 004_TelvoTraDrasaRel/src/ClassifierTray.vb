@@ -918,6 +918,8 @@ Friend NotInheritable Class ClassifierTray
                     objReader.Close()
                     UpdateJob(objJob, objTransaction)
                     blnReturn = True
+                Else
+                    objReader.Close()
                 End If
             Else
                 blnReturn = False
@@ -1076,6 +1078,7 @@ Friend NotInheritable Class ClassifierTray
         If frmMessage.ShowDialog() = DialogResult.Cancel Then
             blnResult = False
         End If
+        frmMessage.Dispose()
         Return blnResult
     End Function
 
@@ -1100,33 +1103,43 @@ Friend NotInheritable Class ClassifierTray
         Dim strHash As String = StringUtil.cjs(bytHash)
         Dim strFile As String = strHash & StringResources.crv(264881590) & objJob.baj().ToString() & StringResources.crv(264886261)
         strFile = StringUtil.cjs(strTempDirectory, strFile)
-        Dim objReader As IDataReader = GetDocumentReader(objDatabase, objJob.baj())
-        If objReader IsNot Nothing Then
-            If objReader.Read() Then
-                m_log.atw(3, StringResources.crv(264886270), strFile)
-                m_objBlobExporter.ckd(objReader, 0, strFile, 4048)
-                If File.Exists(strFile) Then
-                    ' One OCR worker is shared by all instances and created on first use.
-                    If m_objPdfOcrWorker Is Nothing Then
-                        m_objPdfOcrWorker = New PdfOcrWorker(m_log)
+        Dim objReader As IDataReader = Nothing
+        Try
+            objReader = GetDocumentReader(objDatabase, objJob.baj())
+            If objReader IsNot Nothing Then
+                If objReader.Read() Then
+                    m_log.atw(3, StringResources.crv(264886270), strFile)
+                    m_objBlobExporter.ckd(objReader, 0, strFile, 4048)
+                    If File.Exists(strFile) Then
+                        ' One OCR worker is shared by all instances and created on first use.
+                        If m_objPdfOcrWorker Is Nothing Then
+                            m_objPdfOcrWorker = New PdfOcrWorker(m_log)
+                        End If
+                        m_objPdfOcrWorker.pm(strFile)
+                        m_log.atw(3, StringResources.crv(264886045), strFile)
+                        File.Delete(strFile)
+                    Else
+                        m_log.atw(1, StringResources.crv(264886070), strFile)
                     End If
-                    m_objPdfOcrWorker.pm(strFile)
-                    m_log.atw(3, StringResources.crv(264886045), strFile)
-                    File.Delete(strFile)
                 Else
-                    m_log.atw(1, StringResources.crv(264886070), strFile)
+                    m_log.atw(1, StringResources.crv(264886111), objJob.baj())
                 End If
+                objReader.Close()
+                enReturn = ClassifyJob.JobStatus.Completed
             Else
-                m_log.atw(1, StringResources.crv(264886111), objJob.baj())
+                m_log.atw(1, StringResources.crv(264886406), objJob.baj())
             End If
-            objReader.Close()
-            enReturn = ClassifyJob.JobStatus.Completed
-        Else
-            m_log.atw(1, StringResources.crv(264886406), objJob.baj())
-        End If
-        If Not m_blnUseServerDatabase AndAlso objDatabase IsNot Nothing Then
-            objDatabase.__n86e004ebec288440345f1303()
-        End If
+        Finally
+            If objReader IsNot Nothing AndAlso Not objReader.IsClosed Then
+                objReader.Close()
+            End If
+            If File.Exists(strFile) Then
+                File.Delete(strFile)
+            End If
+            If Not m_blnUseServerDatabase AndAlso objDatabase IsNot Nothing Then
+                objDatabase.__n86e004ebec288440345f1303()
+            End If
+        End Try
         Return enReturn
     End Function
 
@@ -1366,9 +1379,8 @@ Friend NotInheritable Class ClassifierTray
         sbSql.Append(StringResources.crv(264839570))
         sbSql.Append(StringResources.crv(264887435))
         sbSql.Append(StringResources.crv(264840721))
-        ' The cutoff is one hour before midnight of today, not one hour before now. At 14:30 the
-        ' cutoff is 23:00 of the previous day.
-        sbSql.Append(StringResources.crv(264887389) & Now.Date.Subtract(tsMaxAge).ToString(StringResources.crv(264887036)) & StringResources.crv(264887299))
+        ' The cutoff is one hour before now. At 14:30 the cutoff is 13:30 of the same day.
+        sbSql.Append(StringResources.crv(264887389) & Now.Subtract(tsMaxAge).ToString(StringResources.crv(264887036)) & StringResources.crv(264887299))
         Dim objCommand As IDbCommand = m_ClassifierDatabase.__nd262b824be8b7d67ef67512f(sbSql.ToString())
         Dim objReader As IDataReader = objCommand.ExecuteReader()
         If objReader IsNot Nothing Then
@@ -1622,7 +1634,7 @@ Friend NotInheritable Class ClassifierTray
         End If
         Dim strDirectory As String
         Dim strConnection As String
-        Dim blnKeepOpen As Boolean
+        Dim blnKeepOpen As Boolean = True
         Try
             If Not m_blnDatabasesOpen Or m_ClassifierDatabase Is Nothing Then
                 m_blnTerminateEventRequested = True
