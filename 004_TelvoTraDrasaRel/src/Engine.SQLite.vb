@@ -26,17 +26,18 @@ Public NotInheritable Class WordStore
     Protected SecondCountColumn As String = StringResources.crv(264868435)
 
     ''' <summary>
-    ''' Me.New runs CreateTables and CreateStateTable before the names below are assigned, so schema
-    ''' creation uses the field defaults, not these arguments.
+    ''' CreateTables and CreateStateTable run after the names below are assigned, so schema
+    ''' creation uses these arguments.
     ''' </summary>
     Public Sub New(ByVal connectionHolder As IConnectionHolder, ByVal table As String, ByVal categoryName As String, ByVal wordName As String, ByVal firstCountName As String, ByVal secondCountName As String)
-        Me.New(connectionHolder)
         Host = CType(connectionHolder, ConnectionHost)
         TableName = table
         CategoryColumn = categoryName
         WordColumn = wordName
         FirstCountColumn = firstCountName
         SecondCountColumn = secondCountName
+        CreateTables()
+        CreateStateTable()
     End Sub
 
     ''' <summary>
@@ -77,14 +78,14 @@ Public NotInheritable Class WordStore
 
         Try
             Dim cmd As IDbCommand = GetSelectCommand(cat, word)
-            Dim reader As IDataReader = cmd.ExecuteReader()
-            If reader.Read() Then
-                ' DirectCast needs the column to arrive as Int32; a DBNull or Int64 value throws
-                ' and ends up in the ClassifierException.
-                spamCount = DirectCast(reader(FirstCountColumn), Integer)
-                validCount = DirectCast(reader(SecondCountColumn), Integer)
-            End If
-            reader.Close()
+            Using reader As IDataReader = cmd.ExecuteReader()
+                If reader.Read() Then
+                    ' DirectCast needs the column to arrive as Int32; a DBNull or Int64 value throws
+                    ' and ends up in the ClassifierException.
+                    spamCount = DirectCast(reader(FirstCountColumn), Integer)
+                    validCount = DirectCast(reader(SecondCountColumn), Integer)
+                End If
+            End Using
             prob = New WordProbability(word, CLng(spamCount), CLng(validCount))
         Catch x As System.Exception
             Throw New ClassifierException(StringResources.crv(264871841), x)
@@ -176,7 +177,7 @@ Public NotInheritable Class WordStore
 
     ''' <summary>
     ''' Each call runs the select, an optional insert and one increment inside its own transaction,
-    ''' committed in Finally.
+    ''' committed when all steps succeed and rolled back otherwise.
     ''' </summary>
     Private Sub Save(ByVal cat As String, ByVal word As String, ByVal isSpam As Boolean)
         ' Words longer than 255 characters are truncated
@@ -210,10 +211,13 @@ Public NotInheritable Class WordStore
             Else
                 IncValid(cat, word)
             End If
-        Catch x As System.Exception
-            Throw New ClassifierException(StringResources.crv(264870028), x)
-        Finally
             _transaction.Commit()
+        Catch x As System.Exception
+            Try
+                _transaction.Rollback()
+            Catch
+            End Try
+            Throw New ClassifierException(StringResources.crv(264870028), x)
         End Try
     End Sub
 
