@@ -87,8 +87,10 @@ Public NotInheritable Class SqliteWordStore
         If _wordCount > 0 Then
             ' Ratio of total rows to rows read so far. With 10000 words, 2500 loaded and 8000 ms
             ' elapsed, the ratio is 4 and the estimate is (4 * 8000 - 8000) / 1000 = 24 seconds.
-            percentComplete = CDbl(_wordCount) / CDbl(_loadedCount)
-            secsUntilDone = CInt(Fix((percentComplete * _stopwatch.ElapsedMilliseconds - _stopwatch.ElapsedMilliseconds) / 1000))
+            If _loadedCount > 0 Then
+                percentComplete = CDbl(_wordCount) / CDbl(_loadedCount)
+                secsUntilDone = CInt(Fix((percentComplete * _stopwatch.ElapsedMilliseconds - _stopwatch.ElapsedMilliseconds) / 1000))
+            End If
             ' A load still in progress never reports less than 1 second. -1 means the stored total
             ' is unknown or zero, so no estimate can be made.
             secsUntilDone = Math.Max(secsUntilDone, 1)
@@ -438,6 +440,7 @@ Public NotInheritable Class SqliteWordStore
         Dim cn As SQLiteConnection = DirectCast(_connectionProvider.GetConnection(), SQLiteConnection)
         Dim rdr As IDataReader = Nothing
         Dim cmd As SQLiteCommand
+        Dim failed As Boolean = False
 
         Try
             cmd = _
@@ -478,6 +481,7 @@ Public NotInheritable Class SqliteWordStore
         Catch ex As Exception
             ' Errors are logged and not rethrown. Load does not report them to the caller.
             _log.cmj(1, StringResources.crv(264869646), New Object() {ex})
+            failed = True
         Finally
             If rdr IsNot Nothing Then
                 rdr.Close()
@@ -489,7 +493,7 @@ Public NotInheritable Class SqliteWordStore
             _isLoaded = False
             ' Callers never see a partly filled cache after a cancel.
             _cache.Clear()
-        Else
+        ElseIf Not failed Then
             _isLoaded = True
         End If
 
