@@ -332,11 +332,12 @@ Friend NotInheritable Class OCRContent
                     ' The 1-based start and end of the match. Every word overlapping this
                     ' range is merged into one rectangle.
                     Dim ioStartChar As Integer = startindex + 1
-                    Dim sSearch As String = searchText.Replace(ControlChars.Lf, String.Empty)
-                    Dim ioEndChar As Integer = startindex + 1 + sSearch.Length
+                    Dim ioEndChar As Integer = startindex + searchText.Length
                     Dim bndRever As Rectangle = Rectangle.Empty
                     While iStartWord < m_words.Count AndAlso m_words(iStartWord).GetOffset() <= ioEndChar
                         If m_words(iStartWord).GetOffset() + m_words(iStartWord).GetText().Length >= ioStartChar Then
+                            Dim iRight As Integer = bndRever.Right
+                            Dim iBottom As Integer = bndRever.Bottom
                             ' An X or Y of 0 is treated as not yet set. A word at 0 is
                             ' therefore merged as if it were the first word.
                             If bndRever.X = 0 Then
@@ -362,14 +363,18 @@ Friend NotInheritable Class OCRContent
                             End If
 
                             If bndRever.Height > 0 Then
-                                bndRever.Height = Math.Max(bndRever.Height, m_words(iStartWord).GetBounds().Height)
+                                bndRever.Height = Math.Max(iBottom, m_words(iStartWord).GetBounds().Bottom) - bndRever.Y
                             Else
                                 bndRever.Height = m_words(iStartWord).GetBounds().Height
                             End If
 
-                            ' The width stretches from the rectangle's left edge to the right
-                            ' edge of the current word.
-                            bndRever.Width = m_words(iStartWord).GetBounds().Width + m_words(iStartWord).GetBounds().Left - bndRever.Left
+                            ' The width stretches from the rectangle's left edge to the furthest
+                            ' right edge of the words merged so far.
+                            If bndRever.Width > 0 Then
+                                bndRever.Width = Math.Max(iRight, m_words(iStartWord).GetBounds().Right) - bndRever.Left
+                            Else
+                                bndRever.Width = m_words(iStartWord).GetBounds().Width + m_words(iStartWord).GetBounds().Left - bndRever.Left
+                            End If
                         End If
 
                         iStartWord += 1
