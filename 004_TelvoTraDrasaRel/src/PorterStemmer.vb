@@ -61,8 +61,9 @@ Public NotInheritable Class PorterStemmer
     End Sub
 
     ''' <summary>
-    ''' R1 begins right after the first consonant that follows a vowel; R2 applies the same rule
-    ''' starting where R1 begins. Example: "lopen" gives R1 "en" and an empty R2.
+    ''' R1 begins right after the first consonant that follows a vowel, but never before the fourth
+    ''' letter; R2 applies the same rule starting where that unmoved R1 begins. Example: "lopen"
+    ''' gives R1 "en" and an empty R2.
     ''' </summary>
     Private Sub FindRegions()
         Dim index As Integer = 0
@@ -107,6 +108,9 @@ Public NotInheritable Class PorterStemmer
         Loop
 
         ' A region whose start was never reached is left empty.
+        If r1Start > 0 AndAlso r1Start < 3 Then
+            r1Start = 3
+        End If
         If r1Start > 0 Then
             _r1 = _word.ToString().Substring(r1Start)
         Else
