@@ -64,9 +64,11 @@ Public NotInheritable Class PorterSuggester
         For Each word As String In topWords
             For i As Integer = 0 To lowerSentences.Length - 1
                 ' Only the first matching sentence per word is taken; a sentence already picked
-                ' for an earlier word can be added again.
+                ' for an earlier word is not added again.
                 If lowerSentences(i).IndexOf(word) >= 0 Then
-                    selected.Add(sentences(i))
+                    If Not selected.Contains(sentences(i)) Then
+                        selected.Add(sentences(i))
+                    End If
                     Exit For
                 End If
                 If selected.Count >= maxSentences Then

@@ -43,8 +43,8 @@ Namespace Part004
             ' "invoice" and "payment" (3 times each) win, each with the first sentence holding it.
             Assert.Equal("Invoice one arrived late" & terminator & separator & "Payment for invoice two follows" & terminator,
                          New PorterSuggester().Format(text, 2))
-            ' A word takes its first sentence even when an earlier word took it too.
-            Assert.Equal("Payment pending" & terminator & separator & "Payment pending" & terminator,
+            ' A sentence that an earlier word took is not taken again.
+            Assert.Equal("Payment pending" & terminator,
                          New PorterSuggester().Format("Payment pending. Payment payment.", 2))
             Assert.Equal(String.Empty, New PorterSuggester().Format("...", 3))
         End Sub
