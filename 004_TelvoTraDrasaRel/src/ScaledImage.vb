@@ -48,7 +48,9 @@ Friend NotInheritable Class ScaledImage
     End Sub
 
     Public Sub SaveTo(path As String) Implements IPageImage.SaveTo
-        OIMG = New Bitmap(path)
+        Using src As New Bitmap(path)
+            OIMG = New Bitmap(src)
+        End Using
     End Sub
 
     Public Sub SetBitmap(path As Bitmap) Implements IPageImage.SetBitmap
