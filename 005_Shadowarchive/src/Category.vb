@@ -139,7 +139,9 @@ Public NotInheritable Class Category
     ''' Sets the ID of the parent category.
     ''' </summary>
     Public Sub SetParentId(ByVal a_parent_id As Integer)
+        If m_Locked Then Throw New ApplicationException(StringTable.GetString(1423679358))
         m_ParentId = a_parent_id
+        m_Parent = Nothing
     End Sub
 
     ''' <summary>
@@ -277,7 +279,7 @@ Public NotInheritable Class Category
             If stored_category IsNot Nothing Then
                 ' Every field is rebuilt from the stored copy, including the lock flag, so a lock
                 ' set in the store applies here after the refresh.
-                InternalNew(m_Store, stored_category.GetId, stored_category.GetParent.GetId, stored_category.GetName, stored_category.GetDate, stored_category.GetDescription, stored_category.IsLocked)
+                InternalNew(m_Store, stored_category.GetId, stored_category.GetParentId, stored_category.GetName, stored_category.GetDate, stored_category.GetDescription, stored_category.IsLocked)
             End If
         End If
     End Sub
