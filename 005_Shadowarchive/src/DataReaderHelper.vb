@@ -4,7 +4,7 @@ Friend NotInheritable Class DataReaderHelper
     Friend Shared Sub SaveColumnBytesToFile(ByVal id As Integer, ByVal dr As IDataReader, ByVal strFilePath As String, ByVal bufferSize As Integer)
         ' bufferSize must be positive for the loop to end.
         Dim byteBuf As Byte() = New Byte(bufferSize - 1) {}
-        Using stream As FileStream = New FileStream(strFilePath, FileMode.OpenOrCreate, FileAccess.Write)
+        Using stream As FileStream = New FileStream(strFilePath, FileMode.Create, FileAccess.Write)
             Using bw As BinaryWriter = New BinaryWriter(stream)
                 Dim startIndex As Integer = 0
                 Dim retval As Integer = Convert.ToInt32(dr.GetBytes(
