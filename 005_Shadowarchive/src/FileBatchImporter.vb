@@ -234,7 +234,7 @@ Public NotInheritable Class FileBatchImporter
         ' InvalidCastException.
         For Each area As PageRecord In list
             ' set page
-            m_confAdapt.SetActivePage(area.GetPageNumber() - 1)
+            m_confAdapt.SetActivePage(area.GetPageNumber())
             m_confAdapt.AddRedactionArea(area.GetLeft() / 1700, area.GetTop() / 1023, 0, area.GetTop() / 1023, area.GetTop() / 1023, 100, 100, DatabasePaths.GetText(129, StringTable.GetString(1423652119)), area.GetText(), 122, 0, 122, 1)
         Next area
     End Sub
