@@ -1182,7 +1182,7 @@ Friend NotInheritable Class FilePathUtil
                 ' the counter changes between passes, so suffixes from earlier passes never pile
                 ' up. The counter is the single argument passed to String.Format, and where it
                 ' appears depends on the StringTable text joined between base and extension.
-                Dim newPath As String = String.Format(filenameOnly & StringTable.GetString(1423697963) & extension, dublettenCount)
+                Dim newPath As String = String.Format(filenameOnly.Replace("{", "{{").Replace("}", "}}") & StringTable.GetString(1423697963) & extension.Replace("{", "{{").Replace("}", "}}"), dublettenCount)
                 ' newPath is only a file name, so CombineRelativePath places it in the original
                 ' directory. It would throw ArgumentException if the built name ever came out
                 ' rooted.
@@ -1223,7 +1223,7 @@ Friend NotInheritable Class FilePathUtil
             ' folder name instead of naming a subfolder. A trailing "/" is not trimmed.
             Dim clean As String = path
             'remove trailing DirectorySeparatorChar ("\" in windows)
-            newPath = String.Format(clean.TrimEnd("\"c) & StringTable.GetString(1423697963), dublettenCount)
+            newPath = String.Format(clean.TrimEnd("\"c).Replace("{", "{{").Replace("}", "}}") & StringTable.GetString(1423697963), dublettenCount)
             ' The increment comes after the candidate is built, so each pass uses the value from
             ' before the increment. Going past Integer.MaxValue throws OverflowException.
             dublettenCount += 1
