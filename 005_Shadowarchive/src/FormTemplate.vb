@@ -666,15 +666,16 @@ Friend NotInheritable Class FormTemplate
 
 						ardef = New Region
 
+						' Dictionary keys are generated fresh on every load and never come
+						' from the file. Conditions in the file refer to regions by index
+						' instead.
+						ardef.SetRegionName(NextName())
+
 						' If one field fails, the fields after it keep their defaults, and the
 						' region is still added below.
 						Try
 							ardef.SetIndex(Convert.ToInt32(sard.Attributes(StringTable.GetString(1423603371)).Value))
 							ardef.SetRegionId(Convert.ToInt32(sard.SelectSingleNode(StringTable.GetString(1423652099)).InnerText))
-							' Dictionary keys are generated fresh on every load and never come
-							' from the file. Conditions in the file refer to regions by index
-							' instead.
-							ardef.SetRegionName(NextName())
 							ardef.SetRegionType(CType(Convert.ToInt32(sard.SelectSingleNode(StringTable.GetString(1423600126)).InnerText), RegionType))
 							ardef.SetBarcodeType(CType(Convert.ToInt32(sard.SelectSingleNode(StringTable.GetString(1423600117)).InnerText), BarcodeType))
 							ardef.SetPosition(New PointF(Convert.ToSingle(sard.SelectSingleNode(StringTable.GetString(1423600091)).InnerText), Convert.ToSingle(sard.SelectSingleNode(StringTable.GetString(1423600073)).InnerText)))
@@ -700,7 +701,7 @@ Friend NotInheritable Class FormTemplate
 							' still kept, with no region.
 							sarta.SetRegion(Me.FindRegion(Convert.ToInt32(defines.SelectSingleNode(StringTable.GetString(1423599916)).InnerText)))
 							If sarta.GetRegion() Is Nothing Then
-								AppContext.Log.LogMessage(1, StringTable.GetString(1423599890), defines.Attributes(StringTable.GetString(1423599916)).Value)
+								AppContext.Log.LogMessage(1, StringTable.GetString(1423599890), defines.SelectSingleNode(StringTable.GetString(1423599916)).InnerText)
 							End If
 							sarta.SetCompareType(CType(Convert.ToInt32(defines.SelectSingleNode(StringTable.GetString(1423603227)).InnerText), CompareType))
 							sarta.SetStringValue(defines.SelectSingleNode(StringTable.GetString(1423603209)).InnerText)
