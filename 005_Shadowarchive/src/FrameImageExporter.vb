@@ -7,7 +7,7 @@ Friend NotInheritable Class FrameImageExporter
 
     Friend Shared Function SaveFrameImage(ByVal fPath As String, ByVal page As Integer) As String
 
-        Dim i As Image = Image.FromFile(fPath)
+        Using i As Image = Image.FromFile(fPath)
         Dim frames As Integer = i.GetFrameCount(FrameDimension.Page)
         If page > frames Then
             Throw New ArgumentException(String.Format(StringTable.GetString(1423697109), page, frames))
@@ -30,8 +30,8 @@ Friend NotInheritable Class FrameImageExporter
         Dim dest As String = System.IO.Path.GetFileNameWithoutExtension(fPath) & fn
         dest = FileArchiver.CombineRelativePath(temp, dest)
         i.Save(dest, newFormat)
-        i.Dispose()
         Return dest
+        End Using
     End Function
 
     Friend Shared Function FindImageEncoder(ByVal mt As String) As ImageCodecInfo
