@@ -81,8 +81,11 @@ Partial Public NotInheritable Class ImageConverter
             If gsp.InitWrapper(document, document.Length) Then
                 gsp.SetSmallOrLarge(OutputFormat.Large)
                 img = gsp.getImage()
-                img.Save(fnOut)
-                img.Dispose()
+                Try
+                    img.Save(fnOut)
+                Finally
+                    img.Dispose()
+                End Try
                 res = True
             End If
 
