@@ -10,6 +10,9 @@ Public NotInheritable Class ImageExporter
     ''' </summary>
     Private m_imgprocessor As ImageConverter = Nothing
 
+    ''' <summary>Connection behind the reader returned by GetLinkedWorkspacePages.</summary>
+    Private m_linkedPagesDb As Database = Nothing
+
     ''' <summary>Logger</summary>
     Private m_log As TelvoTra.Utils.Log = Shadowarchive.Main.m_log
 
@@ -186,6 +189,7 @@ Public NotInheritable Class ImageExporter
             tiff_ep.Param(1) = GetEncoderParameter(img.PixelFormat)
             'we say that img quality from scan procedure is usually the best and is the target one
             Dim target As Drawing.Image = CType(img.Clone, Drawing.Image)
+            Try
             target.Save(filein, mi, tiff_ep)
             'determine number of linked pages
             Dim bstr As Integer = GetNrOfLinkedPages(gin, dao)
@@ -265,6 +269,7 @@ Public NotInheritable Class ImageExporter
                     nrun += 1
                 End While
             End Using
+            CloseLinkedPagesDb()
             'close the multipage image
             Dim tiff_ep3 As New Imaging.EncoderParameters
             ' The default constructor holds one parameter. Value 20 is Flush. It must come after
@@ -272,6 +277,12 @@ Public NotInheritable Class ImageExporter
             tiff_ep3.Param(0) = New Imaging.EncoderParameter( _
                         Imaging.Encoder.SaveFlag, Convert.ToInt64(20)) ' value 20 == Flush
             target.SaveAdd(tiff_ep3)
+            Catch
+                CloseLinkedPagesDb()
+                target.Dispose()
+                img.Dispose()
+                Throw
+            End Try
             target.Dispose()
             'now write the first page again as single page
             SaveRawData(img, filein, 0)
@@ -345,6 +356,7 @@ Public NotInheritable Class ImageExporter
     Private Function GetLinkedWorkspacePages(ByVal gin As Integer, ByVal wDAO As Database, ByVal bWithindexes As Boolean) As IDataReader
         Dim sb As New StringBuilder
         Dim wDAO2 As Database = OpenDatabase(wDAO.GetDatabaseName, String.Empty)
+        m_linkedPagesDb = wDAO2
         sb.Append(StringTable.GetString(1423652859))
         sb.Append(StringTable.GetString(1423652714))
         ' The column choice here fixes what ExportImages reads. Without indexes, columns 0 and 3
@@ -366,6 +378,14 @@ Public NotInheritable Class ImageExporter
         sb.Append(StringTable.GetString(1423652569))
         Return wDAO2.ExecuteReader(sb.ToString)
     End Function
+
+    ''' <summary>Closes the connection opened by GetLinkedWorkspacePages, if any.</summary>
+    Private Sub CloseLinkedPagesDb()
+        If Not m_linkedPagesDb Is Nothing Then
+            m_linkedPagesDb.Close()
+            m_linkedPagesDb = Nothing
+        End If
+    End Sub
 
     Friend Function QueryImageRows(ByVal gin As Integer, ByVal wDAO As Database) As IDataReader
         Dim sb As New StringBuilder
