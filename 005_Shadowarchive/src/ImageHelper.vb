@@ -34,6 +34,7 @@ Friend NotInheritable Class ImageHelper
                                            ByVal destPath As String, _
                                            ByVal page As Integer) As String
         Dim i As Image = Image.FromFile(fPath)
+        Try
         Dim frames As Integer = i.GetFrameCount(FrameDimension.Page)
         If page > frames Then
             Throw New ArgumentException(String.Format(StringTable.GetString(1423624399), page, frames))
@@ -53,8 +54,10 @@ Friend NotInheritable Class ImageHelper
         Dim dest As String = System.IO.Path.GetFileNameWithoutExtension(fPath) & fn
         dest = FilePathUtil.CombineRelativePath(destPath, dest)
         i.Save(dest, newFormat)
-        i.Dispose()
         Return dest
+        Finally
+            i.Dispose()
+        End Try
     End Function
 
     ''' <summary>
