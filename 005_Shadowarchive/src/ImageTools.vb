@@ -469,13 +469,12 @@ Partial Public NotInheritable Class ImageTools
                 newSize.Width = CType(finalMaxHeight * nRateImage, Integer)
             End If
 
-            ' The result is exactly the size of destiny, and the source is drawn at destiny's Left
-            ' and Top inside it. A non-zero offset pushes part of the image past the right and
-            ' bottom edges.
-            Me.resultImage = New Bitmap(destiny.Width, destiny.Height, Me.sourceImage.PixelFormat)
+            ' The result is exactly the size of destiny, and the source is drawn at its top-left
+            ' corner with the aspect-preserving size computed above.
+            Me.resultImage = New Bitmap(destiny.Width, destiny.Height, If((Me.sourceImage.PixelFormat And PixelFormat.Indexed) <> 0, PixelFormat.Format32bppArgb, Me.sourceImage.PixelFormat))
             Using g As Graphics = Graphics.FromImage(Me.resultImage)
                 g.InterpolationMode = Me.interpolationSetting
-                g.DrawImage(Me.sourceImage, destiny.Left, destiny.Top, destiny.Width, destiny.Height)
+                g.DrawImage(Me.sourceImage, 0, 0, newSize.Width, newSize.Height)
             End Using
         End Sub
 
@@ -508,9 +507,9 @@ Partial Public NotInheritable Class ImageTools
                 newSize.Width = CType(finalMaxHeight * nRateImage, Integer)
             End If
 
-            ' The new bitmap keeps the source pixel format, and Graphics.FromImage below throws if
-            ' that format is indexed.
-            Dim result As Image = New Bitmap(newSize.Width, newSize.Height, image.PixelFormat)
+            ' The new bitmap keeps the source pixel format, except that an indexed format becomes
+            ' 32bpp ARGB, since Graphics.FromImage below cannot draw into an indexed bitmap.
+            Dim result As Image = New Bitmap(newSize.Width, newSize.Height, If((image.PixelFormat And PixelFormat.Indexed) <> 0, PixelFormat.Format32bppArgb, image.PixelFormat))
             Using g As Graphics = Graphics.FromImage(result)
                 g.InterpolationMode = intMode
                 g.DrawImage(image, 0, 0, newSize.Width, newSize.Height)
