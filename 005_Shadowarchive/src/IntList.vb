@@ -89,6 +89,10 @@ Public NotInheritable Class IntList
     End Function
 
     Public Sub Insert(ByVal index As Integer, ByVal item As Integer) Implements IList(Of Integer).Insert
+        If locked Then
+            Throw New Exception(StringTable.GetString(1423598791))
+        End If
+
         values.Insert(index, item)
     End Sub
 
@@ -224,9 +228,9 @@ Public NotInheritable Class IntList
                                 Implements IComparer(Of Integer).Compare
 
             If descending Then
-                Return y - x
+                Return y.CompareTo(x)
             Else
-                Return x - y
+                Return x.CompareTo(y)
             End If
         End Function
     End Class
