@@ -15,8 +15,9 @@ Friend NotInheritable Class LicenseValidator
     ''' </summary>
     Friend Sub ExportBlob(ByVal rdr As IDataReader, ByVal index As Integer, ByVal filename As String, ByVal chunkSize As Integer)
         Dim outbyte(chunkSize - 1) As Byte
-        Dim fs As FileStream = New FileStream(filename, FileMode.OpenOrCreate, FileAccess.Write)
+        Dim fs As FileStream = New FileStream(filename, FileMode.Create, FileAccess.Write)
         Dim writer As BinaryWriter = New BinaryWriter(fs)
+        Try
         If IsDBNull(rdr(index)) Then
             m_pLog.LogMessage(1, StringTable.GetString(1423697575), filename)
         Else
@@ -31,8 +32,10 @@ Friend NotInheritable Class LicenseValidator
             writer.Write(outbyte, 0, size)
         End If
         writer.Flush()
-        writer.Close()
-        fs.Close()
+        Finally
+            writer.Close()
+            fs.Close()
+        End Try
     End Sub
 
     Private Function Decipher(ByVal dataToDecipher As String, ByVal key As Byte()) As Byte()
