@@ -318,6 +318,7 @@ Partial Public NotInheritable Class MailMessage
         _linkedImages.Clear()
         While pos <> -1 AndAlso pos < infile.Length
             pos = infile.IndexOf(StringTable.GetString(1423581056), pos, StringComparison.InvariantCultureIgnoreCase)
+            Dim fnd As Integer = pos
 
             If pos > 0 Then
                 ' The match is moved back to the opening quote, so posrr below is the first
@@ -348,6 +349,7 @@ Partial Public NotInheritable Class MailMessage
                         ' extension.
                         Dim fl2 As String = _bodyDir & String.Format(StringTable.GetString(1423581040), _linkedImages.Count) & dtyp
                         Dim ze As String = FilePathUtil.GetUniqueFilePath(Path.Combine(pth, fl2))
+                        fl2 = fl2.Substring(0, fl2.Length - Path.GetFileName(fl2).Length) & Path.GetFileName(ze)
                         Dim als As String = infile.Substring(0, posrr)
                         als &= fl2
                         als &= infile.Substring(posrr + tmp.Length)
@@ -358,12 +360,12 @@ Partial Public NotInheritable Class MailMessage
                         infile = als
                         File.Move(psrt, ze)
                         _linkedImages.Add(New LinkedImage(Me, fl2, ze, posrr))
-                        pos += fl2.Length
+                        pos = posrr + fl2.Length
                     End If
                     pos += 1
                 End If
             ElseIf pos <> -1 Then
-                pos += 1
+                pos = fnd + 1
             End If
         End While
         ' The body file is written once at the end, and only if at least one link was moved.
