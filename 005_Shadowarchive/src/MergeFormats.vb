@@ -154,7 +154,7 @@ Friend NotInheritable Class TextLineParser
                     mPos.Top = TextSystemHelpers.ParseDecimal(Temp(8))
                     mPos.Width = TextSystemHelpers.ParseDecimal(Temp(5)) - TextSystemHelpers.ParseDecimal(Temp(3))
                     mPos.Height = TextSystemHelpers.ParseDecimal(Temp(10)) - TextSystemHelpers.ParseDecimal(Temp(4))
-                    mPos.Text = TextSystemHelpers.TrimQuotes(Temp(11).ToString())
+                    mPos.Text = TextSystemHelpers.TrimQuotes(PutBackCommas(Temp(11).ToString()))
                     ' Empty text is dropped here, which also keeps the division and Substring
                     ' below from failing.
                     If mPos.Text.Length > 0 Then
@@ -207,9 +207,9 @@ Friend NotInheritable Class TextLineParser
             Next
         Catch ex As Exception
             AppContext.fuw.LogMessage(1, "FormatSearchMetadata threw {0}", ex.ToString)
+            rFormat = String.Empty
         End Try
-        ' After a failure before the output loop, the unchanged input is returned. A failure
-        ' during the loop returns the partly rebuilt string.
+        ' After a failure, an empty string is returned, as after a cancel.
         Return rFormat
     End Function
 
