@@ -1,4 +1,5 @@
 Imports System.Runtime.InteropServices
+Imports System.Text
 
 ''' <summary>
 ''' PInvokes for user32.dll, kernel32.dll, shlwapi.dll 
@@ -49,12 +50,12 @@ Friend NotInheritable Class NativeWindow
     End Function
 
     <DllImport("shlwapi.dll")> _
-    Friend Shared Function PathCompactPathEx(ByRef pszOut As String, _
+    Friend Shared Function PathCompactPathEx(ByVal pszOut As StringBuilder, _
         ByVal pszSrc As String, ByVal cchMax As Int32, ByVal dwFlags As Int32) As Boolean
     End Function
 
     <DllImport("shlwapi.dll")> _
-    Public Shared Function PathCompactPath(ByVal hDC As Integer, ByVal pszPath As String, ByVal dx As Integer) As Boolean
+    Public Shared Function PathCompactPath(ByVal hDC As Integer, ByVal pszPath As StringBuilder, ByVal dx As Integer) As Boolean
     End Function
 
     <DllImport("user32")> _

@@ -366,7 +366,7 @@ Partial Public NotInheritable Class PrintProgressForm
                         lblStatus.Text = String.Empty
                         Dim sb As New StringBuilder(msg)
                         Try
-                            NativeWindow.PathCompactPath(NativeWindow.GetWindowDC(lblStatus.Handle.ToInt32()), sb.ToString(), lblStatus.Width)
+                            NativeWindow.PathCompactPath(NativeWindow.GetWindowDC(lblStatus.Handle.ToInt32()), sb, lblStatus.Width)
                         Catch ex As Exception
                             m_log.LogMessage(1, "SetStatusLine: {0}", ex)
                         End Try
