@@ -191,7 +191,7 @@ Partial Public NotInheritable Class OdbcDataAccess
     Private Function ExecuteReader(query As String) As IDataReader
         If isService Then
             Dim reader As ReaderWrapper = Nothing
-            Dim connect As OdbcConnection
+            Dim connect As OdbcConnection = Nothing
             Dim retDataReader As IDataReader
             Try
                 AppContext.fuw.LogMessage(2, StringTable.GetString(1423684585))
@@ -200,6 +200,7 @@ Partial Public NotInheritable Class OdbcDataAccess
                 reader.AttachConnection(query, connect, useCursor, True)
                 retDataReader = reader
             Catch ex As Exception
+                CloseConnection(connect)
                 AppContext.fuw.LogMessage(1, StringTable.GetString(1423673446), ex.ToString())
                 Throw New SystemException(StringTable.GetString(1423673413))
             End Try
@@ -416,8 +417,12 @@ Partial Public NotInheritable Class OdbcDataAccess
 
     Public Function ExecuteCursorReader(whichData As QueryId, ParamArray arguments As Object()) As IDataReader Implements IQueryGateway.ExecuteSequentialQueryReader
         Me.useCursor = True
-        Dim data As IDataReader = ExecuteQueryReader(whichData, arguments)
-        Me.useCursor = False
+        Dim data As IDataReader = Nothing
+        Try
+            data = ExecuteQueryReader(whichData, arguments)
+        Finally
+            Me.useCursor = False
+        End Try
         Return data
     End Function
 
