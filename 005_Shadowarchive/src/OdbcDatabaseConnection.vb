@@ -58,7 +58,9 @@ Friend NotInheritable Class OdbcDatabaseConnection : Inherits Database
     ''' If table exists
     ''' </summary>
     Public Overrides Function TableExists(ByVal tableName As String) As Boolean
-        Open()
+        If Not Open() Then
+            Return False
+        End If
         Dim Tables As DataTable = _connection.GetSchema(StringTable.GetString(1423638672))
         Dim drTables() As DataRow = Tables.[Select](StringTable.GetString(1423638669) & tableName & StringTable.GetString(1423638646))
         If drTables Is Nothing OrElse drTables.Length <= 0 Then
@@ -133,8 +135,9 @@ Friend NotInheritable Class OdbcDatabaseConnection : Inherits Database
     Public Overrides Function ExecuteNonQuery(ByVal cmdText As String) As Integer
         Dim rows As Integer = 0
         If Open() Then
-            Dim cmd As New OdbcCommand(cmdText, _connection)
-            rows = cmd.ExecuteNonQuery()
+            Using cmd As New OdbcCommand(cmdText, _connection)
+                rows = cmd.ExecuteNonQuery()
+            End Using
         Else
             rows = -1
         End If
