@@ -182,7 +182,7 @@ Partial Public NotInheritable Class OleDbDataAccess
             CloseConnection(connection)
 
             'Open database here
-            If Not (String.IsNullOrEmpty(_dataSource) Or String.IsNullOrEmpty(_password)) Then
+            If Not String.IsNullOrEmpty(_dataSource) Then
                   Try
                         connection = OpenConnection(_dataSource, _password)
                         If IsOpen(connection) Then
@@ -490,10 +490,14 @@ Partial Public NotInheritable Class OleDbDataAccess
             ' The flag is an instance field, read by ExecuteReader during this call. Concurrent
             ' calls on the same instance would see each other's setting.
             _sequentialAccess = True
-            Dim reader As IDataReader = Me.ExecuteQueryReader([query], [as])
-            ' The reader is already opened at this point, so resetting the flag does not change
-            ' its access mode.
-            _sequentialAccess = False
+            Dim reader As IDataReader = Nothing
+            Try
+                  reader = Me.ExecuteQueryReader([query], [as])
+            Finally
+                  ' The reader is already opened at this point, so resetting the flag does not change
+                  ' its access mode.
+                  _sequentialAccess = False
+            End Try
             Return reader
       End Function
 

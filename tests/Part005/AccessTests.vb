@@ -39,7 +39,8 @@ Namespace Part005
         ''' <summary>
         ''' No database opens here (no Jet under Mono; the connection strings of the servers are
         ''' hidden): each gateway fails in its own error path, keeps the error text, and the archive
-        ''' keeps no session. Without a password the gateway refuses before it tries.
+        ''' keeps no session. Without a password a server gateway refuses before it tries; a database
+        ''' file is opened without one.
         ''' </summary>
         <Theory>
         <InlineData("OleDb")>
@@ -54,8 +55,12 @@ Namespace Part005
             Assert.Null(archive.GetQueryGateway())
 
             Dim incomplete As IQueryGateway = NewGateway(kind, False)
-            Assert.Equal(LoginResult.MissingParameter, archive.Connect(incomplete))
-            Assert.Empty(incomplete.GetServerVersion())
+            If kind = "OleDb" Then
+                Assert.Equal(LoginResult.SystemError, archive.Connect(incomplete))
+            Else
+                Assert.Equal(LoginResult.MissingParameter, archive.Connect(incomplete))
+                Assert.Empty(incomplete.GetServerVersion())
+            End If
         End Sub
 
         ''' <summary>
