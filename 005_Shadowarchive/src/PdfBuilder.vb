@@ -1,5 +1,6 @@
 Imports TelvoTra.FTR
 Imports System.IO
+Imports System.Drawing.Imaging
 
 ''' <summary>
 ''' Collects pages into an FTR document through PdfEngine. BeginDocument or BeginFileDocument must
@@ -139,7 +140,10 @@ Public NotInheritable Class PdfBuilder
             If AddImageFile(fName, ocrText) Then
                 Return True
             End If
-        ElseIf ext.Equals(StringTable.GetString(1423577506)) AndAlso mEngine.fjp(fName, 0, 0) = 0 Then
+        ElseIf ext.Equals(StringTable.GetString(1423577506)) Then
+            If mEngine.fjp(fName, 0, 0) <> 0 Then
+                Return True
+            End If
             AppContext.fuw.LogMessage(1, StringTable.GetString(1423577497))
         End If
         Return False
@@ -166,7 +170,8 @@ Public NotInheritable Class PdfBuilder
         If pImage IsNot Nothing Then
             ' Convert the image to a byte stream
             Using msResized As MemoryStream = New MemoryStream()
-                pImage.Save(msResized, pImage.RawFormat)         ' Need to use RawFormat to maintain the quality of the original image
+                ' Need to use RawFormat to maintain the quality of the original image; in-memory bitmaps have no encoder for it, so a lossless format is used instead
+                pImage.Save(msResized, If(pImage.RawFormat.Equals(ImageFormat.MemoryBmp), ImageFormat.Png, pImage.RawFormat))
                 imgBuffer = msResized.ToArray
             End Using
             AppContext.fuw.LogMessage(2, StringTable.GetString(1423577467))
