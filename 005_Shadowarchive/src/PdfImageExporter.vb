@@ -28,6 +28,7 @@ Friend NotInheritable Class PdfImageExporter
             m_AdapterSource = rsSource
             InitEngine()
         Catch ex As Exception
+            rsdVolumeSource = Nothing
             AppContext.Logger.LogMessage(1, StringTable.GetString(1423579716), ex.ToString)
         End Try
     End Sub
@@ -69,11 +70,13 @@ Friend NotInheritable Class PdfImageExporter
         Dim rsPageImages As Image = Nothing
 
         Dim nImagePageID As Integer = rsdVolumeSource.OpenDocument(szImagePath, String.Empty)
-        Dim nPageArray As Integer = rsdVolumeSource.GetPageCount(nImagePageID)
+        Dim nPageArray As Integer
         Dim nPageNo As Integer
 
         Dim imageStream As MemoryStream = Nothing
         Dim sw As Stopwatch = Stopwatch.StartNew()
+        Try
+            nPageArray = rsdVolumeSource.GetPageCount(nImagePageID)
 
         ' 0 selects the first page here and the last page below. Page numbers are 1-based.
         If (nStartPageNo = 0) Then
@@ -97,6 +100,7 @@ Friend NotInheritable Class PdfImageExporter
                 ' Every page is resized to szDPI.Width by szDPI.Height pixels, whatever size it
                 ' was rendered at.
                 rsPageImages = ImageTools.ImageResizer.ResizeImage(srcBmp, szDPI.Width, szDPI.Height, Drawing2D.InterpolationMode.HighQualityBicubic)
+                srcBmp.Dispose()
                 rsDoumentImages.Add(rsPageImages)
                 imageStream = Nothing
                 AppContext.Logger.LogMessage(2, StringTable.GetString(1423579625), sw2.ElapsedMilliseconds, nPageNo, p)
@@ -106,13 +110,16 @@ Friend NotInheritable Class PdfImageExporter
                 rsPageImages = New System.Drawing.Bitmap(szDPI.Width, szDPI.Height)
                 imageStream = New MemoryStream()
                 rsPageImages.Save(imageStream, System.Drawing.Imaging.ImageFormat.Png)
+                rsPageImages.Dispose()
                 imageStream.Position = 0
                 rsDoumentImages.Add(Image.FromStream(imageStream))
                 imageStream = Nothing
                 AppContext.Logger.LogMessage(2, StringTable.GetString(1423579582), sw2.ElapsedMilliseconds, nPageNo)
             End If
         Next
-        rsdVolumeSource.CloseDocument(nImagePageID)
+        Finally
+            rsdVolumeSource.CloseDocument(nImagePageID)
+        End Try
 
         AppContext.Logger.LogMessage(2, StringTable.GetString(1423579539), nPageArray, sw.ElapsedMilliseconds)
         Return rsDoumentImages
@@ -185,7 +192,7 @@ Friend NotInheritable Class PdfImageExporter
             DelInOutPutFiles(m_AdapterSource.GetImagePageDir(), rsPageNoList)
         End Try
         Dim endtime = DateTime.Now - starttime
-        AppContext.Logger.LogMessage(2, StringTable.GetString(1423579382), endtime.Milliseconds.ToString, rsImagePDFType.ToString)
+        AppContext.Logger.LogMessage(2, StringTable.GetString(1423579382), CLng(endtime.TotalMilliseconds).ToString, rsImagePDFType.ToString)
 
         Return nRet
     End Function
@@ -310,9 +317,9 @@ Friend NotInheritable Class PdfImageExporter
                         End If
 
                         ' VB's / divides in floating point, so strips advance the percentage in
-                        ' fractions of a page. For page 2 of 4, strip 1 of 2, this is (2 + 0.5) /
-                        ' 4 * 100 = 62.5, which Convert.ToInt32 rounds to even, giving 62.
-                        RaiseEvent MyProgress(Convert.ToInt32(((nPageIndex + (nStripIndex / nStripCount)) / (nRet)) * 100.0), bCancel)
+                        ' fractions of a page. For page 2 of 4, strip 1 of 2, this is (1 + 0.5) /
+                        ' 4 * 100 = 37.5, which Convert.ToInt32 rounds to even, giving 38.
+                        RaiseEvent MyProgress(Convert.ToInt32(((nPageIndex - 1 + (nStripIndex / nStripCount)) / (nRet)) * 100.0), bCancel)
 
                         If bCancel Then
                             Exit Try
@@ -355,9 +362,9 @@ Friend NotInheritable Class PdfImageExporter
                             AppContext.Logger.LogMessage(3, StringTable.GetString(1423578927))
 
                             ' The raw text bytes are read as ASCII, so any byte above 127 becomes
-                            ' '?' and only ASCII markers can match. A match at index 0 is not
-                            ' counted, since the test is greater than 0.
-                            If strContent.IndexOf(StringTable.GetString(1423578894)) > 0 Then
+                            ' '?' and only ASCII markers can match. A match at any index,
+                            ' including 0, is counted.
+                            If strContent.IndexOf(StringTable.GetString(1423578894)) >= 0 Then
                                 AppContext.Logger.LogMessage(3, StringTable.GetString(1423578885))
                                 rsImagePDFType = PdfDocumentType.PDFTypeSearchable
                             Else
@@ -561,6 +568,9 @@ Friend NotInheritable Class PdfImageExporter
                     If pnPreStrip IsNot Nothing Then
                         If (dstPts(0).Equals(pnPreStrip(0)) AndAlso dstPts(1).Equals(pnPreStrip(1)) AndAlso dstPts(2).Equals(pnPreStrip(2))) Then
                             AppContext.Logger.LogMessage(1, StringTable.GetString(1423578344))
+                            StripBitmap.Dispose()
+                            rsList.Dispose()
+                            rsPageMap.Dispose()
                             Return Nothing
                         End If
                     End If
