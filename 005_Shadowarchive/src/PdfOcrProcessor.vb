@@ -226,16 +226,19 @@ Friend NotInheritable Class PdfOcrProcessor
 
                 AppContext.Log.LogMessage(2, "Getting PDF Thumb and set in PDF Content")
 
-                ' The input path is overwritten with the highlighted PDF; if PDFSave fails after
-                ' this delete, no file remains at that path.
-                If System.IO.File.Exists(PDFFilePath) Then
-                    System.IO.File.Delete(PDFFilePath)
-                End If
+                ' The input path is overwritten with the highlighted PDF; the original is only
+                ' replaced once PDFSave has written the new file beside it.
+                Dim savePath As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(PDFFilePath), System.IO.Path.GetRandomFileName())
 
-                If RsOcr.PDFSave(PDFFilePath) = 0 Then
+                If RsOcr.PDFSave(savePath) = 0 Then
                     AppContext.Log.LogMessage(1, "PDF File Save Failed")
                     Return -2
                 End If
+
+                If System.IO.File.Exists(PDFFilePath) Then
+                    System.IO.File.Delete(PDFFilePath)
+                End If
+                System.IO.File.Move(savePath, PDFFilePath)
             End If
 
             Return 0
@@ -334,7 +337,8 @@ Friend NotInheritable Class PdfOcrProcessor
         ' a call on Nothing.
         Dim handler As ProgressHandler = PageProgress
         If handler IsNot Nothing Then
-            handler.Invoke(Convert.ToInt32(2 * 50 * (TotalPages / (CurrentPage + 1))), Cancel)
+            handler.Invoke(Convert.ToInt32(2 * 50 * ((CurrentPage + 1) / TotalPages)), Cancel)
+            Parameter(3) = Cancel
         End If
     End Sub
 
@@ -344,11 +348,13 @@ Friend NotInheritable Class PdfOcrProcessor
         Dim ret As Integer = 0
         Dim isCancelled As Boolean = False
 
-        MsgBox(StringTable.GetString(1423575561))
-        ' Post queues PDFProgress and returns at once, so this callback returns to the native code
-        ' before the progress is handled.
-        m_AsyncOperation.Post(m_ProgressCallback, New Object() {progressText, currentPage, totalPages, isCancelled})
-        MsgBox(StringTable.GetString(1423575548))
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423575561))
+        ' Send runs PDFProgress and waits for it, so the cancel flag a listener sets is read back
+        ' before returning to the native code.
+        Dim progressState As Object() = New Object() {progressText, currentPage, totalPages, isCancelled}
+        m_AsyncOperation.SynchronizationContext.Send(m_ProgressCallback, progressState)
+        isCancelled = Convert.ToBoolean(progressState(3))
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423575548))
 
         If isCancelled Then
             ret = -2
@@ -380,6 +386,7 @@ Friend NotInheritable Class PdfOcrProcessor
 
             ' A return of 0 from the native call means success, and only then is the content file
             ' loaded.
+            m_AsyncOperation = System.ComponentModel.AsyncOperationManager.CreateOperation(Nothing)
             ret = ExtractPDFCoords(PDFFile, New CoordinateCallback(AddressOf RequestCoordinates))
             If ret = 0 Then
                 RetrievedPDF = FTR.PDFContent.LoadFile(ContentFile, True)
