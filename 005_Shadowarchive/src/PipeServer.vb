@@ -12,6 +12,7 @@ Friend NotInheritable Class PipeServer
     Private _OpenHandle As IntPtr
     Private _bContinue As Boolean = False
     Private _pipe_name As String = String.Empty
+    Private ReadOnly _loopDone As New ManualResetEvent(True)
     Public Event OnDataCome As DataReceivedHandler
 
     Private Shared _log As DiagnosticLogger = New DiagnosticLogger(StringTable.GetString(1423697041), StringTable.GetString(1423697039))
@@ -39,18 +40,24 @@ Friend NotInheritable Class PipeServer
     ''' </summary>
     Friend Sub StartListening()
         Dim cb As WaitCallback = New WaitCallback(AddressOf Receive)
+        _loopDone.Reset()
+        _bContinue = True
         ThreadPool.QueueUserWorkItem(cb)
     End Sub
 
     Private Sub Receive(ByVal ss As Object)
         Dim readBuf(256) As Byte
-        _bContinue = True
         Try
-            While _bContinue
+            Do
                 Dim _Connected As Boolean = ConnectNamedPipe(_OpenHandle, IntPtr.Zero)
+                If Not _Connected AndAlso System.Runtime.InteropServices.Marshal.GetLastWin32Error() <> 535 Then Exit Do
                 Dim cnt As Integer = readBuf.Length
                 Dim i As Long = ReadFile(_OpenHandle, readBuf, readBuf.Length, cnt, IntPtr.Zero)
                 Dim StrData As String = System.Text.ASCIIEncoding.ASCII.GetString(readBuf, 0, cnt)
+                While i = 0 AndAlso System.Runtime.InteropServices.Marshal.GetLastWin32Error() = 234
+                    i = ReadFile(_OpenHandle, readBuf, readBuf.Length, cnt, IntPtr.Zero)
+                    StrData &= System.Text.ASCIIEncoding.ASCII.GetString(readBuf, 0, cnt)
+                End While
                 Dim res As String = StringTable.GetString(1423696951)
                 _log.LogMessage(3, StringTable.GetString(1423696931), StrData)
                 Try
@@ -69,9 +76,11 @@ Friend NotInheritable Class PipeServer
                 End If
                 i = FlushFileBuffers(_OpenHandle)
                 i = DisconnectNamedPipe(_OpenHandle)
-            End While
+            Loop While _bContinue
         Catch ex As Exception
             _log.LogMessage(1, StringTable.GetString(1423696837), ex)
+        Finally
+            _loopDone.Set()
         End Try
     End Sub
 
@@ -79,7 +88,7 @@ Friend NotInheritable Class PipeServer
         If _bContinue Then
             _bContinue = False
             ' Send to server to unblock the listening thread
-            CallPipe(_pipe_name, StringTable.GetString(1423696888))
+            If CallPipe(_pipe_name, StringTable.GetString(1423696888)).Length > 0 Then _loopDone.WaitOne()
 
             Dim b As Integer = CloseHandle(_OpenHandle)
         End If
