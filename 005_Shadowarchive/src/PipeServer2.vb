@@ -1,4 +1,5 @@
 Imports System.Runtime.CompilerServices
+Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.Threading
 
@@ -13,6 +14,8 @@ Friend NotInheritable Class PipeServer2
     Private _running As Boolean = False
     Private _pipeName As String = String.Empty
     Private _messageHandler As MessageHandler
+    Private ReadOnly _loopDone As New ManualResetEvent(True)
+    Private Const ERROR_PIPE_CONNECTED As Integer = 535
 
     <MethodImpl(MethodImplOptions.Synchronized)>
     Public Sub AddMessageHandler(ByVal handler As MessageHandler)
@@ -45,28 +48,34 @@ Friend NotInheritable Class PipeServer2
 
     Friend Sub StartReading()
         Dim callback As New WaitCallback(AddressOf ReadLoop)
+        _loopDone.Reset()
+        _running = True
         ThreadPool.QueueUserWorkItem(callback)
     End Sub
 
     Private Sub ReadLoop(ByVal state As Object)
-        ' New Byte(256) holds 257 bytes, so only that much of a request is read.
+        ' New Byte(256) holds 257 bytes; a longer request is read in more pieces.
         Dim buffer As Byte() = New Byte(256) {}
-        ' The flag is set here and not in StartReading, so Stop does nothing until this line has
-        ' run.
-        _running = True
         Dim connected As Boolean
         Dim bytesRead As Integer
         Dim result As Long
         Dim request As String
         Dim reply As String
         Try
-            While _running
+            Do
                 ' Blocks until a client connects. Stop relies on this by connecting to the pipe
                 ' itself.
                 connected = ConnectNamedPipe(_pipeHandle, IntPtr.Zero)
+                If Not connected AndAlso Marshal.GetLastWin32Error() <> ERROR_PIPE_CONNECTED Then
+                    Exit Do
+                End If
                 bytesRead = buffer.Length
                 result = ReadFile(_pipeHandle, buffer, buffer.Length, bytesRead, IntPtr.Zero)
                 request = Encoding.ASCII.GetString(buffer, 0, bytesRead)
+                While result = 0 AndAlso Marshal.GetLastWin32Error() = 234
+                    result = ReadFile(_pipeHandle, buffer, buffer.Length, bytesRead, IntPtr.Zero)
+                    request &= Encoding.ASCII.GetString(buffer, 0, bytesRead)
+                End While
                 reply = StringTable.GetString(1423696951)
                 AppContext.Logger.LogMessage(3, StringTable.GetString(1423696931), request)
                 Try
@@ -98,10 +107,12 @@ Friend NotInheritable Class PipeServer2
                 ' unread data.
                 result = FlushFileBuffers(_pipeHandle)
                 result = DisconnectNamedPipe(_pipeHandle)
-            End While
+            Loop While _running
         Catch ex As Exception
             ' Any exception outside the handler call ends the loop for good.
             AppContext.Logger.LogMessage(1, StringTable.GetString(1423696837), ex.ToString())
+        Finally
+            _loopDone.Set()
         End Try
     End Sub
 
@@ -110,7 +121,10 @@ Friend NotInheritable Class PipeServer2
             ' The flag is cleared before the request is sent, so the woken loop ends after this
             ' one exchange.
             _running = False
-            ExchangeMessage(_pipeName, StringTable.GetString(1423696888))
+            If ExchangeMessage(_pipeName, StringTable.GetString(1423696888)).Length > 0 Then
+                ' Lets the server thread finish its flush and disconnect before the handle is closed.
+                _loopDone.WaitOne()
+            End If
             CloseHandle(_pipeHandle)
         End If
     End Sub
