@@ -212,7 +212,7 @@ Partial Public NotInheritable Class PrintProgressForm
                 Return
             End If
             If Me.InvokeRequired Then
-                Dim d As New FinishHandler(Sub() CompleteAndClose(False))
+                Dim d As New FinishHandler(Sub() CompleteAndClose(cancelled))
                 Me.Invoke(d)
             Else
                 ' This is set before closing, so every later status, progress and count update
@@ -315,7 +315,7 @@ Partial Public NotInheritable Class PrintProgressForm
             Else
                 ' Wenn newvalue > maximum dann erhöhen
                 If item > ctlProgress.Maximum Then
-                    ctlProgress.Maximum = ctlProgress.Value + 1
+                    ctlProgress.Maximum = item
                 End If
                 ctlProgress.Value = item
             End If
