@@ -82,8 +82,8 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
         If Not OpenShadowDatabase(id) Then
             AppContext.Logger.LogMessage(1, StringTable.GetString(1423686049), id.ToString)
         Else
+            Dim reader As IDataReader = Nothing
             Try
-                Dim reader As IDataReader
                 If sequential Then
                     ' Sequential reads use the blob reader, and ReadBinaryColumn is told the same
                     ' mode.
@@ -98,6 +98,8 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
                 reader.Dispose()
             Catch ex As Exception
                 AppContext.Logger.LogMessage(1, StringTable.GetString(1423685994), id.ToString)
+            Finally
+                If reader IsNot Nothing Then reader.Dispose()
             End Try
         End If
         ' The byte count is the result. Zero means the document was not found, the database could
@@ -118,21 +120,23 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
         Dim data() As Byte = New Byte(-1) {}
         If ReadPageBytes(id, data, True) > 0 Then
             File.WriteAllBytes(fileName, data)
+            ' After a write, success is judged by whether the file exists.
+            Return File.Exists(fileName)
         End If
-        ' Success is judged only by whether the file exists afterwards.
-        Return File.Exists(fileName)
+        Return False
     End Function
 
     Public Overrides Function RenderPageImage(id As Integer, targetSize As Size, format As ImageFormat2) As Image
         AppContext.Logger.LogMessage(2, StringTable.GetString(1423685926), id.ToString)
         Dim result As Image = Nothing
+        Dim tempFile As String = Nothing
         Try
             If Not OpenShadowDatabase(id) Then
                 AppContext.Logger.LogMessage(1, StringTable.GetString(1423686049), id.ToString)
             Else
                 Using reader As IDataReader = shadowDb.ExecuteSequentialQueryReader(QueryId.GetShadowDocument, New Object() {id.ToString})
                     If reader.Read() Then
-                        Dim tempFile As String = FilePathUtil.BuildTimestampedPath(Host.GetTempFolder(), StringTable.GetString(1423677356), id.ToString)
+                        tempFile = FilePathUtil.BuildTimestampedPath(Host.GetTempFolder(), StringTable.GetString(1423677356), id.ToString)
                         DataReaderHelper.SaveColumnBytesToFile(0, reader, tempFile, 131072)
                         ' ImageRenderer is used through shared members. Loading and rendering stay
                         ' under one lock so another thread cannot load a different file between
@@ -152,9 +156,19 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
         Catch ex As Exception
             AppContext.Logger.LogMessage(1, StringTable.GetString(1423685883), id.ToString, ex.ToString)
         Finally
+            DeleteTempFile(tempFile)
         End Try
         Return result
     End Function
+
+    Private Shared Sub DeleteTempFile(fileName As String)
+        If fileName Is Nothing Then Return
+        Try
+            If File.Exists(fileName) Then File.Delete(fileName)
+        Catch ex As IOException
+        Catch ex As UnauthorizedAccessException
+        End Try
+    End Sub
 
     Public Overrides Function GetPageImage(id As Integer, format As ImageFormat2) As Image
         Return RenderPageImage(id, Size.Empty, format)
@@ -167,6 +181,7 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
     Public Overrides Function ExportPageToStream(id As Integer, target As Stream, targetSize As Size, format As ImageFormat2) As Boolean
         AppContext.Logger.LogMessage(2, StringTable.GetString(1423685839), id.ToString)
         Dim result As Boolean = False
+        Dim tempFile As String = Nothing
         Dim reader As IDataReader = Nothing
         Try
             If Not OpenShadowDatabase(id) Then
@@ -174,7 +189,7 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
             Else
                 reader = shadowDb.ExecuteSequentialQueryReader(QueryId.GetShadowDocument, New Object() {id.ToString})
                 If reader.Read() Then
-                    Dim tempFile As String = FilePathUtil.BuildTimestampedPath(Host.GetTempFolder(), StringTable.GetString(1423677356), id.ToString)
+                    tempFile = FilePathUtil.BuildTimestampedPath(Host.GetTempFolder(), StringTable.GetString(1423677356), id.ToString)
                     DataReaderHelper.SaveColumnBytesToFile(0, reader, tempFile, 131072)
                     SyncLock ImageTools.ConversionController.Lock
                         ImageRenderer.SetFile(tempFile)
@@ -193,6 +208,7 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
                 reader.Close()
                 reader.Dispose()
             End If
+            DeleteTempFile(tempFile)
         End Try
         Return result
     End Function
