@@ -193,14 +193,16 @@ Partial Public NotInheritable Class SqlDatabase
     Private Function _NewReaderUsePool(ByVal strSQL As String) As IDataReader
         If _enableConnectionPool = True Then
             Dim reader As DataReaderWrapper = Nothing
+            Dim con As SqlClient.SqlConnection = Nothing
             Try
                 AppContext.Logger.LogMessage(LogLevel.Info, StringTable.GetString(1423684585))
                 reader = New DataReaderWrapper()
-                Dim con As SqlClient.SqlConnection = _Con(InitialCatalog, GetServerName(), GetSessionToken(), GetDatabaseName())
+                con = _Con(InitialCatalog, GetServerName(), GetSessionToken(), GetDatabaseName())
                 reader.Initialize(strSQL, con, _singleQueryOnly, True)
 
                 Return reader
             Catch ex As Exception
+                _CloseCon(con)
                 AppContext.Logger.LogMessage(LogLevel.Warning, StringTable.GetString(1423673446), ex.ToString())
                 Throw New SystemException(StringTable.GetString(1423673413))
             End Try
@@ -417,8 +419,12 @@ Partial Public NotInheritable Class SqlDatabase
 
     Public Function ExecuteSequentialQueryReader(ByVal query As QueryId, ByVal ParamArray args As Object()) As IDataReader Implements IQueryGateway.ExecuteSequentialQueryReader
         _singleQueryOnly = True
-        Dim reader As IDataReader = ExecuteQueryReader(query, args)
-        _singleQueryOnly = False
+        Dim reader As IDataReader
+        Try
+            reader = ExecuteQueryReader(query, args)
+        Finally
+            _singleQueryOnly = False
+        End Try
         Return reader
     End Function
 
