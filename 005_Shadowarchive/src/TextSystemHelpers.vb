@@ -97,7 +97,7 @@ Friend NotInheritable Class TextSystemHelpers
             Dim wholePart As String = text.Substring(0, separatorIndex).Replace(".", String.Empty).Replace(",", String.Empty)
             Dim fractionPart As String = text.Substring(separatorIndex + 1)
             ' The fraction is scaled by its digit count, so "12,05" gives 12 + 5/100 = 12.05.
-            Return (Convert.ToDouble(wholePart) + (Convert.ToDouble(fractionPart) / 10 ^ fractionPart.Length))
+            Return (Convert.ToDouble(wholePart) + If(wholePart.Trim().StartsWith("-"), -1, 1) * (Convert.ToDouble(fractionPart) / 10 ^ fractionPart.Length))
         Else
             Return Convert.ToDouble(text)
         End If
@@ -133,11 +133,13 @@ Friend NotInheritable Class TextSystemHelpers
     End Function
 
     Public Shared Function ComputeFileMd5(ByVal path As String) As Byte()
-        Dim stream As New System.IO.FileStream(path, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
-        Dim md5 As New System.Security.Cryptography.MD5CryptoServiceProvider()
-        Dim hash As Byte() = md5.ComputeHash(stream)
-        stream.Close()
-        Return md5.Hash
+        Using stream As New System.IO.FileStream(path, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
+            Using md5 As New System.Security.Cryptography.MD5CryptoServiceProvider()
+                Dim hash As Byte() = md5.ComputeHash(stream)
+                stream.Close()
+                Return md5.Hash
+            End Using
+        End Using
     End Function
 
 #Region "Environment Utils"
