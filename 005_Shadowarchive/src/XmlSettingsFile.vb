@@ -72,6 +72,7 @@ Public NotInheritable Class XmlSettingsFile
         End If
         Try
             m_xmlStore.Save(m_filename)
+            m_needsUpgrade = False
         Catch exc As IO.IOException
             m_log.LogMessage(1, _
                     StringTable.GetString(1423647267), m_filename)
@@ -83,9 +84,7 @@ Public NotInheritable Class XmlSettingsFile
             m_log.LogMessage(1, _
               StringTable.GetString(1423647247), m_filename)
         End Try
-        ' Cleared even when the write failed with an IOException. Other exceptions propagate and
-        ' leave the flag set.
-        m_needsUpgrade = False
+        ' Cleared only when the write succeeded. A failed write leaves the flag set.
     End Sub
 
     'accessors
