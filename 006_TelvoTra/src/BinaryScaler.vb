@@ -153,7 +153,7 @@ Public Class BinaryScaler
         bih = CType(Marshal.PtrToStructure(pDibHeader, GetType(InfoHeader)), InfoHeader)
         ' A zero image size is allowed for uncompressed DIBs, so a size is derived here instead.
         If bih.ImageSize = 0 Then
-            bih.ImageSize = (((bih.Width * bih.BitCount + 31) / 32) >> 3) * Math.Abs(bih.Height)
+            bih.ImageSize = (((bih.Width * bih.BitCount + 31) \ 32) * 4) * Math.Abs(bih.Height)
         End If
 
         ' Below 16 bpp a zero colour count means a full palette of 2^BitCount entries, e.g. 2 for
@@ -271,6 +271,7 @@ Public Class BinaryScaler
 
         Dim data As Drawing.Imaging.BitmapData = Nothing
         Dim pColors As IntPtr = IntPtr.Zero
+        Dim pHeader As IntPtr = IntPtr.Zero
         Dim img As Bitmap = CType(bitmap.Clone(), Drawing.Bitmap)
         Try
             ' Pixel formats are matched by their enum names as text.
@@ -299,14 +300,14 @@ Public Class BinaryScaler
             End If
 
             bih.Compression = 0
-            bih.Height = img.Height
+            bih.Height = -img.Height
             bih.Width = img.Width
             bih.Planes = 1
 
             data = img.LockBits(New Drawing.Rectangle(0, 0, img.Width, img.Height), Drawing.Imaging.ImageLockMode.[ReadOnly], img.PixelFormat)
             ' Stride includes row padding, e.g. a 1 bpp row 100 pixels wide takes 16 bytes.
             bih.ImageSize = data.Stride * data.Height
-            bih.HeaderSize = Marshal.SizeOf(GetType(InfoHeader)) + bih.ImageSize + img.Palette.Entries.Length * 4
+            bih.HeaderSize = Marshal.SizeOf(GetType(InfoHeader))
 
             ' Converts dots per inch to pixels per metre with rounding, e.g. 96 dpi gives 3780.
             bih.XPixelsPerMeter = CType(Math.Floor(img.HorizontalResolution * 10000.0 / 254.0 + 0.5), Integer)
@@ -331,7 +332,6 @@ Public Class BinaryScaler
                 ReDim color(0)
             End If
 
-            Dim pHeader As IntPtr
             pHeader = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(InfoHeader)))
             Marshal.StructureToPtr(bih, pHeader, True)
             ' One native instance is created lazily and reused by later calls.
@@ -353,6 +353,10 @@ Public Class BinaryScaler
 
             If pColors <> IntPtr.Zero Then
                 Marshal.FreeHGlobal(pColors)
+            End If
+
+            If pHeader <> IntPtr.Zero Then
+                Marshal.FreeHGlobal(pHeader)
             End If
 
             If img IsNot Nothing Then
