@@ -12,4 +12,8 @@
         MyBase.New(message, inner)
     End Sub
 
+    Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
+        MyBase.New(info, context)
+    End Sub
+
 End Class
