@@ -39,8 +39,12 @@ Public Class GenericScaler
             newImageSize.Width = CInt(nHeight * ratio)
         End If
 
-        ' Keeps the source pixel format, which Graphics.FromImage rejects when indexed.
-        m_Scaled = New Bitmap(newImageSize.Width, newImageSize.Height, m_Image.PixelFormat)
+        ' Keeps the source pixel format unless indexed, which Graphics.FromImage rejects.
+        Dim targetFormat As Imaging.PixelFormat = m_Image.PixelFormat
+        If (targetFormat And Imaging.PixelFormat.Indexed) = Imaging.PixelFormat.Indexed Then
+            targetFormat = Imaging.PixelFormat.Format32bppArgb
+        End If
+        m_Scaled = New Bitmap(newImageSize.Width, newImageSize.Height, targetFormat)
 
         Using g As Graphics = Graphics.FromImage(m_Scaled)
             g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
