@@ -72,6 +72,7 @@ Partial Friend Module ShellNative
     ''' The native call fills this record in place, so field order and the fixed string sizes must
     ''' not change.
     ''' </summary>
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto)>
     Public Structure ShellFileInfo
         Public _iconHandle As IntPtr
         Public _iconIndex As Integer
