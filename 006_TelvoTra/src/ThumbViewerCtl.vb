@@ -82,7 +82,7 @@ Public Class ThumbViewerCtl
     End Sub
 
     Private Sub thumbControl_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles thumbControl.KeyPress
-        RaiseEvent KeyPress(Val(e.KeyChar))
+        RaiseEvent KeyPress(AscW(e.KeyChar))
     End Sub
 
     Private Sub thumbControl_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles thumbControl.KeyUp
@@ -388,7 +388,11 @@ Public Class ThumbViewerCtl
                     Exit Try
                 End If
                 Dim ms As New MemoryStream()
-                img.Save(ms, Drawing.Imaging.ImageFormat.Png)
+                Try
+                    img.Save(ms, Drawing.Imaging.ImageFormat.Png)
+                Finally
+                    img.Dispose()
+                End Try
                 btThumb = CType(ms.ToArray().Clone(), [Object])
                 ms.Close()
                 Return True
