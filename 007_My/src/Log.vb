@@ -7,8 +7,11 @@ Public Class Log
 
     ''' <summary> Creates file appender for logging </summary>
     Private Sub CreateFileAppender()
-        ' Each new Log adds another appender to the root repository, and InitLog updates all of
-        ' them.
+        ' Only the first Log adds this appender to the root repository, and InitLog updates all
+        ' of them.
+        For Each existing As Appender.IAppender In LogManager.GetRepository().GetAppenders()
+            If existing.Name = "RollingFileAppender" Then Exit Sub
+        Next
         Dim appender As New Appender.RollingFileAppender
         appender.Name = "RollingFileAppender"
         appender.AppendToFile = True
@@ -107,7 +110,7 @@ Public Class Log
                     flog.DebugFormat(sExpression, args)
             End Select
         Catch ex As Exception
-            flog.ErrorFormat("Error '{3}' while logging: '{0}' with args '{1}'", sExpression, args, ex)
+            flog.ErrorFormat("Error '{2}' while logging: '{0}' with args '{1}'", sExpression, args, ex)
         End Try
         Try
             If Not args Is Nothing AndAlso args.Length = 0 Then
