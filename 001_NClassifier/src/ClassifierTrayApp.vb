@@ -1198,6 +1198,8 @@ Friend NotInheritable Class ClassifierTrayApp
 					rdJob.Close()
 					UpdateJob(job, objTransaction)
 					blnResult = True
+				Else
+					rdJob.Close()
 				End If
 			Else
 				blnResult = False
@@ -1461,6 +1463,7 @@ Friend NotInheritable Class ClassifierTrayApp
 		If frmMessage.ShowDialog() = DialogResult.Cancel Then
 			blnResult = False
 		End If
+		frmMessage.Dispose()
 
 		Return blnResult
 
@@ -1492,7 +1495,9 @@ Friend NotInheritable Class ClassifierTrayApp
 
 		strFile = CFileHelper.CombineRelativePath(strFolder, strFile)
 
-		Dim rdResult As IDataReader = ReadResult(objDatabase, job.ItemId)
+		Dim rdResult As IDataReader = Nothing
+		Try
+		rdResult = ReadResult(objDatabase, job.ItemId)
 
 		If rdResult IsNot Nothing Then
 
@@ -1534,9 +1539,17 @@ Friend NotInheritable Class ClassifierTrayApp
 			mobjLog.LogMessage(1, StringTable.GetString(1770418259), job.ItemId)
 		End If
 
+		Finally
+		If rdResult IsNot Nothing AndAlso Not rdResult.IsClosed Then
+			rdResult.Close()
+		End If
+		If File.Exists(strFile) Then
+			File.Delete(strFile)
+		End If
 		If Not mblnLocalMode AndAlso objDatabase IsNot Nothing Then
 			objDatabase.Close()
 		End If
+		End Try
 
 		Return enmResult
 
@@ -1857,7 +1870,7 @@ Friend NotInheritable Class ClassifierTrayApp
 		sqlInstances.Append(StringTable.GetString(1770424626))
 		sqlInstances.Append(StringTable.GetString(1770419236))
 		sqlInstances.Append(StringTable.GetString(1770426274))
-		sqlInstances.Append(StringTable.GetString(1770419566) & Now.Date.Subtract(tsTimeout).ToString(StringTable.GetString(1770419145)) & _
+		sqlInstances.Append(StringTable.GetString(1770419566) & Now.Subtract(tsTimeout).ToString(StringTable.GetString(1770419145)) & _
 		 StringTable.GetString(1770419676))
 
 		Dim objCommand As IDbCommand = mobjControlDatabase.CreateCommand(sqlInstances.ToString)
@@ -2183,7 +2196,7 @@ Friend NotInheritable Class ClassifierTrayApp
 
 		Dim strFolder As String
 		Dim strConnection As String
-		Dim blnWasOpen As Boolean
+		Dim blnWasOpen As Boolean = True
 
 		Try
 
