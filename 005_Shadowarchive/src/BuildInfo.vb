@@ -64,7 +64,7 @@ Friend NotInheritable Class BuildInfo
         Dim Secondsd As Integer = BitConverter.ToInt32(b, i + LINKER_TIMESTAMP_OFFSET)
         Dim dt As New DateTime(1970, 1, 1, 0, 0, 0)
         dt = dt.AddSeconds(Secondsd)
-        dt = dt.AddHours(TimeZone.CurrentTimeZone.GetUtcOffset(dt).Hours)
+        dt = dt.Add(TimeZone.CurrentTimeZone.GetUtcOffset(dt))
         Return dt
     End Function
 End Class
