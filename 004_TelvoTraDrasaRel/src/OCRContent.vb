@@ -89,7 +89,7 @@ Friend NotInheritable Class PDFContent
     Friend Shared Function LoadFromFile(ByVal fileName As String, ByVal compressed As Boolean) As PDFContent
         Dim pdf As PDFContent = Nothing
 
-        Using fso As New FileStream(fileName, FileMode.Open)
+        Using fso As New FileStream(fileName, FileMode.Open, FileAccess.Read)
             pdf = New PDFContent(fso, compressed)
             fso.Close()
         End Using
@@ -475,7 +475,7 @@ Friend NotInheritable Class OCRContent
 
         ' FileMode.Open throws if the file does not exist. The compressed flag must match the
         ' one used when saving.
-        Using offfs = New FileStream(fileName, FileMode.Open)
+        Using offfs = New FileStream(fileName, FileMode.Open, FileAccess.Read)
             If compressed Then
                 Using Zipped As New GZipStream(offfs, CompressionMode.Decompress)
                     off = New OCRContent(Zipped)

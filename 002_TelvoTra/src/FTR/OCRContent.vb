@@ -395,7 +395,7 @@ Friend NotInheritable Class OCRContent
     ''' </summary>
     Public Shared Function LoadFile(ByVal sPath As String, ByVal bZipped As Boolean) As OCRContent
         Dim oc As OCRContent = Nothing
-        Using fs As FileStream = New FileStream(sPath, FileMode.Open)
+        Using fs As FileStream = New FileStream(sPath, FileMode.Open, FileAccess.Read)
             If bZipped Then
                 Using gzis As Compression.GZipStream = New Compression.GZipStream(fs, Compression.CompressionMode.Decompress)
                     oc = New OCRContent(gzis)
