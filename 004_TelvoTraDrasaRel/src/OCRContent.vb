@@ -344,9 +344,9 @@ Friend NotInheritable Class OCRContent
                                 bndRever.X = m_words(iStartWord).GetBounds().X
                             Else
                                 If m_words(iStartWord).GetBounds().X < bndRever.X Then
-                                    ' A word further left and higher up starts a new
+                                    ' A word further left and lower down starts a new
                                     ' rectangle. The one built so far is stored.
-                                    If m_words(iStartWord).GetBounds().Y < bndRever.Y Then
+                                    If m_words(iStartWord).GetBounds().Y > bndRever.Y Then
                                         lst.Add(bndRever)
                                         bndRever = Rectangle.Empty
                                         bndRever.X = m_words(iStartWord).GetBounds().X
