@@ -35,7 +35,7 @@ Namespace Part002
             ' Text read from OCR lines joins the words with tabs, so a phrase is searched with tabs.
             Dim lines As New OCRContent(String.Join(vbCrLf, "10" & vbTab & "10" & vbTab & "30" & vbTab & "10" & vbTab & "Net", "50" & vbTab & "10" & vbTab & "50" & vbTab & "10" & vbTab & "total",
                                                     "10" & vbTab & "30" & vbTab & "50" & vbTab & "12" & vbTab & "Total", "70" & vbTab & "31" & vbTab & "30" & vbTab & "12" & vbTab & "due"))
-            Assert.Equal({New Rectangle(10, 30, 90, 12)}, lines.FindRectangles("Total" & vbTab & "due").ToArray())
+            Assert.Equal({New Rectangle(10, 30, 90, 13)}, lines.FindRectangles("Total" & vbTab & "due").ToArray())
             Assert.Empty(lines.FindRectangles("due" & vbTab & "Net"))
         End Sub
 

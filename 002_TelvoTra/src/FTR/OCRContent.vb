@@ -247,6 +247,8 @@ Friend NotInheritable Class OCRContent
                     ' rectangle.
                     While i < m_words.Count AndAlso m_words(i).GetOffset() <= maxOff
                         If m_words(i).GetOffset() + m_words(i).GetText().Length >= minOff Then
+                            Dim iRight As Integer = currentRectangle.Right
+                            Dim iBottom As Integer = currentRectangle.Bottom
 
                             ' Zero means not yet set, so a word at X 0 or Y 0 is handled as if the
                             ' rectangle were still empty.
@@ -276,14 +278,18 @@ Friend NotInheritable Class OCRContent
                             End If
 
                             If currentRectangle.Height > 0 Then
-                                currentRectangle.Height = Math.Max(currentRectangle.Height, m_words(i).GetBounds().Height)
+                                currentRectangle.Height = Math.Max(iBottom, m_words(i).GetBounds().Bottom) - currentRectangle.Y
                             Else
                                 currentRectangle.Height = m_words(i).GetBounds().Height
                             End If
 
-                            ' Width reaches to the current word's right edge. Rectangle X 100 with
-                            ' a word at Left 180 and Width 40 gives width 120.
-                            currentRectangle.Width = m_words(i).GetBounds().Width + m_words(i).GetBounds().Left - currentRectangle.Left
+                            ' Width reaches to the furthest right edge of the words merged so far.
+                            ' Rectangle X 100 with a word at Left 180 and Width 40 gives width 120.
+                            If currentRectangle.Width > 0 Then
+                                currentRectangle.Width = Math.Max(iRight, m_words(i).GetBounds().Right) - currentRectangle.Left
+                            Else
+                                currentRectangle.Width = m_words(i).GetBounds().Width + m_words(i).GetBounds().Left - currentRectangle.Left
+                            End If
                         End If
                         i = i + 1
                     End While
