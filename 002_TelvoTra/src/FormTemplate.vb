@@ -517,12 +517,12 @@ Friend NotInheritable Class FormTemplate
                     ' resolved through FindZoneById.
                     For Each templateNode As XmlNode In templateTemplate.SelectSingleNode(StringResources.DecodeString(1342516343)).ChildNodes
                         Dim template As New Zone
+                        ' Zone names are not stored in the file. Each load assigns fresh names
+                        ' from the shared counter, and these names are the keys of zones.
+                        template.SetName(NextZoneName())
                         Try
                             template.SetId(Convert.ToInt32(templateNode.Attributes(StringResources.DecodeString(1342512942)).Value))
                             template.SetPageNumber(Convert.ToInt32(templateNode.SelectSingleNode(StringResources.DecodeString(1342516325)).InnerText))
-                            ' Zone names are not stored in the file. Each load assigns fresh names
-                            ' from the shared counter, and these names are the keys of zones.
-                            template.SetName(NextZoneName())
                             ' CType does not range-check, so a stored number outside the enum
                             ' still loads. The TypeName functions then fall back to the number's
                             ' text.
@@ -547,7 +547,7 @@ Friend NotInheritable Class FormTemplate
                             ' An id with no matching zone leaves the rule's zone as Nothing, and
                             ' the rule is still added below.
                             If (condition.GetZone() Is Nothing) Then
-                                AppLogger.Logger.LogMessage(1, StringResources.DecodeString(1342516596), conditionNode.Attributes(StringResources.DecodeString(1342516354)).Value)
+                                AppLogger.Logger.LogMessage(1, StringResources.DecodeString(1342516596), conditionNode.SelectSingleNode(StringResources.DecodeString(1342516354)).InnerText)
                             End If
                             'Operator
                             condition.SetCompareType(CType(Convert.ToInt32(conditionNode.SelectSingleNode(StringResources.DecodeString(1342513046)).InnerText), CompareType))
