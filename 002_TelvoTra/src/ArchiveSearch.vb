@@ -589,10 +589,10 @@ Friend NotInheritable Class ArchiveSearch
 
         Dim res As String = String.Empty
         Dim l As Integer = s.Length
-        ' Only the first '$' in s is used, and the option name is not compared. The characters
-        ' after '$' are skipped by optionName.Length + 1. Example: "$abcd=12" with a
-        ' four-character name gives pos 5, the '=', and the value "12".
-        Dim pos As Integer = s.IndexOf("$"c, 0)
+        ' The first "$" followed by the option name, in any case, is used. The characters
+        ' after '$' are skipped by optionName.Length + 1. Example: "$abcd=12" with the
+        ' name "abcd" gives pos 5, the '=', and the value "12".
+        Dim pos As Integer = s.IndexOf("$" & optionName, 0, StringComparison.OrdinalIgnoreCase)
         Dim next1 As Boolean
         Try
             If pos >= 0 Then

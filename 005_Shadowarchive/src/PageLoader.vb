@@ -542,7 +542,7 @@ Friend NotInheritable Class PageLoader
         Dim quoted As Boolean
         Dim value As String = String.Empty
         Dim length As Integer = text.Length
-        Dim position As Integer = text.IndexOf("$"c, 0)
+        Dim position As Integer = text.IndexOf("$" & name, 0, StringComparison.OrdinalIgnoreCase)
         Dim searching As Boolean
         Dim equalsAt As Integer
         Dim current As Char

@@ -770,7 +770,7 @@ Friend NotInheritable Class SqlQueryRunner
         Dim quoted As Boolean
         Dim value As String = String.Empty
         Dim length As Integer = text.Length
-        Dim position As Integer = text.IndexOf("$"c, 0)
+        Dim position As Integer = text.IndexOf("$" & key, 0, StringComparison.OrdinalIgnoreCase)
         Dim more As Boolean
         Dim separator As Integer
         Dim c As Char
