@@ -345,11 +345,14 @@ Friend Class ArchiveRepository
                     reader = Database.RunQuery(GlobalQueryEnum.GetImageData, iId.ToString)
                 End If
 
-                If reader.Read Then
-                    DataReaderHelper.AnyByteArray(reader, arData, delegateSequentialAccess, 0)
-                End If
-                reader.Close()
-                reader.Dispose()
+                Try
+                    If reader.Read Then
+                        DataReaderHelper.AnyByteArray(reader, arData, delegateSequentialAccess, 0)
+                    End If
+                Finally
+                    reader.Close()
+                    reader.Dispose()
+                End Try
 
             Catch oError As Exception
                 AppLogger.Logger.LogMessage(1, StringResources.DecodeString(1342560909), iId.ToString)
