@@ -9,4 +9,8 @@ Public Class ComRegistrationException
     Public Sub New(ByVal message As String, ByVal inner As Exception)
         MyBase.New(message, inner)
     End Sub
+
+    Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
+        MyBase.New(info, context)
+    End Sub
 End Class
