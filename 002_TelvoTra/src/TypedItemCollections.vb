@@ -393,6 +393,9 @@ Partial Public Class Ids
     End Function
 
     Public Sub Insert(ByVal index As Integer, ByVal item As Integer) Implements IList(Of Integer).Insert
+        If m_bIsReadOnly Then
+            Throw New Exception(StringResources.DecodeString(1342513449))
+        End If
         m_items.Insert(index, item)
     End Sub
 
@@ -517,14 +520,13 @@ Partial Public Class Ids
             SetSortOrder(order)
         End Sub
         ''' <summary>
-        ''' Returns the difference of the ids. Swapping the operands when m_bInverted is set puts
-        ''' larger ids first.
+        ''' Compares the ids. Swapping the operands when m_bInverted is set puts larger ids first.
         ''' </summary>
         Public Function Compare(ByVal x As Integer, ByVal y As Integer) As Integer Implements System.Collections.Generic.IComparer(Of Integer).Compare
             If m_bInverted Then
-                Return y - x
+                Return y.CompareTo(x)
             Else
-                Return x - y
+                Return x.CompareTo(y)
             End If
         End Function
     End Class
