@@ -220,7 +220,7 @@ Partial Public Class DocInfoCtl
         ElseIf m.Msg = &H2 Then
             ' The host destroying the window disposes the control. The guard stops a second
             ' Dispose while one is already running.
-            If Not Me.IsDisposed AndAlso Not Me.Disposing Then
+            If Not Me.RecreatingHandle AndAlso Not Me.IsDisposed AndAlso Not Me.Disposing Then
                 Me.Dispose()
             End If
         End If

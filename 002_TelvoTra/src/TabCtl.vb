@@ -130,7 +130,7 @@ Public Class TabCtl
             Case 2
                 ' WM_DESTROY
 
-                If (Me.IsDisposed OrElse Me.Disposing) Then Exit Select
+                If (Me.RecreatingHandle OrElse Me.IsDisposed OrElse Me.Disposing) Then Exit Select
                 ' When the window is destroyed the control disposes itself; the guard stops a
                 ' second Dispose while one is running.
                 Me.Dispose()

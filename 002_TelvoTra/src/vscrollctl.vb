@@ -107,7 +107,7 @@ Public Class VScrollCtl
             If Not Me.ContainsFocus Then
                 OnEnter(New EventArgs())
             End If
-        ElseIf (m.Msg = 2) AndAlso Not Me.IsDisposed AndAlso Not Me.Disposing Then ' WM_DESTROY
+        ElseIf (m.Msg = 2) AndAlso Not Me.RecreatingHandle AndAlso Not Me.IsDisposed AndAlso Not Me.Disposing Then ' WM_DESTROY
             Dispose()
         End If
 

@@ -264,7 +264,7 @@ Public Class ThumbViewerCtl
                 ' When the host destroys the window, the control disposes itself. The
                 ' IsDisposed and Disposing checks stop a second Dispose from starting while
                 ' one is already running. The message still goes on to the base WndProc below.
-                If (Not Me.IsDisposed) AndAlso Not (Me.Disposing) Then
+                If Not Me.RecreatingHandle AndAlso (Not Me.IsDisposed) AndAlso Not (Me.Disposing) Then
                     Me.Dispose()
                 End If
             End If
