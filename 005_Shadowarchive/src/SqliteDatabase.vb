@@ -66,8 +66,9 @@ Friend NotInheritable Class SqliteDatabase
     Public Overrides Function ExecuteNonQuery(ByVal squery As String) As Integer
         Dim iReturnedRecords As Integer = 0
         If Me.connect Then
-            Dim m_insertSQL As SQLiteCommand = New SQLiteCommand(squery, m_SQLite)
-            iReturnedRecords = m_insertSQL.ExecuteNonQuery()
+            Using m_insertSQL As SQLiteCommand = New SQLiteCommand(squery, m_SQLite)
+                iReturnedRecords = m_insertSQL.ExecuteNonQuery()
+            End Using
         Else
             ' -1 means no connection. Errors from the command itself propagate to the caller.
             iReturnedRecords = -1
@@ -136,7 +137,9 @@ Friend NotInheritable Class SqliteDatabase
     End Sub
 
     Public Overrides Function TableExists(ByVal tableName As String) As Boolean
-        Me.connect()
+        If Not Me.connect() Then
+            Return False
+        End If
         Dim Rows As DataRow() = m_SQLite.GetSchema(StringTable.GetString(1423638672)).Select(StringTable.GetString(1423638669) & tableName & StringTable.GetString(1423638646))
 
         ' True only when the schema filter matched at least one row.
