@@ -213,16 +213,18 @@ Friend Class PdfHighlighter
 
             AppLogger.Logger.LogMessage(2, StringResources.DecodeString(1342523984))
 
-            ' The existing file is deleted before saving to the same path, so a failed save leaves
-            ' no file there.
-            If IO.File.Exists(filename) Then
-                IO.File.Delete(filename)
-            End If
-
-            If extractor.XFRSavePDF(filename) = 0 Then
+            ' The existing file is replaced only once the new one is saved beside it, so a failed
+            ' save keeps it.
+            Dim savePath As String = IO.Path.Combine(IO.Path.GetDirectoryName(filename), IO.Path.GetRandomFileName())
+            If extractor.XFRSavePDF(savePath) = 0 Then
                 AppLogger.Logger.LogMessage(1, StringResources.DecodeString(1342523953))
                 Return -2
             End If
+
+            If IO.File.Exists(filename) Then
+                IO.File.Delete(filename)
+            End If
+            IO.File.Move(savePath, filename)
 
             Return 0
 
@@ -315,20 +317,23 @@ Friend Class PdfHighlighter
         AppLogger.Logger.LogMessage(2, StringResources.DecodeString(1342524392), pgindex + 1, pgstoped, Threading.Thread.CurrentThread.ManagedThreadId.ToString)
 
         ExtractPDFContentObj.AddPage(outfile)
-        ' Percent is pgstoped divided by pgindex + 1, using floating-point division and then CInt
+        ' Percent is pgindex + 1 divided by pgstoped, using floating-point division and then CInt
         ' rounding. For example, 1 of 3 gives 33.33, which becomes 33, and 2 of 4 gives 50.
-        RaiseEvent Progress(CInt(100 * (pgstoped / (pgindex + 1))), cancel)
+        RaiseEvent Progress(CInt(100 * ((pgindex + 1) / pgstoped)), cancel)
+        arguments(3) = cancel
 
     End Sub
 
     Friend Function RaiseProgress(ByVal filename As String, ByVal width As Integer, ByVal BytesReceived As Integer) As Integer
         Dim rtn As Integer = 0
         Dim cancel As Boolean = False
-        MsgBox(StringResources.DecodeString(1342524348))
+        AppLogger.Logger.LogMessage(2, StringResources.DecodeString(1342524348))
 
-        aOperation.Post(aEventCallback, New Object() {filename, width, BytesReceived, cancel})
+        Dim state As Object() = New Object() {filename, width, BytesReceived, cancel}
+        aOperation.SynchronizationContext.Send(aEventCallback, state)
+        cancel = CBool(state(3))
 
-        MsgBox(StringResources.DecodeString(1342524335))
+        AppLogger.Logger.LogMessage(2, StringResources.DecodeString(1342524335))
 
         If cancel Then rtn = -2
 
@@ -359,6 +364,7 @@ Friend Class PdfHighlighter
 
             ' The delegate created here is referenced only for the duration of this call. Native
             ' code must not invoke it after ExtractPDFCoords returns.
+            aOperation = System.ComponentModel.AsyncOperationManager.CreateOperation(Nothing)
             rtn = ExtractPDFCoords(infilename, AddressOf RaiseProgress)
 
             If rtn = 0 Then ExtractPDFContentObj.SaveFile(outfile, True)
