@@ -278,11 +278,10 @@ Partial Friend Class WebSessionClient
 
         If ReadPageBytes(dockey, bThumb, True) > 0 Then
             File.WriteAllBytes(filePath, bThumb)
+            ' After a write, success is judged by whether the file exists.
+            Return File.Exists(filePath)
         End If
-
-        ' The result reports whether the file exists, not whether bytes were written. An existing
-        ' empty file left in place still gives True.
-        Return File.Exists(filePath)
+        Return False
     End Function
 
     'get the thumbnail bytes for docid
@@ -296,8 +295,8 @@ Partial Friend Class WebSessionClient
         ' All document reads require DocCountGet above 0. A missing or unlicensed document is
         ' logged and gives 0.
         If DocCountGet(dockey) > 0 Then
+            Dim rs As IDataReader = Nothing
             Try
-                Dim rs As IDataReader
                 ' Both branches run the same query. The flag only picks the reader kind and is
                 ' passed on to ReadBinaryColumn.
                 If isThumbNail Then
@@ -314,6 +313,8 @@ Partial Friend Class WebSessionClient
                 rs.Dispose()
             Catch ex As Exception
                 AppContext.Log.LogMessage(1, StringTable.GetString(1423685994), dockey.ToString)
+            Finally
+                If rs IsNot Nothing Then rs.Dispose()
             End Try
             ' This is returned even after a logged exception, so it reflects whatever was read
             ' into b.
@@ -333,6 +334,7 @@ Partial Friend Class WebSessionClient
     Public Overridable Function RenderPageImage(ByVal dockey As Integer, ByVal size As Size, ByVal resamp As ImageFormat2) As Image Implements IImageService.RenderPageImage
         AppContext.Log.LogMessage(2, StringTable.GetString(1423685926), dockey.ToString())
         Dim iml As Image = Nothing
+        Dim aThumbFileString As String = Nothing
 
         If Not Me.EnsureLoggedIn() Then Return Nothing
 
@@ -344,7 +346,7 @@ Partial Friend Class WebSessionClient
 
                         ' Each call writes the blob to a new timestamped file under DataPath
                         ' before rendering.
-                        Dim aThumbFileString As String = FilePathUtil.BuildTimestampedPath(Me.Host.GetTempFolder(), StringTable.GetString(1423677356), dockey.ToString())
+                        aThumbFileString = FilePathUtil.BuildTimestampedPath(Me.Host.GetTempFolder(), StringTable.GetString(1423677356), dockey.ToString())
 
                         DataReaderHelper.SaveColumnBytesToFile(0, rs, aThumbFileString, 1024 * 128)
 
@@ -366,6 +368,8 @@ Partial Friend Class WebSessionClient
                 End Using
             Catch ex As Exception
                 AppContext.Log.LogMessage(1, StringTable.GetString(1423685883), dockey.ToString(), ex.ToString())
+            Finally
+                If aThumbFileString IsNot Nothing AndAlso File.Exists(aThumbFileString) Then File.Delete(aThumbFileString)
             End Try
 
             ' Nothing here means the row was missing or rendering failed, and the failure was
@@ -395,11 +399,13 @@ Partial Friend Class WebSessionClient
 
         If DocCountGet(dockey) > 0 Then
             Dim b As Boolean = False
+            Dim rs As IDataReader = Nothing
+            Dim aThumbFilePath As String = Nothing
             Try
-                Dim rs As IDataReader = Me.DataAccess.ExecuteSequentialQueryReader(QueryId.ImagesGetThumbnail, dockey.ToString())
+                rs = Me.DataAccess.ExecuteSequentialQueryReader(QueryId.ImagesGetThumbnail, dockey.ToString())
 
                 If rs.Read Then
-                    Dim aThumbFilePath As String = FilePathUtil.BuildTimestampedPath(Me.Host.GetTempFolder(), StringTable.GetString(1423677356), dockey.ToString())
+                    aThumbFilePath = FilePathUtil.BuildTimestampedPath(Me.Host.GetTempFolder(), StringTable.GetString(1423677356), dockey.ToString())
 
                     DataReaderHelper.SaveColumnBytesToFile(0, rs, aThumbFilePath, 1024 * 128)
 
@@ -420,6 +426,9 @@ Partial Friend Class WebSessionClient
                 rs.Dispose()
             Catch ex As Exception
                 AppContext.Log.LogMessage(1, StringTable.GetString(1423685883), dockey.ToString(), ex.ToString())
+            Finally
+                If rs IsNot Nothing Then rs.Dispose()
+                If aThumbFilePath IsNot Nothing AndAlso File.Exists(aThumbFilePath) Then File.Delete(aThumbFilePath)
             End Try
 
             ' False means there was no row or the export threw. Either way a failure is logged,
