@@ -237,10 +237,10 @@ Friend NotInheritable Class OCRContent
                     Do While i < m_words.Count AndAlso m_words(i).GetOffset() <= iEndOffset
                         If m_words(i).GetOffset() + m_words(i).GetText().Length >= iStartOffset Then
                             ' A zero X or Y marks the rectangle as not started. A word lying left
-                            ' of and above the current rectangle closes it and starts a new one.
+                            ' of and below the current rectangle closes it and starts a new one.
                             If rect.X = 0 Then
                                 rect.X = m_words(i).GetBounds().X
-                            ElseIf m_words(i).GetBounds().X < rect.X AndAlso m_words(i).GetBounds().Y < rect.Y Then
+                            ElseIf m_words(i).GetBounds().X < rect.X AndAlso m_words(i).GetBounds().Y > rect.Y Then
                                 lstResults.Add(rect)
                                 rect = Rectangle.Empty
                                 rect.X = m_words(i).GetBounds().X
@@ -358,7 +358,7 @@ Friend NotInheritable Class OCRContent
     Public Shared Function LoadFromFile(ByVal sFileName As String, ByVal bZip As Boolean) As OCRContent
         Dim content As OCRContent = Nothing
 
-        Using fs As New FileStream(sFileName, FileMode.Open)
+        Using fs As New FileStream(sFileName, FileMode.Open, FileAccess.Read)
             If bZip Then
                 Using gz As GZipStream = New GZipStream(fs, CompressionMode.Decompress)
                     content = New OCRContent(gz)

@@ -117,7 +117,7 @@ Friend NotInheritable Class PDFContent
     Friend Shared Function LoadFromFile(ByVal sFileName As String, ByVal bZip As Boolean) As PDFContent
         Dim pdf As PDFContent = Nothing
 
-        Using fs As New FileStream(sFileName, FileMode.Open)
+        Using fs As New FileStream(sFileName, FileMode.Open, FileAccess.Read)
             pdf = New PDFContent(fs, bZip)
             fs.Close()
         End Using
