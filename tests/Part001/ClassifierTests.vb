@@ -40,6 +40,14 @@ Namespace Part001
                 engine.Unload()
                 engine = NewEngine(folder)
                 Assert.Equal("20", engine.Classify(7, "a car wheel"))
+                ' Each load stores the word count in one row of its own, not in one more each time.
+                engine.Unload()
+                engine = NewEngine(folder)
+                Using connection As New System.Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(folder, "words.db")),
+                      command As New System.Data.SQLite.SQLiteCommand("SELECT COUNT(*) FROM words WHERE match_count = 0 AND non_match_count = 0", connection)
+                    connection.Open()
+                    Assert.Equal(1L, CLng(command.ExecuteScalar()))
+                End Using
             Finally
                 engine.Unload()
                 Directory.Delete(folder, True)

@@ -40,6 +40,15 @@ Namespace Part002
         End Sub
 
         <Fact>
+        Public Sub Ocr_APhraseBoxesAllItsWordsAndNoMore()
+            Dim line As New OCRContent(String.Join(vbCrLf, "10" & vbTab & "10" & vbTab & "30" & vbTab & "10" & vbTab & "Net",
+                "50" & vbTab & "10" & vbTab & "20" & vbTab & "10" & vbTab & "total", "80" & vbTab & "10" & vbTab & "20" & vbTab & "10" & vbTab & "is",
+                "110" & vbTab & "10" & vbTab & "10" & vbTab & "10" & vbTab & "X"))
+            Assert.Equal({New Rectangle(10, 10, 110, 10)}, line.FindRectangles("Net" & vbTab & "total" & vbTab & "is" & vbTab & "X").ToArray())
+            Assert.Equal({New Rectangle(10, 10, 60, 10)}, line.FindRectangles("Net" & vbTab & "total").ToArray())
+        End Sub
+
+        <Fact>
         Public Sub Ocr_SavesAndLoadsItsWordsPlainOrZipped()
             Dim oc As New OCRContent(PdfTests.OcrLine("Invoice") & vbCrLf & String.Join(vbTab, "1.6", "2", "3", "4", "No"))
             For Each zipped As Boolean In {False, True}

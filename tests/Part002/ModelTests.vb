@@ -27,6 +27,7 @@ Namespace Part002
             docs.Add(New Document(Nothing, 4, 0, "d", "20200101", 0, False, "", False))
             Dim snapshot As Ids = docs.Ids
             Assert.Throws(Of Exception)(Sub() snapshot.Add(1))
+            Assert.Throws(Of Exception)(Sub() snapshot.Insert(0, 1))
             Assert.Equal(New Integer() {4}, snapshot.ToArray())
         End Sub
 
@@ -62,6 +63,9 @@ Namespace Part002
                 Assert.Equal(Path.Combine(dir, "a_3(1).txt"), PathUtil.GetNextUniqueFilePath(taken))
                 Assert.Equal(Path.Combine(dir, "free.txt"), PathUtil.GetUniqueFilePath(Path.Combine(dir, "free.txt"), True))
                 Assert.Equal(dir & "(1)", PathUtil.GetUniqueDirectoryPath(dir))
+                Dim braced As String = Path.Combine(dir, "a{1}.txt")
+                File.WriteAllText(braced, "x")
+                Assert.Equal(Path.Combine(dir, "a{1}(1).txt"), PathUtil.GetNextUniqueFilePath(braced))
                 Assert.Equal("a#b", PathUtil.SanitizeFileName(" a/b "))
                 Assert.Equal(Path.Combine(dir, "x"), PathUtil.CombineRelativePath(dir, "/x".Replace("/"c, Path.DirectorySeparatorChar)))
                 Assert.StartsWith(Path.Combine(dir, "scan_"), PathUtil.CreateTimestampedFilePath(dir, "scan", ".pdf"))
@@ -86,6 +90,8 @@ Namespace Part002
             Assert.True(CBool(searcher.GetType().GetMethod("GetWordSearchCriteria", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(searcher, args)))
             Assert.Equal(New String() {"alpha", """beta gamma""", "eps", "a-b"}, DirectCast(args(1), String()))
             Assert.Equal(New String() {"delta"}, DirectCast(args(2), String()))
+            Dim criteria As MethodInfo = searcher.GetType().GetMethod("GetSearchCriteriaValue", BindingFlags.NonPublic Or BindingFlags.Instance)
+            Assert.Equal("12", criteria.Invoke(searcher, {"$pages=3 $itemid=12", "itemid"}))
             args = New Object() {"-""x y"" z", Nothing, Nothing}
             Dim search As Object = New ArchiveSearch(a)
             Assert.True(CBool(search.GetType().GetMethod("splitCriteria", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(search, args)))

@@ -86,6 +86,8 @@ Namespace Part002
             creator.BeginPage(False)
             Assert.False(creator.BeginPage(False))
             creator.AddImage(PageImage(Color.Green))
+            creator.GetImageExtensions().Add(".png")
+            Assert.False(creator.AddFile(Path.Combine(m_dir, "missing.png")))
             Dim bytes As Byte() = creator.ToBytes()
             Using doc As Pig.PdfDocument = Pig.PdfDocument.Open(bytes)
                 Assert.Equal(1, doc.NumberOfPages)

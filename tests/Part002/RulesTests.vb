@@ -59,6 +59,8 @@ Namespace Part002
             Assert.Null(m.FindMatchingRule("Letter", "Dear Sir"))
             Assert.False(m.MatchesRule(m.Rules(0), "anything", "anything"))
             Assert.True(m.MatchesRule(m.Rules(1), "an invoice", String.Empty))
+            Dim unknown As New Cond(CType(9, Cond.PropertyFieldsEnum), Cond.ConditionCompareTypeEnum.CompareTypeContains, "x", False)
+            Assert.False(m.MatchesRule(Rule("Odd", 5, Contains(Cond.PropertyFieldsEnum.NameField, "invoice"), unknown), "Invoice 7", ""))
         End Sub
 
         <Fact>

@@ -73,6 +73,13 @@ Namespace Part002
         End Sub
 
         <Fact>
+        Public Sub Priorities_SortAsNumbers()
+            Dim two As New ListViewItem(New String() {"B", "2"})
+            Dim ten As New ListViewItem(New String() {"A", "10"})
+            Assert.True(New frmRules.ListViewItemComparer(1).Compare(two, ten) < 0)
+        End Sub
+
+        <Fact>
         Public Sub NewRule_IsSavedWithItsConditionAndTarget()
             Using wizard As frmRules = OpenWizard()
                 AddRule(wizard, "Invoices", "invoice")

@@ -80,6 +80,26 @@ Namespace Part003
         End Sub
 
         <Fact>
+        Public Sub TheTrayHelperWritesAndReadsTheSameFormat()
+            Dim helper As New TelvoTra.Utils.CFileHelper()
+            Dim package As String = Path.Combine(folder, "t.pkg")
+            Assert.True(helper.CreateArchive(package, {MakeFile("a.txt", 5000)}))
+            Dim target As String = NewFolder("out")
+            Call New FilePackager().ExtractArchive("x_", package, target)
+            Call helper.ExtractArchive("y_", package, target)
+            Assert.Equal(File.ReadAllBytes(Path.Combine(folder, "a.txt")), File.ReadAllBytes(Path.Combine(target, "x_a.txt")))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(folder, "a.txt")), File.ReadAllBytes(Path.Combine(target, "y_a.txt")))
+        End Sub
+
+        <Fact>
+        Public Sub BracesInANameDoNotStopAFreeName()
+            Dim taken As String = MakeFile("a{1}.txt", 1)
+            Assert.Equal(Path.Combine(folder, "a{1}s221364722.txt"), ArchiveManager.GetUniqueFileName(taken))
+            Assert.Equal(Path.Combine(folder, "a{1} 1.txt"), FilePackager.GetUniqueFileName(taken))
+            Assert.Equal(Path.Combine(folder, "a{1}1.txt"), TelvoTra.Utils.CFileHelper.GetUniqueFilePath(taken))
+        End Sub
+
+        <Fact>
         Public Sub AFailedPackLeavesNoPackage()
             Dim package As String = Path.Combine(folder, "p.pkg")
             Assert.False(New FilePackager().CreateArchive(package, {MakeFile("a.txt", 20), Path.Combine(folder, "missing.txt")}))

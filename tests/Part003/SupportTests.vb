@@ -21,6 +21,11 @@ Namespace Part003
         End Sub
 
         <Fact>
+        Public Sub ANegativeDecimalKeepsItsFraction()
+            Assert.Equal(-12.75, TextHelper.ParseDecimal("-12.75"))
+        End Sub
+
+        <Fact>
         Public Sub AnOdbcSourceThatCannotBeOpenedIsUnknown()
             Dim database As New OdbcDatabase("Driver={None};Server=localhost")
             Assert.Equal(DatabaseKind.Unknown, database.GetKind())

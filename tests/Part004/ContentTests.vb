@@ -55,6 +55,15 @@ Namespace Part004
         End Sub
 
         <Fact>
+        Public Sub APhraseBoxTakesInAllItsWords()
+            Dim page As New OCRContent(String.Join(vbCrLf, "10" & vbTab & "20" & vbTab & "30" & vbTab & "8" & vbTab & "Net", "50" & vbTab & "20" & vbTab & "20" & vbTab & "8" & vbTab & "total",
+                "80" & vbTab & "20" & vbTab & "10" & vbTab & "8" & vbTab & "is", "100" & vbTab & "20" & vbTab & "10" & vbTab & "8" & vbTab & "X", "120" & vbTab & "40" & vbTab & "20" & vbTab & "8" & vbTab & "paid"))
+            Assert.Equal({New Rectangle(10, 20, 100, 8)}, page.FindBounds("Net" & vbLf & "total" & vbLf & "is" & vbLf & "X").ToArray())
+            ' A phrase that goes on to the next line, further right, is boxed down to that line.
+            Assert.Equal({New Rectangle(100, 20, 40, 28)}, page.FindBounds("X" & vbLf & "paid").ToArray())
+        End Sub
+
+        <Fact>
         Public Sub ImportReadsThePagesOfAPdfIntoContentBesideIt()
             Dim pdf As String = Path.Combine(folder, "doc.pdf")
             WritePdf(pdf, "first page words", "second page")

@@ -127,8 +127,13 @@ Namespace Part005
             Dim third As IntList = IntList.FromArray(New Integer() {5, 3, 1})
             Assert.Equal(New Integer() {3, 1}, IntList.Intersect(first, third, Windows.Forms.SortOrder.Descending).ToArray())
 
+            Dim wide As IntList = IntList.FromArray(New Integer() {Integer.MaxValue, -2})
+            wide.Sort(Windows.Forms.SortOrder.Ascending)
+            Assert.Equal(New Integer() {-2, Integer.MaxValue}, wide.ToArray())
+
             Dim locked As New IntList(True)
             Assert.ThrowsAny(Of Exception)(Sub() locked.Add(1))
+            Assert.ThrowsAny(Of Exception)(Sub() locked.Insert(0, 1))
         End Sub
 
         ''' <summary>
@@ -192,6 +197,7 @@ Namespace Part005
                     Assert.Equal(blob, data)
                     Assert.Equal(blob.Length, DataReaderHelper.ReadBinaryColumn(reader, data, False, 2))
                     Assert.Equal(blob, data)
+                    IO.File.WriteAllBytes(file, New Byte(399999) {})
                     DataReaderHelper.SaveColumnBytesToFile(2, reader, file, 131072)
                     Assert.Equal(blob, IO.File.ReadAllBytes(file))
                     reader.Read()

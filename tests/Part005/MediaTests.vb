@@ -206,6 +206,9 @@ Namespace Part005
             Assert.Equal({"100,50,60,12,invoice", "100,80,40,-16,total"}, words)
             ' The page was added to the engine once.
             Assert.Equal(1, engine.fkn())
+            ' A comma in the text stays a comma; a negative decimal keeps its fraction.
+            Assert.Equal("100,50,30,12,a,b" & vbCrLf, New TextLineParser().ParseText("""p1"",0,12,100,50,130,0,0,50,0,62,""a,b""", engine))
+            Assert.Equal(-12.5, TextSystemHelpers.ParseDecimal("-12,5"))
             Dim parser As New TextLineParser()
             parser.CancelRequested(True)
             Assert.Equal(String.Empty, parser.ParseText(records, engine))
@@ -251,13 +254,14 @@ Namespace Part005
             Dim importer As New FileBatchImporter()
             Dim target As String
             Using progress As New PrintProgressForm(New AppSettings())
-                target = importer.ImportFiles(pages, New ArrayList From {New PageRecord(1, 170, 102, "checked")}, Nothing, progress)
+                target = importer.ImportFiles(pages, New ArrayList From {New PageRecord(1, 170, 102, "checked"), New PageRecord(2, 170, 102, "second")}, Nothing, progress)
             End Using
             ' The pages run up to the first gap in their numbers; the note goes on its page.
             Assert.Equal(Path.Combine(m_folder, "imports1423653462"), target)
             Using doc As UglyToad.PdfPig.PdfDocument = UglyToad.PdfPig.PdfDocument.Open(target)
                 Assert.Equal(2, doc.NumberOfPages)
                 Assert.Equal("checked", doc.GetPage(1).ExperimentalAccess.GetAnnotations().Single().Content)
+                Assert.Equal("second", doc.GetPage(2).ExperimentalAccess.GetAnnotations().Single().Content)
                 Assert.Equal(1, doc.GetPage(2).GetImages().Count())
             End Using
             ' From a list: a file that is no image is left out.

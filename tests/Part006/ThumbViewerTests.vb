@@ -109,6 +109,9 @@ Namespace Part006
                 ' Keys go to the host with the shift bits Shift 1, Ctrl 2, Alt 4.
                 GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(thumbs, {New KeyEventArgs(Keys.A Or Keys.Control Or Keys.Shift)})
                 Assert.Equal(CInt(Keys.A) & " 3", clicked)
+                AddHandler viewer.KeyPress, Sub(nKeyAscii As Integer) clicked = "key " & nKeyAscii
+                GetType(Control).GetMethod("OnKeyPress", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(thumbs, {New KeyPressEventArgs("a"c)})
+                Assert.Equal("key 97", clicked)
                 Assert.True(viewer.IsSelected("S-2"))
                 Assert.Equal(1, viewer.SelectionCount)
                 Assert.Equal("S-2", viewer.GetFocusThumb())
