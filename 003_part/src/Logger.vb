@@ -283,16 +283,3 @@ Public NotInheritable Class Logger
 #End Region
 
 End Class
-
-'WriteLog under the names that the word stores of 004_TelvoTraDrasaRel and 001_NClassifier call it by.
-Partial Public NotInheritable Class Logger
-
-  Public Sub cmj(ByVal level As Integer, ByVal Message As String, ByVal ParamArray args() As Object)
-    WriteLog(level, Message, args)
-  End Sub
-
-  Public Sub dua(ByVal level As Integer, ByVal Message As String, ByVal ParamArray args() As Object)
-    WriteLog(level, Message, args)
-  End Sub
-
-End Class

@@ -295,7 +295,7 @@ Public NotInheritable Class WordStore
     ''' is logged and rethrown as ClassifierException.
     ''' </summary>
     Private Sub CreateStateTable()
-        _log.cmj(2, StringResources.crv(264869095), New Object() {})
+        _log.WriteLog(2, StringResources.crv(264869095), New Object() {})
         Dim cn As OdbcConnection = Nothing
 
         Try
@@ -303,12 +303,12 @@ Public NotInheritable Class WordStore
             Dim cmd As OdbcCommand = Nothing
             Dim rows() As DataRow = cn.GetSchema(StringResources.crv(264865212)).Select(StringResources.crv(264869116))
             If rows Is Nothing OrElse rows.Length = 0 Then
-                _log.cmj(2, StringResources.crv(264868891), New Object() {})
+                _log.WriteLog(2, StringResources.crv(264868891), New Object() {})
                 cmd = New OdbcCommand(StringResources.crv(264873311), cn)
                 cmd.ExecuteNonQuery()
             End If
         Catch criticalError As System.Exception
-            _log.cmj(1, StringResources.crv(264868722), New Object() {criticalError})
+            _log.WriteLog(1, StringResources.crv(264868722), New Object() {criticalError})
             Throw New ClassifierException(StringResources.crv(264869305), criticalError)
         Finally
             ' Same hand-back as in CreateTables, but a failure here is logged instead of dropped.
@@ -316,7 +316,7 @@ Public NotInheritable Class WordStore
                 Try
                     Host.SetConnection(cn)
                 Catch closeError As System.Exception
-                    _log.cmj(1, StringResources.crv(264869053), New Object() {closeError})
+                    _log.WriteLog(1, StringResources.crv(264869053), New Object() {closeError})
                 End Try
             End If
         End Try
@@ -341,12 +341,12 @@ Public NotInheritable Class WordStore
             If reader.Read() Then
                 result = reader.GetInt32(0)
             Else
-                _log.cmj(2, StringResources.crv(264870172), New Object() {id})
+                _log.WriteLog(2, StringResources.crv(264870172), New Object() {id})
                 result = 0
             End If
             reader.Close()
         Catch x As System.Exception
-            _log.cmj(1, StringResources.crv(264870217), New Object() {x})
+            _log.WriteLog(1, StringResources.crv(264870217), New Object() {x})
         End Try
 
         Return result
@@ -376,7 +376,7 @@ Public NotInheritable Class WordStore
             cmd.ExecuteNonQuery()
             result = True
         Catch x As System.Exception
-            _log.cmj(1, StringResources.crv(264870443), New Object() {x})
+            _log.WriteLog(1, StringResources.crv(264870443), New Object() {x})
         End Try
 
         Return result

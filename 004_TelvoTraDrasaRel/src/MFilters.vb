@@ -70,13 +70,13 @@ Public NotInheritable Class SqliteWordStore
 
     Public Sub CancelLoad()
         If Not _isLoaded Then
-            _log.cmj(2, StringResources.crv(264868273), New Object() {})
+            _log.WriteLog(2, StringResources.crv(264868273), New Object() {})
             _loadCancelled = True
         End If
     End Sub
 
     Public Function EstimateSecondsRemaining() As Integer
-        _log.cmj(2, StringResources.crv(264868300), New Object() {})
+        _log.WriteLog(2, StringResources.crv(264868300), New Object() {})
         If _isLoaded Then
             Return 0
         End If
@@ -96,17 +96,17 @@ Public NotInheritable Class SqliteWordStore
             secsUntilDone = Math.Max(secsUntilDone, 1)
         End If
 
-        _log.cmj(2, StringResources.crv(264868325), New Object() {secsUntilDone, _wordCount, _stopwatch.ElapsedMilliseconds})
+        _log.WriteLog(2, StringResources.crv(264868325), New Object() {secsUntilDone, _wordCount, _stopwatch.ElapsedMilliseconds})
         Return secsUntilDone
     End Function
 
     Public Sub BeginTransaction()
-        _log.cmj(3, StringResources.crv(264868141), New Object() {})
+        _log.WriteLog(3, StringResources.crv(264868141), New Object() {})
         If _transaction IsNot Nothing AndAlso _transaction.Connection IsNot Nothing Then
             Try
                 _transaction.Commit()
             Catch ex As Exception
-                _log.cmj(1, StringResources.crv(264868154), New Object() {ex})
+                _log.WriteLog(1, StringResources.crv(264868154), New Object() {ex})
             End Try
         End If
         ' Any open transaction is committed first. A failed commit is only logged, and the new
@@ -115,28 +115,28 @@ Public NotInheritable Class SqliteWordStore
     End Sub
 
     Public Sub Close2() Implements IDocumentSession.Close2
-        _log.cmj(3, StringResources.crv(264868201), New Object() {})
+        _log.WriteLog(3, StringResources.crv(264868201), New Object() {})
         ' Commits only while the connection is open. _transaction is cleared in every case, so a
         ' later write runs without a transaction.
         If _transaction IsNot Nothing AndAlso _transaction.Connection IsNot Nothing AndAlso _transaction.Connection.State <> ConnectionState.Closed Then
             Try
                 _transaction.Commit()
             Catch ex As Exception
-                _log.cmj(1, StringResources.crv(264868481), New Object() {ex})
+                _log.WriteLog(1, StringResources.crv(264868481), New Object() {ex})
             End Try
         Else
-            _log.cmj(1, StringResources.crv(264868535), New Object() {})
+            _log.WriteLog(1, StringResources.crv(264868535), New Object() {})
         End If
         _transaction = Nothing
     End Sub
 
     Public Sub RollbackTransaction() Implements IDocumentSession.RollbackTransaction
-        _log.cmj(3, StringResources.crv(264868580), New Object() {})
+        _log.WriteLog(3, StringResources.crv(264868580), New Object() {})
         If _transaction IsNot Nothing AndAlso _transaction.Connection IsNot Nothing Then
             Try
                 _transaction.Rollback()
             Catch ex As Exception
-                _log.cmj(1, StringResources.crv(264868606), New Object() {ex})
+                _log.WriteLog(1, StringResources.crv(264868606), New Object() {ex})
             End Try
         End If
         ' Cleared even when the rollback fails.
@@ -145,7 +145,7 @@ Public NotInheritable Class SqliteWordStore
 
     Public Sub Load()
         Try
-            _log.cmj(2, StringResources.crv(264868450), New Object() {})
+            _log.WriteLog(2, StringResources.crv(264868450), New Object() {})
 
             _loadCancelled = False
 
@@ -158,12 +158,12 @@ Public NotInheritable Class SqliteWordStore
         Catch ex As Exception
             ' Setup and load errors end here, so callers must check IsLoaded or IsLoadCancelled
             ' rather than expect an exception.
-            _log.cmj(1, StringResources.crv(264868742), New Object() {ex})
+            _log.WriteLog(1, StringResources.crv(264868742), New Object() {ex})
         End Try
     End Sub
 
     Private Sub CreateWordTable()
-        _log.cmj(2, StringResources.crv(264868760), New Object() {})
+        _log.WriteLog(2, StringResources.crv(264868760), New Object() {})
 
         Dim cn As SQLiteConnection = Nothing
         Try
@@ -175,7 +175,7 @@ Public NotInheritable Class SqliteWordStore
             Dim tables() As DataRow = cn.GetSchema(StringResources.crv(264865212)).Select(StringResources.crv(264865219) & TableName & StringResources.crv(264887116))
 
             If tables Is Nothing OrElse tables.Length = 0 Then
-                _log.cmj(2, StringResources.crv(264868796), New Object() {TableName})
+                _log.WriteLog(2, StringResources.crv(264868796), New Object() {TableName})
 
                 createCmd = _
                     New SQLiteCommand( _
@@ -191,7 +191,7 @@ Public NotInheritable Class SqliteWordStore
                 createCmd.ExecuteNonQuery()
             End If
         Catch ex As Exception
-            _log.cmj(1, StringResources.crv(264868722), New Object() {ex})
+            _log.WriteLog(1, StringResources.crv(264868722), New Object() {ex})
             Throw New ClassifierException(StringResources.crv(264869020), ex)
         Finally
             ' The connection is handed back even when creation failed. Errors from the hand-back
@@ -200,14 +200,14 @@ Public NotInheritable Class SqliteWordStore
                 Try
                     _connectionProvider.SetConnection(cn)
                 Catch ex As Exception
-                    _log.cmj(1, StringResources.crv(264869053), New Object() {ex})
+                    _log.WriteLog(1, StringResources.crv(264869053), New Object() {ex})
                 End Try
             End If
         End Try
     End Sub
 
     Private Sub CreateCategoryTable()
-        _log.cmj(2, StringResources.crv(264869095), New Object() {})
+        _log.WriteLog(2, StringResources.crv(264869095), New Object() {})
 
         Dim cn As SQLiteConnection = Nothing
         Try
@@ -218,28 +218,28 @@ Public NotInheritable Class SqliteWordStore
             Dim tables() As DataRow = cn.GetSchema(StringResources.crv(264865212)).Select(StringResources.crv(264869116))
 
             If tables Is Nothing OrElse tables.Length = 0 Then
-                _log.cmj(2, StringResources.crv(264868891), New Object() {})
+                _log.WriteLog(2, StringResources.crv(264868891), New Object() {})
 
                 createCmd = New SQLiteCommand(StringResources.crv(264868932), cn)
 
                 createCmd.ExecuteNonQuery()
             End If
         Catch ex As Exception
-            _log.cmj(1, StringResources.crv(264868722), New Object() {ex})
+            _log.WriteLog(1, StringResources.crv(264868722), New Object() {ex})
             Throw New ClassifierException(StringResources.crv(264869305), ex)
         Finally
             If cn IsNot Nothing Then
                 Try
                     _connectionProvider.SetConnection(cn)
                 Catch ex As Exception
-                    _log.cmj(1, StringResources.crv(264869053), New Object() {ex})
+                    _log.WriteLog(1, StringResources.crv(264869053), New Object() {ex})
                 End Try
             End If
         End Try
     End Sub
 
     Private Sub EnsureWordCountTable()
-        _log.cmj(2, StringResources.crv(264869343), New Object() {})
+        _log.WriteLog(2, StringResources.crv(264869343), New Object() {})
 
         Dim cn As SQLiteConnection = Nothing
         Try
@@ -258,7 +258,7 @@ Public NotInheritable Class SqliteWordStore
                 End If
                 reader.Close()
             Catch
-                _log.cmj(2, StringResources.crv(264869143), New Object() {})
+                _log.WriteLog(2, StringResources.crv(264869143), New Object() {})
                 updateCmd = New SQLiteCommand(StringResources.crv(264869173), cn)
                 updateCmd.ExecuteNonQuery()
 
@@ -268,14 +268,14 @@ Public NotInheritable Class SqliteWordStore
             End Try
 
         Catch ex As Exception
-            _log.cmj(1, StringResources.crv(264868722), New Object() {ex})
+            _log.WriteLog(1, StringResources.crv(264868722), New Object() {ex})
             Throw New ClassifierException(StringResources.crv(264869305), ex)
         Finally
             If cn IsNot Nothing Then
                 Try
                     _connectionProvider.SetConnection(cn)
                 Catch ex As Exception
-                    _log.cmj(1, StringResources.crv(264869053), New Object() {ex})
+                    _log.WriteLog(1, StringResources.crv(264869053), New Object() {ex})
                 End Try
             End If
         End Try
@@ -295,14 +295,14 @@ Public NotInheritable Class SqliteWordStore
             updateCmd.ExecuteNonQuery()
 
         Catch ex As Exception
-            _log.cmj(1, StringResources.crv(264869414), New Object() {ex})
+            _log.WriteLog(1, StringResources.crv(264869414), New Object() {ex})
             Throw New ClassifierException(StringResources.crv(264869305), ex)
         Finally
             If cn IsNot Nothing Then
                 Try
                     _connectionProvider.SetConnection(cn)
                 Catch ex As Exception
-                    _log.cmj(1, StringResources.crv(264869455), New Object() {ex})
+                    _log.WriteLog(1, StringResources.crv(264869455), New Object() {ex})
                 End Try
             End If
         End Try
@@ -427,7 +427,7 @@ Public NotInheritable Class SqliteWordStore
 #End Region
 
     Private Sub LoadWords()
-        _log.cmj(2, StringResources.crv(264869500), New Object() {})
+        _log.WriteLog(2, StringResources.crv(264869500), New Object() {})
         _hasPendingChanges = False
         _isLoaded = False
         _stopwatch.Reset()
@@ -453,7 +453,7 @@ Public NotInheritable Class SqliteWordStore
                     StringResources.crv(264869784), cn)
 
             rdr = cmd.ExecuteReader()
-            _log.cmj(2, StringResources.crv(264869862), New Object() {_stopwatch.ElapsedMilliseconds})
+            _log.WriteLog(2, StringResources.crv(264869862), New Object() {_stopwatch.ElapsedMilliseconds})
             ' Restarted after the query runs, so the elapsed time used by EstimateSecondsRemaining
             ' covers only row reading.
             _stopwatch.Reset()
@@ -480,7 +480,7 @@ Public NotInheritable Class SqliteWordStore
             End If
         Catch ex As Exception
             ' Errors are logged and not rethrown. Load does not report them to the caller.
-            _log.cmj(1, StringResources.crv(264869646), New Object() {ex})
+            _log.WriteLog(1, StringResources.crv(264869646), New Object() {ex})
             failed = True
         Finally
             If rdr IsNot Nothing Then
@@ -489,7 +489,7 @@ Public NotInheritable Class SqliteWordStore
         End Try
 
         If _loadCancelled Then
-            _log.cmj(2, StringResources.crv(264869677), New Object() {})
+            _log.WriteLog(2, StringResources.crv(264869677), New Object() {})
             _isLoaded = False
             ' Callers never see a partly filled cache after a cancel.
             _cache.Clear()
@@ -497,7 +497,7 @@ Public NotInheritable Class SqliteWordStore
             _isLoaded = True
         End If
 
-        _log.cmj(2, StringResources.crv(264869697), New Object() {_stopwatch.ElapsedMilliseconds})
+        _log.WriteLog(2, StringResources.crv(264869697), New Object() {_stopwatch.ElapsedMilliseconds})
     End Sub
 
 #Region "Word Persistence"
@@ -517,7 +517,7 @@ Public NotInheritable Class SqliteWordStore
                 UpdateWord(index, token, wordCounts)
             End If
         Catch ex As Exception
-            _log.cmj(1, StringResources.crv(264869723), New Object() {ex})
+            _log.WriteLog(1, StringResources.crv(264869723), New Object() {ex})
             Throw New ClassifierException(StringResources.crv(264870028), ex)
         End Try
     End Sub
@@ -555,7 +555,7 @@ Public NotInheritable Class SqliteWordStore
             _wordCount += 1
             UpdateWordCount(_wordCount, _cache.Count)
         Catch ex As Exception
-            _log.cmj(1, StringResources.crv(264869940), New Object() {ex})
+            _log.WriteLog(1, StringResources.crv(264869940), New Object() {ex})
             Throw New ClassifierException(StringResources.crv(264869962), ex)
         End Try
     End Sub
@@ -627,12 +627,12 @@ Public NotInheritable Class SqliteWordStore
             If reader.Read() Then
                 ret = reader.GetInt32(0)
             Else
-                _log.cmj(2, StringResources.crv(264870172), New Object() {categoryId})
+                _log.WriteLog(2, StringResources.crv(264870172), New Object() {categoryId})
                 ret = 0
             End If
             reader.Close()
         Catch ex As Exception
-            _log.cmj(1, StringResources.crv(264870217), New Object() {ex})
+            _log.WriteLog(1, StringResources.crv(264870217), New Object() {ex})
         End Try
         Return ret
     End Function
@@ -680,7 +680,7 @@ Public NotInheritable Class SqliteWordStore
             bln = True
 
         Catch ex As Exception
-            _log.cmj(1, StringResources.crv(264870443), New Object() {ex})
+            _log.WriteLog(1, StringResources.crv(264870443), New Object() {ex})
         End Try
         Return bln
     End Function

@@ -76,7 +76,7 @@ Namespace NClassifier.Bayesian
 		Public Sub Cancel()
 			' The cancel flag is set only while loading. Once initialized, Cancel does nothing.
 			If Not initialized Then
-				log.dua(2, "Cancel(): Sending cancel signal.", New Object() {})
+				log.WriteLog(2, "Cancel(): Sending cancel signal.", New Object() {})
 				blnCancel = True
 			End If
 		End Sub
@@ -88,7 +88,7 @@ Namespace NClassifier.Bayesian
 		''' is known.
 		''' </summary>
 		Public Function SecondsRemaining() As Integer
-			log.dua(2, "SecondsRemaining() called.", New Object() {})
+			log.WriteLog(2, "SecondsRemaining() called.", New Object() {})
 
 			If initialized Then
 				Return 0
@@ -109,7 +109,7 @@ Namespace NClassifier.Bayesian
 				intSeconds = Math.Max(intSeconds, 1)
 			End If
 
-			log.dua(2, "SecondsRemaining() - Seconds remaining ({0}) based on {1} in {2}ms.", New Object() {intSeconds, totalCount, sw.ElapsedMilliseconds})
+			log.WriteLog(2, "SecondsRemaining() - Seconds remaining ({0}) based on {1} in {2}ms.", New Object() {intSeconds, totalCount, sw.ElapsedMilliseconds})
 			Return intSeconds
 		End Function
 
@@ -117,7 +117,7 @@ Namespace NClassifier.Bayesian
 		''' Begins a transaction for updating the datasource.
 		''' </summary>
 		Public Sub BeginTransaction() Implements IWordsDataSource.BeginTransaction
-			log.dua(3, "BeginTransaction() called.", New Object() {})
+			log.WriteLog(3, "BeginTransaction() called.", New Object() {})
 
 			' An unfinished transaction is committed rather than discarded, so earlier updates
 			' survive a second BeginTransaction call.
@@ -126,7 +126,7 @@ Namespace NClassifier.Bayesian
 					Try
 						tran.Commit()
 					Catch ex As Exception
-						log.dua(1, "BeginTransaction() - Exception: ", New Object() {ex})
+						log.WriteLog(1, "BeginTransaction() - Exception: ", New Object() {ex})
 					End Try
 				End If
 			End If
@@ -138,22 +138,22 @@ Namespace NClassifier.Bayesian
 		''' Commits the current transaction.
 		''' </summary>
 		Public Sub CommitTransaction() Implements IWordsDataSource.CommitTransaction
-			log.dua(3, "CommitTransaction() called.", New Object() {})
+			log.WriteLog(3, "CommitTransaction() called.", New Object() {})
 			If Not tran Is Nothing AndAlso Not tran.Connection Is Nothing AndAlso tran.Connection.State <> ConnectionState.Closed Then
 				Try
 					tran.Commit()
 				Catch ex As Exception
-					log.dua(1, "CommitTransaction() - Exception: ", New Object() {ex})
+					log.WriteLog(1, "CommitTransaction() - Exception: ", New Object() {ex})
 					Try
 						tran.Rollback()
 					Catch rbEx As Exception
-						log.dua(1, "CommitTransaction() - Rollback exception: ", New Object() {rbEx})
+						log.WriteLog(1, "CommitTransaction() - Rollback exception: ", New Object() {rbEx})
 					End Try
 					tran = Nothing
 					Throw New ClassifierException("Error committing transaction", ex)
 				End Try
 			Else
-				log.dua(1, "CommitTransaction() - Connection unavailable, skipping commit.", New Object() {})
+				log.WriteLog(1, "CommitTransaction() - Connection unavailable, skipping commit.", New Object() {})
 			End If
 
 			' Cleared even when the commit fails or is skipped, so later writes run outside any
@@ -165,12 +165,12 @@ Namespace NClassifier.Bayesian
 		''' Rolls back the current transaction.
 		''' </summary>
 		Public Sub RollbackTransaction() Implements IWordsDataSource.RollbackTransaction
-			log.dua(3, "RollbackTransaction() called.", New Object() {})
+			log.WriteLog(3, "RollbackTransaction() called.", New Object() {})
 			If Not tran Is Nothing AndAlso Not tran.Connection Is Nothing Then
 				Try
 					tran.Rollback()
 				Catch ex As Exception
-					log.dua(1, "RollbackTransaction() - Exception: ", New Object() {ex})
+					log.WriteLog(1, "RollbackTransaction() - Exception: ", New Object() {ex})
 				End Try
 			End If
 			tran = Nothing
@@ -183,7 +183,7 @@ Namespace NClassifier.Bayesian
 		''' </summary>
 		Public Sub Init()
 			Try
-				log.dua(2, "Init() - Initiating.", New Object() {})
+				log.WriteLog(2, "Init() - Initiating.", New Object() {})
 				blnCancel = False
 
 				' Initialize the datasource here
@@ -195,12 +195,12 @@ Namespace NClassifier.Bayesian
 
 				PopulateAll()
 			Catch ex As Exception
-				log.dua(1, "Init() - Caught exception: ", New Object() {ex})
+				log.WriteLog(1, "Init() - Caught exception: ", New Object() {ex})
 			End Try
 		End Sub
 
 		Private Sub CreateWordsDBStructure()
-			log.dua(2, "CreateWordsDBStructure() - Creating words DB structure.", New Object() {})
+			log.WriteLog(2, "CreateWordsDBStructure() - Creating words DB structure.", New Object() {})
 
 			Dim conn As SQLiteConnection = Nothing
 
@@ -215,7 +215,7 @@ Namespace NClassifier.Bayesian
 				ds = conn.GetSchema("Tables").Select("TABLE_NAME='" + tableName + "'")
 
 				If ds Is Nothing OrElse ds.Length = 0 Then
-					log.dua(2, "CreateWordsDBStructure() - The words table '{0}' does not exist. Creating.", New Object() {tableName})
+					log.WriteLog(2, "CreateWordsDBStructure() - The words table '{0}' does not exist. Creating.", New Object() {tableName})
 					SQLiteCommand = New SQLiteCommand("CREATE TABLE " + tableName + " (" + wordColumn + " nchar, " _
 					 + categoryColumn + " INTEGER, " _
 					 + matchCountColumn + " INTEGER, " _
@@ -224,21 +224,21 @@ Namespace NClassifier.Bayesian
 					SQLiteCommand.ExecuteNonQuery()
 				End If
 			Catch ex As Exception
-				log.dua(1, "CreateWordsDBStructure() - Caught exception: ", New Object() {ex})
+				log.WriteLog(1, "CreateWordsDBStructure() - Caught exception: ", New Object() {ex})
 				Throw New ClassifierException("Error creating data store structure.", ex)
 			Finally
 				If Not conn Is Nothing Then
 					Try
 						connectionManager.ReturnConnection(conn)
 					Catch ex As Exception
-						log.dua(1, "CreateWordsDBStructure() - Caught exception during closing of connection: ", New Object() {ex})
+						log.WriteLog(1, "CreateWordsDBStructure() - Caught exception during closing of connection: ", New Object() {ex})
 					End Try
 				End If
 			End Try
 		End Sub
 
 		Private Sub CreateClassifiableStructure()
-			log.dua(2, "CreateClassifiableStructure() - Creating Classifiable Folders DB structure.", New Object() {})
+			log.WriteLog(2, "CreateClassifiableStructure() - Creating Classifiable Folders DB structure.", New Object() {})
 
 			Dim conn As SQLiteConnection = Nothing
 
@@ -252,28 +252,28 @@ Namespace NClassifier.Bayesian
 				ds = conn.GetSchema("Tables").Select("TABLE_NAME='classifiable_folders'")
 
 				If ds Is Nothing OrElse ds.Length = 0 Then
-					log.dua(2, "CreateClassifiableStructure() - The table 'classifiable_folders' does not exist. Creating.", New Object() {})
+					log.WriteLog(2, "CreateClassifiableStructure() - The table 'classifiable_folders' does not exist. Creating.", New Object() {})
 					SQLiteCommand = New SQLiteCommand("create table classifiable_folders ( " _
 					 + " folder_id int primary key not null," _
 					 + " classifiable int not null)", conn)
 					SQLiteCommand.ExecuteNonQuery()
 				End If
 			Catch ex As Exception
-				log.dua(1, "CreateWordsDBStructure() - Caught exception: ", New Object() {ex})
+				log.WriteLog(1, "CreateWordsDBStructure() - Caught exception: ", New Object() {ex})
 				Throw New ClassifierException("Error creating classifiable data store structure.", ex)
 			Finally
 				If Not conn Is Nothing Then
 					Try
 						connectionManager.ReturnConnection(conn)
 					Catch ex As Exception
-						log.dua(1, "CreateWordsDBStructure() - Caught exception during closing of connection: ", New Object() {ex})
+						log.WriteLog(1, "CreateWordsDBStructure() - Caught exception during closing of connection: ", New Object() {ex})
 					End Try
 				End If
 			End Try
 		End Sub
 
 		Private Sub PopulateAll()
-			log.dua(2, "PopulateAll() - populating all items.", New Object() {})
+			log.WriteLog(2, "PopulateAll() - populating all items.", New Object() {})
 
 			isDirty = False
 			initialized = False
@@ -293,7 +293,7 @@ Namespace NClassifier.Bayesian
 				selectCmd = New SQLiteCommand("SELECT " + categoryColumn + ", " + wordColumn + ", " + matchCountColumn + ", " + nonMatchCountColumn + " FROM " + tableName + " ORDER BY word ASC", conn)
 				dr = selectCmd.ExecuteReader()
 
-				log.dua(2, "PopulateAll() - Time to query data from DB: {0}ms.", New Object() {sw.ElapsedMilliseconds})
+				log.WriteLog(2, "PopulateAll() - Time to query data from DB: {0}ms.", New Object() {sw.ElapsedMilliseconds})
 
 				' The stopwatch restarts after the query, so the progress estimate measures only
 				' the row-reading phase.
@@ -321,7 +321,7 @@ Namespace NClassifier.Bayesian
 					SetCachedWordCountDB(totalCount, words.Count)
 				End If
 			Catch ex As Exception
-				log.dua(1, "Caught exception populating cache: ", New Object() {ex})
+				log.WriteLog(1, "Caught exception populating cache: ", New Object() {ex})
 			Finally
 				If Not dr Is Nothing Then
 					dr.Close()
@@ -331,7 +331,7 @@ Namespace NClassifier.Bayesian
 			' An exception while reading is only logged. Like a cancel, it leaves the cache
 			' cleared and not initialized.
 			If blnCancel Then
-				log.dua(2, "PopulateAll() - In the middle of population but a cancel signal was received. Clearing data and returning.", New Object() {})
+				log.WriteLog(2, "PopulateAll() - In the middle of population but a cancel signal was received. Clearing data and returning.", New Object() {})
 				initialized = False
 				words.Clear()
 			ElseIf failed Then
@@ -341,7 +341,7 @@ Namespace NClassifier.Bayesian
 				initialized = True
 			End If
 
-			log.dua(2, "PopulateAll() - All items populated. Time elapsed: {0} ms.", New Object() {sw.ElapsedMilliseconds})
+			log.WriteLog(2, "PopulateAll() - All items populated. Time elapsed: {0} ms.", New Object() {sw.ElapsedMilliseconds})
 		End Sub
 
 		Private Sub AddDB(ByVal categoryID As Integer, ByVal word As String, ByVal counts() As Long)
@@ -361,7 +361,7 @@ Namespace NClassifier.Bayesian
 					OverwriteDB(categoryID, word, counts)
 				End If
 			Catch ex As Exception
-				log.dua(1, "AddDB() - Exception: ", New Object() {ex})
+				log.WriteLog(1, "AddDB() - Exception: ", New Object() {ex})
 				Throw New ClassifierException("Error adding new word to data store", ex)
 			End Try
 		End Sub
@@ -403,7 +403,7 @@ Namespace NClassifier.Bayesian
 				totalCount += 1
 				SetCachedWordCountDB(totalCount, words.Count)
 			Catch ex As Exception
-				log.dua(1, "UpdateDB() - Exception: ", New Object() {ex})
+				log.WriteLog(1, "UpdateDB() - Exception: ", New Object() {ex})
 				Throw New ClassifierException("Error updating word in data store", ex)
 			End Try
 		End Sub
@@ -440,12 +440,12 @@ Namespace NClassifier.Bayesian
 				If (dr.Read()) Then
 					classifiable = dr.GetInt32(0)
 				Else
-					log.dua(2, "IsClassifiable() - No matching FolderID found in DB for folder: {0}", New Object() {folderId})
+					log.WriteLog(2, "IsClassifiable() - No matching FolderID found in DB for folder: {0}", New Object() {folderId})
 					classifiable = 0
 				End If
 				dr.Close()
 			Catch exception As Exception
-				log.dua(1, "IsClassifiable() - Exception: ", New Object() {exception})
+				log.WriteLog(1, "IsClassifiable() - Exception: ", New Object() {exception})
 			End Try
 
 			Return classifiable
@@ -500,7 +500,7 @@ Namespace NClassifier.Bayesian
 				cmd.ExecuteNonQuery()
 				success = True
 			Catch exception As Exception
-				log.dua(1, "SetClassifiable() - Exception: ", New Object() {exception})
+				log.WriteLog(1, "SetClassifiable() - Exception: ", New Object() {exception})
 			End Try
 
 			Return success
@@ -661,7 +661,7 @@ Namespace NClassifier.Bayesian
 
 #Region "DB-persistance helper methods"
 		Private Sub GetCachedWordCountFromDB()
-			log.dua(2, "GetCachedWordCountFromDB() - Looking for the number of existing words in the table.", New Object() {})
+			log.WriteLog(2, "GetCachedWordCountFromDB() - Looking for the number of existing words in the table.", New Object() {})
 
 			Dim conn As SQLiteConnection = Nothing
 
@@ -678,7 +678,7 @@ Namespace NClassifier.Bayesian
 					End If
 					dr.Close()
 				Catch doesntExist As Exception
-					log.dua(2, "GetCachedWordCountFromDB() - Creating words table since it may be corrupt or not exist.", New Object() {})
+					log.WriteLog(2, "GetCachedWordCountFromDB() - Creating words table since it may be corrupt or not exist.", New Object() {})
 					cmd = New SQLiteCommand("DROP TABLE words;", conn)
 					cmd.ExecuteNonQuery()
 					cmd = New SQLiteCommand("CREATE TABLE words (word nchar, category nchar, match_count INTEGER, non_match_count INTEGER);", conn)
@@ -686,14 +686,14 @@ Namespace NClassifier.Bayesian
 					totalCount = 0
 				End Try
 			Catch ex As Exception
-				log.dua(1, "CreateWordsDBStructure() - Caught exception: ", New Object() {ex})
+				log.WriteLog(1, "CreateWordsDBStructure() - Caught exception: ", New Object() {ex})
 				Throw New ClassifierException("Error creating classifiable data store structure.", ex)
 			Finally
 				If Not conn Is Nothing Then
 					Try
 						connectionManager.ReturnConnection(conn)
 					Catch ex As Exception
-						log.dua(1, "CreateWordsDBStructure() - Caught exception during closing of connection: ", New Object() {ex})
+						log.WriteLog(1, "CreateWordsDBStructure() - Caught exception during closing of connection: ", New Object() {ex})
 					End Try
 				End If
 			End Try
@@ -715,14 +715,14 @@ Namespace NClassifier.Bayesian
 				cmd = New SQLiteCommand("REPLACE INTO " + tableName + "(" + categoryColumn + ", " + wordColumn + "," + matchCountColumn + ", " + nonMatchCountColumn + ") VALUES (" + newCategoryCount.ToString + ", '" + newCount.ToString + "', 0, 0);", conn)
 				cmd.ExecuteNonQuery()
 			Catch ex As Exception
-				log.dua(1, "SetCachedWordCountDB() - Caught exception: ", New Object() {ex})
+				log.WriteLog(1, "SetCachedWordCountDB() - Caught exception: ", New Object() {ex})
 				Throw New ClassifierException("Error creating classifiable data store structure.", ex)
 			Finally
 				If Not conn Is Nothing Then
 					Try
 						connectionManager.ReturnConnection(conn)
 					Catch ex As Exception
-						log.dua(1, "SetCachedWordCountDB() - Caught exception during closing of connection: ", New Object() {ex})
+						log.WriteLog(1, "SetCachedWordCountDB() - Caught exception during closing of connection: ", New Object() {ex})
 					End Try
 				End If
 			End Try
