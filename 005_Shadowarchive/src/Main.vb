@@ -171,13 +171,13 @@ Public Class Main
     End Sub
 
     ''' <summary>
-    ''' Returns True only when a progress dialog exists, HasCompleted returns True and the user
+    ''' Returns True only when a progress dialog exists, IsRunning returns True and the user
     ''' answers No. Callers then abort: RunExport does nothing and FormClosing cancels the close.
     ''' Answering Yes cancels the dialog and returns False.
     ''' </summary>
     Private Function CheckExport() As Boolean
         Dim cancel As Boolean = False
-        If Not (m_progressDlg Is Nothing) AndAlso m_progressDlg.HasCompleted() Then
+        If Not (m_progressDlg Is Nothing) AndAlso m_progressDlg.IsRunning() Then
             Dim message As String = DatabasePaths.GetText(104, "An export is running. Do you want to stop it?")
             Dim answer As DialogResult = MessageBox.Show(message, DatabasePaths.GetText(100, "RS Shadow Archive Exporter"), MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button2)
             If answer = DialogResult.No Then

@@ -7,7 +7,7 @@ Partial Public NotInheritable Class PrintProgressForm
     ''' completes it.
     ''' </summary>
     Private Sub CheckForNextRun()
-        m_bCompleted = True
+        m_bRunning = True
         m_objThread = New Thread(AddressOf m_objShadowArchive.RunJob)
         m_objThread.Start()
     End Sub

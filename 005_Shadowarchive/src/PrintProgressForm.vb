@@ -57,7 +57,7 @@ Partial Public NotInheritable Class PrintProgressForm
     Private m_objParams As AppSettings
 
     Private m_bTerminated As Boolean = False
-    Private m_bCompleted As Boolean
+    Private m_bRunning As Boolean
     Private Shared m_log As Log
     Private m_objThread As Thread
 
@@ -132,8 +132,8 @@ Partial Public NotInheritable Class PrintProgressForm
         m_log.LogFile = value
     End Sub
 
-    Public Function HasCompleted() As Boolean
-        Return m_bCompleted
+    Public Function IsRunning() As Boolean
+        Return m_bRunning
     End Function
 
 #End Region
@@ -224,7 +224,7 @@ Partial Public NotInheritable Class PrintProgressForm
                     m_objShadowArchive.OnIdle()
                     m_objShadowArchive = Nothing
                 End If
-                m_bCompleted = False
+                m_bRunning = False
                 m_log.LogMessage(1, "m_blnMinimize = False")
                 Me.Close()
             End If

@@ -142,7 +142,7 @@ Namespace Part005
             Assert.Equal(New String() {"no connection"}, messages.ToArray())
             Assert.True(loading)
             Assert.False(progress.Visible)
-            Assert.False(progress.HasCompleted())
+            Assert.False(progress.IsRunning())
             Assert.Equal(export, DatabasePaths.ReadValue("s1423650824", String.Empty))
         End Sub
 
@@ -230,7 +230,7 @@ Namespace Part005
             Assert.False(started)
             Assert.Equal(New String() {"no connection", "folders -1, failed 1", "folders -1, failed 1"}, messages.ToArray())
             Assert.Equal("Exit", form.btnCancel.Text)
-            Assert.False(form.HasCompleted())
+            Assert.False(form.IsRunning())
             Dim line As String = File.ReadAllText(Path.Combine(Environment.CurrentDirectory, "s1423648044", "s1423648027"))
             Assert.Equal("s1423648012" & Environment.NewLine, line)
             form.Dispose()
