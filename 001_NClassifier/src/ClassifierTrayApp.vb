@@ -1497,58 +1497,58 @@ Friend NotInheritable Class ClassifierTrayApp
 
 		Dim rdResult As IDataReader = Nothing
 		Try
-		rdResult = ReadResult(objDatabase, job.ItemId)
+			rdResult = ReadResult(objDatabase, job.ItemId)
 
-		If rdResult IsNot Nothing Then
+			If rdResult IsNot Nothing Then
 
-			If rdResult.Read() Then
+				If rdResult.Read() Then
 
-				mobjLog.LogMessage(3, StringTable.GetString(1770418379), strFile)
+					mobjLog.LogMessage(3, StringTable.GetString(1770418379), strFile)
 
-				mobjResultArchiver.SaveBlob(rdResult, 0, strFile, C_MAX_QUERY_BUFFER)
+					mobjResultArchiver.SaveBlob(rdResult, 0, strFile, C_MAX_QUERY_BUFFER)
 
-				If File.Exists(strFile) Then
+					If File.Exists(strFile) Then
 
-					' The importer is created on first use and kept in a Shared field, so a pipe
-					' cancel request can reach it.
-					If mobjFileImporter Is Nothing Then
-						mobjFileImporter = New PdfOcrWorker(mobjLog)
+						' The importer is created on first use and kept in a Shared field, so a pipe
+						' cancel request can reach it.
+						If mobjFileImporter Is Nothing Then
+							mobjFileImporter = New PdfOcrWorker(mobjLog)
+						End If
+
+						mobjFileImporter.Import(strFile)
+
+						mobjLog.LogMessage(3, StringTable.GetString(1770418350), strFile)
+
+						File.Delete(strFile)
+
+					Else
+						mobjLog.LogMessage(1, StringTable.GetString(1770418307), strFile)
 					End If
 
-					mobjFileImporter.Import(strFile)
-
-					mobjLog.LogMessage(3, StringTable.GetString(1770418350), strFile)
-
-					File.Delete(strFile)
-
 				Else
-					mobjLog.LogMessage(1, StringTable.GetString(1770418307), strFile)
+					mobjLog.LogMessage(1, StringTable.GetString(1770418280), job.ItemId)
 				End If
 
+				rdResult.Close()
+
+				' Completed is returned whenever ReadResult gave a reader, also when no row or no file
+				' was found. Only a missing reader leaves Failed.
+				enmResult = ClassifyJob.JobStatus.Completed
+
 			Else
-				mobjLog.LogMessage(1, StringTable.GetString(1770418280), job.ItemId)
+				mobjLog.LogMessage(1, StringTable.GetString(1770418259), job.ItemId)
 			End If
 
-			rdResult.Close()
-
-			' Completed is returned whenever ReadResult gave a reader, also when no row or no file
-			' was found. Only a missing reader leaves Failed.
-			enmResult = ClassifyJob.JobStatus.Completed
-
-		Else
-			mobjLog.LogMessage(1, StringTable.GetString(1770418259), job.ItemId)
-		End If
-
 		Finally
-		If rdResult IsNot Nothing AndAlso Not rdResult.IsClosed Then
-			rdResult.Close()
-		End If
-		If File.Exists(strFile) Then
-			File.Delete(strFile)
-		End If
-		If Not mblnLocalMode AndAlso objDatabase IsNot Nothing Then
-			objDatabase.Close()
-		End If
+			If rdResult IsNot Nothing AndAlso Not rdResult.IsClosed Then
+				rdResult.Close()
+			End If
+			If File.Exists(strFile) Then
+				File.Delete(strFile)
+			End If
+			If Not mblnLocalMode AndAlso objDatabase IsNot Nothing Then
+				objDatabase.Close()
+			End If
 		End Try
 
 		Return enmResult

@@ -16,27 +16,27 @@ Friend NotInheritable Class ImageFrameSaver
             Throw New ArgumentException(String.Format(StringTable.dvx(1770398663), pageNumber, frameCount))
         End If
         Try
-        If pageNumber > 0 Then
-            image.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, pageNumber - 1)
-        End If
-        Dim tempDir As String = TelvoTra.Utils.CFileHelper.GetTempRootDirectory()
-        Dim extension As String
-        Dim format As System.Drawing.Imaging.ImageFormat
-        ' 1-bit indexed pages go to PNG, which is lossless; every other pixel format is saved as
-        ' JPEG.
-        If image.PixelFormat = System.Drawing.Imaging.PixelFormat.Format1bppIndexed Then
-            extension = StringTable.dvx(1770450613)
-            format = System.Drawing.Imaging.ImageFormat.Png
-        Else
-            extension = StringTable.dvx(1770450622)
-            format = System.Drawing.Imaging.ImageFormat.Jpeg
-        End If
-        ' The name comes from the source file only, so saving another page of the same source
-        ' replaces the earlier file.
-        Dim fileName As String = System.IO.Path.GetFileNameWithoutExtension(sourceFile) & extension
-        fileName = TelvoTra.Utils.CFileHelper.CombineRelativePath(tempDir, fileName)
-        image.Save(fileName, format)
-        Return fileName
+            If pageNumber > 0 Then
+                image.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, pageNumber - 1)
+            End If
+            Dim tempDir As String = TelvoTra.Utils.CFileHelper.GetTempRootDirectory()
+            Dim extension As String
+            Dim format As System.Drawing.Imaging.ImageFormat
+            ' 1-bit indexed pages go to PNG, which is lossless; every other pixel format is saved as
+            ' JPEG.
+            If image.PixelFormat = System.Drawing.Imaging.PixelFormat.Format1bppIndexed Then
+                extension = StringTable.dvx(1770450613)
+                format = System.Drawing.Imaging.ImageFormat.Png
+            Else
+                extension = StringTable.dvx(1770450622)
+                format = System.Drawing.Imaging.ImageFormat.Jpeg
+            End If
+            ' The name comes from the source file only, so saving another page of the same source
+            ' replaces the earlier file.
+            Dim fileName As String = System.IO.Path.GetFileNameWithoutExtension(sourceFile) & extension
+            fileName = TelvoTra.Utils.CFileHelper.CombineRelativePath(tempDir, fileName)
+            image.Save(fileName, format)
+            Return fileName
         Finally
             image.Dispose()
         End Try

@@ -25,11 +25,11 @@ Friend Module ComRegistrar
             Using key As RegistryKey = Registry.ClassesRoot.OpenSubKey(clsidKeyName, True)
                 Using controlKey As RegistryKey = key.OpenSubKey("Control", True)
 
-                ' The default value is set only on a Control key that already exists. A missing
-                ' one is created below with no value.
-                If Not controlKey Is Nothing Then
-                    controlKey.SetValue(Nothing, Environment.SystemDirectory & "\deploytk.dll")
-                End If
+                    ' The default value is set only on a Control key that already exists. A missing
+                    ' one is created below with no value.
+                    If Not controlKey Is Nothing Then
+                        controlKey.SetValue(Nothing, Environment.SystemDirectory & "\deploytk.dll")
+                    End If
                 End Using
 
 

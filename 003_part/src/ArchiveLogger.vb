@@ -221,11 +221,11 @@ Public NotInheritable Class ArchiveLogger
 
             If GetLevel() >= lev And GetLogPath().Length > 0 Then
                 Using writer As New IO.StreamWriter(GetLogPath(), True)
-                Dim header As String = LogPrefix & StringResources.GetString(221365838) & Now.ToString(StringResources.GetString(221365879)) & StringResources.GetString(221365860) & Now.ToString(StringResources.GetString(221365866)) & StringResources.GetString(221365789)
-                text = text.Replace(Environment.NewLine, Environment.NewLine + header)
-                writer.WriteLine(header + text)
-                writer.Flush()
-                writer.Close()
+                    Dim header As String = LogPrefix & StringResources.GetString(221365838) & Now.ToString(StringResources.GetString(221365879)) & StringResources.GetString(221365860) & Now.ToString(StringResources.GetString(221365866)) & StringResources.GetString(221365789)
+                    text = text.Replace(Environment.NewLine, Environment.NewLine + header)
+                    writer.WriteLine(header + text)
+                    writer.Flush()
+                    writer.Close()
                 End Using
             End If
 

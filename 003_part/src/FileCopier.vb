@@ -126,16 +126,16 @@ Public NotInheritable Class FileCopier
     Private Function GetDropDownWidth(combo As ComboBox) As Integer
         Dim maxWidth As Integer = 0
         Using image As Bitmap = New Bitmap(1, 1)
-        Using graphics As Graphics = Graphics.FromImage(image)
-        For index As Integer = 0 To combo.Items.Count - 1
-            Dim itemText As String = combo.Items(index).ToString
-            Dim textSize As SizeF = graphics.MeasureString(itemText, combo.Font)
-            Dim width As Integer = Convert.ToInt32(textSize.Width)
-            If width > maxWidth Then
-                maxWidth = width
-            End If
-        Next
-        End Using
+            Using graphics As Graphics = Graphics.FromImage(image)
+                For index As Integer = 0 To combo.Items.Count - 1
+                    Dim itemText As String = combo.Items(index).ToString
+                    Dim textSize As SizeF = graphics.MeasureString(itemText, combo.Font)
+                    Dim width As Integer = Convert.ToInt32(textSize.Width)
+                    If width > maxWidth Then
+                        maxWidth = width
+                    End If
+                Next
+            End Using
         End Using
         Return maxWidth
     End Function

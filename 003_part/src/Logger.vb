@@ -257,17 +257,17 @@ Public NotInheritable Class Logger
         'Write data to file.
         Using fstr As New StreamWriter(GetLogPath(), True)
 
-        'Build the prefix from the log prefix, date and time.
-        Dim prefix As String = _logPrefix & StringResources.wd(221365838) & Now.ToString(StringResources.wd(221365879)) & StringResources.wd(221365860) & Now.ToString(StringResources.wd(221365866)) & StringResources.wd(221365789)
+          'Build the prefix from the log prefix, date and time.
+          Dim prefix As String = _logPrefix & StringResources.wd(221365838) & Now.ToString(StringResources.wd(221365879)) & StringResources.wd(221365860) & Now.ToString(StringResources.wd(221365866)) & StringResources.wd(221365789)
 
-        ' Every line of a multi-line message gets the prefix, so each line in the file carries
-        ' prefix, date and time.
-        LogData = LogData.Replace(Environment.NewLine, Environment.NewLine + prefix)
-        ' The StreamWriter appends and creates the file on first write, so the constructor never
-        ' has to create it.
-        fstr.WriteLine(prefix + LogData)
-        fstr.Flush()
-        fstr.Close()
+          ' Every line of a multi-line message gets the prefix, so each line in the file carries
+          ' prefix, date and time.
+          LogData = LogData.Replace(Environment.NewLine, Environment.NewLine + prefix)
+          ' The StreamWriter appends and creates the file on first write, so the constructor never
+          ' has to create it.
+          fstr.WriteLine(prefix + LogData)
+          fstr.Flush()
+          fstr.Close()
         End Using
 
       End If

@@ -190,93 +190,93 @@ Public NotInheritable Class ImageExporter
             'we say that img quality from scan procedure is usually the best and is the target one
             Dim target As Drawing.Image = CType(img.Clone, Drawing.Image)
             Try
-            target.Save(filein, mi, tiff_ep)
-            'determine number of linked pages
-            Dim bstr As Integer = GetNrOfLinkedPages(gin, dao)
-            Dim nbatch As New ProgressTracker
-            nbatch.ResetTotal(bstr)
-            ' With CPageCounter the image is read from this row at column bstart. Without it,
-            ' column 0 holds a page id and column 3 holds the id of the database that stores that
-            ' page.
-            Using dwO As IDataReader = GetLinkedWorkspacePages(gin, dao, CPageCounter)
-                While dwO.Read
-                    If nbatch.GetTotal > 10 Then
-                        progress.UpdatePartProgress(nbatch.GetPercent)
-                    End If
-                    'dwO is the data source, dwIn the reader the image is taken from
-                    Dim dwIn As IDataReader = dwO
-                    Dim auxww As Database = Nothing
-                    Try
-                        If Not CPageCounter Then
-                            'pages are linked from another database
-                            auxww = OpenDatabaseForId(dwO.GetInt32(3), dao.GetDatabaseName)
-                            'external reference to original db
-                            dwIn = QueryPageById(dwO.GetInt32(0), auxww)
-                            ' A missing page is logged and thrown. The Catch below absorbs it, so
-                            ' the page is skipped, but nrun still advances and that page number is
-                            ' left unused.
-                            If Not dwIn.Read Then
-                                m_log.LogMessage(1, _
-                                   StringTable.GetString(1423653032), _
-                                    dwO.GetInt32(0), auxww.GetDatabaseName)
-                                Throw New Exception(StringTable.GetString(1423652988))
-                            Else
-                                ' In the other database the image is column 0. The new value
-                                ' carries over to every later row.
-                                bstart = 0
-                            End If
+                target.Save(filein, mi, tiff_ep)
+                'determine number of linked pages
+                Dim bstr As Integer = GetNrOfLinkedPages(gin, dao)
+                Dim nbatch As New ProgressTracker
+                nbatch.ResetTotal(bstr)
+                ' With CPageCounter the image is read from this row at column bstart. Without it,
+                ' column 0 holds a page id and column 3 holds the id of the database that stores that
+                ' page.
+                Using dwO As IDataReader = GetLinkedWorkspacePages(gin, dao, CPageCounter)
+                    While dwO.Read
+                        If nbatch.GetTotal > 10 Then
+                            progress.UpdatePartProgress(nbatch.GetPercent)
                         End If
-                        Dim aux As Drawing.Image = LoadImage(dwIn, bsize, bstart)
-                        If Not aux Is Nothing Then
-                            Dim tiff_ep2 As New Imaging.EncoderParameters(2)
-                            tiff_ep2.Param(0) = New Imaging.EncoderParameter( _
-                                        Imaging.Encoder.SaveFlag, Convert.ToInt64(23)) ' value 23 == FrameDimensionPage
-                            tiff_ep2.Param(1) = GetEncoderParameter(aux.PixelFormat)
-                            ' Each linked page is appended to the multipage file and also written
-                            ' alone as page nrun, counting from 1.
-                            target.SaveAdd(aux, tiff_ep2)
-                            'write the single page as well
-                            SaveRawData(aux, _
-                                        filein, _
-                                        nrun)
-                            aux.Dispose()
-                            If Not CPageCounter AndAlso Not dwIn Is Nothing Then
-                                'complete closing of linked ws data and also dao
-                                dwIn.Close()
-                                dwIn.Dispose()
-                                auxww.Close()
+                        'dwO is the data source, dwIn the reader the image is taken from
+                        Dim dwIn As IDataReader = dwO
+                        Dim auxww As Database = Nothing
+                        Try
+                            If Not CPageCounter Then
+                                'pages are linked from another database
+                                auxww = OpenDatabaseForId(dwO.GetInt32(3), dao.GetDatabaseName)
+                                'external reference to original db
+                                dwIn = QueryPageById(dwO.GetInt32(0), auxww)
+                                ' A missing page is logged and thrown. The Catch below absorbs it, so
+                                ' the page is skipped, but nrun still advances and that page number is
+                                ' left unused.
+                                If Not dwIn.Read Then
+                                    m_log.LogMessage(1, _
+                                       StringTable.GetString(1423653032), _
+                                        dwO.GetInt32(0), auxww.GetDatabaseName)
+                                    Throw New Exception(StringTable.GetString(1423652988))
+                                Else
+                                    ' In the other database the image is column 0. The new value
+                                    ' carries over to every later row.
+                                    bstart = 0
+                                End If
                             End If
-                        End If
-                    Catch exc As Exception
-                        m_log.LogMessage(1, _
-                                         StringTable.GetString(1423652936), exc)
-                    Finally
-                        ' Runs on success and on failure, so a skipped page still releases its
-                        ' reader and its database.
-                        If Not CPageCounter Then
-                            If Not dwIn Is Nothing Then
-                                dwIn.Close()
+                            Dim aux As Drawing.Image = LoadImage(dwIn, bsize, bstart)
+                            If Not aux Is Nothing Then
+                                Dim tiff_ep2 As New Imaging.EncoderParameters(2)
+                                tiff_ep2.Param(0) = New Imaging.EncoderParameter( _
+                                            Imaging.Encoder.SaveFlag, Convert.ToInt64(23)) ' value 23 == FrameDimensionPage
+                                tiff_ep2.Param(1) = GetEncoderParameter(aux.PixelFormat)
+                                ' Each linked page is appended to the multipage file and also written
+                                ' alone as page nrun, counting from 1.
+                                target.SaveAdd(aux, tiff_ep2)
+                                'write the single page as well
+                                SaveRawData(aux, _
+                                            filein, _
+                                            nrun)
+                                aux.Dispose()
+                                If Not CPageCounter AndAlso Not dwIn Is Nothing Then
+                                    'complete closing of linked ws data and also dao
+                                    dwIn.Close()
+                                    dwIn.Dispose()
+                                    auxww.Close()
+                                End If
                             End If
-                            If Not dwIn Is Nothing Then
-                                dwIn.Dispose()
+                        Catch exc As Exception
+                            m_log.LogMessage(1, _
+                                             StringTable.GetString(1423652936), exc)
+                        Finally
+                            ' Runs on success and on failure, so a skipped page still releases its
+                            ' reader and its database.
+                            If Not CPageCounter Then
+                                If Not dwIn Is Nothing Then
+                                    dwIn.Close()
+                                End If
+                                If Not dwIn Is Nothing Then
+                                    dwIn.Dispose()
+                                End If
+                                If Not auxww Is Nothing Then
+                                    auxww.Close()
+                                End If
                             End If
-                            If Not auxww Is Nothing Then
-                                auxww.Close()
-                            End If
-                        End If
-                    End Try
-                    nbatch.IncrementDone()
-                    nrun += 1
-                End While
-            End Using
-            CloseLinkedPagesDb()
-            'close the multipage image
-            Dim tiff_ep3 As New Imaging.EncoderParameters
-            ' The default constructor holds one parameter. Value 20 is Flush. It must come after
-            ' the last SaveAdd, otherwise the TIFF is left incomplete.
-            tiff_ep3.Param(0) = New Imaging.EncoderParameter( _
-                        Imaging.Encoder.SaveFlag, Convert.ToInt64(20)) ' value 20 == Flush
-            target.SaveAdd(tiff_ep3)
+                        End Try
+                        nbatch.IncrementDone()
+                        nrun += 1
+                    End While
+                End Using
+                CloseLinkedPagesDb()
+                'close the multipage image
+                Dim tiff_ep3 As New Imaging.EncoderParameters
+                ' The default constructor holds one parameter. Value 20 is Flush. It must come after
+                ' the last SaveAdd, otherwise the TIFF is left incomplete.
+                tiff_ep3.Param(0) = New Imaging.EncoderParameter( _
+                            Imaging.Encoder.SaveFlag, Convert.ToInt64(20)) ' value 20 == Flush
+                target.SaveAdd(tiff_ep3)
             Catch
                 CloseLinkedPagesDb()
                 target.Dispose()

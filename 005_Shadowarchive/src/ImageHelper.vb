@@ -35,26 +35,26 @@ Friend NotInheritable Class ImageHelper
                                            ByVal page As Integer) As String
         Dim i As Image = Image.FromFile(fPath)
         Try
-        Dim frames As Integer = i.GetFrameCount(FrameDimension.Page)
-        If page > frames Then
-            Throw New ArgumentException(String.Format(StringTable.GetString(1423624399), page, frames))
-        ElseIf page > 0 Then
-            'make new image with the specified page.
-            i.SelectActiveFrame(FrameDimension.Page, page - 1)
-        End If
-        Dim fn As String
-        Dim newFormat As System.Drawing.Imaging.ImageFormat
-        If i.PixelFormat = System.Drawing.Imaging.PixelFormat.Format1bppIndexed Then
-            fn = StringTable.GetString(1423653053)
-            newFormat = System.Drawing.Imaging.ImageFormat.Png
-        Else
-            fn = StringTable.GetString(1423675565)
-            newFormat = System.Drawing.Imaging.ImageFormat.Jpeg
-        End If
-        Dim dest As String = System.IO.Path.GetFileNameWithoutExtension(fPath) & fn
-        dest = FilePathUtil.CombineRelativePath(destPath, dest)
-        i.Save(dest, newFormat)
-        Return dest
+            Dim frames As Integer = i.GetFrameCount(FrameDimension.Page)
+            If page > frames Then
+                Throw New ArgumentException(String.Format(StringTable.GetString(1423624399), page, frames))
+            ElseIf page > 0 Then
+                'make new image with the specified page.
+                i.SelectActiveFrame(FrameDimension.Page, page - 1)
+            End If
+            Dim fn As String
+            Dim newFormat As System.Drawing.Imaging.ImageFormat
+            If i.PixelFormat = System.Drawing.Imaging.PixelFormat.Format1bppIndexed Then
+                fn = StringTable.GetString(1423653053)
+                newFormat = System.Drawing.Imaging.ImageFormat.Png
+            Else
+                fn = StringTable.GetString(1423675565)
+                newFormat = System.Drawing.Imaging.ImageFormat.Jpeg
+            End If
+            Dim dest As String = System.IO.Path.GetFileNameWithoutExtension(fPath) & fn
+            dest = FilePathUtil.CombineRelativePath(destPath, dest)
+            i.Save(dest, newFormat)
+            Return dest
         Finally
             i.Dispose()
         End Try

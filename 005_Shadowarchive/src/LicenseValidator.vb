@@ -18,20 +18,20 @@ Friend NotInheritable Class LicenseValidator
         Dim fs As FileStream = New FileStream(filename, FileMode.Create, FileAccess.Write)
         Dim writer As BinaryWriter = New BinaryWriter(fs)
         Try
-        If IsDBNull(rdr(index)) Then
-            m_pLog.LogMessage(1, StringTable.GetString(1423697575), filename)
-        Else
-            Dim iBlob As Int32 = 0
-            Dim size As Int32 = Convert.ToInt32(rdr.GetBytes(index, iBlob, outbyte, 0, chunkSize))
-            Do While size = chunkSize
-                writer.Write(outbyte)
-                writer.Flush()
-                iBlob = iBlob + chunkSize
-                size = Convert.ToInt32(rdr.GetBytes(index, iBlob, outbyte, 0, chunkSize))
-            Loop
-            writer.Write(outbyte, 0, size)
-        End If
-        writer.Flush()
+            If IsDBNull(rdr(index)) Then
+                m_pLog.LogMessage(1, StringTable.GetString(1423697575), filename)
+            Else
+                Dim iBlob As Int32 = 0
+                Dim size As Int32 = Convert.ToInt32(rdr.GetBytes(index, iBlob, outbyte, 0, chunkSize))
+                Do While size = chunkSize
+                    writer.Write(outbyte)
+                    writer.Flush()
+                    iBlob = iBlob + chunkSize
+                    size = Convert.ToInt32(rdr.GetBytes(index, iBlob, outbyte, 0, chunkSize))
+                Loop
+                writer.Write(outbyte, 0, size)
+            End If
+            writer.Flush()
         Finally
             writer.Close()
             fs.Close()

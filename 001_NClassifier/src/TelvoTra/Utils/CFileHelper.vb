@@ -220,78 +220,78 @@ Public Class CFileHelper
 		Dim sNewFileName As String = String.Empty
 		Dim fiSourceFile As FileInfo
 		Try
-		' A PDF is archived from a temporary copy that is deleted afterwards. GetTempFileName
-		' creates an empty file, so it is removed before the copy.
-		If Path.GetExtension(szFileName).ToLower.Equals(".pdf") Then
-			If m_Log.LogLevel = 3 Then
-				m_Log.LogMessage(3, "Removing sign to PDF file with the aim " + "of merging it in the archive.")
-			End If
-			sNewFileName = Path.GetTempFileName()
-			If File.Exists(sNewFileName) Then
-				File.Delete(sNewFileName)
-			End If
-			File.Copy(szFileName, sNewFileName, True)
-
-			fiSourceFile = New FileInfo(sNewFileName)
-		Else
-			fiSourceFile = New FileInfo(szFileName)
-		End If
-		'adding sFileLen to the output file...
-		Dim sFileLen As String = Hex(fiSourceFile.Length)
-
-
-		Dim oBytes As New ASCIIEncoding()
-		Dim sh As MD5 = MD5.Create()
-
-		If m_Log.LogLevel = 3 Then
-			m_Log.LogMessage(3, "Writing file to archive {0}", szFileName)
-		End If
-
-		'saving file name to the output stream
-		Dim sFN As String = String.Format("{0,255}", Path.GetFileName(szFileName))
-		fsCipher.Write(oBytes.GetBytes(sFN.ToCharArray()), 0, sFN.Length)
-
-		' At most 10 hex digits are allowed, so only lengths below 16^10 bytes (1 TiB) pass.
-		If sFileLen.Length > 10 Then
-			Throw New Exception(String.Format("Impossibile incapsulare il file {0}. Dimensione superiore a 1Tb!", szFileName))
-		End If
-
-		Dim sFl As String = String.Format("{0,10}", sFileLen)
-		fsCipher.Write(oBytes.GetBytes(sFl.ToCharArray()), 0, sFl.Length)
-
-		Dim nOldPercentage As Integer
-		Using fsFileToEncrypt As FileStream = fiSourceFile.OpenRead()
-			Dim buffer As Byte() = New [Byte](4095) {}
-			Dim nBytesRead As Integer
-			Do
-				nBytesRead = fsFileToEncrypt.Read(buffer, 0, buffer.Length)
-				fsCipher.Write(buffer, 0, nBytesRead)
-				' The hash is fed exactly the bytes written, so the stored MD5 covers the archived
-				' content.
-				sh.TransformBlock(buffer, 0, nBytesRead, buffer, 0)
-				oProgress.Advance()
-				If nOldPercentage <> oProgress.GetPercent() Then
-					RaiseEvent BackupProgess(oProgress.GetPercent(), bCancelWrite)
-					nOldPercentage = oProgress.GetPercent()
+			' A PDF is archived from a temporary copy that is deleted afterwards. GetTempFileName
+			' creates an empty file, so it is removed before the copy.
+			If Path.GetExtension(szFileName).ToLower.Equals(".pdf") Then
+				If m_Log.LogLevel = 3 Then
+					m_Log.LogMessage(3, "Removing sign to PDF file with the aim " + "of merging it in the archive.")
 				End If
+				sNewFileName = Path.GetTempFileName()
+				If File.Exists(sNewFileName) Then
+					File.Delete(sNewFileName)
+				End If
+				File.Copy(szFileName, sNewFileName, True)
 
-			Loop While nBytesRead > 0 And bCancelWrite = False
-			' After a normal end nBytesRead is 0, so finishing the hash adds no further bytes.
-			sh.TransformFinalBlock(buffer, 0, nBytesRead)
+				fiSourceFile = New FileInfo(sNewFileName)
+			Else
+				fiSourceFile = New FileInfo(szFileName)
+			End If
+			'adding sFileLen to the output file...
+			Dim sFileLen As String = Hex(fiSourceFile.Length)
 
-			fsCipher.Write(sh.Hash, 0, sh.Hash.Length)
-			fsFileToEncrypt.Close()
-		End Using
+
+			Dim oBytes As New ASCIIEncoding()
+			Dim sh As MD5 = MD5.Create()
+
+			If m_Log.LogLevel = 3 Then
+				m_Log.LogMessage(3, "Writing file to archive {0}", szFileName)
+			End If
+
+			'saving file name to the output stream
+			Dim sFN As String = String.Format("{0,255}", Path.GetFileName(szFileName))
+			fsCipher.Write(oBytes.GetBytes(sFN.ToCharArray()), 0, sFN.Length)
+
+			' At most 10 hex digits are allowed, so only lengths below 16^10 bytes (1 TiB) pass.
+			If sFileLen.Length > 10 Then
+				Throw New Exception(String.Format("Impossibile incapsulare il file {0}. Dimensione superiore a 1Tb!", szFileName))
+			End If
+
+			Dim sFl As String = String.Format("{0,10}", sFileLen)
+			fsCipher.Write(oBytes.GetBytes(sFl.ToCharArray()), 0, sFl.Length)
+
+			Dim nOldPercentage As Integer
+			Using fsFileToEncrypt As FileStream = fiSourceFile.OpenRead()
+				Dim buffer As Byte() = New [Byte](4095) {}
+				Dim nBytesRead As Integer
+				Do
+					nBytesRead = fsFileToEncrypt.Read(buffer, 0, buffer.Length)
+					fsCipher.Write(buffer, 0, nBytesRead)
+					' The hash is fed exactly the bytes written, so the stored MD5 covers the archived
+					' content.
+					sh.TransformBlock(buffer, 0, nBytesRead, buffer, 0)
+					oProgress.Advance()
+					If nOldPercentage <> oProgress.GetPercent() Then
+						RaiseEvent BackupProgess(oProgress.GetPercent(), bCancelWrite)
+						nOldPercentage = oProgress.GetPercent()
+					End If
+
+				Loop While nBytesRead > 0 And bCancelWrite = False
+				' After a normal end nBytesRead is 0, so finishing the hash adds no further bytes.
+				sh.TransformFinalBlock(buffer, 0, nBytesRead)
+
+				fsCipher.Write(sh.Hash, 0, sh.Hash.Length)
+				fsFileToEncrypt.Close()
+			End Using
 
 		Finally
-		' Failures here are ignored. For a non-PDF, sNewFileName is empty and File.Exists returns
-		' False.
-		Try
-			If File.Exists(sNewFileName) Then
-				File.Delete(sNewFileName)
-			End If
-		Catch
-		End Try
+			' Failures here are ignored. For a non-PDF, sNewFileName is empty and File.Exists returns
+			' False.
+			Try
+				If File.Exists(sNewFileName) Then
+					File.Delete(sNewFileName)
+				End If
+			Catch
+			End Try
 		End Try
 
 	End Sub
@@ -554,10 +554,10 @@ Public Class CFileHelper
 	Private Function ComputeDigest(ByVal fileName As String) As Byte()
 		Using fs As New FileStream(fileName, FileMode.Open)
 
-		Dim rsp As New System.Security.Cryptography.MD5CryptoServiceProvider
-		Dim dig() As Byte = rsp.ComputeHash(fs)
-		fs.Close()
-		Return rsp.Hash
+			Dim rsp As New System.Security.Cryptography.MD5CryptoServiceProvider
+			Dim dig() As Byte = rsp.ComputeHash(fs)
+			fs.Close()
+			Return rsp.Hash
 		End Using
 	End Function
 
