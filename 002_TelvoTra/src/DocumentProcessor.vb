@@ -66,13 +66,13 @@ Friend NotInheritable Class DocumentProcessor
         m_PDFClass = New hk.DocumentHandle(System.IO.Path.Combine(m_Archive.WorkingDirectory, "PDFAccess.dll"))
 
         ' Any result other than 1 aborts creation, and the constructor logs it.
-        If m_PDFClass.dxh("Pdf.access.lic") <> 1 Then
+        If m_PDFClass.Initialize("Pdf.access.lic") <> 1 Then
             AppLogger.Logger.LogMessage(1, "Error in create PDF application")
             Throw New SystemException("PDF create error")
         End If
 
-        m_PDFClass.dvk(5, "MuPDF")
-        m_PDFClass.dvk(6, "MuPDF")
+        m_PDFClass.SetOption(5, "MuPDF")
+        m_PDFClass.SetOption(6, "MuPDF")
 
     End Sub
 
@@ -86,8 +86,8 @@ Friend NotInheritable Class DocumentProcessor
             AppLogger.Logger.LogMessage(1, "PDF object not init")
             Return res
         End If
-        Dim handle As Integer = m_PDFClass.duv(file, String.Empty)
-        Dim pagecount As Integer = m_PDFClass.dvk(handle)
+        Dim handle As Integer = m_PDFClass.OpenDocument(file, String.Empty)
+        Dim pagecount As Integer = m_PDFClass.GetPageCount(handle)
         Dim ms As IO.MemoryStream = Nothing
         Dim w As Stopwatch = Stopwatch.StartNew
         Try
@@ -105,13 +105,13 @@ Friend NotInheritable Class DocumentProcessor
 
             Dim w1 As Stopwatch = Stopwatch.StartNew
 
-            Dim page As Integer = m_PDFClass.duw(handle, i)
+            Dim page As Integer = m_PDFClass.GetPageId(handle, i)
 
             ' A page result of 0 adds a blank cell-sized image, so the list always holds one image
             ' per requested page.
             If page <> 0 Then
 
-                Dim encImage As Byte() = m_PDFClass.duy(handle, page, 5, 150)
+                Dim encImage As Byte() = m_PDFClass.RenderPage(handle, page, 5, 150)
                 Dim ww1 As Long = w1.ElapsedMilliseconds
                 ' The stream is not disposed here, because GDI+ needs the stream behind FromStream
                 ' or a stream-built Bitmap to stay open while the image is used.
@@ -141,7 +141,7 @@ Friend NotInheritable Class DocumentProcessor
         Next
 
         Finally
-            m_PDFClass.dvc(handle)
+            m_PDFClass.CloseDocument(handle)
         End Try
 
         AppLogger.Logger.LogMessage(2, "Render pages {0} / {1}ms", pagecount, w.ElapsedMilliseconds)
@@ -269,16 +269,16 @@ Friend NotInheritable Class DocumentProcessor
                 If handle = 0 Or pagenum Mod 10 = 0 Then
 
                     If handle <> 0 Then
-                        m_PDFClass.dvc(handle)
+                        m_PDFClass.CloseDocument(handle)
                     End If
 
-                    handle = m_PDFClass.duu(file, String.Empty)
+                    handle = m_PDFClass.LoadDocument(file, String.Empty)
                     If handle = 0 Then
                         AppLogger.Logger.LogMessage(1, "Can not open file (handle 0)")
                         Return 0
                     End If
 
-                    pagecount = m_PDFClass.dvk(handle)
+                    pagecount = m_PDFClass.GetPageCount(handle)
                 End If
 
                 pagenum += 1
@@ -289,7 +289,7 @@ Friend NotInheritable Class DocumentProcessor
 
                 If pagenum <= pagecount Then
 
-                    Dim page As Integer = m_PDFClass.duw(handle, pagenum)
+                    Dim page As Integer = m_PDFClass.GetPageId(handle, pagenum)
                     Dim isColor As Boolean = True
                     Dim isBW As Boolean = True
 
@@ -299,8 +299,8 @@ Friend NotInheritable Class DocumentProcessor
 
                     Dim pageorientation As Integer = 0
 
-                    If m_PDFClass.dus(handle, page, 1) = 1 Then
-                        Dim sorientation As Double = m_PDFClass.dur(handle, page, 1, 5)
+                    If m_PDFClass.HasPageAttribute(handle, page, 1) = 1 Then
+                        Dim sorientation As Double = m_PDFClass.GetPageAttributeValue(handle, page, 1, 5)
 
                         ' Values within ±4 count as no rotation. Otherwise the rounded value is
                         ' passed on as TopOffset and subtracted from every Y coordinate.
@@ -314,8 +314,8 @@ Friend NotInheritable Class DocumentProcessor
                     ' GetBitMap. Keep the two in step.
                     m_DetectionInfo.SetSize(y1, x1)
 
-                    Dim photoId As Integer = m_PDFClass.duz(handle, page)
-                    Dim imageCount As Integer = m_PDFClass.duy(handle, photoId)
+                    Dim photoId As Integer = m_PDFClass.GetPageImageList(handle, page)
+                    Dim imageCount As Integer = m_PDFClass.GetImageCount(handle, photoId)
 
                     If AppLogger.Logger.LogLevel > 2 Then
                         AppLogger.Logger.LogMessage(3, StringResources.DecodeString(1342520783), imageCount.ToString)
@@ -324,8 +324,8 @@ Friend NotInheritable Class DocumentProcessor
                     ' When the first count is zero, the same two calls are repeated once.
                     If imageCount = 0 Then
 
-                        photoId = m_PDFClass.duz(handle, page)
-                        imageCount = m_PDFClass.duy(handle, photoId)
+                        photoId = m_PDFClass.GetPageImageList(handle, page)
+                        imageCount = m_PDFClass.GetImageCount(handle, photoId)
 
                         If AppLogger.Logger.LogLevel > 2 Then
                             AppLogger.Logger.LogMessage(3, StringResources.DecodeString(1342520748), imageCount.ToString)
@@ -338,9 +338,9 @@ Friend NotInheritable Class DocumentProcessor
 
                         ' Each image can only clear flags. isColor survives only if every image on
                         ' the page gives 1, and isBW only if every image gives 3.
-                        If m_PDFClass.dut(handle, photoId, imageno, 400) = 1 Then
+                        If m_PDFClass.GetImageIntValue(handle, photoId, imageno, 400) = 1 Then
                             isBW = False
-                        ElseIf m_PDFClass.dut(handle, photoId, imageno, 400) = 3 Then
+                        ElseIf m_PDFClass.GetImageIntValue(handle, photoId, imageno, 400) = 3 Then
                             isColor = False
                         Else
                             isColor = False
@@ -375,7 +375,7 @@ Friend NotInheritable Class DocumentProcessor
                             AppLogger.Logger.LogMessage(3, "Valid txt and bounding boxes")
                         End If
 
-                        Dim fontInfo As String = m_PDFClass.dvc(handle, page, 4)
+                        Dim fontInfo As String = m_PDFClass.GetPageText(handle, page, 4)
                         hasPic = Not String.IsNullOrEmpty(fontInfo)
 
                         If AppLogger.Logger.LogLevel > 2 Then
@@ -387,7 +387,7 @@ Friend NotInheritable Class DocumentProcessor
                         End If
 
                         If hasPic Then
-                            Dim checkstr As String = Text.Encoding.ASCII.GetString(m_PDFClass.dvj(handle, page))
+                            Dim checkstr As String = Text.Encoding.ASCII.GetString(m_PDFClass.GetPageTextBytes(handle, page))
 
                             AppLogger.Logger.LogMessage(3, "Validate text")
 
@@ -471,7 +471,7 @@ Friend NotInheritable Class DocumentProcessor
             ' Closes the handle on every exit. After a failed reopen the handle is already 0, and
             ' the previous one was closed above.
             If handle <> 0 Then
-                m_PDFClass.dvc(handle)
+                m_PDFClass.CloseDocument(handle)
             End If
         End Try
 
@@ -489,23 +489,23 @@ Friend NotInheritable Class DocumentProcessor
 
     Private Sub ProcessBlocks(ByVal pdfhandle As Integer, ByVal photoId As Integer, ByVal ImageNo As Integer, ByVal TopOffset As Integer)
 
-        Dim nPosX1 As Double = m_PDFClass.duq(pdfhandle, photoId, ImageNo, 501)
-        Dim nPosY1 As Double = m_PDFClass.duq(pdfhandle, photoId, ImageNo, 502)
-        Dim nPosX2 As Double = m_PDFClass.duq(pdfhandle, photoId, ImageNo, 503)
-        Dim nPosY2 As Double = m_PDFClass.duq(pdfhandle, photoId, ImageNo, 504)
+        Dim nPosX1 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, ImageNo, 501)
+        Dim nPosY1 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, ImageNo, 502)
+        Dim nPosX2 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, ImageNo, 503)
+        Dim nPosY2 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, ImageNo, 504)
 
-        Dim nPosX4 As Double = m_PDFClass.duq(pdfhandle, photoId, ImageNo, 507)
-        Dim nPosY4 As Double = m_PDFClass.duq(pdfhandle, photoId, ImageNo, 508)
-        Dim nPosX3 As Double = m_PDFClass.duq(pdfhandle, photoId, ImageNo, 505)
-        Dim nPosY3 As Double = m_PDFClass.duq(pdfhandle, photoId, ImageNo, 506)
+        Dim nPosX4 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, ImageNo, 507)
+        Dim nPosY4 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, ImageNo, 508)
+        Dim nPosX3 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, ImageNo, 505)
+        Dim nPosY3 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, ImageNo, 506)
 
         nPosY1 -= TopOffset
         nPosY2 -= TopOffset
         nPosY4 -= TopOffset
         nPosY3 -= TopOffset
 
-        Dim nEncode As Integer = m_PDFClass.dut(pdfhandle, photoId, ImageNo, 401)
-        Dim nOrientation As Integer = m_PDFClass.dut(pdfhandle, photoId, ImageNo, 402)
+        Dim nEncode As Integer = m_PDFClass.GetImageIntValue(pdfhandle, photoId, ImageNo, 401)
+        Dim nOrientation As Integer = m_PDFClass.GetImageIntValue(pdfhandle, photoId, ImageNo, 402)
 
         ' AddZone receives corner 4 before corner 3. Keep this order when editing.
         m_DetectionInfo.AddZone(nPosX1, nPosY1, nPosX2, nPosY2, nPosX4, nPosY4, nPosX3, nPosY3, nEncode, nOrientation)
@@ -558,19 +558,19 @@ Friend NotInheritable Class DocumentProcessor
 
         Dim dx As Double = m_PDFClass.dvl(pdfhandle, page)
         Dim dy As Double = m_PDFClass.dvm(pdfhandle, page)
-        Dim imageCount As Integer = m_PDFClass.duy(pdfhandle, photoId)
+        Dim imageCount As Integer = m_PDFClass.GetImageCount(pdfhandle, photoId)
 
         Dim tgtW As Double = dy * ppm
         Dim tgtH As Double = dx * ppm
         Dim multipart As Boolean = False
         Dim imageNum As Integer = 1
 
-        Dim nPosX1 As Double = m_PDFClass.duq(pdfhandle, photoId, imageNum, 501)
-        Dim nPosY1 As Double = m_PDFClass.duq(pdfhandle, photoId, imageNum, 502)
-        Dim nPosX2 As Double = m_PDFClass.duq(pdfhandle, photoId, imageNum, 503)
-        Dim nPosY2 As Double = m_PDFClass.duq(pdfhandle, photoId, imageNum, 504)
-        Dim nPosX3 As Double = m_PDFClass.duq(pdfhandle, photoId, imageNum, 505)
-        Dim nPosY3 As Double = m_PDFClass.duq(pdfhandle, photoId, imageNum, 506)
+        Dim nPosX1 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 501)
+        Dim nPosY1 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 502)
+        Dim nPosX2 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 503)
+        Dim nPosY2 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 504)
+        Dim nPosX3 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 505)
+        Dim nPosY3 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 506)
 
         ' A single image is copied directly only when it spans the page within 4 units, is level
         ' and has no offset. Example: dy 612, dx 792 needs corner 1 near (0, 792), corner 2 near
@@ -622,18 +622,18 @@ Friend NotInheritable Class DocumentProcessor
 
                 For imageNum = 1 To imageCount
 
-                    Dim bytes = m_PDFClass.dvd(pdfhandle, photoId, imageNum)
+                    Dim bytes = m_PDFClass.GetImageData(pdfhandle, photoId, imageNum)
                     Dim part = GetBitMap(bytes)
 
-                    nPosX1 = m_PDFClass.duq(pdfhandle, photoId, imageNum, 501)
-                    nPosY1 = m_PDFClass.duq(pdfhandle, photoId, imageNum, 502)
-                    nPosX2 = m_PDFClass.duq(pdfhandle, photoId, imageNum, 503)
-                    nPosY2 = m_PDFClass.duq(pdfhandle, photoId, imageNum, 504)
-                    nPosX3 = m_PDFClass.duq(pdfhandle, photoId, imageNum, 505)
-                    nPosY3 = m_PDFClass.duq(pdfhandle, photoId, imageNum, 506)
+                    nPosX1 = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 501)
+                    nPosY1 = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 502)
+                    nPosX2 = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 503)
+                    nPosY2 = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 504)
+                    nPosX3 = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 505)
+                    nPosY3 = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 506)
 
-                    Dim nPosX4 As Double = m_PDFClass.duq(pdfhandle, photoId, imageNum, 507)
-                    Dim nPosY4 As Double = m_PDFClass.duq(pdfhandle, photoId, imageNum, 508)
+                    Dim nPosX4 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 507)
+                    Dim nPosY4 As Double = m_PDFClass.GetImageValue(pdfhandle, photoId, imageNum, 508)
 
                     Dim bw As Double = nPosX3 - nPosX1
                     Dim bh As Double = nPosY1 - nPosY3
@@ -686,7 +686,7 @@ Friend NotInheritable Class DocumentProcessor
         Else
             AppLogger.Logger.LogMessage(3, "Get bitmap, non multipart")
 
-            Dim bytes = m_PDFClass.dvd(pdfhandle, photoId, 1)
+            Dim bytes = m_PDFClass.GetImageData(pdfhandle, photoId, 1)
             bm = GetBitMap(bytes)
 
             ' Corner 1 to the right of corner 3 means the image is mirrored horizontally.
@@ -704,7 +704,7 @@ Friend NotInheritable Class DocumentProcessor
         End If
 
         bm = BitmapHelper.ToTrueColor(bm)
-        Dim offset As Integer = m_PDFClass.dvc(pdfhandle, page)
+        Dim offset As Integer = m_PDFClass.GetPageRotation(pdfhandle, page)
 
         ' RotateFlip turns clockwise. Only 90, 180 and 270 are applied, and any other nonzero code
         ' is only logged.
