@@ -79,14 +79,14 @@ Public NotInheritable Class PdfBuilder
         ' A second call does not reset the document and returns False.
         If Initialized Then
             AppContext.fuw.LogMessage(1, StringTable.GetString(1423577735), FTRFilename)
-            If mEngine.fkf() > 1 Then
-                mEngine.fnd(mEngine.fkz(1))
+            If mEngine.eDocumentCount() > 1 Then
+                mEngine.eRemoveDocument(mEngine.eGetDocumentID(1))
             End If
             Return False
         End If
-        mEngine.flz()
-        mEngine.foe(1)
-        mEngine.foc(1)
+        mEngine.eRemoveAll()
+        mEngine.eSelectDocument(1)
+        mEngine.eNewPage(1)
         mOCRText = New PDFContent()
         Initialized = True
         Return True
@@ -97,9 +97,9 @@ Public NotInheritable Class PdfBuilder
             AppContext.fuw.LogMessage(1, StringTable.GetString(1423577694), FTRFilename)
             Return False
         End If
-        mEngine.fjw(fName, String.Empty)
-        mEngine.foe(1)
-        mEngine.foc(1)
+        mEngine.eimport(fName, String.Empty)
+        mEngine.eSelectDocument(1)
+        mEngine.eNewPage(1)
         FTRFilename = fName
         mOCRText = New PDFContent()
         Initialized = True
@@ -122,16 +122,16 @@ Public NotInheritable Class PdfBuilder
                 AppContext.fuw.LogMessage(1, StringTable.GetString(1423577603))
             End If
             If NewPageIndex = 0 Then
-                If mEngine.fjw(fName, String.Empty) = 1 Then
+                If mEngine.eimport(fName, String.Empty) = 1 Then
                     ' The page counter follows the engine's page count, so pages added later are
                     ' numbered after the merged ones.
-                    NewPageIndex = mEngine.fmf()
+                    NewPageIndex = mEngine.ePageCount()
                     Return True
                 End If
                 AppContext.fuw.LogMessage(1, StringTable.GetString(1423577570))
             Else
-                If mEngine.fmw(mEngine.fjw(fName, String.Empty)) = 1 Then
-                    NewPageIndex = mEngine.fmf()
+                If mEngine.eInsertPDF(mEngine.eimport(fName, String.Empty)) = 1 Then
+                    NewPageIndex = mEngine.ePageCount()
                     Return True
                 End If
                 AppContext.fuw.LogMessage(1, StringTable.GetString(1423577549))
@@ -141,7 +141,7 @@ Public NotInheritable Class PdfBuilder
                 Return True
             End If
         ElseIf ext.Equals(StringTable.GetString(1423577506)) Then
-            If mEngine.fjp(fName, 0, 0) <> 0 Then
+            If mEngine.eLoadFontData(fName, 0, 0) <> 0 Then
                 Return True
             End If
             AppContext.fuw.LogMessage(1, StringTable.GetString(1423577497))
@@ -158,8 +158,8 @@ Public NotInheritable Class PdfBuilder
     End Function
 
     Private Function AddImageFile(fName As String, ocrText As OCRContent) As Boolean
-        ' A zero result from fjq still goes through AddPage, which then returns False.
-        Dim mRet As Integer = mEngine.fjq(fName, 0)
+        ' A zero result from eLoadFromFile still goes through AddPage, which then returns False.
+        Dim mRet As Integer = mEngine.eLoadFromFile(fName, 0)
         Return AddPage(mRet, ocrText)
     End Function
 
@@ -176,7 +176,7 @@ Public NotInheritable Class PdfBuilder
             End Using
             AppContext.fuw.LogMessage(2, StringTable.GetString(1423577467))
             If imgBuffer.Length > 0 Then
-                iRet = mEngine.fjp(imgBuffer, 0)
+                iRet = mEngine.eLoadFromMemory(imgBuffer, 0)
             Else
                 AppContext.fuw.LogMessage(1, "Error - No Information to add to FTR document")
             End If
@@ -188,34 +188,34 @@ Public NotInheritable Class PdfBuilder
     End Function
 
     Private Function AddPage(ipageId As Integer, ocrText As OCRContent) As Boolean
-        ' fma runs only from the second page on.
+        ' eRemovePage runs only from the second page on.
         If NewPageIndex > 0 Then
-            mEngine.fma()
+            mEngine.eRemovePage()
         End If
         NewPageIndex += 1
-        mEngine.fnp(NewPageIndex)
-        mEngine.fno(ipageId)
-        Dim dpiX As Integer = mEngine.flq()
-        Dim dpiY As Integer = mEngine.flt()
+        mEngine.eSelectPage(NewPageIndex)
+        mEngine.eSelectImage(ipageId)
+        Dim dpiX As Integer = mEngine.eImageResolutionX()
+        Dim dpiY As Integer = mEngine.eImageResolutionY()
         Dim fW As Integer
         Dim fH As Integer
         If dpiX = 0 Or dpiY = 0 Then
             ' Without resolution data the raw size is used unchanged and OCR word boxes are not
             ' rescaled.
-            fW = mEngine.flu()
-            fH = mEngine.flp()
+            fW = mEngine.eImageWidth()
+            fH = mEngine.eImageHeight()
         Else
             ' Converts pixels to whole millimetres: size / dpi gives inches, times 2.54 gives
             ' centimetres, which are rounded and multiplied by 10. Example: 2480 px at 300 dpi is
             ' 20.997 cm, rounded to 21, giving 210. Convert.ToInt32 rounds halves to even.
-            fW = Convert.ToInt32(mEngine.flu() / dpiX * 2.54) * 10
-            fH = Convert.ToInt32(mEngine.flp() / dpiY * 2.54) * 10
+            fW = Convert.ToInt32(mEngine.eImageWidth() / dpiX * 2.54) * 10
+            fH = Convert.ToInt32(mEngine.eImageHeight() / dpiY * 2.54) * 10
             ' Process OCRTextInfo
             If ocrText IsNot Nothing Then
                 ' Example: 210 / 2480 is about 0.0847 per pixel. Origins round down and sizes
                 ' round up.
-                Dim widthFactor As Double = fW / mEngine.flu()
-                Dim heightFactor As Double = fH / mEngine.flp()
+                Dim widthFactor As Double = fW / mEngine.eImageWidth()
+                Dim heightFactor As Double = fH / mEngine.eImageHeight()
                 For Each mWord As OCRContent.WordInfo In ocrText.GetWords()
                     ' Linear conversion for position and size
                     mWord.SetBounds(New Rectangle(Convert.ToInt32(Math.Floor(mWord.GetBounds().X * widthFactor)), _
@@ -224,8 +224,8 @@ Public NotInheritable Class PdfBuilder
                 Next
             End If
         End If
-        mEngine.fjs(CDbl(fW), CDbl(fH))
-        mEngine.fjp(0.0, 0.0, CDbl(fW), CDbl(fH))
+        mEngine.eSetPageSize(CDbl(fW), CDbl(fH))
+        mEngine.eAddImageToPage(0.0, 0.0, CDbl(fW), CDbl(fH))
         AppContext.fuw.LogMessage(2, StringTable.GetString(1423577391), fW, fH)
         ' Add OCR MetaData
         If ocrText IsNot Nothing Then mOCRText.GetPageContent().Add(ocrText)
@@ -237,10 +237,10 @@ Public NotInheritable Class PdfBuilder
             AppContext.fuw.LogMessage(1, "Error - Annotation line object is not initialized")
             Return False
         End If
-        mEngine.fnp(IdFPage)
+        mEngine.eSelectPage(IdFPage)
         ' Only the RGB channels are passed, so the alpha value of lColor is not used. Any non-zero
         ' result counts as success.
-        Return (mEngine.fjp(r.GetLeft() / 1700, r.GetTop() / 1023, 0, r.GetTop() / 1023, r.GetTop() / 1023, r.GetWidth(), _
+        Return (mEngine.eAddTextToPage(r.GetLeft() / 1700, r.GetTop() / 1023, 0, r.GetTop() / 1023, r.GetTop() / 1023, r.GetWidth(), _
                                r.GetHeight(), fText, r.GetText(), _
                     Convert.ToDouble(lColor.R), Convert.ToDouble(lColor.G), Convert.ToDouble(lColor.B), 1) <> 0)
     End Function
@@ -268,17 +268,17 @@ Public NotInheritable Class PdfBuilder
     End Sub
 
     Friend Function ToBytes() As Byte()
-        AppContext.fuw.LogMessage(2, "Current Full Page Count: {0}", mEngine.fmf().ToString)
+        AppContext.fuw.LogMessage(2, "Current Full Page Count: {0}", mEngine.ePageCount().ToString)
         Try
-            If mIsLocked AndAlso mEngine.fof(2) = 0 Then
+            If mIsLocked AndAlso mEngine.ePreferences(2) = 0 Then
                 AppContext.fuw.LogMessage(1, "Warning - Metadata is empty")
             End If
             ' Passwords are applied right before output, so changes made after adding pages still
             ' take effect.
-            mEngine.fke(5, OwnerPassword())
-            mEngine.fke(6, UserPassword())
+            mEngine.eSetInfo(5, OwnerPassword())
+            mEngine.eSetInfo(6, UserPassword())
             If mOCRText.GetPageContent().Count > 0 Then PdfOcrProcessor.HighlightMatches(mEngine, _Formats, mOCRText)
-            Return mEngine.kcp()
+            Return mEngine.eSaveToMemory()
 
         Catch ex As Exception
             ' On any failure the builder is marked uninitialised and an empty array is returned.
@@ -304,21 +304,21 @@ Public NotInheritable Class PdfBuilder
             AppContext.fuw.LogMessage(2, "Deleting previous FTR {0}", ftrFileName)
             File.Delete(ftrFileName)
         End If
-        AppContext.fuw.LogMessage(2, "Saving FTR {0} - total pages = {1}", ftrFileName, mEngine.fmf().ToString)
+        AppContext.fuw.LogMessage(2, "Saving FTR {0} - total pages = {1}", ftrFileName, mEngine.ePageCount().ToString)
         Try
-            If mIsLocked AndAlso mEngine.fof(2) = 0 Then
+            If mIsLocked AndAlso mEngine.ePreferences(2) = 0 Then
                 AppContext.fuw.LogMessage(1, "Warning - Metadata is empty")
             End If
-            mEngine.fke(5, OwnerPassword())
-            mEngine.fke(6, UserPassword())
+            mEngine.eSetInfo(5, OwnerPassword())
+            mEngine.eSetInfo(6, UserPassword())
             ' And evaluates both sides. If mOCRText is Nothing this throws and is handled by the
             ' Catch.
             If mOCRText.GetPageContent().Count > 0 And (_Formats IsNot Nothing AndAlso _Formats.Count > 0) Then
                 PdfOcrProcessor.HighlightMatches(mEngine, _Formats, mOCRText)
             End If
-            ' The result is True only when fkm returns 1. An exception leaves False and marks the
+            ' The result is True only when eSavePDF returns 1. An exception leaves False and marks the
             ' builder uninitialised.
-            SaveFileWithOverwrite = mEngine.fkm(ftrFileName) = 1
+            SaveFileWithOverwrite = mEngine.eSavePDF(ftrFileName) = 1
         Catch ex As Exception
             Initialized = False
         End Try
@@ -335,16 +335,16 @@ Public NotInheritable Class PdfBuilder
         AppContext.fuw.LogMessage(2, "Loading object FTR ExApi at Path {0}", Path.Combine(mSource.GetBasePath(), "ftrExApi.dll"))
         AppContext.fuw.LogMessage(2, "Using provided path = {0}", tmpP)
         mEngine = New PdfEngine(Path.Combine(mSource.GetBasePath(), "ftrExApi.dll"))
-        ' flb must return 1, otherwise construction fails with SystemException.
-        If mEngine.flb("FTRVIEW") <> 1 Then
+        ' eGetModuleHandle must return 1, otherwise construction fails with SystemException.
+        If mEngine.eGetModuleHandle("FTRVIEW") <> 1 Then
             AppContext.fuw.LogMessage(1, "Error Finding Verify object")
             Throw New SystemException("AnnotateImagesException: Could not load the FTR Verify object")
         End If
     End Sub
 
     Private Function CheckFile(fName As String) As Boolean
-        ' True means fjp returned 0. Any other value is logged when logging is enabled.
-        Dim iRet As Integer = mEngine.fjp(fName, String.Empty, 1, 0)
+        ' True means eLoad returned 0. Any other value is logged when logging is enabled.
+        Dim iRet As Integer = mEngine.eLoad(fName, String.Empty, 1, 0)
         If iRet = 0 Then
             Return True
         End If
