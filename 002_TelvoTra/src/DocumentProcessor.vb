@@ -92,53 +92,53 @@ Friend NotInheritable Class DocumentProcessor
         Dim w As Stopwatch = Stopwatch.StartNew
         Try
 
-        ' Zero means the first page for fromPage and the last page for toPage.
-        If fromPage = 0 Then
-            fromPage = 1
-        End If
-
-        If toPage = 0 Then
-            toPage = pagecount
-        End If
-
-        For i As Integer = fromPage To toPage
-
-            Dim w1 As Stopwatch = Stopwatch.StartNew
-
-            Dim page As Integer = m_PDFClass.GetPageId(handle, i)
-
-            ' A page result of 0 adds a blank cell-sized image, so the list always holds one image
-            ' per requested page.
-            If page <> 0 Then
-
-                Dim encImage As Byte() = m_PDFClass.RenderPage(handle, page, 5, 150)
-                Dim ww1 As Long = w1.ElapsedMilliseconds
-                ' The stream is not disposed here, because GDI+ needs the stream behind FromStream
-                ' or a stream-built Bitmap to stay open while the image is used.
-                ms = New IO.MemoryStream(encImage)
-                Dim img As Drawing.Image = Drawing.Image.FromStream(ms)
-
-                pic = GenericScaler.ScaleImage(img, CellSize.Width, CellSize.Height, InterpolationMode.HighQualityBicubic)
-
-                res.Add(pic)
-                ms = Nothing
-
-                AppLogger.Logger.LogMessage(2, "Render page {0} {1}ms, scale {2}ms", i, w1.ElapsedMilliseconds, ww1)
-            Else
-
-                pic = New Drawing.Bitmap(CellSize.Width, CellSize.Height)
-                ms = New IO.MemoryStream
-                pic.Save(ms, Drawing.Imaging.ImageFormat.Png)
-                ms.Position = 0
-                res.Add(Drawing.Image.FromStream(ms))
-
-                ms = Nothing
-
-                AppLogger.Logger.LogMessage(2, "Render page {0}, page is missing", i, w1.ElapsedMilliseconds)
-
+            ' Zero means the first page for fromPage and the last page for toPage.
+            If fromPage = 0 Then
+                fromPage = 1
             End If
 
-        Next
+            If toPage = 0 Then
+                toPage = pagecount
+            End If
+
+            For i As Integer = fromPage To toPage
+
+                Dim w1 As Stopwatch = Stopwatch.StartNew
+
+                Dim page As Integer = m_PDFClass.GetPageId(handle, i)
+
+                ' A page result of 0 adds a blank cell-sized image, so the list always holds one image
+                ' per requested page.
+                If page <> 0 Then
+
+                    Dim encImage As Byte() = m_PDFClass.RenderPage(handle, page, 5, 150)
+                    Dim ww1 As Long = w1.ElapsedMilliseconds
+                    ' The stream is not disposed here, because GDI+ needs the stream behind FromStream
+                    ' or a stream-built Bitmap to stay open while the image is used.
+                    ms = New IO.MemoryStream(encImage)
+                    Dim img As Drawing.Image = Drawing.Image.FromStream(ms)
+
+                    pic = GenericScaler.ScaleImage(img, CellSize.Width, CellSize.Height, InterpolationMode.HighQualityBicubic)
+
+                    res.Add(pic)
+                    ms = Nothing
+
+                    AppLogger.Logger.LogMessage(2, "Render page {0} {1}ms, scale {2}ms", i, w1.ElapsedMilliseconds, ww1)
+                Else
+
+                    pic = New Drawing.Bitmap(CellSize.Width, CellSize.Height)
+                    ms = New IO.MemoryStream
+                    pic.Save(ms, Drawing.Imaging.ImageFormat.Png)
+                    ms.Position = 0
+                    res.Add(Drawing.Image.FromStream(ms))
+
+                    ms = Nothing
+
+                    AppLogger.Logger.LogMessage(2, "Render page {0}, page is missing", i, w1.ElapsedMilliseconds)
+
+                End If
+
+            Next
 
         Finally
             m_PDFClass.CloseDocument(handle)
