@@ -181,20 +181,20 @@ Partial Public NotInheritable Class ItemList
         Dim sorter As New ItemSortComparer
         Dim sw = New Stopwatch
         sw = Stopwatch.StartNew()
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423603625), a_sort_items.ToString, a_sort_order.ToString)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423603625), a_sort_items.ToString, a_sort_order.ToString)
 
         ' With SortByNothing no level is set and every comparison yields 0; Array.Sort is not
         ' stable, so the result order is then unspecified.
         If a_sort_items <> ItemSortKey.SortByNothing Then sorter.SetSortBy(0, a_sort_items)
         If a_sort_items <> ItemSortKey.SortByNothing Then sorter.SetSortOrder(0, a_sort_order)
 
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423603577), count.ToString)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423603577), count.ToString)
         ' The array starts in the dictionary's enumeration order before sorting.
         m_Items.Values.CopyTo(files_arr, 0)
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423603545), files_arr.Length.ToString)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423603545), files_arr.Length.ToString)
         ' The range is 0 to count - 1; with count 0 the sort does nothing.
         Array.Sort(files_arr, 0, count, sorter)
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423603513), sw.ElapsedMilliseconds.ToString)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423603513), sw.ElapsedMilliseconds.ToString)
         Return files_arr
     End Function
 
@@ -262,7 +262,7 @@ Partial Public NotInheritable Class ItemList
             Catch ex As Exception
                 ' An exception is logged with both GetId values, and whatever result was reached so
                 ' far is returned, so the sort goes on instead of failing.
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423603674), x.GetId.ToString, y.GetId.ToString, ex.ToString)
+                AppContext.Log.LogMessage(1, StringTable.GetString(1423603674), x.GetId.ToString, y.GetId.ToString, ex.ToString)
             End Try
 
             Return compare_res

@@ -19,7 +19,7 @@ Partial Public NotInheritable Class MailMessage
     Private Function khm(ByVal mailFile As String, ByVal filters As List(Of String)) As Boolean
         Reset()
         If Not _libraryReady OrElse Not _library.Open(mailFile) Then
-            AppContext.fuw.LogMessage(1, "Mail file {0} can't be read", mailFile)
+            AppContext.Log.LogMessage(1, "Mail file {0} can't be read", mailFile)
             Return False
         End If
         _subject = _library.Subject

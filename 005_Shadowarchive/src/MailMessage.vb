@@ -90,12 +90,12 @@ Partial Public NotInheritable Class MailMessage
             ' when none exists yet.
             If bl Or Not _libraryReady Or _library Is Nothing Then
                 _library = New MVCOM.LibraryClass()
-                AppContext.fuw.LogMessage(2, StringTable.GetString(1423580355), _library.Version)
+                AppContext.Log.LogMessage(2, StringTable.GetString(1423580355), _library.Version)
                 ' Library logging starts only above log level 2, and only when a log file is set.
                 ' The library's log path comes from the application's log path.
-                If AppContext.fuw.LogLevel > 2 And AppContext.fuw.LogFile.Length > 0 Then
-                    Dim Path As String = AppContext.fuw.LogFile.Replace(StringTable.GetString(1423580334), StringTable.GetString(1423580325))
-                    AppContext.fuw.LogMessage(3, StringTable.GetString(1423580298), Path)
+                If AppContext.Log.LogLevel > 2 And AppContext.Log.LogFile.Length > 0 Then
+                    Dim Path As String = AppContext.Log.LogFile.Replace(StringTable.GetString(1423580334), StringTable.GetString(1423580325))
+                    AppContext.Log.LogMessage(3, StringTable.GetString(1423580298), Path)
                     _library.LogStart(Path)
                 End If
                 _library.SetLicenseInfo(StringTable.GetString(1423679464), Lizenz)
@@ -107,7 +107,7 @@ Partial Public NotInheritable Class MailMessage
                 _forceNew = bl
             End If
         Catch ex As Exception
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423580284), ex)
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423580284), ex)
         End Try
     End Sub
 #End Region
@@ -194,7 +194,7 @@ Partial Public NotInheritable Class MailMessage
         Try
             tmp = File.ReadAllText(_filePath)
         Catch ex As Exception
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423597703), ex.ToString())
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423597703), ex.ToString())
         End Try
         Return tmp
     End Function
@@ -259,10 +259,10 @@ Partial Public NotInheritable Class MailMessage
                 Next
                 Return True
             Else
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423581172), name.Position)
+                AppContext.Log.LogMessage(1, StringTable.GetString(1423581172), name.Position)
             End If
         Catch ex As Exception
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423581142), name.Position, name.Name, ex.ToString())
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423581142), name.Position, name.Name, ex.ToString())
         End Try
         Return False
     End Function

@@ -66,11 +66,11 @@ Friend NotInheritable Class TextLineParser
         Dim PageCount As Integer = rDocument.fkn()
         Dim topPg As Integer = 0
         Dim pgList As New List(Of Integer)
-        AppContext.fuw.LogMessage(2, "PageCount = {0}", PageCount.ToString)
+        AppContext.Log.LogMessage(2, "PageCount = {0}", PageCount.ToString)
         Try
             Dim tokens As String() = rFormat.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             For Each Token As String In tokens
-                AppContext.fuw.LogMessage(3, "Token = {0}", Token)
+                AppContext.Log.LogMessage(3, "Token = {0}", Token)
 
                 ' Cancelling returns an empty string and discards the words gathered so far.
                 If CancelRequested() Then Return String.Empty
@@ -106,9 +106,9 @@ Friend NotInheritable Class TextLineParser
                         For i As Integer = 0 To pgList.Count - 1
                             topPg = pgList(i)
                             If rDocument.fnn(topPg) = 0 Then
-                                AppContext.fuw.LogMessage(1, "FTR Index was not set to the page index")
+                                AppContext.Log.LogMessage(1, "FTR Index was not set to the page index")
                             Else
-                                AppContext.fuw.LogMessage(3, "FullPageIndex = {0}", topPg.ToString)
+                                AppContext.Log.LogMessage(3, "FullPageIndex = {0}", topPg.ToString)
                             End If
                             If pId.Equals(rDocument.kbs()) Then
                                 LastPageId = pId
@@ -118,15 +118,15 @@ Friend NotInheritable Class TextLineParser
                             End If
                         Next
                         If topPg = 0 Then               ' Add this page to the FTR
-                            AppContext.fuw.LogMessage(1, "Could not find page {1}, line id {0}", pId, LastPageId)
+                            AppContext.Log.LogMessage(1, "Could not find page {1}, line id {0}", pId, LastPageId)
                             topPg = rDocument.fjs(pId, 0)                 ' New page was added to the end of the FTR
                             If topPg > 0 Then
-                                AppContext.fuw.LogMessage(2, "New page {0} was added to FTR", pId)
+                                AppContext.Log.LogMessage(2, "New page {0} was added to FTR", pId)
                                 pgList.Add(topPg)
                                 rDocument.fnn(topPg)
                                 LastPageId = pId
                             Else
-                                AppContext.fuw.LogMessage(1, "Page {0} was not found in FTR, line was not added to format", pId)
+                                AppContext.Log.LogMessage(1, "Page {0} was not found in FTR, line was not added to format", pId)
                             End If
                         End If
                     End If
@@ -136,7 +136,7 @@ Friend NotInheritable Class TextLineParser
                     If lId <> CurrentLineTop Then          ' New line id
                         pgNum = rDocument.fjy(lId)
                         If pgNum = 0 Then
-                            AppContext.fuw.LogMessage(1, "Error, Could not set line number")
+                            AppContext.Log.LogMessage(1, "Error, Could not set line number")
                         End If
                         CurrentLineTop = lId                      ' Keep this line id
                     End If
@@ -146,7 +146,7 @@ Friend NotInheritable Class TextLineParser
                     ' slightly below 7.
                     calcPos = Math.Floor(rDocument.kbn(" ")) * 0.7F
 
-                    AppContext.fuw.LogMessage(3, "calcPos = {0}", calcPos.ToString)
+                    AppContext.Log.LogMessage(3, "calcPos = {0}", calcPos.ToString)
                     Dim mPos As TextSegment
 
                     mPos.Left = TextSystemHelpers.ParseDecimal(Temp(3))
@@ -206,7 +206,7 @@ Friend NotInheritable Class TextLineParser
                 rFormat &= String.Format("{0},{1},{2},{3},{4}{5}", itm.Left, itm.Top, itm.Width, itm.Height, itm.Text, vbCrLf)
             Next
         Catch ex As Exception
-            AppContext.fuw.LogMessage(1, "FormatSearchMetadata threw {0}", ex.ToString)
+            AppContext.Log.LogMessage(1, "FormatSearchMetadata threw {0}", ex.ToString)
             rFormat = String.Empty
         End Try
         ' After a failure, an empty string is returned, as after a cancel.

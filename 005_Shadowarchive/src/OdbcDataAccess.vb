@@ -66,7 +66,7 @@ Partial Public NotInheritable Class OdbcDataAccess
 
     Public Function Connection() As IDbConnection
         If isService Then
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423673935))
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423673935))
             Return GetConnection(_serverIp, _databaseName, _userName, _passwordText)
         Else
             Return _connection
@@ -82,7 +82,7 @@ Partial Public NotInheritable Class OdbcDataAccess
                     connect.Close()
                 End Using
             Catch ex As Exception
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423593332), _databaseName, _serverIp, _userName, ex.ToString())
+                AppContext.Log.LogMessage(1, StringTable.GetString(1423593332), _databaseName, _serverIp, _userName, ex.ToString())
             End Try
         Else
             valid = CheckConnection(_connection)
@@ -95,7 +95,7 @@ Partial Public NotInheritable Class OdbcDataAccess
     End Function
 
     Public Sub SetEnabled(value As Boolean) Implements IQueryGateway.SetEnabled
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423684790), value)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423684790), value)
         isService = value
     End Sub
 
@@ -121,16 +121,16 @@ Partial Public NotInheritable Class OdbcDataAccess
     Private Shared Sub CloseConnection(ByRef connection As OdbcConnection)
         Try
             If connection IsNot Nothing Then
-                AppContext.fuw.LogMessage(3, StringTable.GetString(1423673639), connection.State)
+                AppContext.Log.LogMessage(3, StringTable.GetString(1423673639), connection.State)
                 If CheckConnection(connection) Then
                     connection.Close()
                 End If
                 connection = Nothing
             Else
-                AppContext.fuw.LogMessage(3, StringTable.GetString(1423673606))
+                AppContext.Log.LogMessage(3, StringTable.GetString(1423673606))
             End If
         Catch ex As Exception
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423673573), ex)
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423673573), ex)
         End Try
     End Sub
 
@@ -154,7 +154,7 @@ Partial Public NotInheritable Class OdbcDataAccess
                 End If
             Catch ex As Exception
                 _lastError = ex.ToString()
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423593136), _databaseName, _serverIp, _userName, _lastError)
+                AppContext.Log.LogMessage(1, StringTable.GetString(1423593136), _databaseName, _serverIp, _userName, _lastError)
                 Dim odbcErrorString As String = ex.Message
                 If odbcErrorString.ToLower.Contains(StringTable.GetString(1423684614)) Then
                     connectionStatus = LoginResult.InvalidUserNamePassword
@@ -194,14 +194,14 @@ Partial Public NotInheritable Class OdbcDataAccess
             Dim connect As OdbcConnection = Nothing
             Dim retDataReader As IDataReader
             Try
-                AppContext.fuw.LogMessage(2, StringTable.GetString(1423684585))
+                AppContext.Log.LogMessage(2, StringTable.GetString(1423684585))
                 reader = New ReaderWrapper()
                 connect = GetConnection(GetServerIp(), GetDatabase(), GetSessionToken(), GetDatabaseName())
                 reader.AttachConnection(query, connect, useCursor, True)
                 retDataReader = reader
             Catch ex As Exception
                 CloseConnection(connect)
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423673446), ex.ToString())
+                AppContext.Log.LogMessage(1, StringTable.GetString(1423673446), ex.ToString())
                 Throw New SystemException(StringTable.GetString(1423673413))
             End Try
             Return retDataReader
@@ -209,7 +209,7 @@ Partial Public NotInheritable Class OdbcDataAccess
             If TestParams() Then
                 Dim mdr As OdbcDataReader = Nothing
                 Try
-                    AppContext.fuw.LogMessage(2, StringTable.GetString(1423673465))
+                    AppContext.Log.LogMessage(2, StringTable.GetString(1423673465))
                     Dim odbcCommand As OdbcCommand = New OdbcCommand(query, _connection)
                     If useCursor Then
                         mdr = odbcCommand.ExecuteReader(CommandBehavior.SequentialAccess)
@@ -217,12 +217,12 @@ Partial Public NotInheritable Class OdbcDataAccess
                         mdr = odbcCommand.ExecuteReader()
                     End If
                 Catch ex As Exception
-                    AppContext.fuw.LogMessage(1, StringTable.GetString(1423673446), ex.ToString())
+                    AppContext.Log.LogMessage(1, StringTable.GetString(1423673446), ex.ToString())
                     Throw New SystemException(StringTable.GetString(1423673413))
                 End Try
                 Return mdr
             Else
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423673383))
+                AppContext.Log.LogMessage(1, StringTable.GetString(1423673383))
             End If
         End If
         Return Nothing
@@ -253,13 +253,13 @@ Partial Public NotInheritable Class OdbcDataAccess
         End Select
 
         If String.IsNullOrEmpty(sqlQuery) Then
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423673199), sSql.ToString)
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423673199), sSql.ToString)
         Else
             sqlQuery = String.Format(sqlQuery, args)
             Dim sw As Stopwatch = Stopwatch.StartNew()
             If isService Then
                 Try
-                    AppContext.fuw.LogMessage(3, StringTable.GetString(1423683997))
+                    AppContext.Log.LogMessage(3, StringTable.GetString(1423683997))
                     Using connect = GetConnection(GetServerIp(), GetDatabase(), GetSessionToken(), GetDatabaseName())
                         Using cmd As OdbcCommand = New OdbcCommand(sqlQuery, connect)
                             output = cmd.ExecuteNonQuery
@@ -267,7 +267,7 @@ Partial Public NotInheritable Class OdbcDataAccess
                         connect.Close()
                     End Using
                 Catch ex As Exception
-                    AppContext.fuw.LogMessage(1, StringTable.GetString(1423673156), ex.ToString())
+                    AppContext.Log.LogMessage(1, StringTable.GetString(1423673156), ex.ToString())
                     Throw New SystemException(StringTable.GetString(1423673119))
                 End Try
             Else
@@ -277,14 +277,14 @@ Partial Public NotInheritable Class OdbcDataAccess
                             output = cmd.ExecuteNonQuery
                         End Using
                     Catch ex As Exception
-                        AppContext.fuw.LogMessage(1, StringTable.GetString(1423673156), ex.ToString())
+                        AppContext.Log.LogMessage(1, StringTable.GetString(1423673156), ex.ToString())
                         Throw New SystemException(StringTable.GetString(1423673119))
                     End Try
                 Else
-                    AppContext.fuw.LogMessage(1, StringTable.GetString(1423673085))
+                    AppContext.Log.LogMessage(1, StringTable.GetString(1423673085))
                 End If
             End If
-            AppContext.fuw.LogMessage(2, String.Format(StringTable.GetString(1423673027), sw.ElapsedMilliseconds.ToString(), output))
+            AppContext.Log.LogMessage(2, String.Format(StringTable.GetString(1423673027), sw.ElapsedMilliseconds.ToString(), output))
         End If
         Return output
     End Function
@@ -406,11 +406,11 @@ Partial Public NotInheritable Class OdbcDataAccess
         End Select
 
         If String.IsNullOrEmpty(sqlQuery) Then
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423686493), whichData.ToString)
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423686493), whichData.ToString)
         Else
             Dim sw As Stopwatch = Stopwatch.StartNew()
             data = ExecuteReader(String.Format(sqlQuery, arguments))
-            AppContext.fuw.LogMessage(2, String.Format(StringTable.GetString(1423686454), sw.ElapsedMilliseconds.ToString()))
+            AppContext.Log.LogMessage(2, String.Format(StringTable.GetString(1423686454), sw.ElapsedMilliseconds.ToString()))
         End If
         Return data
     End Function
@@ -454,7 +454,7 @@ Partial Public NotInheritable Class OdbcDataAccess
 
         Public Sub Close() Implements IDataReader.Close
             If _reader Is Nothing Then
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423674076))
+                AppContext.Log.LogMessage(1, StringTable.GetString(1423674076))
             Else
                 _reader.Close()
             End If
@@ -484,7 +484,7 @@ Partial Public NotInheritable Class OdbcDataAccess
             If _reader IsNot Nothing Then
                 Return _reader.Read()
             End If
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423674039))
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423674039))
             Return False
         End Function
 

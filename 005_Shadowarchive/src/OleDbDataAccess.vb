@@ -74,7 +74,7 @@ Partial Public NotInheritable Class OleDbDataAccess
             ' close. Otherwise the shared connection is returned, and the caller must not close
             ' it.
             If Me._useConnectionClone Then
-                  AppContext.fuw.LogMessage(1, "individual connection is set -> using clone of database connection")
+                  AppContext.Log.LogMessage(1, "individual connection is set -> using clone of database connection")
                   Return OpenConnection(Me._dataSource, Me._password)
             Else
                   Return Me._connection
@@ -144,15 +144,15 @@ Partial Public NotInheritable Class OleDbDataAccess
             ' caller. The reference is left in place, not set to Nothing.
             Try
                   If Not connection Is Nothing Then
-                        AppContext.fuw.LogMessage(3, "Closing connection with current state {0}", connection.State)
+                        AppContext.Log.LogMessage(3, "Closing connection with current state {0}", connection.State)
                         If IsOpen(connection) Then
                               connection.Close()
                         End If
                   Else
-                        AppContext.fuw.LogMessage(3, "connection already closed")
+                        AppContext.Log.LogMessage(3, "connection already closed")
                   End If
             Catch e As System.Exception
-                  AppContext.fuw.LogMessage(1, "An error occured while trying to close the connection: {0}", e)
+                  AppContext.Log.LogMessage(1, "An error occured while trying to close the connection: {0}", e)
             End Try
       End Sub
 
@@ -192,7 +192,7 @@ Partial Public NotInheritable Class OleDbDataAccess
                         ' The full exception text is kept and returned by GetServerVersion until a
                         ' later failure replaces it.
                         _lastError = e.ToString()
-                        AppContext.fuw.LogMessage(1, "Error when trying to open database file: '{0}'\r\n{1}", _dataSource, _lastError)
+                        AppContext.Log.LogMessage(1, "Error when trying to open database file: '{0}'\r\n{1}", _dataSource, _lastError)
                   End Try
             Else
                   result = LoginResult.MissingParameter
@@ -262,7 +262,7 @@ Partial Public NotInheritable Class OleDbDataAccess
             If IsConnected() Then
                   Dim reader As OleDbDataReader = Nothing
                   Try
-                        AppContext.fuw.LogMessage(2, "Executing query")
+                        AppContext.Log.LogMessage(2, "Executing query")
                         Dim cmd As OleDbCommand
                         ' Without values the query text runs unchanged, so braces stay literal.
                         ' With values, even an empty array, every placeholder must have a matching
@@ -284,12 +284,12 @@ Partial Public NotInheritable Class OleDbDataAccess
                               reader = cmd.ExecuteReader()
                         End If
                   Catch e As System.Exception
-                        AppContext.fuw.LogMessage(1, "Error while executing the query: {0}", e.ToString)
+                        AppContext.Log.LogMessage(1, "Error while executing the query: {0}", e.ToString)
                         Throw New System.SystemException("An error occured when trying to execute query: {0}")
                   End Try
                   Return reader
             Else
-                  AppContext.fuw.LogMessage(1, "No connection is available")
+                  AppContext.Log.LogMessage(1, "No connection is available")
                   Return Nothing
             End If
       End Function
@@ -319,7 +319,7 @@ Partial Public NotInheritable Class OleDbDataAccess
                         query = "UPDATE jobvirtualpages SET height = {1}, width = {2} WHERE pageAnnex_Id = {0}"
             End Select
             If String.IsNullOrEmpty(query) Then
-                  AppContext.fuw.LogMessage(1, "No valid query was selected for the command: '{0}'", command.ToString)
+                  AppContext.Log.LogMessage(1, "No valid query was selected for the command: '{0}'", command.ToString)
             Else
                   Dim sw As Stopwatch = Stopwatch.StartNew()
                   ' When no connection is open, count stays -1 and the timing line below still
@@ -330,16 +330,16 @@ Partial Public NotInheritable Class OleDbDataAccess
                                     count = Cmd.ExecuteNonQuery
                               End Using
                         Catch e As System.Exception
-                              AppContext.fuw.LogMessage(1, "{0}", e.ToString)
+                              AppContext.Log.LogMessage(1, "{0}", e.ToString)
                               Throw New System.SystemException("Failed to execute a command (update, add, delete etc)")
                         End Try
                   Else
-                        AppContext.fuw.LogMessage(1, "No connection is available")
+                        AppContext.Log.LogMessage(1, "No connection is available")
                   End If
 
                   ' The elapsed time covers the whole ExecuteNonQuery call, including the wait for
                   ' the connection check.
-                  AppContext.fuw.LogMessage(2, String.Format("Query execution is {0}ms for {1} affected rows", sw.ElapsedMilliseconds.ToString, count))
+                  AppContext.Log.LogMessage(2, String.Format("Query execution is {0}ms for {1} affected rows", sw.ElapsedMilliseconds.ToString, count))
             End If
             Return count
       End Function
@@ -471,13 +471,13 @@ Partial Public NotInheritable Class OleDbDataAccess
                         query = "SELECT count(pageAnnex_Id) AS Infocounter FROM jobvirtualpages WHERE jobvirtualpages.jobid IN (SELECT GUID FROM jobids WHERE jobID = {0} AND job_deleted = 0)"
             End Select
             If String.IsNullOrEmpty(query) Then
-                  AppContext.fuw.LogMessage(1, "No valid query was selected for the command: '{0}'", e.ToString)
+                  AppContext.Log.LogMessage(1, "No valid query was selected for the command: '{0}'", e.ToString)
             Else
                   ' The time measured covers only building and executing the command. Rows are
                   ' read later by the caller, and that time is not included.
                   Dim sw As Stopwatch = Stopwatch.StartNew()
                   s = Me.ExecuteReader(query, [as])
-                  AppContext.fuw.LogMessage(2, String.Format("Query execution is {0}ms", sw.ElapsedMilliseconds.ToString))
+                  AppContext.Log.LogMessage(2, String.Format("Query execution is {0}ms", sw.ElapsedMilliseconds.ToString))
             End If
             Return s
       End Function
@@ -528,7 +528,7 @@ Partial Public NotInheritable Class OleDbDataAccess
                   ' A missing reader is logged instead of throwing, so Close can be called safely
                   ' on an unset wrapper.
                   If _reader Is Nothing Then
-                        AppContext.fuw.LogMessage(1, "00004.0345.0429")
+                        AppContext.Log.LogMessage(1, "00004.0345.0429")
                   Else
                         _reader.Close()
                   End If
@@ -553,7 +553,7 @@ Partial Public NotInheritable Class OleDbDataAccess
                   ' A missing reader reads as an empty result set, returning False instead of
                   ' throwing.
                   If _reader Is Nothing Then
-                        AppContext.fuw.LogMessage(1, "00004.0346.0563")
+                        AppContext.Log.LogMessage(1, "00004.0346.0563")
                         Return False
                   Else
                         Return _reader.Read

@@ -76,7 +76,7 @@ Partial Public NotInheritable Class PageLayout
     Friend Shared Function FromXml(itmNode As Xml.XmlNode) As PageLayout
         ' Any missing node or attribute, or a non-numeric number, raises an exception that is
         ' logged and makes this return Nothing, so callers must check for Nothing.
-        AppContext.fuw.LogMessage(2, "Enter CreateFromXmlNode")
+        AppContext.Log.LogMessage(2, "Enter CreateFromXmlNode")
         Try
             Dim mLayout As New PageLayout()
             ' The cid value is not kept, but it must be present and numeric for the layout to
@@ -108,11 +108,11 @@ Partial Public NotInheritable Class PageLayout
                     FrmtNode.SelectSingleNode("Data").InnerText, _
                     FrmtNode.SelectSingleNode("Exportable").InnerText.Equals("True")))
             Next
-            AppContext.fuw.LogMessage(2, "Format: {0}", mLayout.Name())
-            AppContext.fuw.LogMessage(2, "Package contains {0} Formats", mLayout.Items().Count)
+            AppContext.Log.LogMessage(2, "Format: {0}", mLayout.Name())
+            AppContext.Log.LogMessage(2, "Package contains {0} Formats", mLayout.Items().Count)
             Return mLayout
         Catch ex As Exception
-            AppContext.fuw.LogMessage(1, "CreateFromXmlNode Threw Exception: {0}", ex.ToString)
+            AppContext.Log.LogMessage(1, "CreateFromXmlNode Threw Exception: {0}", ex.ToString)
         End Try
         Return Nothing
     End Function
@@ -159,7 +159,7 @@ Partial Public NotInheritable Class PageLayout
             rsPackageRoot.AppendChild(FormatNode)                       ' Add the node to the root node
             Return FormatNode
         Catch ex As Exception
-            AppContext.fuw.LogMessage(1, "rsPackage.ToXML threwException {0}", ex.ToString)
+            AppContext.Log.LogMessage(1, "rsPackage.ToXML threwException {0}", ex.ToString)
         End Try
         Return Nothing
     End Function

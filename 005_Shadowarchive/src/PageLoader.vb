@@ -97,11 +97,11 @@ Friend NotInheritable Class PageLoader
         shortcutCount = 0
         documentCount = 0
 
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423597525))
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423597495), includeArchived)
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423597457), criteria)
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423597435), days)
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423597413), folderId)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423597525))
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423597495), includeArchived)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423597457), criteria)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423597435), days)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423597413), folderId)
 
         Dim numberOfPages As Integer
         Integer.TryParse(GetOperatorCriteria(criteria, StringTable.GetString(1423652203)), numberOfPages)
@@ -115,7 +115,7 @@ Friend NotInheritable Class PageLoader
         Else
 
             If Not TryGetFulltextCriteria(criteria, includeTerms, excludeTerms) Then
-                AppContext.fuw.LogMessage(2, StringTable.GetString(1423597278))
+                AppContext.Log.LogMessage(2, StringTable.GetString(1423597278))
                 TryGetFulltextCriteria(criteria.Replace(""""c, " "c), includeTerms, excludeTerms)
             End If
             whereClause = StringTable.GetString(1423597241)
@@ -187,7 +187,7 @@ Friend NotInheritable Class PageLoader
 
         Try
             Using reader As IDataReader = imageService.GetDatabase().GetDataReader(query)
-                AppContext.fuw.LogMessage(2, StringTable.GetString(1423595901), totalWatch.ElapsedMilliseconds.ToString())
+                AppContext.Log.LogMessage(2, StringTable.GetString(1423595901), totalWatch.ElapsedMilliseconds.ToString())
 
                 readWatch = Stopwatch.StartNew
                 While reader.Read() AndAlso Not limitReached And Not stopRequested
@@ -215,20 +215,20 @@ Friend NotInheritable Class PageLoader
                     If maxResults > 0 Then limitReached = (list.Count > maxResults)
                 End While
 
-                AppContext.fuw.LogMessage(2, StringTable.GetString(1423595848), list.Count, readWatch.ElapsedMilliseconds)
+                AppContext.Log.LogMessage(2, StringTable.GetString(1423595848), list.Count, readWatch.ElapsedMilliseconds)
             End Using
 
         Catch ex As Exception
-            AppContext.fuw.LogMessage(2, StringTable.GetString(1423595806), ex.ToString(), totalWatch.ElapsedMilliseconds)
+            AppContext.Log.LogMessage(2, StringTable.GetString(1423595806), ex.ToString(), totalWatch.ElapsedMilliseconds)
             searchFailed = True
         End Try
 
         CompleteRows(list)
 
         If stopRequested Then
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423595752), list.Count, totalWatch.ElapsedMilliseconds)
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423595752), list.Count, totalWatch.ElapsedMilliseconds)
         Else
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423595696), list.Count, totalWatch.ElapsedMilliseconds)
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423595696), list.Count, totalWatch.ElapsedMilliseconds)
         End If
 
         Return list
@@ -272,13 +272,13 @@ Friend NotInheritable Class PageLoader
         shortcutCount = 0
         documentCount = 0
 
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423595660))
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423597495), includeArchived)
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423595630), wildcard)
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423595594), defaultCriteria)
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423597413), folderId)
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423595574), dateFrom, dateTo)
-        AppContext.fuw.LogMessage(2,
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423595660))
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423597495), includeArchived)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423595630), wildcard)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423595594), defaultCriteria)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423597413), folderId)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423595574), dateFrom, dateTo)
+        AppContext.Log.LogMessage(2,
                        StringTable.GetString(1423595542),
                        text,
                        field1,
@@ -290,7 +290,7 @@ Friend NotInheritable Class PageLoader
                        fulltext.Replace(StringTable.GetString(1423685674), StringTable.GetString(1423652405)),
                        restriction)
 
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423595461), expirationDate, expirationMode)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423595461), expirationDate, expirationMode)
 
         Dim numberOfPages As Integer
         Integer.TryParse(GetOperatorCriteria(text, StringTable.GetString(1423652203)), numberOfPages)
@@ -304,7 +304,7 @@ Friend NotInheritable Class PageLoader
             query = String.Format(StringTable.GetString(1423597379), numberOfPages)
         Else
             If Not TryGetFulltextCriteria(fulltext, includeTerms, excludeTerms) Then
-                AppContext.fuw.LogMessage(2, StringTable.GetString(1423595420))
+                AppContext.Log.LogMessage(2, StringTable.GetString(1423595420))
                 TryGetFulltextCriteria(fulltext.Replace(""""c, " "c), includeTerms, excludeTerms)
             End If
             prefixText = StringTable.GetString(1423700343)
@@ -418,12 +418,12 @@ Friend NotInheritable Class PageLoader
             End If
         End If
 
-        AppContext.fuw.LogMessage(3, StringTable.GetString(1423593925), query)
+        AppContext.Log.LogMessage(3, StringTable.GetString(1423593925), query)
 
         limitReached = False
         Try
             Using reader As IDataReader = imageService.GetDatabase().GetDataReader(query)
-                AppContext.fuw.LogMessage(2, StringTable.GetString(1423593880), totalWatch.ElapsedMilliseconds.ToString())
+                AppContext.Log.LogMessage(2, StringTable.GetString(1423593880), totalWatch.ElapsedMilliseconds.ToString())
 
                 readWatch = Stopwatch.StartNew
                 While reader.Read() AndAlso Not limitReached And Not stopRequested
@@ -451,22 +451,22 @@ Friend NotInheritable Class PageLoader
                     If maxResults > 0 Then limitReached = (list.Count > maxResults)
                 End While
 
-                AppContext.fuw.LogMessage(2, StringTable.GetString(1423593847), list.Count, readWatch.ElapsedMilliseconds)
+                AppContext.Log.LogMessage(2, StringTable.GetString(1423593847), list.Count, readWatch.ElapsedMilliseconds)
             End Using
 
         Catch ex As Exception
-            AppContext.fuw.LogMessage(2, StringTable.GetString(1423595806), ex.ToString(), totalWatch.ElapsedMilliseconds)
+            AppContext.Log.LogMessage(2, StringTable.GetString(1423595806), ex.ToString(), totalWatch.ElapsedMilliseconds)
             searchFailed = True
         End Try
 
         CompleteRows(list)
 
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423593797), readWatch.ElapsedMilliseconds.ToString())
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423593797), readWatch.ElapsedMilliseconds.ToString())
 
         If stopRequested Then
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423593745), list.Count, totalWatch.ElapsedMilliseconds)
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423593745), list.Count, totalWatch.ElapsedMilliseconds)
         Else
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423593689), list.Count, totalWatch.ElapsedMilliseconds)
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423593689), list.Count, totalWatch.ElapsedMilliseconds)
         End If
 
         Return list
@@ -478,7 +478,7 @@ Friend NotInheritable Class PageLoader
         Dim watch As Stopwatch = Stopwatch.StartNew
         Dim count As Integer = 0
 
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423593653))
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423593653))
 
         For Each row As AdapterSource.CacheRow In rows
             If row.PageNr > 1 And row.ItemId > 0 Then
@@ -488,7 +488,7 @@ Friend NotInheritable Class PageLoader
             End If
         Next
 
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423593563), count, watch.ElapsedMilliseconds)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423593563), count, watch.ElapsedMilliseconds)
 
     End Sub
 
@@ -505,7 +505,7 @@ Friend NotInheritable Class PageLoader
             End While
 
         Catch ex As Exception
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423593525), ex.ToString())
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423593525), ex.ToString())
         End Try
 
         Return result
@@ -530,7 +530,7 @@ Friend NotInheritable Class PageLoader
             Return position
 
         Catch ex As Exception
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423593486), ex.ToString())
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423593486), ex.ToString())
         End Try
 
         Return 0
@@ -577,10 +577,10 @@ Friend NotInheritable Class PageLoader
             End If
 
         Catch ex As Exception
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423593455), ex.ToString())
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423593455), ex.ToString())
         End Try
 
-        If value.Length > 0 Then AppContext.fuw.LogMessage(3, StringTable.GetString(1423593403), name, value)
+        If value.Length > 0 Then AppContext.Log.LogMessage(3, StringTable.GetString(1423593403), name, value)
 
         Return value
 
@@ -650,7 +650,7 @@ Friend NotInheritable Class PageLoader
                 End While
 
             Catch ex As Exception
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423593365), ex.ToString())
+                AppContext.Log.LogMessage(1, StringTable.GetString(1423593365), ex.ToString())
                 Return False
             End Try
         End If

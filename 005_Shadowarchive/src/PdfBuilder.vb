@@ -70,15 +70,15 @@ Public NotInheritable Class PdfBuilder
     End Sub
 
     Friend Function BeginDocument(locked As Boolean) As Boolean
-        If AppContext.fuw.LogLevel > 1 Then
-            AppContext.fuw.LogMessage(2, StringTable.GetString(1423577774))
-            AppContext.fuw.LogMessage(2, StringTable.GetString(1423577757), locked.ToString)
+        If AppContext.Log.LogLevel > 1 Then
+            AppContext.Log.LogMessage(2, StringTable.GetString(1423577774))
+            AppContext.Log.LogMessage(2, StringTable.GetString(1423577757), locked.ToString)
         End If
         ' The lock flag is taken even when the call is rejected below.
         mIsLocked = locked
         ' A second call does not reset the document and returns False.
         If Initialized Then
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423577735), FTRFilename)
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423577735), FTRFilename)
             If mEngine.eDocumentCount() > 1 Then
                 mEngine.eRemoveDocument(mEngine.eGetDocumentID(1))
             End If
@@ -94,7 +94,7 @@ Public NotInheritable Class PdfBuilder
 
     Friend Function BeginFileDocument(fName As String) As Boolean
         If Initialized Then
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423577694), FTRFilename)
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423577694), FTRFilename)
             Return False
         End If
         mEngine.eimport(fName, String.Empty)
@@ -112,14 +112,14 @@ Public NotInheritable Class PdfBuilder
 
     Friend Function AddFile(fName As String, ocrText As OCRContent) As Boolean
         If Not Initialized Then
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423577653))
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423577653))
             Return False
         End If
         Dim ext As String = Path.GetExtension(fName).ToLower()
         If ext.Equals(StringTable.GetString(1423653462)) Then
             ' The CheckFile result is only logged, and the file is still merged.
             If mIsLocked AndAlso CheckFile(fName) Then
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423577603))
+                AppContext.Log.LogMessage(1, StringTable.GetString(1423577603))
             End If
             If NewPageIndex = 0 Then
                 If mEngine.eimport(fName, String.Empty) = 1 Then
@@ -128,13 +128,13 @@ Public NotInheritable Class PdfBuilder
                     NewPageIndex = mEngine.ePageCount()
                     Return True
                 End If
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423577570))
+                AppContext.Log.LogMessage(1, StringTable.GetString(1423577570))
             Else
                 If mEngine.eInsertPDF(mEngine.eimport(fName, String.Empty)) = 1 Then
                     NewPageIndex = mEngine.ePageCount()
                     Return True
                 End If
-                AppContext.fuw.LogMessage(1, StringTable.GetString(1423577549))
+                AppContext.Log.LogMessage(1, StringTable.GetString(1423577549))
             End If
         ElseIf SupportedExtensions().Contains(ext) Then
             If AddImageFile(fName, ocrText) Then
@@ -144,7 +144,7 @@ Public NotInheritable Class PdfBuilder
             If mEngine.eLoadFontData(fName, 0, 0) <> 0 Then
                 Return True
             End If
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423577497))
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423577497))
         End If
         Return False
     End Function
@@ -174,14 +174,14 @@ Public NotInheritable Class PdfBuilder
                 pImage.Save(msResized, If(pImage.RawFormat.Equals(ImageFormat.MemoryBmp), ImageFormat.Png, pImage.RawFormat))
                 imgBuffer = msResized.ToArray
             End Using
-            AppContext.fuw.LogMessage(2, StringTable.GetString(1423577467))
+            AppContext.Log.LogMessage(2, StringTable.GetString(1423577467))
             If imgBuffer.Length > 0 Then
                 iRet = mEngine.eLoadFromMemory(imgBuffer, 0)
             Else
-                AppContext.fuw.LogMessage(1, "Error - No Information to add to FTR document")
+                AppContext.Log.LogMessage(1, "Error - No Information to add to FTR document")
             End If
         End If
-        AppContext.fuw.LogMessage(2, "Returning PageId {0}", iRet)
+        AppContext.Log.LogMessage(2, "Returning PageId {0}", iRet)
         ' AndAlso keeps AddPage from running when no page id was obtained, including when pImage
         ' is Nothing.
         Return iRet > 0 AndAlso AddPage(iRet, ocrText)
@@ -226,7 +226,7 @@ Public NotInheritable Class PdfBuilder
         End If
         mEngine.eSetPageSize(CDbl(fW), CDbl(fH))
         mEngine.eAddImageToPage(0.0, 0.0, CDbl(fW), CDbl(fH))
-        AppContext.fuw.LogMessage(2, StringTable.GetString(1423577391), fW, fH)
+        AppContext.Log.LogMessage(2, StringTable.GetString(1423577391), fW, fH)
         ' Add OCR MetaData
         If ocrText IsNot Nothing Then mOCRText.GetPageContent().Add(ocrText)
         Return ipageId <> 0
@@ -234,7 +234,7 @@ Public NotInheritable Class PdfBuilder
 
     Friend Function DrawTextBlock(IdFPage As Integer, fText As String, r As TextRun, lColor As Color) As Boolean
         If Not Initialized Then
-            AppContext.fuw.LogMessage(1, "Error - Annotation line object is not initialized")
+            AppContext.Log.LogMessage(1, "Error - Annotation line object is not initialized")
             Return False
         End If
         mEngine.eSelectPage(IdFPage)
@@ -268,10 +268,10 @@ Public NotInheritable Class PdfBuilder
     End Sub
 
     Friend Function ToBytes() As Byte()
-        AppContext.fuw.LogMessage(2, "Current Full Page Count: {0}", mEngine.ePageCount().ToString)
+        AppContext.Log.LogMessage(2, "Current Full Page Count: {0}", mEngine.ePageCount().ToString)
         Try
             If mIsLocked AndAlso mEngine.ePreferences(2) = 0 Then
-                AppContext.fuw.LogMessage(1, "Warning - Metadata is empty")
+                AppContext.Log.LogMessage(1, "Warning - Metadata is empty")
             End If
             ' Passwords are applied right before output, so changes made after adding pages still
             ' take effect.
@@ -298,16 +298,16 @@ Public NotInheritable Class PdfBuilder
         ' already gone.
         If File.Exists(ftrFileName) Then                        ' Remove the file if there is a preexisting one
             If Not overwrite Then
-                AppContext.fuw.LogMessage(1, "Error {0} already exists", ftrFileName)
+                AppContext.Log.LogMessage(1, "Error {0} already exists", ftrFileName)
                 Return False
             End If
-            AppContext.fuw.LogMessage(2, "Deleting previous FTR {0}", ftrFileName)
+            AppContext.Log.LogMessage(2, "Deleting previous FTR {0}", ftrFileName)
             File.Delete(ftrFileName)
         End If
-        AppContext.fuw.LogMessage(2, "Saving FTR {0} - total pages = {1}", ftrFileName, mEngine.ePageCount().ToString)
+        AppContext.Log.LogMessage(2, "Saving FTR {0} - total pages = {1}", ftrFileName, mEngine.ePageCount().ToString)
         Try
             If mIsLocked AndAlso mEngine.ePreferences(2) = 0 Then
-                AppContext.fuw.LogMessage(1, "Warning - Metadata is empty")
+                AppContext.Log.LogMessage(1, "Warning - Metadata is empty")
             End If
             mEngine.eSetInfo(5, OwnerPassword())
             mEngine.eSetInfo(6, UserPassword())
@@ -330,14 +330,14 @@ Public NotInheritable Class PdfBuilder
         Try
             tmpP = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         Catch ex As Exception
-            AppContext.fuw.LogMessage(1, "Exception in GetDirectoryName {0}", ex.ToString)
+            AppContext.Log.LogMessage(1, "Exception in GetDirectoryName {0}", ex.ToString)
         End Try
-        AppContext.fuw.LogMessage(2, "Loading object FTR ExApi at Path {0}", Path.Combine(mSource.GetBasePath(), "ftrExApi.dll"))
-        AppContext.fuw.LogMessage(2, "Using provided path = {0}", tmpP)
+        AppContext.Log.LogMessage(2, "Loading object FTR ExApi at Path {0}", Path.Combine(mSource.GetBasePath(), "ftrExApi.dll"))
+        AppContext.Log.LogMessage(2, "Using provided path = {0}", tmpP)
         mEngine = New PdfEngine(Path.Combine(mSource.GetBasePath(), "ftrExApi.dll"))
         ' eGetModuleHandle must return 1, otherwise construction fails with SystemException.
         If mEngine.eGetModuleHandle("FTRVIEW") <> 1 Then
-            AppContext.fuw.LogMessage(1, "Error Finding Verify object")
+            AppContext.Log.LogMessage(1, "Error Finding Verify object")
             Throw New SystemException("AnnotateImagesException: Could not load the FTR Verify object")
         End If
     End Sub
@@ -348,8 +348,8 @@ Public NotInheritable Class PdfBuilder
         If iRet = 0 Then
             Return True
         End If
-        If AppContext.fuw.LogLevel > 0 Then
-            AppContext.fuw.LogMessage(1, StringTable.GetString(1423576899), fName)
+        If AppContext.Log.LogLevel > 0 Then
+            AppContext.Log.LogMessage(1, StringTable.GetString(1423576899), fName)
         End If
         Return False
     End Function
