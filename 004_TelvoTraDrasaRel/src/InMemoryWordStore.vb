@@ -1,7 +1,7 @@
 Imports NClassifier.Bayesian
 
 ''' <summary>
-''' Keeps WordProbability objects in a Hashtable keyed by prob.csz(), so Put replaces any entry with
+''' Keeps WordProbability objects in a Hashtable keyed by prob.GetWord(), so Put replaces any entry with
 ''' the same key. ReadValue and Seek always throw here.
 ''' </summary>
 Public NotInheritable Class InMemoryWordStore
@@ -29,7 +29,7 @@ Public NotInheritable Class InMemoryWordStore
     End Sub
 
     Public Sub Put(ByVal prob As WordProbability)
-        _words(prob.csz()) = prob
+        _words(prob.GetWord()) = prob
     End Sub
 
     Public Function Find(ByVal word As String) As WordProbability
@@ -51,7 +51,7 @@ Public NotInheritable Class InMemoryWordStore
         If prob Is Nothing Then
             prob = New WordProbability(word, 1L, 0L)
         Else
-            prob.csz(prob.dhy() + 1L)
+            prob.SetMatchingCount(prob.GetMatchingCount() + 1L)
         End If
         Put(prob)
     End Sub
@@ -62,7 +62,7 @@ Public NotInheritable Class InMemoryWordStore
             ' A first non-spam sighting starts at zero spam and one non-spam.
             prob = New WordProbability(word, 0L, 1L)
         Else
-            prob.cta(prob.dib() + 1L)
+            prob.SetNonMatchingCount(prob.GetNonMatchingCount() + 1L)
         End If
         Put(prob)
     End Sub

@@ -2,8 +2,7 @@ Namespace Global.NClassifier.Bayesian
 
     ''' <summary>
     ''' A word with the number of times it was counted as a match and as a non-match, as the word
-    ''' stores keep it. csz() is the word; dhy() and csz(Long) read and set the match count, dib()
-    ''' and cta(Long) the non-match count.
+    ''' stores keep it.
     ''' </summary>
     Public NotInheritable Class WordProbability
 
@@ -17,23 +16,23 @@ Namespace Global.NClassifier.Bayesian
             _nonMatchCount = nonMatchCount
         End Sub
 
-        Public Function csz() As String
+        Public Function GetWord() As String
             Return _word
         End Function
 
-        Public Function dhy() As Long
+        Public Function GetMatchingCount() As Long
             Return _matchCount
         End Function
 
-        Public Sub csz(ByVal matchCount As Long)
+        Public Sub SetMatchingCount(ByVal matchCount As Long)
             _matchCount = matchCount
         End Sub
 
-        Public Function dib() As Long
+        Public Function GetNonMatchingCount() As Long
             Return _nonMatchCount
         End Function
 
-        Public Sub cta(ByVal nonMatchCount As Long)
+        Public Sub SetNonMatchingCount(ByVal nonMatchCount As Long)
             _nonMatchCount = nonMatchCount
         End Sub
 

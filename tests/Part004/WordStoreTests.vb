@@ -31,9 +31,9 @@ Namespace Part004
             Assert.Throws(Of ClassifierException)(Sub() store.IncrementGood("3", "invoice"))
             Assert.Throws(Of ClassifierException)(Sub() store.IncrementBad("3", "invoice"))
             Dim counted As WordProbability = store.GetWordProbabilityInCategory("3", "invoice")
-            Assert.Equal({1L, 1L}, {counted.dhy(), counted.dib()})
+            Assert.Equal({1L, 1L}, {counted.GetMatchingCount(), counted.GetNonMatchingCount()})
             Assert.True(store.HasPendingChanges())
-            Assert.Equal(0L, store.GetWordProbability("invoice").dhy())
+            Assert.Equal(0L, store.GetWordProbability("invoice").GetMatchingCount())
             Assert.Throws(Of FormatException)(Sub() store.GetWordProbabilityInCategory("letters", "invoice"))
         End Sub
 
@@ -45,8 +45,8 @@ Namespace Part004
             session.Open("offer")
             session.Open("offer")
             session.Open("meeting")
-            Assert.Equal({1L, 2L}, {store.Find("offer").dhy(), store.Find("offer").dib()})
-            Assert.Equal({0L, 1L}, {store.Find("meeting").dhy(), store.Find("meeting").dib()})
+            Assert.Equal({1L, 2L}, {store.Find("offer").GetMatchingCount(), store.Find("offer").GetNonMatchingCount()})
+            Assert.Equal({0L, 1L}, {store.Find("meeting").GetMatchingCount(), store.Find("meeting").GetNonMatchingCount()})
             Assert.Null(store.Find("unknown"))
             Assert.Equal(2, store.AllWords().Count)
             Assert.Throws(Of MissingMethodException)(Sub() session.ReadValue(1))

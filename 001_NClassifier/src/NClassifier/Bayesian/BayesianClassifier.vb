@@ -45,11 +45,11 @@ Namespace NClassifier.Bayesian
         ''' The probability of a word from its counts.
         ''' </summary>
         Friend Shared Function GetProbability(ByVal word As WordProbability) As Double
-            Dim lngTotal As Long = word.dhy() + word.dib()
+            Dim lngTotal As Long = word.GetMatchingCount() + word.GetNonMatchingCount()
             If lngTotal = 0 Then
                 Return Neutral
             End If
-            Return Math.Min(UpperBound, Math.Max(LowerBound, word.dhy() / lngTotal))
+            Return Math.Min(UpperBound, Math.Max(LowerBound, word.GetMatchingCount() / lngTotal))
         End Function
 
         Public Function Classify(ByVal input As String) As Double Implements IClassifier.Classify
