@@ -19,14 +19,14 @@ Public NotInheritable Class ConnectionHost
     Private _useTop As Boolean
 
     ''' <summary>
-    ''' useTop tells WordStore that the database takes a row limit written with TOP (cmb).
+    ''' useTop tells WordStore that the database takes a row limit written with TOP (UsesTop).
     ''' </summary>
     Public Sub New(ByVal connection As IDbConnection, ByVal useTop As Boolean)
         _connection = connection
         _useTop = useTop
     End Sub
 
-    Public Function cmb() As Boolean
+    Public Function UsesTop() As Boolean
         Return _useTop
     End Function
 

@@ -255,7 +255,7 @@ Public NotInheritable Class WordStore
 
     ''' <summary>
     ''' Runs a probe statement against the table. Any failure of the probe, not only a missing
-    ''' table, leads to the create statement. The result of Host.cmb() picks which probe text is
+    ''' table, leads to the create statement. The result of Host.UsesTop() picks which probe text is
     ''' used.
     ''' </summary>
     Private Sub CreateTables()
@@ -265,7 +265,7 @@ Public NotInheritable Class WordStore
             cn = CType(Host.GetConnection(), OdbcConnection)
 
             Dim x As OdbcCommand = Nothing
-            If Host.cmb() Then
+            If Host.UsesTop() Then
                 x = New OdbcCommand(StringResources.crv(264871748) & TableName, cn)
             Else
                 x = New OdbcCommand(StringResources.crv(264871902) & TableName & StringResources.crv(264871769), cn)

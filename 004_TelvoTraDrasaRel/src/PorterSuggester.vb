@@ -53,12 +53,12 @@ Public NotInheritable Class PorterSuggester
     End Function
 
     Public Function Format(ByVal text As String, ByVal maxSentences As Integer) As String Implements IStringFormatter.Format
-        Dim counts As Hashtable = WordIndex.com(text)
+        Dim counts As Hashtable = WordIndex.CountWords(text)
         Dim topWords As ArrayList = TopKeys(100, counts)
         ' Matching uses the lowercased split and output takes the sentence at the same index from
         ' the original split, so both splits must give the same sentences in the same order.
-        Dim lowerSentences() As String = WordIndex.dgv(text.ToLower())
-        Dim sentences() As String = WordIndex.dgv(text)
+        Dim lowerSentences() As String = WordIndex.SplitSentences(text.ToLower())
+        Dim sentences() As String = WordIndex.SplitSentences(text)
         Dim selected As New ArrayList()
 
         For Each word As String In topWords

@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' Splits a text for PorterSuggester: com counts its words, dgv cuts it into sentences.
+''' Splits a text for PorterSuggester: CountWords counts its words, SplitSentences cuts it into sentences.
 ''' </summary>
 Friend NotInheritable Class WordIndex
 
@@ -9,7 +9,7 @@ Friend NotInheritable Class WordIndex
     ''' Each word of the text, lower-cased, with the number of times it occurs (Integer values).
     ''' A word is a run of letters and digits.
     ''' </summary>
-    Public Shared Function com(ByVal text As String) As Hashtable
+    Public Shared Function CountWords(ByVal text As String) As Hashtable
         Dim counts As New Hashtable()
         For Each found As Match In Regex.Matches(text.ToLower(), "[\p{L}\p{Nd}]+")
             If counts.ContainsKey(found.Value) Then
@@ -26,7 +26,7 @@ Friend NotInheritable Class WordIndex
     ''' trimmed; blank pieces are left out. The cut looks at those marks only, so a text and its
     ''' lower-cased form give the same sentences.
     ''' </summary>
-    Public Shared Function dgv(ByVal text As String) As String()
+    Public Shared Function SplitSentences(ByVal text As String) As String()
         Dim sentences As New List(Of String)
         For Each piece As String In text.Split(New Char() {"."c, "!"c, "?"c})
             If piece.Trim().Length > 0 Then
