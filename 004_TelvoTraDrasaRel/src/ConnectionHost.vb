@@ -1,11 +1,11 @@
 ''' <summary>
-''' What SqliteWordStore asks of its connection holder beyond IConnectionHolder: dhm begins a
-''' transaction on the connection, cpl gives the connection string.
+''' What SqliteWordStore asks of its connection holder beyond IConnectionHolder: BeginTransaction
+''' begins a transaction on the connection, GetConnectionString gives the connection string.
 ''' </summary>
 Public Interface IConnectionProvider
     Inherits IConnectionHolder
-    Function dhm() As IDbTransaction
-    Function cpl() As String
+    Function BeginTransaction() As IDbTransaction
+    Function GetConnectionString() As String
 End Interface
 
 ''' <summary>
@@ -47,11 +47,11 @@ Public NotInheritable Class ConnectionHost
         End If
     End Sub
 
-    Public Function dhm() As IDbTransaction Implements IConnectionProvider.dhm
+    Public Function BeginTransaction() As IDbTransaction Implements IConnectionProvider.BeginTransaction
         Return GetConnection().BeginTransaction()
     End Function
 
-    Public Function cpl() As String Implements IConnectionProvider.cpl
+    Public Function GetConnectionString() As String Implements IConnectionProvider.GetConnectionString
         Return _connection.ConnectionString
     End Function
 

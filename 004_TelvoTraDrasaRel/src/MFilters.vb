@@ -111,7 +111,7 @@ Public NotInheritable Class SqliteWordStore
         End If
         ' Any open transaction is committed first. A failed commit is only logged, and the new
         ' transaction still starts.
-        _transaction = _connectionProvider.dhm()
+        _transaction = _connectionProvider.BeginTransaction()
     End Sub
 
     Public Sub Close2() Implements IDocumentSession.Close2
@@ -318,7 +318,7 @@ Public NotInheritable Class SqliteWordStore
     End Function
 
     Public Function DbPath() As String
-        Return _connectionProvider.cpl()
+        Return _connectionProvider.GetConnectionString()
     End Function
 
     Public Sub Flush() Implements IDocumentSession.CloseConnection

@@ -131,7 +131,7 @@ Namespace NClassifier.Bayesian
 				End If
 			End If
 
-			tran = connectionManager.dyi()
+			tran = connectionManager.BeginTransaction()
 		End Sub
 
 		''' <summary>

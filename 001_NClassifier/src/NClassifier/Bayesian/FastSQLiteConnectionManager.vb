@@ -3,7 +3,7 @@ Imports System.Data.SQLite
 Namespace NClassifier.Bayesian
     ''' <summary>
     ''' Keeps one SQLite connection for CachedDataSource and hands it out again and again, opening it
-    ''' whenever it is found closed. dyi begins a transaction on it.
+    ''' whenever it is found closed. BeginTransaction begins a transaction on it.
     ''' </summary>
     Public Class FastSQLiteConnectionManager
         Implements IDbConnectionManager
@@ -30,7 +30,7 @@ Namespace NClassifier.Bayesian
             End If
         End Sub
 
-        Public Function dyi() As IDbTransaction
+        Public Function BeginTransaction() As IDbTransaction
             Return GetConnection().BeginTransaction()
         End Function
 
