@@ -161,15 +161,6 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
         Return result
     End Function
 
-    Private Shared Sub DeleteTempFile(fileName As String)
-        If fileName Is Nothing Then Return
-        Try
-            If File.Exists(fileName) Then File.Delete(fileName)
-        Catch ex As IOException
-        Catch ex As UnauthorizedAccessException
-        End Try
-    End Sub
-
     Public Overrides Function GetPageImage(id As Integer, format As ImageFormat2) As Image
         Return RenderPageImage(id, Size.Empty, format)
     End Function

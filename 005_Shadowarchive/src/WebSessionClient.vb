@@ -284,6 +284,18 @@ Partial Friend Class WebSessionClient
         Return False
     End Function
 
+    ''' <summary>
+    ''' Deletes a page's temporary file, if one was made; a file that can't be deleted is left.
+    ''' </summary>
+    Protected Shared Sub DeleteTempFile(fileName As String)
+        If fileName Is Nothing Then Return
+        Try
+            If File.Exists(fileName) Then File.Delete(fileName)
+        Catch ex As IOException
+        Catch ex As UnauthorizedAccessException
+        End Try
+    End Sub
+
     'get the thumbnail bytes for docid
     Private Function ReadPageBytes(ByVal dockey As Integer, ByRef b() As Byte, ByVal isThumbNail As Boolean) As Integer
         AppContext.Log.LogMessage(2, StringTable.GetString(1423686092), dockey.ToString())
@@ -369,7 +381,7 @@ Partial Friend Class WebSessionClient
             Catch ex As Exception
                 AppContext.Log.LogMessage(1, StringTable.GetString(1423685883), dockey.ToString(), ex.ToString())
             Finally
-                If aThumbFileString IsNot Nothing AndAlso File.Exists(aThumbFileString) Then File.Delete(aThumbFileString)
+                DeleteTempFile(aThumbFileString)
             End Try
 
             ' Nothing here means the row was missing or rendering failed, and the failure was
@@ -428,7 +440,7 @@ Partial Friend Class WebSessionClient
                 AppContext.Log.LogMessage(1, StringTable.GetString(1423685883), dockey.ToString(), ex.ToString())
             Finally
                 If rs IsNot Nothing Then rs.Dispose()
-                If aThumbFilePath IsNot Nothing AndAlso File.Exists(aThumbFilePath) Then File.Delete(aThumbFilePath)
+                DeleteTempFile(aThumbFilePath)
             End Try
 
             ' False means there was no row or the export threw. Either way a failure is logged,
