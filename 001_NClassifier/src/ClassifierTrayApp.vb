@@ -1519,8 +1519,6 @@ Friend NotInheritable Class ClassifierTrayApp
 
 						mobjLog.LogMessage(3, StringTable.GetString(1770418350), strFile)
 
-						File.Delete(strFile)
-
 					Else
 						mobjLog.LogMessage(1, StringTable.GetString(1770418307), strFile)
 					End If

@@ -1117,7 +1117,6 @@ Friend NotInheritable Class ClassifierTray
                         End If
                         m_objPdfOcrWorker.pm(strFile)
                         m_log.atw(3, StringResources.crv(264886045), strFile)
-                        File.Delete(strFile)
                     Else
                         m_log.atw(1, StringResources.crv(264886070), strFile)
                     End If
