@@ -94,8 +94,6 @@ Friend NotInheritable Class ShadowFSDocManager : Inherits WebSessionClient
                 If reader.Read() Then
                     DataReaderHelper.ReadBinaryColumn(reader, data, sequential, 0)
                 End If
-                reader.Close()
-                reader.Dispose()
             Catch ex As Exception
                 AppContext.Logger.LogMessage(1, StringTable.GetString(1423685994), id.ToString)
             Finally

@@ -320,9 +320,6 @@ Partial Friend Class WebSessionClient
                 If rs.Read Then
                     DataReaderHelper.ReadBinaryColumn(rs, b, isThumbNail, 0)
                 End If
-
-                rs.Close()
-                rs.Dispose()
             Catch ex As Exception
                 AppContext.Log.LogMessage(1, StringTable.GetString(1423685994), dockey.ToString)
             Finally
@@ -434,8 +431,6 @@ Partial Friend Class WebSessionClient
                         End If
                     End SyncLock
                 End If
-                rs.Close()
-                rs.Dispose()
             Catch ex As Exception
                 AppContext.Log.LogMessage(1, StringTable.GetString(1423685883), dockey.ToString(), ex.ToString())
             Finally
