@@ -892,9 +892,9 @@ Friend NotInheritable Class ClassifierTrayApp
 
 					mobjWorkerThread.Abort()
 
-					' Only a job that has run longer than 300000 ms (5 minutes) is marked TimedOut
-					' and released with instance id 0. A shorter job is left to UnregisterInstance
-					' in ShutdownApplication.
+					' Only a job still running after 300000 ms (5 minutes) is marked TimedOut and
+					' released with instance id 0. A shorter or finished job is left to
+					' UnregisterInstance in ShutdownApplication.
 					If mobjJobStopwatch.ElapsedMilliseconds > 300000 Then
 						mobjCurrentJob.Status = ClassifyJob.JobStatus.TimedOut
 						mobjLog.LogMessage(2, _
@@ -1225,8 +1225,8 @@ Friend NotInheritable Class ClassifierTrayApp
 		Dim strDatabase As String = String.Empty
 		Dim intStep As Integer = 0
 
-		' The stopwatch is restarted for every job. StopService reads it to decide whether the
-		' current job has timed out.
+		' The stopwatch is restarted for every job and reset when it ends. StopService reads it to
+		' decide whether the current job has timed out.
 		mobjJobStopwatch.Reset()
 		mobjJobStopwatch.Start()
 
@@ -1372,6 +1372,8 @@ Friend NotInheritable Class ClassifierTrayApp
 
 		mobjLog.LogMessage(3, StringTable.GetString(1770421597), intStep, mobjJobStopwatch.ElapsedMilliseconds)
 		intStep += 1
+		' A finished job no longer runs, so its time ends here and no idle wait counts toward it.
+		mobjJobStopwatch.Reset()
 
 		Return enmResult
 

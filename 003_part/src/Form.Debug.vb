@@ -27,16 +27,17 @@ Public NotInheritable Class DebugForm
             Case WM_COPYDATA
                 Dim mystr As NativeMethods.COPYDATASTRUCT = m.GetLParam(GetType(NativeMethods.COPYDATASTRUCT))
                 If CType(mystr.dwData, IntPtr).ToInt32 = 32769 Then
-                    ' cbData is in bytes, so 20 bytes give 10 two-byte characters. The string is
-                    ' copied here because lpData is only valid while the message is being handled.
-                    Dim Value = Marshal.PtrToStringAuto(mystr.lpData).Substring(0, mystr.cbData \ Marshal.SystemDefaultCharSize)
+                    ' cbData is in bytes, so 20 bytes give 10 two-byte characters; no more are read,
+                    ' and a counted terminating null is dropped. The string is copied here because
+                    ' lpData is only valid while the message is being handled.
+                    Dim Value = Marshal.PtrToStringAuto(mystr.lpData, mystr.cbData \ Marshal.SystemDefaultCharSize).TrimEnd(ChrW(0))
                     ' A thread per message keeps the UI thread and the sender from waiting on the
                     ' work.
                     Dim myThread As New Threading.Thread(AddressOf main.ApplyCancelRequest)
                     myThread.SetApartmentState(Threading.ApartmentState.STA)
                     myThread.Start(Value)
                 ElseIf CType(mystr.dwData, IntPtr).ToInt32 = 32770 Then
-                    Dim Value = Marshal.PtrToStringAuto(mystr.lpData).Substring(0, mystr.cbData \ Marshal.SystemDefaultCharSize)
+                    Dim Value = Marshal.PtrToStringAuto(mystr.lpData, mystr.cbData \ Marshal.SystemDefaultCharSize).TrimEnd(ChrW(0))
                     Dim myThread As New Threading.Thread(AddressOf main.ReportProgress)
                     myThread.SetApartmentState(Threading.ApartmentState.STA)
                     myThread.Start(Value)

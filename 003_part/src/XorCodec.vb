@@ -14,7 +14,7 @@ Friend NotInheritable Class XorCodec
         Dim result(toEncrypt.GetUpperBound(0)) As Byte
 
         For i As Integer = 0 To toEncrypt.GetUpperBound(0)
-            result(i) = CByte((toEncrypt(i) - previousValue - (i * 3) + 25600) Mod 256)
+            result(i) = CByte((((toEncrypt(i) - previousValue - (i * 3)) Mod 256) + 256) Mod 256)
             previousValue = result(i)
         Next
 

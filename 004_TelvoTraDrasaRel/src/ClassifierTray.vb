@@ -685,8 +685,8 @@ Friend NotInheritable Class ClassifierTray
                     ' ShutDown still runs.
                     m_objQueueDatabaseThread.Abort()
                     ' A job cut off after more than 300000 ms (five minutes) is stored as
-                    ' TimedOut. A shorter one stays Processing and is put back to Queued by
-                    ' UnregisterController during ShutDown.
+                    ' TimedOut. A shorter or finished one stays as it is, and one still Processing
+                    ' is put back to Queued by UnregisterController during ShutDown.
                     If m_objClockJobTime.ElapsedMilliseconds > 300000 Then
                         m_objCurrentJob.baj(ClassifyJob.JobStatus.TimedOut)
                         m_log.atw(2, StringResources.crv(264884867), m_objCurrentJob.bal(), m_objClockJobTime.ElapsedMilliseconds / 1000)
@@ -1023,6 +1023,8 @@ Friend NotInheritable Class ClassifierTray
         End If
         m_log.atw(3, StringResources.crv(264885632), intStep, m_objClockJobTime.ElapsedMilliseconds)
         intStep += 1
+        ' A finished job no longer runs, so its time ends here and no idle wait counts toward it.
+        m_objClockJobTime.Reset()
         Return enReturn
     End Function
 

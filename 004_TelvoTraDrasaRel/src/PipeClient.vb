@@ -94,9 +94,10 @@ Public NotInheritable Class PipeClient
 
     Sub CleanUp()
         appLogger.LogMessage(2, StringResources.GetString(264843633))
-        ' panelServer exists only when the constructor found service mode. Setting IsServer to
-        ' True by hand leaves it Nothing.
-        If isInprocessMode Then
+        ' panelServer exists only when the constructor found service mode with a profile folder.
+        ' Without that folder, or with IsServer set to True by hand, it is Nothing and there is
+        ' nothing in process to clean up.
+        If isInprocessMode AndAlso panelServer IsNot Nothing Then
             panelServer.cleanup()
         End If
         Dim tResult As String = PipeServer.ReadMessage(StringResources.GetString(264843559), StringResources.GetString(264843913))

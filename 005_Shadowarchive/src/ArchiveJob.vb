@@ -528,6 +528,7 @@ Partial Public NotInheritable Class ArchiveJob
                         filePath = FileArchiver.CombineRelativePath(folderPath, GeneralizeDATFileName(descriptor.GetName))
                         Dim originalPath As String = ValueConverter.ResolveText(filePath & descriptor.GetExtension)
                         m_archive.ExtractFile(descriptor.GetId, originalPath)
+                        filePath = originalPath
                     End If
                     If IO.File.Exists(filePath) Then
                         ' The record takes its file name from the path actually written, which can
@@ -566,7 +567,9 @@ Partial Public NotInheritable Class ArchiveJob
                 m_log.LogMessage(1, StringTable.GetString(1423648443), ex)
             End Try
         Next
-        If fileNames IsNot Nothing Then
+        ' As with folders, deletions are skipped when the loop stopped early (a cancel, or the
+        ' unregistered limit at the fourth file), so files it never reached are not removed as stale.
+        If Not m_stopped AndAlso Not (count > 3 And m_processorContext.IsUnregistered) AndAlso fileNames IsNot Nothing Then
             DeleteRemovedFiles(settingsFile, knownFiles, folderId, folderPath, fileNames)
             If m_processorContext.RunAtStartup Then
                 DeleteOrphanFiles(folderPath, fileNames)

@@ -52,8 +52,9 @@ Public NotInheritable Class ExtractionManifest
 
     Friend Shared Function ReadProfileString(ByVal docD As String, ByVal structureP As String, ByVal valuekey As String, ByVal defaultValue As String) As String
         Dim src(511) As Byte
-        Dim len As Integer = Kernel32.GetPrivateProfileStringW(structureP, valuekey, defaultValue, src, 512, docD)
-        ' 512 bytes decode as 256 UTF-16 characters, and the unused tail is zero characters.
+        ' The size is given in characters: 512 bytes hold 256 UTF-16 characters, the last for the
+        ' terminating zero, and the unused tail is zero characters.
+        Dim len As Integer = Kernel32.GetPrivateProfileStringW(structureP, valuekey, defaultValue, src, 256, docD)
         Dim tmp As String = New String(Encoding.Unicode.GetChars(src))
 
         ' len is the number of characters copied, so Substring drops the zero padding.

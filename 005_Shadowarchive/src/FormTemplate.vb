@@ -441,7 +441,9 @@ Friend NotInheritable Class FormTemplate
 		sb.Append(StringTable.GetString(1423601353))
 		For Each sarta As RegionCondition In Me.mConditions
 			sb.Append(StringTable.GetString(1423601342))
-			sb.AppendFormat(StringTable.GetString(1423601326), sarta.GetRegion().GetIndex())
+			' A condition kept without a region on load is written with index -1, which no region
+			' has, so it loads again without one.
+			sb.AppendFormat(StringTable.GetString(1423601326), If(sarta.GetRegion() Is Nothing, -1, sarta.GetRegion().GetIndex()))
 			sb.AppendFormat(StringTable.GetString(1423601283), Convert.ToInt32(sarta.GetCompareType()))
 			sb.AppendFormat(StringTable.GetString(1423601252), System.Security.SecurityElement.Escape(Convert.ToString(sarta.GetStringValue())))
 			sb.AppendFormat(StringTable.GetString(1423601223), sarta.GetThreshold())

@@ -51,14 +51,13 @@ Public NotInheritable Class KeyValueParser
                     End If
                     curParam = Nothing
             End Select
-
-
-            ' A name still pending at the end of a token gets the default value at once, so every
-            ' name seen ends up present.
-            If Not curParam Is Nothing AndAlso Not dbParams.ContainsKey(curParam) Then
-                dbParams.Add(curParam, StringTable.GetString(1423653508))
-            End If
         Next
+
+        ' A name still pending after the last token gets the default value, so every name seen
+        ' ends up present.
+        If Not curParam Is Nothing AndAlso Not dbParams.ContainsKey(curParam) Then
+            dbParams.Add(curParam, StringTable.GetString(1423653508))
+        End If
     End Sub
 
     ''' <summary>

@@ -901,8 +901,9 @@ Partial Friend Class WebSessionClient
 
                 If Me._useFileCache Then
                     ' The stored value is path, separator, then the joined chain. This is the
-                    ' layout the hit branch above splits apart, so both must change together.
-                    Me._folderCache.Add(folderId, cacheName + StringTable.GetString(1423685674) + String.Join(StringTable.GetString(1423696480), Array.ConvertAll(Of Integer, String)(iterations.ToArray, New Converter(Of Integer, String)(AddressOf Convert.ToString))))
+                    ' layout the hit branch above splits apart, so both must change together. It
+                    ' replaces a cached entry that was empty or did not parse.
+                    Me._folderCache(folderId) = cacheName + StringTable.GetString(1423685674) + String.Join(StringTable.GetString(1423696480), Array.ConvertAll(Of Integer, String)(iterations.ToArray, New Converter(Of Integer, String)(AddressOf Convert.ToString)))
                 End If
             End If
         End If

@@ -211,6 +211,8 @@ Namespace Part001
                 Assert.Equal(ClassifyJob.JobStatus.Pending, RunJob(tray, Token(1770414291), 10, String.Empty))
                 Member("mblnCancelRequested").SetValue(Nothing, False)
                 Assert.Equal(ClassifyJob.JobStatus.Failed, RunJob(tray, "unknown", 1, String.Empty))
+                ' A finished job's time stops, so a later exit does not find it timed out.
+                Assert.False(DirectCast(Member("mobjJobStopwatch").GetValue(Nothing), Stopwatch).IsRunning)
                 ' Queueing and counting run on hidden SQL: logged, not thrown; an empty count shows 100 %.
                 tray.EnqueueTask(1, "10")
                 Assert.Equal(0, tray.CountRecords(ClassifyJob.JobStatus.Pending, String.Empty))

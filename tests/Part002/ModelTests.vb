@@ -80,6 +80,8 @@ Namespace Part002
             Dim key As Byte() = Text.Encoding.ASCII.GetBytes("key")
             Assert.Equal(data, TelvoTra.Utils.Encryption.DecryptB(TelvoTra.Utils.Encryption.EncryptB(data, key), key))
             Assert.Equal(data, TelvoTra.Utils.Encryption.DecryptA(TelvoTra.Utils.Encryption.EncryptA(data)))
+            Dim longData As Byte() = Enumerable.Repeat(CByte(7), 9000).ToArray()
+            Assert.Equal(longData, TelvoTra.Utils.Encryption.DecryptA(TelvoTra.Utils.Encryption.EncryptA(longData)))
         End Sub
 
         <Fact>

@@ -199,7 +199,8 @@ Namespace Part003
                          Assert.True(Post(32770, "s221378039;3;4;" & package))
                      ElseIf form.SendProgress.Value = 3 AndAlso progress = -1 Then
                          progress = form.SendProgress.Maximum
-                         Assert.True(Post(32769, "s221365341 " & package))
+                         ' Counted with its terminating null, as a C sender counts it.
+                         Assert.True(Post(32769, "s221365341 " & package & ChrW(0)))
                      End If
                  End Sub)
             receiver.Dispose()

@@ -51,6 +51,10 @@ Namespace Part004
                 Assert.Equal(Token(264844005) & "train" & Token(264848054) & "7", server.Received(0))
                 ' The client answers the tray's ping on a pipe of its own.
                 Assert.Equal(Token(264845930), PipeServer.ReadMessage(ClientPipe, Token(264843710)))
+                ' Service mode without its in-process server still cleans up over the pipe.
+                client.IsServer = True
+                client.CleanUp()
+                Assert.Equal(Token(264843913), server.Received.Last())
             Finally
                 client.CleanHighPriToken()
                 server.Stop()

@@ -155,17 +155,19 @@ Namespace Part005
 
         ''' <summary>
         ''' Switches as the command line gives them (the separator is a hidden pattern, typed as its
-        ''' token): a name with its value, a name alone takes the default, a repeated name keeps its
-        ''' first value, a lone value is dropped; names are found whatever their case.
+        ''' token): a name with its value in the same token or the next, a name alone takes the default,
+        ''' a repeated name keeps its first value, a lone value is dropped; names are found whatever
+        ''' their case.
         ''' </summary>
         <Fact>
         Public Sub SwitchesKeepTheirFirstValue()
             Dim sep As String = "s1423653554"
-            Dim parser As New KeyValueParser(New String() {sep & "dir" & sep & "C:\out", sep & "hide", "loose", sep & "DIR" & sep & "D:\other"})
+            Dim parser As New KeyValueParser(New String() {sep & "dir" & sep & "C:\out", sep & "hide", sep & "wait", "12", "loose", sep & "DIR" & sep & "D:\other"})
             Assert.Equal("C:\out", parser.GetValue("Dir"))
             Assert.Equal("s1423653508", parser.GetValue("hide"))
+            Assert.Equal("12", parser.GetValue("wait"))
             Assert.False(parser.ContainsKey("loose"))
-            Assert.Null(parser.GetValue("wait"))
+            Assert.Null(parser.GetValue("none"))
         End Sub
 
         ''' <summary>

@@ -423,6 +423,9 @@ Namespace Part005
             Dim condition As FormTemplate.RegionCondition = template.GetConditions().Single()
             Assert.Same(region, condition.GetRegion())
             Assert.True(template.ContainsRegion(region))
+            ' A condition without its region is saved too, up to the hidden XML.
+            condition.SetRegion(Nothing)
+            Assert.Throws(Of System.Xml.XmlException)(Function() template.SaveXml(Path.Combine(m_folder, "copy.tpl")))
             Assert.Equal({"total", "90", "True"}, {condition.GetStringValue().ToString(), condition.GetThreshold().ToString(), condition.GetCaseSensitive().ToString()})
             Assert.Equal({"form 1", "bills", "f1", "f5", "scan", "ab12"}, {template.GetId(), template.GetCategory(), template.GetFieldValue(0), template.GetFieldValue(4), template.GetSource(), template.GetChecksum()})
             Assert.True(template.GetUseGrayscale() AndAlso template.GetAllowRotation() AndAlso Not template.GetUseInvert())

@@ -16,7 +16,7 @@ Namespace Utils
 
             ReDim btTmp(btA.GetUpperBound(0))
             For ix = 0 To btA.GetUpperBound(0)
-                btTmp(ix) = Convert.ToByte(((btA(ix) - KeyB) - (ix * 3) + (256 * 100)) Mod 256)
+                btTmp(ix) = Convert.ToByte(((((btA(ix) - KeyB) - (ix * 3)) Mod 256) + 256) Mod 256)
                 KeyB = btTmp(ix)
             Next ix
             bt = btTmp
